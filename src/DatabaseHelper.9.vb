@@ -637,14 +637,6 @@ Partial Public Class DatabaseHelper
         End Using
     End Function
 
-    ''' <summary>
-    ''' One available location row, with its paths relative to the library root.
-    ''' </summary>
-    Public Class AvailableTrackLocation
-        Public MediaType As String
-        Public RelativeMp3Path As String
-        Public RelativeCdgPath As String
-    End Class
 
     ''' <summary>
     ''' A TrackID of zero or less returns an empty list without opening the database. Rows come back

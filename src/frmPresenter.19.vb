@@ -17,7 +17,6 @@ Imports QRCoder
 Partial Public Class frmPresenter
     Inherits Form
 
-    Private Const LiveAudienceMessagePreviewFontSize As Single = 12.5F
 
     Private Function GetFillMusicTimeDisplayText() As String
         If FillMusicReader Is Nothing Then

@@ -9,7 +9,6 @@ Imports NAudio.Wave
 Partial Public Class frmPresenter
     Inherits Form
 
-    Private Const LiveAudienceMessagePreviewFontSize As Single = 12.5
 
     Private WithEvents tmrFillMusicFolderTrackSearchDebounce As System.Windows.Forms.Timer
 

@@ -9,8 +9,6 @@ Partial Public Class frmPresenter
     Inherits Form
 
     Private WithEvents tmrKaraokeBoundaryThresholdRefresh As System.Windows.Forms.Timer
-    Private Const FillMusicLeadingSilenceThreshold As Single = 0.004!
-    Private Property tmrFillMusicFade As System.Windows.Forms.Timer
 
     Private Sub RefreshCurrentKaraokeAudioBoundaryForThresholdChange()
         ' The boundary is not moved once the end handover or completion has begun, so a threshold

@@ -10,7 +10,6 @@ Imports NAudio.Wave.SampleProviders
 Partial Public Class frmPresenter
     Inherits System.Windows.Forms.Form
 
-    Private Const LiveFillMusicSymbolButtonFontSize As Single = 16.0F
 
     ' Fill Music controls
 

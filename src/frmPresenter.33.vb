@@ -14,7 +14,7 @@ Imports System.Windows.Forms.ComponentModel.Com2Interop
 Imports System.Windows.Forms.MonthCalendar
 
 Imports AxWMPLib
-Imports Interop.WMPLib
+Imports WMPLib
 
 Imports NAudio
 Imports NAudio.Dsp
@@ -30,7 +30,6 @@ Imports System.ComponentModel.Design.ObjectSelectorEditor
 Partial Public Class frmPresenter
     Inherits System.Windows.Forms.Form
 
-    Private Const AudienceTickerSizeLargeValue As Integer = CInt(ContentAlignment.MiddleLeft)
 
     ''' <summary>
     ''' A blank id falls back to "Europe/London". Matching on TimezoneId ignores case.

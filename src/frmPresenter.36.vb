@@ -3,7 +3,6 @@ Imports System.Globalization
 Partial Public Class frmPresenter
     Inherits Form
 
-    Private Const LiveAudienceMessagePreviewFontSize As Single = 12.5
 
     ''' <summary>
     ''' Returns up to MaximumResults distinct singers for a venue by trying up to three variants of

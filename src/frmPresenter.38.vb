@@ -19,7 +19,6 @@ Imports QRCoder
 Partial Public Class frmPresenter
     Inherits Form
 
-    Private Const LiveAudienceMessagePreviewFontSize As Single = 12.5F
     Private WithEvents tmrOnlineRequestsTabFlash As System.Windows.Forms.Timer
     Private Sub ShowOnlineRequestsSettingsDialog()
         Dim dialog As New Form()

@@ -3,7 +3,6 @@ Imports NAudio.Wave
 Partial Public Class frmPresenter
     Inherits System.Windows.Forms.Form
 
-    Private Const LiveAudienceMessagePreviewFontSize As Single = 12.5F
 
     Private WithEvents tmrDelayedCallNextSinger As Timer
 

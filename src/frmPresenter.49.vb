@@ -1,7 +1,6 @@
 Partial Public Class frmPresenter
     Inherits Form
 
-    Private Const LiveAudienceMessagePreviewFontSize As Single = 12.5F
 
     ''' <summary>
     ''' Builds the repertoire group box as a seven-row table. Row 1 keeps its slot but gets no

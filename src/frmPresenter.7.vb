@@ -3,7 +3,6 @@ Partial Public Class frmPresenter
 
 #Region "Fields"
 
-    Private Const LiveAudienceMessagePreviewFontSize As Single = 12.5F
 
 #End Region
 

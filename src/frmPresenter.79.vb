@@ -1,8 +1,6 @@
 Partial Public Class frmPresenter
     Inherits Form
 
-    Private Const LiveAudienceMessagePreviewFontSize As Single = 12.5F
-    Private Const LiveFillMusicSymbolButtonFontSize As Single = 16.0F
 
     Private Sub BuildSongbookTab()
         ' The flag is set before the parent TabControl is looked up, so this method does its work

@@ -164,8 +164,6 @@ Partial Class frmPresenter
     Private _commercialOnlineV4OnlineRequestsOfferShown As Boolean
     Private _commercialOnlineV4SongbookOfferShown As Boolean
 
-    Private Const CommercialOnlineV4BillingUrl As String =
-        "https://www.vendor-site.example/karaplayer-v4/billing/"
 
     Private _commercialOnlineV4EntitlementState As CommercialOnlineV4EntitlementState
     Private Const OnlineRequestMatchDialogScaleBaselineAvailableWidth As Integer = 1912

@@ -1,7 +1,7 @@
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
 
-Imports DatabaseHelper
+Imports KaraPlayer.DatabaseHelper
 
 Partial Public Class frmPresenter
     Inherits System.Windows.Forms.Form
