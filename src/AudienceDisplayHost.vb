@@ -133,10 +133,10 @@ Friend NotInheritable Class AudienceDisplayHost
                                                     ' seconds; the first tick has no previous timestamp
                                                     ' and is skipped.
                                                     If sourceTicks <> 0 AndAlso currentSnapshot IsNot Nothing AndAlso
-                                                       Stopwatch.GetElapsedTime(sourceTicks, now).TotalMilliseconds >= 150 AndAlso
+                                                       (now - sourceTicks) * 1000.0 / Stopwatch.Frequency >= 150 AndAlso
                                                        (dedicatedDelayTicks = 0 OrElse
-                                                        Stopwatch.GetElapsedTime(dedicatedDelayTicks, now).TotalSeconds >= 10) Then
-                                                        Dim delayTickGap = Stopwatch.GetElapsedTime(sourceTicks, now).TotalMilliseconds
+                                                        (now - dedicatedDelayTicks) / Stopwatch.Frequency >= 10) Then
+                                                        Dim delayTickGap = (now - sourceTicks) * 1000.0 / Stopwatch.Frequency
                                                         dedicatedDelayTicks = now
                                                         ' Logging goes to the thread pool so writing the log
                                                         ' never delays the next frame.
@@ -158,11 +158,11 @@ Friend NotInheritable Class AudienceDisplayHost
                                                     For index = 1 To 8
                                                         If Not commands.TryDequeue(command) Then Exit For
                                                         Try
-                                                            command.Item1(form)
+                                                            command.Item1.Invoke(form)
                                                         Catch ex As Exception
                                                             ' A failed command still releases what it owned, and
                                                             ' the remaining commands keep running.
-                                                            If command.Item2 IsNot Nothing Then command.Item2()
+                                                            If command.Item2 IsNot Nothing Then command.Item2.Invoke()
                                                             KaraPlayerDiagnosticsHelper.LogEvent(
                                                                 "Audience command failed: " & ex.ToString())
                                                         End Try
@@ -228,7 +228,7 @@ Friend NotInheritable Class AudienceDisplayHost
             Close()
             Dim discard As Tuple(Of Action(Of frmAudienceDisplay), Action) = Nothing
             While commands.TryDequeue(discard)
-                If discard.Item2 IsNot Nothing Then discard.Item2()
+                If discard.Item2 IsNot Nothing Then discard.Item2.Invoke()
             End While
             ' HasStopped becomes True only after leftover commands are released.
             Interlocked.Exchange(stopped, 1)

@@ -7,6 +7,9 @@ Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json
 Imports System.Threading
+Imports Org.BouncyCastle.Crypto.Parameters
+Imports Org.BouncyCastle.OpenSsl
+Imports Org.BouncyCastle.Security
 
 ''' <summary>
 ''' Sends JSON POSTs under one fixed HTTPS base. Every reply must be signed by a trusted key,
@@ -112,7 +115,10 @@ Friend NotInheritable Class CommercialOnlineV4Client
 
             Using response = Await _httpClient.SendAsync(request, HttpCompletionOption.ResponseHeadersRead, cancellationToken).ConfigureAwait(False)
                 ' The signature covers these exact bytes, so verification runs before parsing.
-                Dim responseBytes = Await response.Content.ReadAsByteArrayAsync(cancellationToken).ConfigureAwait(False)
+                ' Mono's ReadAsByteArrayAsync takes no token, so a cancel is seen only once the body
+                ' is read.
+                Dim responseBytes = Await response.Content.ReadAsByteArrayAsync().ConfigureAwait(False)
+                cancellationToken.ThrowIfCancellationRequested()
                 VerifyServerResponse(response, responseBytes, requestID)
                 Dim document = JsonDocument.Parse(responseBytes)
                 ' The response takes ownership of the document, and the caller must dispose it.
@@ -129,7 +135,10 @@ Friend NotInheritable Class CommercialOnlineV4Client
         Dim nonceBytes(31) As Byte
         RandomNumberGenerator.Fill(nonceBytes)
         Dim nonce = ToBase64Url(nonceBytes)
-        Dim bodyHash = Convert.ToHexString(SHA256.HashData(bodyBytes)).ToLowerInvariant()
+        Dim bodyHash As String
+        Using sha As SHA256 = SHA256.Create()
+            bodyHash = BitConverter.ToString(sha.ComputeHash(bodyBytes)).Replace("-", "").ToLowerInvariant()
+        End Using
         Dim installationGuid = _identity.InstallationGuid.ToString("D").ToLowerInvariant()
         Dim canonicalText =
             "POST" & ControlChars.Lf &
@@ -167,7 +176,10 @@ Friend NotInheritable Class CommercialOnlineV4Client
             Throw New CryptographicException("The KaraPlayer Online response used an unknown signing key.")
         End If
 
-        Dim bodyHash = Convert.ToHexString(SHA256.HashData(responseBytes)).ToLowerInvariant()
+        Dim bodyHash As String
+        Using sha As SHA256 = SHA256.Create()
+            bodyHash = BitConverter.ToString(sha.ComputeHash(responseBytes)).Replace("-", "").ToLowerInvariant()
+        End Using
         ' Status code and body hash are both signed, so neither can change without failing
         ' verification.
         Dim canonicalText =
@@ -175,13 +187,23 @@ Friend NotInheritable Class CommercialOnlineV4Client
             responseRequestID & ControlChars.Lf &
             (CInt(response.StatusCode)).ToString(CultureInfo.InvariantCulture) & ControlChars.Lf &
             bodyHash
-        Using serverKey As ECDsa = ECDsa.Create()
-            serverKey.ImportFromPem(serverPublicKeyPem)
-            ' The signature uses SHA-256 in DER encoding.
-            If Not serverKey.VerifyData(Encoding.UTF8.GetBytes(canonicalText), FromBase64Url(signature), HashAlgorithmName.SHA256, DSASignatureFormat.Rfc3279DerSequence) Then
-                Throw New CryptographicException("The KaraPlayer Online response signature is invalid.")
-            End If
+        ' BouncyCastle does the ECDSA work: Mono's ECDsa is not implemented, and net48 has no PEM
+        ' import or DER signature format.
+        Dim serverKey As ECPublicKeyParameters
+        Using pemText As New IO.StringReader(serverPublicKeyPem)
+            serverKey = TryCast(New PemReader(pemText).ReadObject(), ECPublicKeyParameters)
         End Using
+        If serverKey Is Nothing Then
+            Throw New CryptographicException("The KaraPlayer Online server key is not an EC public key.")
+        End If
+        ' The signature uses SHA-256 in DER encoding.
+        Dim verifier = SignerUtilities.GetSigner("SHA-256withECDSA")
+        verifier.Init(False, serverKey)
+        Dim canonicalBytes = Encoding.UTF8.GetBytes(canonicalText)
+        verifier.BlockUpdate(canonicalBytes, 0, canonicalBytes.Length)
+        If Not verifier.VerifySignature(FromBase64Url(signature)) Then
+            Throw New CryptographicException("The KaraPlayer Online response signature is invalid.")
+        End If
     End Sub
 
     Private Shared Function GetRequiredHeader(response As HttpResponseMessage, headerName As String) As String

@@ -1,10 +1,16 @@
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json
+Imports Org.BouncyCastle.Asn1.Sec
+Imports Org.BouncyCastle.Crypto.Generators
+Imports Org.BouncyCastle.Crypto.Parameters
+Imports Org.BouncyCastle.OpenSsl
+Imports Org.BouncyCastle.Security
 
 ''' <summary>
-''' This is the identity of one installation for one Windows user profile. It pairs a stored JSON
-''' record with a named, persisted ECDSA P-256 key held by the software key storage provider.
+''' This is the identity of one installation for one user profile. It pairs a stored JSON record
+''' with a named, persisted ECDSA P-256 key kept in a PKCS#8 PEM file beside the record, as there is
+''' no key store here. BouncyCastle does the ECDSA work, as Mono has no CNG.
 ''' </summary>
 Friend NotInheritable Class CommercialOnlineV4Identity
 
@@ -58,9 +64,9 @@ Friend NotInheritable Class CommercialOnlineV4Identity
                 Throw New CryptographicException("The KaraPlayer Online installation identity is invalid.")
             End If
 
-            ' The record alone is not enough, because the private key exists only in this
-            ' machine's key store. A copied installation.json without its key is rejected.
-            If Not System.Security.Cryptography.CngKey.Exists(stored.KeyName, System.Security.Cryptography.CngProvider.MicrosoftSoftwareKeyStorageProvider, System.Security.Cryptography.CngKeyOpenOptions.None) Then
+            ' The record alone is not enough, because the private key exists only in its own
+            ' file. A copied installation.json without its key is rejected.
+            If Not IO.File.Exists(GetKeyPath(identityPath, stored.KeyName)) Then
                 Throw New CryptographicException("The KaraPlayer Online private installation key is missing. This computer must be reactivated; a restored identity cannot be cloned.")
             End If
 
@@ -71,18 +77,20 @@ Friend NotInheritable Class CommercialOnlineV4Identity
         ' The "N" format gives 32 hex digits with no hyphens, so every installation gets its own
         ' key name.
         Dim keyName As String = KeyNamePrefix & installationGuid.ToString("N")
-        Dim keyParameters As New CngKeyCreationParameters()
+        Dim keyGenerator As New ECKeyPairGenerator("ECDSA")
+        keyGenerator.Init(New ECKeyGenerationParameters(SecObjectIdentifiers.SecP256r1, New SecureRandom()))
+        Dim createdKey = keyGenerator.GenerateKeyPair()
 
-        keyParameters.Provider = CngProvider.MicrosoftSoftwareKeyStorageProvider
-        keyParameters.KeyUsage = CngKeyUsages.Signing
-        ' The private key cannot be exported. Only the public half ever leaves the key store,
-        ' through ExportPublicKeyPem.
-        keyParameters.ExportPolicy = CngExportPolicies.None
-        keyParameters.KeyCreationOptions = CngKeyCreationOptions.None
-
-        ' Disposing only releases the handle. The named key stays persisted, and OpenSigner opens
-        ' it later by name.
-        Using createdKey As CngKey = CngKey.Create(CngAlgorithm.ECDsaP256, keyName, keyParameters)
+        ' Only the public half ever leaves the key file, through ExportPublicKeyPem. CreateNew
+        ' means an existing key file is never replaced, and OpenSigner reads it later by name.
+        Using keyText As New IO.StringWriter()
+            Dim keyPem As New PemWriter(keyText)
+            keyPem.WriteObject(New Pkcs8Generator(createdKey.Private))
+            keyPem.Writer.Flush()
+            Using keyFile As New IO.FileStream(GetKeyPath(identityPath, keyName), IO.FileMode.CreateNew, IO.FileAccess.Write)
+                Dim keyBytes = New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False).GetBytes(keyText.ToString())
+                keyFile.Write(keyBytes, 0, keyBytes.Length)
+            End Using
         End Using
 
         Dim record As New IdentityRecord() With {
@@ -97,19 +105,28 @@ Friend NotInheritable Class CommercialOnlineV4Identity
     End Function
 
     Friend Function ExportPublicKeyPem() As String
-        Using ecdsa As ECDsa = OpenSigner()
-            ' This produces a SubjectPublicKeyInfo PEM with the "BEGIN PUBLIC KEY" header.
-            Return ecdsa.ExportSubjectPublicKeyInfoPem()
+        Dim privateKey As ECPrivateKeyParameters = OpenSigner()
+        ' The public point is d*G on the key's named curve, so the PEM names P-256 by its OID.
+        Dim publicKey As New ECPublicKeyParameters("EC", privateKey.Parameters.G.Multiply(privateKey.D).Normalize(), privateKey.PublicKeyParamSet)
+        ' This produces a SubjectPublicKeyInfo PEM with the "BEGIN PUBLIC KEY" header, LF line
+        ' ends and no final line end.
+        Using publicText As New IO.StringWriter() With {.NewLine = vbLf}
+            Dim publicPem As New PemWriter(publicText)
+            publicPem.WriteObject(publicKey)
+            publicPem.Writer.Flush()
+            Return publicText.ToString().TrimEnd(ControlChars.Lf)
         End Using
     End Function
 
     Friend Function SignCanonicalText(ByVal canonicalText As String) As Byte()
-        Using ecdsa As ECDsa = OpenSigner()
-            ' The signature covers the exact UTF-8 bytes of canonicalText hashed with SHA-256, so
-            ' the verifier must rebuild the same text. The output is a variable-length DER
-            ' sequence, not a fixed 64-byte r||s pair.
-            Return ecdsa.SignData(Encoding.UTF8.GetBytes(canonicalText), HashAlgorithmName.SHA256, DSASignatureFormat.Rfc3279DerSequence)
-        End Using
+        Dim signer = SignerUtilities.GetSigner("SHA-256withECDSA")
+        signer.Init(True, OpenSigner())
+        ' The signature covers the exact UTF-8 bytes of canonicalText hashed with SHA-256, so
+        ' the verifier must rebuild the same text. The output is a variable-length DER
+        ' sequence, not a fixed 64-byte r||s pair.
+        Dim canonicalBytes = Encoding.UTF8.GetBytes(canonicalText)
+        signer.BlockUpdate(canonicalBytes, 0, canonicalBytes.Length)
+        Return signer.GenerateSignature()
     End Function
 
     ''' <summary>
@@ -122,9 +139,21 @@ Friend NotInheritable Class CommercialOnlineV4Identity
         SaveRecordAtomically(_identityPath, _record)
     End Sub
 
-    Private Function OpenSigner() As ECDsa
-        ' Each call opens a new handle, and the caller owns and disposes the returned ECDsa.
-        Return New ECDsaCng(CngKey.Open(_record.KeyName, CngProvider.MicrosoftSoftwareKeyStorageProvider, CngKeyOpenOptions.None))
+    Private Function OpenSigner() As ECPrivateKeyParameters
+        ' Each call reads the key file again, so a missing or damaged file fails here.
+        Dim privateKey As ECPrivateKeyParameters
+        Using keyText As New IO.StringReader(IO.File.ReadAllText(GetKeyPath(_identityPath, _record.KeyName), Encoding.UTF8))
+            privateKey = TryCast(New PemReader(keyText).ReadObject(), ECPrivateKeyParameters)
+        End Using
+        If privateKey Is Nothing Then
+            Throw New CryptographicException("The KaraPlayer Online private installation key is invalid.")
+        End If
+        Return privateKey
+    End Function
+
+    Private Shared Function GetKeyPath(ByVal identityPath As String, ByVal keyName As String) As String
+        ' The key file sits beside installation.json and is named after the record's KeyName.
+        Return IO.Path.Combine(IO.Path.GetDirectoryName(identityPath), keyName & ".pem")
     End Function
 
     Private Shared Sub SaveRecordAtomically(ByVal identityPath As String, ByVal record As IdentityRecord)
@@ -137,8 +166,12 @@ Friend NotInheritable Class CommercialOnlineV4Identity
         IO.File.WriteAllText(temporaryPath, serialized, New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False))
         ' Writing to a side file and then moving it over the original means readers see either the
         ' old record or the new one, never a partial file. A leftover ".new" file is overwritten
-        ' on the next save.
-        IO.File.Move(temporaryPath, identityPath, True)
+        ' on the next save. Mono's File.Move cannot overwrite, so an existing record is replaced.
+        If IO.File.Exists(identityPath) Then
+            IO.File.Replace(temporaryPath, identityPath, Nothing)
+        Else
+            IO.File.Move(temporaryPath, identityPath)
+        End If
     End Sub
 
     Private NotInheritable Class IdentityRecord

@@ -389,6 +389,12 @@ Friend NotInheritable Class CommercialOnlineV4ServiceCoordinator
         End Get
     End Property
 
+    ''' <summary>
+    ''' The text of the last status reply handled for this coordinator, as the account dialog's
+    ''' access check describes it. Empty until a check has run.
+    ''' </summary>
+    Friend Property LastStatusMessage As String = String.Empty
+
     Friend Function ActivateAsync(emailAddress As String, activationCode As String,
                                   legacyAppInstanceGuid As String,
                                   cancellationToken As Threading.CancellationToken) _

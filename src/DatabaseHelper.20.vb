@@ -306,7 +306,7 @@ Partial Public Class DatabaseHelper
         Select Case EncodingByte
 
             Case 0
-                Text = System.Text.Encoding.Latin1.GetString(ContentBytes)
+                Text = System.Text.Encoding.GetEncoding(28591).GetString(ContentBytes)
 
             Case 1
                 ' With encoding 1, a BOM of FE FF selects big-endian and FF FE selects
@@ -350,7 +350,7 @@ Partial Public Class DatabaseHelper
         If Offset + Length > Data.Length Then Length = Data.Length - Offset
 
         Return CleanDecodedId3Text(
-        System.Text.Encoding.Latin1.GetString(Data, Offset, Length)
+        System.Text.Encoding.GetEncoding(28591).GetString(Data, Offset, Length)
     )
     End Function
 
@@ -558,5 +558,136 @@ Partial Public Class DatabaseHelper
         ' Stored markers are returned only if they still match the file. For a plain MP3, the
         ' graphics file is assumed to share the audio name with a .cdg extension.
         Return If(markers IsNot Nothing AndAlso If(audioEntry IsNot Nothing, markers.MatchesArchive(audio, audioEntry, graphicsEntry), markers.Matches(audio, Path.ChangeExtension(audio, ".cdg"))), markers, Nothing)
+    End Function
+
+    ''' <summary>
+    ''' Intensive-scan estimation data per library and mode, keyed "libraryKey|reanalyseAll":
+    ''' element 0 counts the supported MP3+G locations and element 1 those still to analyse.
+    ''' Filled by PrepareOfflineTimingEstimationData and cleared whenever a scan result is saved.
+    ''' </summary>
+    Private Shared ReadOnly OfflineTimingEstimates As New Dictionary(Of String, Integer())(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>
+    ''' Highest timing version saved with a scan result. Data prepared under an older version
+    ''' describes the catalogue before that result and is not kept.
+    ''' </summary>
+    Private Shared OfflineTimingLatestVersion As Integer
+
+    Private Shared Sub EnsureTimingScanTable(c As SqliteConnection)
+        ' One row per location: the outcome and duration of its latest intensive-scan analysis.
+        Using m = c.CreateCommand() : m.CommandText = "CREATE TABLE IF NOT EXISTS TrackTimingScanResults (TrackLocationID INTEGER PRIMARY KEY, Succeeded INTEGER NOT NULL, ElapsedSeconds REAL NOT NULL, AnalysedUtc TEXT NOT NULL);" : m.ExecuteNonQuery() : End Using
+    End Sub
+
+    ''' <summary>
+    ''' The supported locations of the library whose saved markers do not match their files, or
+    ''' every supported location when reanalyseAll is set. The order is shuffled by LocationID, so
+    ''' it is the same on every call and the first tracks analysed are a fair sample.
+    ''' </summary>
+    Friend Shared Function OfflineTimingJobs(folder As String, libraryKey As String, reanalyseAll As Boolean, ByRef supportedCount As Integer, token As System.Threading.CancellationToken) As List(Of TrackTimingJob)
+        Dim pending As New List(Of TrackTimingJob)
+        supportedCount = 0
+        For Each job In TimingJobs(folder, libraryKey)
+            token.ThrowIfCancellationRequested()
+            ' MP4 and incomplete locations are excluded from the scan and from the counts.
+            If Not job.Supported Then Continue For
+            supportedCount += 1
+            Dim saved As TrackTimingMarkers = Nothing
+            If Not reanalyseAll Then
+                ' Markers that cannot be read count as missing, so the track is analysed again.
+                Try
+                    saved = ReadTiming(job.LocationID)
+                Catch
+                End Try
+            End If
+            If reanalyseAll OrElse Not job.Matches(saved) Then pending.Add(job)
+        Next
+        Return pending.OrderBy(Function(j) New Random(j.LocationID).Next()).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Counts the work left in the active library folder, which may take a while on a large
+    ''' catalogue. movable receives the number of locations still to analyse.
+    ''' </summary>
+    Friend Shared Sub PrepareOfflineTimingEstimationData(libraryKey As String, reanalyseAll As Boolean, ByRef movable As Integer, timingVersion As Integer)
+        movable = 0
+        Dim folder = GetSettingValue("ActiveLibraryFolderPath")
+        If String.IsNullOrWhiteSpace(folder) OrElse Not Directory.Exists(folder) Then Return
+        Dim supported As Integer
+        movable = OfflineTimingJobs(folder, libraryKey, reanalyseAll, supported, System.Threading.CancellationToken.None).Count
+        SyncLock OfflineTimingEstimates
+            If timingVersion >= OfflineTimingLatestVersion Then OfflineTimingEstimates(libraryKey & "|" & reanalyseAll.ToString()) = {supported, movable}
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Returns False until PrepareOfflineTimingEstimationData has counted the library for this
+    ''' mode. analysed, unreadable and elapsedSeconds describe the analyses measured by intensive
+    ''' scans, so elapsedSeconds / (analysed + unreadable) is the time per track.
+    ''' </summary>
+    Friend Shared Function TryGetOfflineTimingEstimationData(libraryKey As String, reanalyseAll As Boolean, ByRef analysed As Integer, ByRef unreadable As Integer, ByRef totalMovable As Integer, ByRef elapsedSeconds As Double, ByRef total As Integer) As Boolean
+        Dim prepared As Integer() = Nothing
+        SyncLock OfflineTimingEstimates
+            If Not OfflineTimingEstimates.TryGetValue(libraryKey & "|" & reanalyseAll.ToString(), prepared) Then Return False
+        End SyncLock
+        total = prepared(0)
+        totalMovable = prepared(1)
+        Using c = GetConnection() : EnsureTimingScanTable(c)
+            Using cmd = c.CreateCommand()
+                cmd.CommandText = "SELECT COALESCE(SUM(s.Succeeded),0), COUNT(s.TrackLocationID), COALESCE(SUM(s.ElapsedSeconds),0) FROM TrackTimingScanResults s JOIN TrackLocations l ON l.TrackLocationID=s.TrackLocationID JOIN LibraryFolders f ON f.LibraryFolderID=l.LibraryFolderID JOIN Libraries b ON b.LibraryID=f.LibraryID WHERE l.IsAvailable=1 AND b.LibraryKey=$key;"
+                cmd.Parameters.AddWithValue("$key", libraryKey)
+                Using r = cmd.ExecuteReader()
+                    r.Read()
+                    analysed = Convert.ToInt32(r.GetValue(0))
+                    unreadable = Convert.ToInt32(r.GetValue(1)) - analysed
+                    elapsedSeconds = Convert.ToDouble(r.GetValue(2))
+                End Using
+            End Using
+        End Using
+        ' Results for locations that have since left the supported set are not counted past the
+        ' total, so analysed + unreadable never exceeds it.
+        analysed = Math.Min(analysed, total)
+        unreadable = Math.Max(0, Math.Min(unreadable, total - analysed))
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Records one intensive-scan analysis. Prepared estimation data no longer describes the
+    ''' catalogue afterwards, so it is dropped.
+    ''' </summary>
+    Friend Shared Sub SaveOfflineTimingResult(locationID As Integer, succeeded As Boolean, elapsedSeconds As Double, timingVersion As Integer)
+        EnterDatabaseWriteGate("")
+        Try
+            Using c = GetConnection() : EnsureTimingScanTable(c)
+                Using cmd = c.CreateCommand()
+                    cmd.CommandText = "INSERT INTO TrackTimingScanResults VALUES($id,$ok,$seconds,$utc) ON CONFLICT(TrackLocationID) DO UPDATE SET Succeeded=$ok,ElapsedSeconds=$seconds,AnalysedUtc=$utc;"
+                    cmd.Parameters.AddWithValue("$id", locationID)
+                    cmd.Parameters.AddWithValue("$ok", If(succeeded, 1, 0))
+                    cmd.Parameters.AddWithValue("$seconds", elapsedSeconds)
+                    cmd.Parameters.AddWithValue("$utc", DateTime.UtcNow.ToString("O"))
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+        Finally
+            ExitDatabaseWriteGate()
+        End Try
+        SyncLock OfflineTimingEstimates
+            OfflineTimingLatestVersion = Math.Max(OfflineTimingLatestVersion, timingVersion)
+            OfflineTimingEstimates.Clear()
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' For example, 5,000 tracks with 300 left and 600 s measured over 100 of them give "Estimated
+    ''' remaining: 30 minutes". Hours and minutes are shown from one hour up.
+    ''' </summary>
+    Friend Shared Function FormatOfflineTimingEstimate(analysed As Integer, unreadable As Integer, totalMovable As Integer, elapsedSeconds As Double, total As Integer) As String
+        Dim measured As Integer = analysed + unreadable
+        Dim summary As String = $"MP3+G tracks in the catalogue: {total:N0}; still to analyse: {totalMovable:N0}." & vbCrLf &
+            $"Measured by intensive scans: {analysed:N0} analysed, {unreadable:N0} unreadable."
+        If totalMovable = 0 Then Return summary & vbCrLf & "No analysis required."
+        If measured = 0 OrElse elapsedSeconds <= 0 Then Return summary & vbCrLf & "Start the scan to measure a sample; the estimate is available after the first tracks."
+        Dim remaining = TimeSpan.FromSeconds(elapsedSeconds / measured * totalMovable)
+        Return summary & vbCrLf & "Estimated remaining: " &
+            If(remaining.TotalHours >= 1, $"{Math.Floor(remaining.TotalHours):N0}h {remaining.Minutes}m", $"{Math.Ceiling(remaining.TotalMinutes):N0} minutes") &
+            $" (about {elapsedSeconds / measured:N1} s per track). Drive speed and track lengths vary."
     End Function
 End Class

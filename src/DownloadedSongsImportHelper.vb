@@ -803,8 +803,12 @@ Public Class DownloadedSongsImportHelper
         Try
             File.Copy(SourcePath, TemporaryPath, True)
             ' Overwrite is enabled only for this final move, and callers reach it only with an
-            ' AddFile decision.
-            File.Move(TemporaryPath, DestinationPath, True)
+            ' AddFile decision. Mono's File.Move cannot overwrite, so an existing file is replaced.
+            If File.Exists(DestinationPath) Then
+                File.Replace(TemporaryPath, DestinationPath, Nothing)
+            Else
+                File.Move(TemporaryPath, DestinationPath)
+            End If
         Finally
             ' Removes the temporary file if the copy or move failed; the exception still reaches
             ' the caller.
@@ -1024,7 +1028,12 @@ Public Class DownloadedSongsImportHelper
             End Using
             End Using
 
-            File.Move(TemporaryPath, DestinationPath, True)
+            ' Mono's File.Move cannot overwrite, so an existing file is replaced.
+            If File.Exists(DestinationPath) Then
+                File.Replace(TemporaryPath, DestinationPath, Nothing)
+            Else
+                File.Move(TemporaryPath, DestinationPath)
+            End If
         Finally
             If File.Exists(TemporaryPath) Then File.Delete(TemporaryPath)
         End Try

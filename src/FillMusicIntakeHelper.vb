@@ -60,11 +60,11 @@ Friend Class FillMusicIntakeHelper
                             Using source As New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
                                 If IO.File.Exists(target) Then
                                     Using existingStream As New IO.FileStream(
-                                        target, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                                        target, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read), sha As SHA256 = SHA256.Create()
                                         ' Lengths are compared first so hashing only runs when
                                         ' sizes match; a mismatch skips both counting and Paths.
                                         If source.Length <> existingStream.Length OrElse
-                                           Not SHA256.HashData(source).SequenceEqual(SHA256.HashData(existingStream)) Then _
+                                           Not sha.ComputeHash(source).SequenceEqual(sha.ComputeHash(existingStream)) Then _
                                             outcome.Issues.Add("Different file already exists; not overwritten: " & target) : Continue For
                                     End Using
                                     ' An identical file counts as existing and is still listed in
@@ -79,9 +79,9 @@ Friend Class FillMusicIntakeHelper
                                             [partial], IO.FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None)
                                             source.CopyTo(destination)
                                         End Using
-                                        ' Overwrite is off, so a target created meanwhile makes
+                                        ' Move never overwrites, so a target created meanwhile makes
                                         ' this throw and the file lands in Issues.
-                                        IO.File.Move([partial], target, False)
+                                        IO.File.Move([partial], target)
                                         outcome.Added += 1
                                     Finally
                                         ' Removes the partial after a failed copy or move; after a

@@ -34,14 +34,14 @@ Friend NotInheritable Class FillTransitionEnvelope
             If Not clockPosition.HasValue Then
                 ' With no clock value, volume holds until 500 ms pass since the last value, then
                 ' the fade jumps to full mute.
-                fade = If(Stopwatch.GetElapsedTime(Interlocked.Read(plan.LastClockAt)).TotalMilliseconds >= 500, 1, 0)
+                fade = If((Stopwatch.GetTimestamp() - Interlocked.Read(plan.LastClockAt)) * 1000.0 / Stopwatch.Frequency >= 500, 1, 0)
             Else
                 Interlocked.Exchange(plan.LastClockAt, Stopwatch.GetTimestamp())
                 ' Duration 2 s, gap 0.5 s: clock 2.5 gives 0, 1.5 gives 0.5, 0.5 gives 1.
                 fade = 1 - (clockPosition.Value - plan.Gap) / plan.Duration
             End If
         Else
-            fade = Stopwatch.GetElapsedTime(plan.Started).TotalSeconds / plan.Duration
+            fade = (Stopwatch.GetTimestamp() - plan.Started) / Stopwatch.Frequency / plan.Duration
         End If
 
         SyncLock plan.Gate
@@ -120,7 +120,7 @@ Friend NotInheritable Class FillTransitionEnvelope
             Dim plan = Volatile.Read(Current)
             Dim mutedAt = If(plan Is Nothing, 0L, Interlocked.Read(plan.MutedAt))
             Return mutedAt <> 0L AndAlso
-                Stopwatch.GetElapsedTime(mutedAt).TotalMilliseconds >= 350
+                (Stopwatch.GetTimestamp() - mutedAt) * 1000.0 / Stopwatch.Frequency >= 350
         End Get
     End Property
 

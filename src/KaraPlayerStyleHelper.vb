@@ -360,6 +360,38 @@ Public Module KaraPlayerStyleHelper
 
     End Sub
 
+    ''' <summary>
+    ''' This shows a read-only status box in the normal text colours. It sets colours only, so it
+    ''' also undoes ApplyWarningBox.
+    ''' </summary>
+    Public Sub ApplyStatusBox(ByVal TargetTextBox As TextBox, Optional ByVal ThemeArea As KaraPlayerThemeArea = KaraPlayerThemeArea.Management)
+
+        If TargetTextBox Is Nothing Then Exit Sub
+        If ShouldSkipTheme(TargetTextBox) Then Exit Sub
+
+        Dim ThemePalette As KaraPlayerThemePalette = KaraPlayerThemeManager.GetPalette(ThemeArea)
+
+        ' A read-only TextBox shows its ForeColor only once BackColor has been set.
+        TargetTextBox.BackColor = ThemePalette.GridBackColour
+        TargetTextBox.ForeColor = ThemePalette.BodyTextColour
+
+    End Sub
+
+    ''' <summary>
+    ''' This shows a status box in the warning colour. It sets colours only.
+    ''' </summary>
+    Public Sub ApplyWarningBox(ByVal TargetTextBox As TextBox, Optional ByVal ThemeArea As KaraPlayerThemeArea = KaraPlayerThemeArea.Management)
+
+        If TargetTextBox Is Nothing Then Exit Sub
+        If ShouldSkipTheme(TargetTextBox) Then Exit Sub
+
+        Dim ThemePalette As KaraPlayerThemePalette = KaraPlayerThemeManager.GetPalette(ThemeArea)
+
+        TargetTextBox.BackColor = ThemePalette.GridBackColour
+        TargetTextBox.ForeColor = ThemePalette.WarningColour
+
+    End Sub
+
     Public Sub ApplyComboBoxStyle(ByVal TargetComboBox As ComboBox, Optional ByVal ThemeArea As KaraPlayerThemeArea = KaraPlayerThemeArea.Management)
 
         If TargetComboBox Is Nothing Then Exit Sub

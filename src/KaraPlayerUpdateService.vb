@@ -140,8 +140,8 @@ Friend NotInheritable Class KaraPlayerUpdateService
     Private Shared Function ChecksumMatches(filePath As String, expectedChecksum As String) As Boolean
         Using stream = File.OpenRead(filePath)
             Using hash = SHA256.Create()
-                ' ToHexString returns uppercase, so the comparison ignores case.
-                Dim actualChecksum = Convert.ToHexString(hash.ComputeHash(stream))
+                ' BitConverter gives uppercase hex, so the comparison ignores case.
+                Dim actualChecksum = BitConverter.ToString(hash.ComputeHash(stream)).Replace("-", "")
                 Return String.Equals(actualChecksum, expectedChecksum, StringComparison.OrdinalIgnoreCase)
             End Using
         End Using
@@ -209,7 +209,7 @@ Friend NotInheritable Class KaraPlayerUpdateService
 
                             Do
                                 Dim readBytes = Await responseStream.ReadAsync(
-                                    buffer.AsMemory(0, buffer.Length)).ConfigureAwait(False)
+                                    buffer, 0, buffer.Length).ConfigureAwait(False)
                                 If readBytes = 0 Then
                                     Exit Do
                                 End If
@@ -222,7 +222,7 @@ Friend NotInheritable Class KaraPlayerUpdateService
                                 End If
 
                                 Await fileStream.WriteAsync(
-                                    buffer.AsMemory(0, readBytes)).ConfigureAwait(False)
+                                    buffer, 0, readBytes).ConfigureAwait(False)
                             Loop
                         End Using
                     End Using
@@ -234,8 +234,13 @@ Friend NotInheritable Class KaraPlayerUpdateService
                 Throw New InvalidDataException("The downloaded update failed its security check.")
             End If
 
-            ' Overwrite replaces a stale localPath that failed the reuse check.
-            File.Move(temporaryPath, localPath, overwrite:=True)
+            ' Replace overwrites a stale localPath that failed the reuse check; Mono's File.Move
+            ' cannot overwrite.
+            If File.Exists(localPath) Then
+                File.Replace(temporaryPath, localPath, Nothing)
+            Else
+                File.Move(temporaryPath, localPath)
+            End If
             Return localPath
         Finally
             ' After a successful move this file is gone. On failure, the partial download is

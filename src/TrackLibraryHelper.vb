@@ -1040,8 +1040,9 @@ Public Class TrackLibraryHelper
         Dim Buffer As Byte() = Encoding.UTF8.GetBytes(FingerprintText)
         Using Analyser As SHA256 = SHA256.Create()
             Dim Hash As Byte() = Analyser.ComputeHash(Buffer)
-            ' Convert.ToHexString gives 64 upper-case hex characters for the 32-byte SHA-256 hash.
-            Return Convert.ToHexString(Hash)
+            ' BitConverter, less its dashes, gives 64 upper-case hex characters for the 32-byte
+            ' SHA-256 hash.
+            Return BitConverter.ToString(Hash).Replace("-", "")
         End Using
     End Function
 

@@ -48,13 +48,16 @@ Friend Class TrackTimingAnalysis
       Return m
    End Function
    Public Shared Function Fingerprint(ByVal path As String, ByVal cancel As System.Threading.CancellationToken) As String
-      Using s As IO.FileStream = IO.File.OpenRead(path), h As IncrementalHash = IncrementalHash.CreateHash(HashAlgorithmName.SHA256)
+      ' SHA256 rather than IncrementalHash, which both Mono's System.Core and the referenced
+      ' System.Security.Cryptography.Algorithms 4.3.0 package define; the hash is the same.
+      Using s As IO.FileStream = IO.File.OpenRead(path), h As SHA256 = SHA256.Create()
          Dim b(65535) As Byte, n As Integer
          Do
             cancel.ThrowIfCancellationRequested() : n = s.Read(b, 0, b.Length)
-            If n = 0 Then Exit Do Else h.AppendData(b, 0, n)
+            If n = 0 Then Exit Do Else h.TransformBlock(b, 0, n, Nothing, 0)
          Loop
-         Return Convert.ToHexString(h.GetHashAndReset())
+         h.TransformFinalBlock(b, 0, 0)
+         Return BitConverter.ToString(h.Hash).Replace("-", "")
       End Using
    End Function
    Private Shared Sub ReadWipes(ByVal path As String, ByVal m As TrackTimingMarkers, ByVal cancel As System.Threading.CancellationToken)

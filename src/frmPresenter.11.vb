@@ -238,6 +238,23 @@ Partial Public Class frmPresenter
 
     End Sub
 
+    ''' <summary>
+    ''' Reloads the call next singer controls from the saved settings whenever the main tab control
+    ''' switches to tabSettings. Other tabs are ignored.
+    ''' </summary>
+    Private Sub Settings_CallNextSingerTabActivated(sender As Object, e As EventArgs)
+
+        Dim ParentTabControl As TabControl = TryCast(sender, TabControl)
+        If ParentTabControl Is Nothing OrElse tabSettings Is Nothing OrElse ParentTabControl.SelectedTab IsNot tabSettings Then
+            Exit Sub
+        End If
+
+        SelectCurrentCallNextSingerModeInSettingsCombo()
+        SelectCurrentCallNextSingerTriggerPercentageInSettingsControl()
+        UpdateCallNextSingerModeStatus()
+
+    End Sub
+
     Private Sub SelectCurrentCallNextSingerTriggerPercentageInSettingsControl()
 
         If nudCallNextSingerTriggerPercentage Is Nothing Then
@@ -696,8 +713,17 @@ Partial Public Class frmPresenter
             _commercialOnlineV4SubscriptionTimer.Interval = 900000
             AddHandler _commercialOnlineV4SubscriptionTimer.Tick,
                 Async Sub(sender, e)
-                    Dim response = Await GetCommercialOnlineV4Coordinator().GetSubscriptionStateAsync()
-                    UpdateCommercialOnlineV4EntitlementStateFromResponse(response)
+                    ' A failed check (no connection, or no activation any more) is logged and
+                    ' marks access Unavailable; an exception here would escape the Async Sub.
+                    Try
+                        Using response = Await GetCommercialOnlineV4Coordinator().CheckStatusAsync(CancellationToken.None)
+                            UpdateCommercialOnlineV4EntitlementStateFromResponse(response)
+                        End Using
+                    Catch ex As Exception
+                        KaraPlayerDiagnosticsHelper.LogEvent(
+                            "KaraPlayer Online subscription check could not complete. Exception=" & ex.Message)
+                        SetCommercialOnlineV4EntitlementState(CommercialOnlineV4EntitlementState.Unavailable)
+                    End Try
                 End Sub
         End If
 
@@ -706,7 +732,7 @@ Partial Public Class frmPresenter
         ' BeginInvoke runs the first check after the current message is handled instead of waiting
         ' 15 minutes for the first tick. The form's handle must already exist, or BeginInvoke
         ' throws.
-        BeginInvoke(Sub() CheckCommercialOnlineV4SubscriptionNow())
+        BeginInvoke(Async Sub() Await CheckCommercialOnlineV4SubscriptionAsync())
 
     End Sub
 

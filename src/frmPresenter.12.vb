@@ -17,7 +17,7 @@ Partial Public Class frmPresenter
     ''' The account dialog is built in code on each call and disposed when it closes.
     ''' </summary>
     Private Sub ShowCommercialOnlineV4AccountDialog()
-        Dim Coordinator As CommercialOnlineV4Coordinator = Me.GetCommercialOnlineV4Coordinator()
+        Dim Coordinator As CommercialOnlineV4ServiceCoordinator = Me.GetCommercialOnlineV4Coordinator()
         Dim CurrentVenueCode As String = String.Empty
         ' The venue code is shown only when a venue is set (ID above 0), trimmed and in upper
         ' case.
@@ -125,16 +125,30 @@ Partial Public Class frmPresenter
                 End Sub
             AddHandler AddOnlineButton.Click,
                 Sub(Sender As Object, e As EventArgs)
-                    Dim BuyUrl As String = CommercialOnlineV4Client.GetDefaultBuyUrl()
-                    Dim ManageUrl As String = CommercialOnlineV4Client.GetDefaultManageUrl()
+                    ' Buying and managing share the one billing page of this build.
+                    Dim BuyUrl As String = CommercialOnlineV4BillingUrl
+                    Dim ManageUrl As String = CommercialOnlineV4BillingUrl
                     ' An activated computer prefers the manage page and any other computer prefers
                     ' the buy page. Each falls back to the other, and if both are blank nothing
                     ' opens.
                     Dim TargetUrl As String = If(Coordinator.IsLocallyActivated, If(String.IsNullOrWhiteSpace(ManageUrl), BuyUrl, ManageUrl), If(String.IsNullOrWhiteSpace(BuyUrl), ManageUrl, BuyUrl))
                     If String.IsNullOrWhiteSpace(TargetUrl) Then Return
-                    ' UseShellExecute is needed to open the URL in the default handler, because
-                    ' .NET defaults it to False.
-                    Process.Start(New ProcessStartInfo(TargetUrl) With {.UseShellExecute = True})
+                    Try
+                        ' UseShellExecute is needed to open the URL in the default handler, because
+                        ' .NET defaults it to False.
+                        Process.Start(New ProcessStartInfo(TargetUrl) With {.UseShellExecute = True})
+                    Catch ex As Exception
+                        ' No browser or URL handler: the failure is logged and reported instead of
+                        ' ending the program.
+                        KaraPlayerDiagnosticsHelper.LogHandledError(
+                            "Open KaraPlayer Online billing page",
+                            ex.ToString())
+                        frmKaraPlayerDialog.ShowWarning(
+                            Dialog,
+                            "KaraPlayer Online",
+                            "The billing page could not be opened. Please try again.",
+                            "OK")
+                    End Try
                 End Sub
             AddHandler ActivateButton.Click,
                 Async Sub(Sender As Object, e As EventArgs)
@@ -217,6 +231,86 @@ Partial Public Class frmPresenter
             EntitlementLines.Add("Billing: " & BillingIntervalDisplay & ".")
         End If
         Return String.Join(Environment.NewLine, EntitlementLines)
+    End Function
+
+    ''' <summary>
+    ''' Activates this computer with the email and one-use code from the account dialog, starts the
+    ''' subscription monitoring that start-up skipped, and confirms online access. Returns True only
+    ''' when activation and the access check both succeed. Messages are shown only when
+    ''' ShowMessages is True.
+    ''' </summary>
+    Private Async Function TryActivateCommercialOnlineV4Coordinator(ByVal Coordinator As CommercialOnlineV4ServiceCoordinator, ByVal EmailTextBox As TextBox, ByVal CodeTextBox As TextBox, ByVal ShowMessages As Boolean) As Task(Of Boolean)
+        Dim MessageOwner As Form = If(EmailTextBox.FindForm(), Me)
+        Dim EmailAddress As String = EmailTextBox.Text.Trim
+        Dim ActivationCode As String = CodeTextBox.Text.Trim
+        If EmailAddress.Length = 0 OrElse ActivationCode.Length = 0 Then
+            If ShowMessages Then frmKaraPlayerDialog.ShowWarning(MessageOwner, "KaraPlayer Online", "Enter the account email and the one-use code.", "OK")
+            Return False
+        End If
+
+        Try
+            ' The legacy instance GUID is the one the older online requests service knows this
+            ' installation by.
+            Using Response As CommercialOnlineV4Response = Await Coordinator.ActivateAsync(EmailAddress, ActivationCode, DatabaseHelper.GetOrCreateKaraPlayerAppInstanceGuid(), Threading.CancellationToken.None)
+                ' A success reply without an installation ID leaves the computer not activated.
+                If Not Response.IsSuccessStatusCode OrElse Not Coordinator.IsLocallyActivated Then
+                    If ShowMessages Then frmKaraPlayerDialog.ShowWarning(MessageOwner, "KaraPlayer Online", Response.GetMessage("This computer could not be activated for KaraPlayer Online."), "OK")
+                    Return False
+                End If
+            End Using
+        Catch ex As Exception
+            KaraPlayerDiagnosticsHelper.LogHandledError("Activate KaraPlayer Online", ex.ToString())
+            If ShowMessages Then frmKaraPlayerDialog.ShowError(MessageOwner, "KaraPlayer Online", "KaraPlayer could not activate this computer." & Environment.NewLine & Environment.NewLine & ex.Message, "OK")
+            Return False
+        End Try
+
+        ' The one-use code is spent, so it is not left in the box.
+        CodeTextBox.Clear()
+        BeginCommercialOnlineV4SubscriptionMonitoring()
+
+        ' Activation alone does not grant hosted features; the status check sets the entitlement
+        ' state.
+        Dim AccessConfirmed As Boolean = Await TryConfirmCommercialOnlineV4CoordinatorEntitlement(Coordinator, EmailTextBox, ShowMessages)
+        If AccessConfirmed AndAlso ShowMessages Then
+            frmKaraPlayerDialog.ShowInformation(MessageOwner, "KaraPlayer Online", "This computer is now activated." & Environment.NewLine & Environment.NewLine & Coordinator.LastStatusMessage, "OK")
+        End If
+        Return AccessConfirmed
+    End Function
+
+    ''' <summary>
+    ''' Checks this computer's online access with the server and updates the entitlement state from
+    ''' the reply, whatever its outcome. The described reply is kept in the coordinator's
+    ''' LastStatusMessage. Returns True only for a successful reply.
+    ''' </summary>
+    Private Async Function TryConfirmCommercialOnlineV4CoordinatorEntitlement(ByVal Coordinator As CommercialOnlineV4ServiceCoordinator, ByVal EmailTextBox As TextBox, ByVal ShowMessages As Boolean) As Task(Of Boolean)
+        Dim MessageOwner As Form = If(EmailTextBox.FindForm(), Me)
+        ' The status call throws without a local activation, so nothing is sent.
+        If Not Coordinator.IsLocallyActivated Then
+            If ShowMessages Then frmKaraPlayerDialog.ShowWarning(MessageOwner, "KaraPlayer Online", "This computer is not activated. Enter the account email and a one-use code, then choose Activate This Computer.", "OK")
+            Return False
+        End If
+
+        Try
+            Using Response As CommercialOnlineV4Response = Await Coordinator.CheckStatusAsync(Threading.CancellationToken.None)
+                UpdateCommercialOnlineV4EntitlementStateFromResponse(Response)
+                Coordinator.LastStatusMessage = DescribeCommercialOnlineV4Entitlement(Response)
+                If Not Response.IsSuccessStatusCode Then
+                    If ShowMessages Then frmKaraPlayerDialog.ShowWarning(MessageOwner, "KaraPlayer Online", Coordinator.LastStatusMessage, "OK")
+                    Return False
+                End If
+            End Using
+        Catch ex As Exception
+            ' No reply at all (for example no connection) makes access Unavailable, as in the
+            ' periodic check.
+            KaraPlayerDiagnosticsHelper.LogHandledError("Check KaraPlayer Online access", ex.ToString())
+            SetCommercialOnlineV4EntitlementState(CommercialOnlineV4EntitlementState.Unavailable)
+            If ShowMessages Then frmKaraPlayerDialog.ShowError(MessageOwner, "KaraPlayer Online", "KaraPlayer could not check online access." & Environment.NewLine & Environment.NewLine & ex.Message, "OK")
+            Return False
+        End Try
+
+        ' Shows the account email this computer is activated under.
+        EmailTextBox.Text = Coordinator.AccountEmail
+        Return True
     End Function
 #End Region
 

@@ -57,6 +57,39 @@ Partial Public Class frmPresenter
 
     End Sub
 
+    Private Sub CaptureAudienceScreenTabScalingBaselines()
+        CaptureAudienceScreenControlScalingBaselineRecursive(tabAudience)
+    End Sub
+
+    ''' <summary>
+    ''' Called when the tab's controls are rebuilt, so the next pass captures the new controls.
+    ''' </summary>
+    Private Sub ClearAudienceScreenTabScalingBaselines()
+        AudienceScreenControlScalingBaselines.Clear()
+        AudienceScreenTableLayoutScalingBaselines.Clear()
+    End Sub
+
+    Private Function ScaleAudienceScreenTabWidth(OriginalWidth As Integer, MinimumWidth As Integer) As Integer
+        Return Math.Max(MinimumWidth, ScaleControlWidth(tabAudience, AudienceScreenTabScaleBaselineAvailableWidth, OriginalWidth))
+    End Function
+
+    Private Function ScaleAudienceScreenTabHeight(OriginalHeight As Integer, MinimumHeight As Integer) As Integer
+        Return Math.Max(MinimumHeight, ScaleControlHeight(tabAudience, AudienceScreenTabScaleBaselineAvailableHeight, OriginalHeight))
+    End Function
+
+    Private Function ScaleAudienceScreenTabSpacing(OriginalSpacing As Integer) As Integer
+        Return ScaleControlPadding(tabAudience, AudienceScreenTabScaleBaselineAvailableWidth, AudienceScreenTabScaleBaselineAvailableHeight, OriginalSpacing)
+    End Function
+
+    Private Function ScaleAudienceScreenTabPadding(OriginalPadding As Padding) As Padding
+        Return New Padding(ScaleAudienceScreenTabSpacing(OriginalPadding.Left), ScaleAudienceScreenTabSpacing(OriginalPadding.Top),
+                           ScaleAudienceScreenTabSpacing(OriginalPadding.Right), ScaleAudienceScreenTabSpacing(OriginalPadding.Bottom))
+    End Function
+
+    Private Function ScaleAudienceScreenTabFontSize(OriginalFontSize As Single) As Single
+        Return ScaleControlFontSize(tabAudience, AudienceScreenTabScaleBaselineAvailableHeight, OriginalFontSize, AudienceScreenTabMinimumFontSize)
+    End Function
+
     Private Sub ApplyAudienceScreenTabScaling()
 
         If AudienceScreenTabScalingInProgress OrElse tabAudience Is Nothing OrElse tabAudience.IsDisposed Then

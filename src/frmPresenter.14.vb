@@ -156,7 +156,7 @@ Partial Public Class frmPresenter
 
         AddHandler grpCurrentPerformance.SizeChanged,
         Sub(sender As Object, e As EventArgs)
-            ApplyCurrentPerformancePlaybackLayout()
+            ApplySimpleCurrentPerformanceContentLayoutScaling()
         End Sub
 
         '---| Live Fill Music Panel |--

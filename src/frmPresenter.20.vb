@@ -89,6 +89,30 @@ Partial Public Class frmPresenter
 
     End Function
 
+    Private Sub cmdBrowseFillIntake_Click(sender As Object, e As EventArgs)
+
+        Using FolderDialog As New FolderBrowserDialog()
+            FolderDialog.Description = "Choose the fill music intake folder"
+            If IO.Directory.Exists(fillIntakePath.Text) Then FolderDialog.SelectedPath = fillIntakePath.Text
+            If FolderDialog.ShowDialog(Me) <> DialogResult.OK Then Return
+            fillIntakePath.Text = FolderDialog.SelectedPath
+            DatabaseHelper.SaveSettingValue(FillIntakeSetting, FolderDialog.SelectedPath)
+        End Using
+
+    End Sub
+
+    Private Sub cmdOpenFillIntake_Click(sender As Object, e As EventArgs)
+
+        Dim intakeFolder As String = fillIntakePath.Text.Trim()
+        If Not IO.Directory.Exists(intakeFolder) Then Return
+        Try
+            Process.Start(New ProcessStartInfo() With {.FileName = intakeFolder, .UseShellExecute = True})
+        Catch ex As Exception
+            frmKaraPlayerDialog.ShowWarning(Me, "Fill music intake", "The intake folder could not be opened." & Environment.NewLine & ex.Message, "OK")
+        End Try
+
+    End Sub
+
     Private Sub ImportFillIntake(sender As Object, e As EventArgs)
 
         ' The import is refused while a library folder scan is running.
@@ -180,10 +204,10 @@ Partial Public Class frmPresenter
                                       ' SafeInvoke.
                                       Task.Run(Sub()
 
-                                                   Dim result = DjFillImportService.ImportDirectory(
+                                                   Dim result = FillMusicIntakeHelper.Import(
                                                        intakeFolder,
                                                        libraryFolder,
-                                                       Sub(msg)
+                                                       New Progress(Of String)(Sub(msg)
 
                                                            KaraPlayerUiHost.SafeInvoke(dlg,
                                                                Sub()
@@ -192,7 +216,7 @@ Partial Public Class frmPresenter
                                                                    dlg.Refresh()
 
                                                                End Sub)
-                                                       End Sub
+                                                       End Sub)
                                                    )
 
                                                    ' Once the import returns, the database is saved and
@@ -204,7 +228,7 @@ Partial Public Class frmPresenter
                                                            txtStatus.AppendText(Environment.NewLine)
 
                                                            ' Persist the updated fill library.
-                                                           PersistentDb.SaveFromMemory()
+                                                           DatabaseHelper.SyncFillMusicTracksFromFiles(result.Paths, Nothing, Nothing)
 
                                                            ' Refresh playlist editor
                                                            ' without suppressing UI feedback.
@@ -214,12 +238,10 @@ Partial Public Class frmPresenter
 
                                                            txtStatus.AppendText(
                                                                $"Import completed.{Environment.NewLine}{Environment.NewLine}" &
-                                                               $"Imported: {result.Imported}{Environment.NewLine}" &
-                                                               $"Skipped duplicate current prefix: {result.SkippedDuplicate}{Environment.NewLine}" &
-                                                               $"Skipped unmatched filename: {result.SkippedNoPrefix}{Environment.NewLine}" &
-                                                               $"Skipped unsupported file type: {result.SkippedUnsupportedType}{Environment.NewLine}" &
-                                                               $"Skipped invalid directory: {result.SkippedInvalidDirectory}{Environment.NewLine}" &
-                                                               $"Skipped filename collision: {result.SkippedNameCollision}"
+                                                               $"Imported: {result.Added}{Environment.NewLine}" &
+                                                               $"Skipped, already imported: {result.Existing}{Environment.NewLine}" &
+                                                               $"Issues: {result.Issues.Count}{Environment.NewLine}" &
+                                                               String.Join(Environment.NewLine, result.Issues)
                                                            )
                                                            btnClose.Enabled = True
                                                            importCanClose = True
@@ -291,7 +313,7 @@ Partial Public Class frmPresenter
             ' BeginInvoke hands the work to the UI thread without blocking the audio thread that
             ' raised the event.
             BeginInvoke(Sub()
-                            HandleFillMusicOutputPlaybackStopped(audioStoppedException, audioStoppedPath, audioStoppedCurrentTime, audioStoppedTotalTime)
+                            HandleFillMusicOutputPlaybackStopped(audioStoppedException, audioStoppedPath, audioStoppedCurrentTime, audioStoppedTotalTime, sender)
                         End Sub)
         Catch ex As Exception
 
@@ -303,6 +325,21 @@ Partial Public Class frmPresenter
 
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Runs on the UI thread. The output that raised the event is passed on, so a stop from an
+    ''' output that has been replaced since is ignored.
+    ''' </summary>
+    Private Sub HandleFillMusicOutputPlaybackStopped(StoppedException As Exception, StoppedPath As String, StoppedPosition As TimeSpan, StoppedDuration As TimeSpan, StoppedOutput As Object)
+        Dim StoppedState As New FillStoppedState With {
+            .Error = StoppedException,
+            .TrackPath = StoppedPath,
+            .Position = StoppedPosition,
+            .Duration = StoppedDuration,
+            .OutputState = New FillOutputState With {.Output = StoppedOutput, .Owner = Me}
+        }
+        StoppedState.HandlePlaybackStopped()
     End Sub
 
     Private Sub BeginFillMusicFadeOut(Optional FadeDurationMilliseconds As Integer = -1)

@@ -2,11 +2,11 @@ Partial Public Class frmPresenter
     Inherits Form
 
     ''' <summary>
-    ''' Leaves the queue untouched when the mode is None, the ID is not positive, or the ID is not
+    ''' Leaves the queue untouched when the mode is Cancel, the ID is not positive, or the ID is not
     ''' among the saved playlists.
     ''' </summary>
     Private Sub LoadFillMusicPlaylist(ByVal FillMusicPlaylistID As Integer, ByVal LoadMode As FillMusicSavedPlaylistLoadMode)
-        If LoadMode = FillMusicSavedPlaylistLoadMode.None _
+        If LoadMode = FillMusicSavedPlaylistLoadMode.Cancel _
             OrElse FillMusicPlaylistID <= 0 Then
             Return
         End If

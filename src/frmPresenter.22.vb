@@ -523,8 +523,8 @@ Partial Public Class frmPresenter
 
         LoadMode = AskFillMusicSavedPlaylistLoadMode(SelectedPlaylist)
 
-        ' The None mode means no load happens.
-        If LoadMode = FillMusicSavedPlaylistLoadMode.None Then
+        ' The Cancel mode means no load happens.
+        If LoadMode = FillMusicSavedPlaylistLoadMode.Cancel Then
             Exit Sub
         End If
 
@@ -550,7 +550,7 @@ Partial Public Class frmPresenter
 
         LoadMode = AskFillMusicSavedPlaylistLoadMode(SelectedPlaylist)
 
-        If LoadMode = FillMusicSavedPlaylistLoadMode.None Then
+        If LoadMode = FillMusicSavedPlaylistLoadMode.Cancel Then
             Exit Sub
         End If
 
@@ -706,7 +706,8 @@ Partial Public Class frmPresenter
             .Margin = New Padding(0, 4, 0, 6)
         }
 
-        txtFillMusicCurrentPlaylistFilter.PlaceholderText = "Search/filter live fill queue"
+        ' Mono's TextBox has no PlaceholderText (a .NET Core 3 addition), so the box shows no hint.
+        ' txtFillMusicCurrentPlaylistFilter.PlaceholderText = "Search/filter live fill queue"
 
         ' MultiSelect lets several queued tracks be chosen at once, and AllowDrop lets the grid
         ' accept drag-and-drop.

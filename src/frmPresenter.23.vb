@@ -53,7 +53,8 @@ Partial Class frmPresenter
             .Font = New System.Drawing.Font("Arial Narrow", 11.5F, FontStyle.Regular),
             .Margin = New Padding(0, 1, 0, 3)
         }
-        txtFillMusicFolderTrackFilter.PlaceholderText = "Search/filter fill music library"
+        ' Mono's TextBox has no PlaceholderText (a .NET Core 3 addition), so the box shows no hint.
+        ' txtFillMusicFolderTrackFilter.PlaceholderText = "Search/filter fill music library"
 
         grdFillMusicFolderTracks = New DataGridView With {
             .Dock = DockStyle.Fill,

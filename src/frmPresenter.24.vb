@@ -267,6 +267,16 @@ Partial Public Class frmPresenter
             String.Equals(activeTrackTimingPath, SelectedMp3Path, StringComparison.OrdinalIgnoreCase)
     End Function
 
+    ''' <summary>
+    ''' Raised each time the intensive scan saves a result, so an estimate prepared before then is
+    ''' recognised as out of date.
+    ''' </summary>
+    Private KaraPlayerTimingVersion As Integer
+
+    Private Shared Function ReanalyseAllCurrentlyChecked(cb As CheckBox) As Boolean
+        Return cb IsNot Nothing AndAlso cb.Checked
+    End Function
+
     Private Sub OpenIntensiveScan(sender As Object, e As EventArgs)
         ' Queued timing analysis is cancelled before any check, so it stays cancelled even if the
         ' dialog then refuses to open.
@@ -335,8 +345,10 @@ Partial Public Class frmPresenter
                 Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.RightToLeft}
                 Dim close As New Button With {.Text = "Close", .AutoSize = True, .Height = 40}
                 Dim estimate As New Button With {.Text = "Estimate scan time", .AutoSize = True, .Height = 40}
+                Dim start As New Button With {.Text = "Start scan", .AutoSize = True, .Height = 40}
                 buttons.Controls.Add(close)
                 buttons.Controls.Add(estimate)
+                buttons.Controls.Add(start)
                 layout.Controls.Add(text, 0, 0)
                 layout.Controls.Add(progress, 0, 1)
                 layout.Controls.Add(reanalyseAll, 0, 2)
@@ -466,6 +478,86 @@ Partial Public Class frmPresenter
                                                    )
                                                text.Text = summary & vbCrLf & vbCrLf & "Run Quick Scan first so new tracks are counted."
                                            End Sub
+                ' Start analyses, one at a time on a pool thread, the tracks whose saved markers
+                ' do not match their files (or all of them with Reanalyse all). Each result is
+                ' saved at once, so a stopped scan continues where it left off on the next start.
+                AddHandler start.Click, Async Sub()
+                                            If dialogRunning OrElse dialogLibraryUpdate Then Return
+                                            dialogRunning = True
+                                            dialogPauseRequested = False
+                                            dialogCancel = New CancellationTokenSource()
+                                            Dim token = dialogCancel.Token
+                                            Dim scanReanalyseAll = ReanalyseAllCurrentlyChecked(reanalyseAll)
+                                            start.Enabled = False
+                                            estimate.Enabled = False
+                                            reanalyseAll.Enabled = False
+                                            close.Enabled = True
+                                            close.Text = "Stop — resume later"
+                                            progress.Style = ProgressBarStyle.Continuous
+                                            progress.Value = 0
+                                            text.Text = "Checking catalogue and saved markers (not analysing)…"
+                                            dialogProcessed = 0
+                                            dialogAnalysed = 0
+                                            dialogUnreadable = 0
+                                            dialogElapsedSeconds = 0
+                                            Dim supportedCount = 0
+                                            Try
+                                                Dim jobs = Await Task.Run(Function() DatabaseHelper.OfflineTimingJobs(rootPath, libraryKey, scanReanalyseAll, supportedCount, token), token)
+                                                dialogTotal = jobs.Count
+                                                progress.Maximum = Math.Max(1, dialogTotal)
+                                                For Each job In jobs
+                                                    token.ThrowIfCancellationRequested()
+                                                    ' The estimate is the average time per track so far
+                                                    ' times the tracks left.
+                                                    text.Text = $"Analysing: {dialogProcessed:N0}/{dialogTotal:N0}" & vbCrLf &
+                                                        Path.GetFileName(job.Audio) & vbCrLf &
+                                                        $"Analysed {dialogAnalysed:N0}; unreadable {dialogUnreadable:N0}; already usable {supportedCount - dialogTotal:N0}." & vbCrLf &
+                                                        If(dialogProcessed > 0, "Approximate remaining: " & TimingDuration(dialogElapsedSeconds / dialogProcessed * (dialogTotal - dialogProcessed)), "Calculating time estimate…")
+                                                    Dim analysisWatch = Stopwatch.StartNew()
+                                                    Dim succeeded As Boolean = Await Task.Run(Function()
+                                                                                                  Try
+                                                                                                      Dim markers = job.Analyse(token)
+                                                                                                      ' Nothing is saved once a stop has
+                                                                                                      ' been requested.
+                                                                                                      token.ThrowIfCancellationRequested()
+                                                                                                      DatabaseHelper.SaveTiming(job.LocationID, markers)
+                                                                                                      Return True
+                                                                                                  Catch ex As OperationCanceledException
+                                                                                                      Throw
+                                                                                                  Catch ex As Exception
+                                                                                                      KaraPlayerDiagnosticsHelper.LogEvent("Intensive scan failed: " & job.Audio & "; " & ex.Message)
+                                                                                                      Return False
+                                                                                                  End Try
+                                                                                              End Function, token)
+                                                    dialogElapsedSeconds += analysisWatch.Elapsed.TotalSeconds
+                                                    dialogProcessed += 1
+                                                    If succeeded Then dialogAnalysed += 1 Else dialogUnreadable += 1
+                                                    ' The new version makes any estimate still being
+                                                    ' prepared out of date.
+                                                    Me.KaraPlayerTimingVersion += 1
+                                                    DatabaseHelper.SaveOfflineTimingResult(job.LocationID, succeeded, analysisWatch.Elapsed.TotalSeconds, Me.KaraPlayerTimingVersion)
+                                                    progress.Value = dialogProcessed
+                                                Next
+                                                text.Text = $"Scan complete: {dialogAnalysed:N0} analysed; {dialogUnreadable:N0} unreadable; {supportedCount - dialogTotal:N0} already usable." & vbCrLf &
+                                                    "Unreadable files are tried again on the next scan."
+                                            Catch ex As OperationCanceledException
+                                                text.Text = $"Progress saved. {dialogAnalysed:N0} results completed in this session. Start the scan again to continue."
+                                            Catch ex As Exception
+                                                text.Text = "Scan could not continue: " & ex.Message
+                                            Finally
+                                                dialogRunning = False
+                                                dialogCancel.Dispose()
+                                                dialogCancel = Nothing
+                                                start.Enabled = True
+                                                estimate.Enabled = True
+                                                reanalyseAll.Enabled = True
+                                                close.Enabled = True
+                                                close.Text = "Close"
+                                                ' Close or the window's close box asked to pause: the
+                                                ' dialog closes now that the scan has stopped.
+                                                If dialogPauseRequested Then dialog.Close()
+                                            End Try
+                                        End Sub
                 dialog.ShowDialog(Me)
             End Using
         Finally
@@ -705,4 +797,30 @@ Partial Public Class frmPresenter
     End Sub
 #End Region
 #End Region
+End Class
+
+''' <summary>
+''' Runs work on a pool thread and hands its result back to the UI thread that started it.
+''' </summary>
+Friend NotInheritable Class KaraPlayerBackgroundWorker
+    Private Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Called on the UI thread; onUiThread runs there once work has finished. If work throws, the
+    ''' failure is logged and onUiThread receives the default value of T, so a dialog waiting for
+    ''' the result is never left disabled.
+    ''' </summary>
+    Public Shared Sub RunTask(Of T)(work As Func(Of T), onUiThread As Action(Of T))
+        Dim uiContext As SynchronizationContext = If(SynchronizationContext.Current, New WindowsFormsSynchronizationContext())
+        Task.Run(work).ContinueWith(Sub(finished)
+                                        Dim result As T = Nothing
+                                        If finished.IsFaulted Then
+                                            KaraPlayerDiagnosticsHelper.LogEvent("Background task failed: " & finished.Exception.GetBaseException().Message)
+                                        Else
+                                            result = finished.Result
+                                        End If
+                                        uiContext.Post(Sub(state) onUiThread(result), Nothing)
+                                    End Sub, TaskScheduler.Default)
+    End Sub
 End Class

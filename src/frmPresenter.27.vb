@@ -391,7 +391,9 @@ Partial Public Class frmPresenter
     Private Sub PromptForManualLibraryFolderSelection()
         Using folderDialog As New FolderBrowserDialog()
             folderDialog.Description = "Choose the folder containing your karaoke library."
-            folderDialog.UseDescriptionForTitle = True
+            ' Mono's FolderBrowserDialog has no UseDescriptionForTitle (a .NET Core 3 addition); it
+            ' shows the description inside the dialog instead.
+            ' folderDialog.UseDescriptionForTitle = True
             folderDialog.ShowNewFolderButton = False
             If folderDialog.ShowDialog(Me) <> DialogResult.OK Then
                 lblScanStatus.Text = "No karaoke folder selected."

@@ -250,7 +250,7 @@ Partial Public Class frmPresenter
             End If
 
             Dim AddSongToQueueMenuItem As New ToolStripMenuItem("Add song to queue…")
-            AddHandler AddSongToQueueMenuItem.Click, AddressOf mw
+            AddHandler AddSongToQueueMenuItem.Click, Sub(sender As Object, e As EventArgs) AddSelectedSearchTrackToQueue()
             LiveSearchMenu.Items.Add(AddSongToQueueMenuItem)
         End If
 

@@ -248,6 +248,11 @@ Partial Public Class frmPresenter
         ShiftSettingsPanelsForAudioOutput()
     End Sub
 
+    Private Sub SettingsTabControl_SelectedIndexChanged(sender As Object, e As EventArgs)
+        Dim Scope As New SettingsTabScope With {.MainTabs = DirectCast(sender, TabControl), .Presenter = Me}
+        Scope.MainTabs_SelectedIndexChanged(sender, e)
+    End Sub
+
     Private Sub UpdateSettingsOnlineRequestsVenueCodeLabel()
         ' This exits only when both controls are missing. Every later access is null-checked on
         ' its own, so partial builds are tolerated.

@@ -142,7 +142,7 @@ Partial Public Class frmPresenter
 
             AddHandler btnActivateOnlineRequests.Click,
                 Sub(sender As Object, e As EventArgs)
-                    ActivateOnlineRequestsForVenueFromSettings(dialog, txtApiBaseUrl, btnActivateOnlineRequests)
+                    ActivateVenueOnlineRequestsFromSettings(sender, e, dialog, btnActivateOnlineRequests, txtApiBaseUrl, txtVenueCode)
                 End Sub
 
             buttonPanel.Controls.Add(btnOK)
@@ -400,7 +400,7 @@ Partial Public Class frmPresenter
         If CommercialOnlineV4IsActivated() Then
             ' Task.Run moves the async call onto the thread pool, so its continuations do not
             ' need the UI thread that is blocked waiting on GetResult.
-            Return Task.Run(Function() RequestOnlineRequesterBlockV4OnServerAsync(RequesterToken, Blocked, DisplayName, SingerName, Artist, Title, RemoteRequestID)).GetAwaiter().GetResult()
+            Return Task.Run(Function() SetOnlineRequesterBlockedAsync(RequesterToken, Blocked, DisplayName, SingerName, Artist, Title, RemoteRequestID)).GetAwaiter().GetResult()
         End If
         Dim apiBaseUrl As String = DatabaseHelper.GetOnlineRequestsApiBaseUrl().Trim()
         Dim apiKey As String = GetVenuePrivateApiKeyOrLegacyFallback(CurrentVenueID).Trim()

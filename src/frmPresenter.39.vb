@@ -12,7 +12,7 @@ Partial Public Class frmPresenter
         Dim VenueID As Integer = request.VenueID
         Dim RequesterToken As String = request.RequesterToken
         Dim OriginalSingerName As String = request.SingerName
-        Return BuildOnlineSingerSelectionPanel(OriginalSingerName, New List(Of DatabaseHelper.SingerSearchResult)(), Function(SearchTerm As String) DatabaseHelper.SearchLocalSingersForVenue(VenueID, SearchTerm, 12), False)
+        Return BuildOnlineSingerSelectionPanel(OriginalSingerName, New List(Of DatabaseHelper.SingerSearchResult)(), Function(SearchTerm As String) DatabaseHelper.SearchSingersForVenue(SearchTerm, VenueID, 0, 12), False)
     End Function
 
 Private Function BuildOnlineSingerSelectionPanel(ByVal OriginalName As String, ByVal PhoneMatches As List(Of DatabaseHelper.SingerSearchResult), ByVal Search As Func(Of String, List(Of DatabaseHelper.SingerSearchResult)), ByVal AssociationUnavailable As Boolean) As Control
@@ -111,6 +111,63 @@ Private Function BuildOnlineSingerSelectionPanel(ByVal OriginalName As String, B
     LayoutPanel.Controls.Add(MatchesGrid, 0, 1)
     LayoutPanel.Controls.Add(NewSingerPanel, 0, 2)
     Outer.Controls.Add(LayoutPanel)
+
+    ' The panel's handlers share one notes scope. The chosen singer itself lives in State, which
+    ' the grid's Tag carries to the match dialog.
+    Dim NotesScope As New SingerNotesDialogState With {
+        .NotesContext = State,
+        .dgvSingerList = MatchesGrid,
+        .txtSingerSearch = SearchBox,
+        .txtSingerNotes = StatusBox,
+        .lblSingerNotesHeader = NotesLabel,
+        .grpSingerNotes = Outer,
+        .SingerSearch = New LatestUiSearch(),
+        .FindMatchingSingers = Search,
+        .InitialSingerSearchText = OriginalText,
+        .SingerSearchResults = New List(Of DatabaseHelper.SingerSearchResult)()
+    }
+    NotesScope.UpdateSingerListColumns = Sub() ApplyOnlineRequestSingerMatchGridColumnScaling(MatchesGrid)
+    NotesScope.UpdateSelectedSingerNotes = AddressOf NotesScope.ShowSelectedSingerNotes
+    NotesScope.SelectSingerAtRow = AddressOf NotesScope.SelectSingerRow
+    NotesScope.ClearSingerSelection = AddressOf NotesScope.ClearSelectedSinger
+    State.SaveNotes = AddressOf NotesScope.SaveNotesIfChanged
+
+    ' Phone matches are listed first, then the local singers found for the text. A new search
+    ' clears the chosen singer, so typed text always starts as a new singer's name until a row is
+    ' clicked.
+    NotesScope.RunSingerSearch = Async Sub()
+                                     Dim SearchTicket As Integer = NotesScope.SingerSearch.Invalidate()
+                                     Dim SearchText As String = If(SearchBox.Text, "").Trim()
+                                     Try
+                                         Dim FoundSingers As List(Of DatabaseHelper.SingerSearchResult) = Await NotesScope.SingerSearch.RunAsync(SearchTicket, Function() NotesScope.FindMatchingSingers.Invoke(SearchText))
+                                         ' Results of a superseded search or a closed dialog are dropped.
+                                         If Not NotesScope.SingerSearch.IsCurrent(SearchTicket) OrElse Outer.IsDisposed Then Return
+                                         NotesScope.SingerSearchResults = OnlineSingerAssociationReader.Combine(If(PhoneMatches, New List(Of DatabaseHelper.SingerSearchResult)()), If(FoundSingers, New List(Of DatabaseHelper.SingerSearchResult)()))
+                                         NotesScope.SuppressSingerSelection = True
+                                         Try
+                                             MatchesGrid.DataSource = Nothing
+                                             MatchesGrid.DataSource = NotesScope.SingerSearchResults
+                                         Finally
+                                             NotesScope.SuppressSingerSelection = False
+                                         End Try
+                                         NotesScope.ClearSingerSelection.Invoke()
+                                         NotesScope.UpdateSelectedSingerNotes.Invoke()
+                                         NotesScope.RefreshSingerListColumns()
+                                         ' Listeners such as the queue buttons and the repertoire
+                                         ' tab follow the cleared selection.
+                                         State.Notify()
+                                     Catch ex As Exception
+                                         If Not NotesScope.SingerSearch.IsCurrent(SearchTicket) OrElse Outer.IsDisposed Then Return
+                                         MatchesGrid.DataSource = Nothing
+                                         KaraPlayerDiagnosticsHelper.LogEvent("Online request singer search failed: " & ex.Message)
+                                     End Try
+                                 End Sub
+    AddHandler SearchBox.TextChanged, Sub(sender As Object, e As EventArgs) NotesScope.RunSingerSearch.Invoke()
+    AddHandler ResetButton.Click, Sub(sender As Object, e As EventArgs) SearchBox.Text = NotesScope.InitialSingerSearchText
+    AddHandler MatchesGrid.CellClick, AddressOf NotesScope.OnSingerListCellClick
+    ' The first search runs once the panel is on screen, with the requester's name.
+    AddHandler Outer.HandleCreated, Sub(sender As Object, e As EventArgs) NotesScope.RunSingerSearch.Invoke()
+    AddHandler Outer.Disposed, Sub(sender As Object, e As EventArgs) NotesScope.CloseSingerSearch()
         Return Outer
 
 End Function

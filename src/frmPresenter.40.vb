@@ -204,7 +204,7 @@ Partial Public Class frmPresenter
             If LastLyricsTickTimestamp <> 0 Then
                 ' This is only measured when a previous tick was recorded, so the first tick after
                 ' playback starts reports a gap of 0.
-                TickGapMilliseconds = Stopwatch.GetElapsedTime(LastLyricsTickTimestamp, TickStartedAt).TotalMilliseconds
+                TickGapMilliseconds = TimeSpan.FromSeconds((TickStartedAt - LastLyricsTickTimestamp) / CDbl(Stopwatch.Frequency)).TotalMilliseconds
             End If
             LastLyricsTickTimestamp = TickStartedAt
         Else
@@ -248,17 +248,17 @@ Partial Public Class frmPresenter
             'Check for any lyrics delays and report them if requested.
             Dim CdgRenderCompletedAt As Long = Stopwatch.GetTimestamp()
             Dim CdgOperationMilliseconds As Double =
-                Stopwatch.GetElapsedTime(TickStartedAt, CdgRenderCompletedAt).TotalMilliseconds
+                TimeSpan.FromSeconds((CdgRenderCompletedAt - TickStartedAt) / CDbl(Stopwatch.Frequency)).TotalMilliseconds
             ' A delay is logged when the gap since the previous tick is at least 150 ms, or when
             ' this tick's work took at least 80 ms.
             If TickGapMilliseconds >= 150 OrElse CdgOperationMilliseconds >= 80 Then
                 ' Logging is limited to once every 10 seconds. A timestamp of 0 means nothing has
                 ' been logged yet.
                 If LastLyricsDelayLogTimestamp = 0 OrElse
-                   Stopwatch.GetElapsedTime(LastLyricsDelayLogTimestamp, CdgRenderCompletedAt).TotalSeconds >= 10 Then
+                   TimeSpan.FromSeconds((CdgRenderCompletedAt - LastLyricsDelayLogTimestamp) / CDbl(Stopwatch.Frequency)).TotalSeconds >= 10 Then
                     LastLyricsDelayLogTimestamp = CdgRenderCompletedAt
                     KaraPlayerDiagnosticsHelper.LogEvent(
-                        $"Lyrics UI delay: TickGapMilliseconds={TickGapMilliseconds:F0}; TickWorkMilliseconds={CdgOperationMilliseconds:F0}; BoundaryMilliseconds={Stopwatch.GetElapsedTime(TickStartedAt, KaraokeBoundaryCompletedAt).TotalMilliseconds:F0}; RenderAndDisplayMilliseconds={Stopwatch.GetElapsedTime(KaraokeBoundaryCompletedAt, CdgRenderCompletedAt).TotalMilliseconds:F0}")
+                        $"Lyrics UI delay: TickGapMilliseconds={TickGapMilliseconds:F0}; TickWorkMilliseconds={CdgOperationMilliseconds:F0}; BoundaryMilliseconds={TimeSpan.FromSeconds((KaraokeBoundaryCompletedAt - TickStartedAt) / CDbl(Stopwatch.Frequency)).TotalMilliseconds:F0}; RenderAndDisplayMilliseconds={TimeSpan.FromSeconds((CdgRenderCompletedAt - KaraokeBoundaryCompletedAt) / CDbl(Stopwatch.Frequency)).TotalMilliseconds:F0}")
                 End If
             End If
         End If
@@ -318,6 +318,39 @@ Partial Public Class frmPresenter
         ' returns.
         BeginInvoke(New Action(AddressOf HandleEndOfPlayback))
     End Sub
+
+    ''' <summary>
+    ''' Runs on the UI thread once the karaoke output has stopped by itself: at the end of the
+    ''' track, at the effective audio end, or after an audio error. The performance is completed,
+    ''' which releases the audio and hands over to fill music and the next singer.
+    ''' </summary>
+    Private Sub HandleEndOfPlayback()
+        If IsDisposed OrElse Disposing Then Exit Sub
+
+        tmrPosition.Enabled = False
+        tmrCdg.Enabled = False
+        UpdatePositionLabel()
+        cmdPlay.Enabled = True
+        cmdPause.Enabled = False
+        cmdRestart.Enabled = True
+        cmdStop.Enabled = True
+        If CurrentQueueEntryID > 0 Then
+            CompleteCurrentPerformance(False)
+        Else
+            DisposeAudio()
+        End If
+        UpdateAudienceMainScreenButtonStates()
+    End Sub
+
+    ''' <summary>
+    ''' Bytes played by the output, or Nothing when there is no output or its position cannot be
+    ''' read without waiting.
+    ''' </summary>
+    Private Shared Function GetReliableOutputPositionBytes(Output As QuiescentWaveOutEvent) As Long?
+        Dim PositionBytes As Long
+        If Output Is Nothing OrElse Not Output.TryGetLyricsPosition(PositionBytes) Then Return Nothing
+        Return PositionBytes
+    End Function
 
     Private Sub DisposeAudio()
         ' The clock is cleared first so the audience screen goes blank before the reader and
@@ -669,6 +702,22 @@ Partial Public Class frmPresenter
         Return PreparedFill.Request(
         path,
         Function() CreatePreparedFillTrack(path))
+    End Function
+
+    ''' <summary>
+    ''' Runs off the UI thread: opens the track with its leading silence skipped and measures where
+    ''' its audible end is, so the handover can start it at once.
+    ''' </summary>
+    Private Function CreatePreparedFillTrack(ByVal path As String) As PreparedFillTrack
+        Dim Prepared As New PreparedFillTrack()
+        Try
+            Prepared.Reader = CreateFillMusicReaderWithLeadingSilenceSkip(path, Prepared.Provider)
+            Prepared.EffectiveEnd = GetFillMusicEffectiveEndTime(path, Prepared.Reader.TotalTime)
+        Catch
+            Prepared.Dispose()
+            Throw
+        End Try
+        Return Prepared
     End Function
 
     ''' <summary>

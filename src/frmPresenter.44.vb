@@ -353,19 +353,19 @@ Partial Public Class frmPresenter
                     ' "Call Singer Again" is shown but disabled while karaoke playback is active.
                     CallSingerAgainMenuItem.Enabled = Not IsKaraokePlaybackActive()
                     AddHandler CallSingerAgainMenuItem.Click, Sub()
-                                                                   CallQueueEntryAgainNow(SelectedQueueEntryID)
+                                                                   CallQueueEntryAgainFromPresenter(SelectedQueueEntryID)
                                                                End Sub
                     QueueContextMenu.Items.Add(CallSingerAgainMenuItem)
 
                     Dim ChangeBackToQueuedMenuItem As New ToolStripMenuItem("Change back to Queued")
                     AddHandler ChangeBackToQueuedMenuItem.Click, Sub()
-                                                                     ReturnCalledQueueEntryToQueued(SelectedQueueEntryID)
+                                                                     ChangeQueueEntryBackToQueuedFromPresenter(SelectedQueueEntryID)
                                                                  End Sub
                     QueueContextMenu.Items.Add(ChangeBackToQueuedMenuItem)
                 Else
                     Dim CallSingerNowMenuItem As New ToolStripMenuItem("Call Singer Now")
                     AddHandler CallSingerNowMenuItem.Click, Sub()
-                                                                CallQueueEntryAsNextSinger(SelectedQueueEntryID)
+                                                                CallQueueEntryNowFromPresenter(SelectedQueueEntryID)
                                                             End Sub
                     QueueContextMenu.Items.Add(CallSingerNowMenuItem)
                 End If
@@ -392,8 +392,8 @@ Partial Public Class frmPresenter
                        CanMessageQueuedSinger(LinkedOnlineRequest)
         }
         MessageSingerMenuItem.ToolTipText = "Send to the phone linked to this queued online request."
-        AddHandler MessageSingerMenuItem.Click, Sub()
-                                                    MessageQueuedSinger(LinkedOnlineRequest)
+        AddHandler MessageSingerMenuItem.Click, Async Sub()
+                                                    Await SendSingerMessageAsync(LinkedOnlineRequest, QueueEntry)
                                                 End Sub
         QueueContextMenu.Items.Add(MessageSingerMenuItem)
 
@@ -401,7 +401,7 @@ Partial Public Class frmPresenter
         If LinkedOnlineRequest IsNot Nothing AndAlso LinkedOnlineRequest.RemoteRequestID > 0 AndAlso Not String.IsNullOrWhiteSpace(LinkedOnlineRequest.RequesterToken) Then
             Dim BlockSingerMenuItem As New ToolStripMenuItem("Block online requests from this singer")
             AddHandler BlockSingerMenuItem.Click, Sub()
-                                                      BlockOnlineRequestSinger(LinkedOnlineRequest)
+                                                      BlockLinkedOnlineRequesterFromQueue(QueueEntry)
                                                   End Sub
             QueueContextMenu.Items.Add(BlockSingerMenuItem)
         End If

@@ -662,6 +662,41 @@ Partial Public Class frmPresenter
             KaraPlayerDiagnosticsHelper.LogEvent("Track preparation unavailable; using existing transition fallback: " & ex.GetBaseException().Message)
         End Try
     End Sub
+    ''' <summary>
+    ''' Runs on a pool thread and touches no control. The catalogued location of the file about to
+    ''' load is analysed through the same worker as the queue, so stored markers that still match
+    ''' are kept and only a missing or stale result is measured. For a ZIP location storedPair is
+    ''' the stored "audioEntry|graphicsEntry" text, and only that pair of the archive is prepared.
+    ''' </summary>
+    Private Async Function PreparePresenterTrackTimingAsync(libraryKey As String, relativePath As String, libraryRoot As String, storedPair As String, budgetMs As Integer, token As CancellationToken) As Task
+        If String.IsNullOrWhiteSpace(libraryKey) Then Return
+        ' The budget also bounds the work when the caller's token has no timeout of its own.
+        Using budget As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(token)
+            budget.CancelAfter(budgetMs)
+            Await Me.queueTimingWorker.PrepareAsync(Function() DatabaseHelper.TimingJobs(libraryRoot, libraryKey, 0, relativePath).
+                                                        Where(Function(job) storedPair Is Nothing OrElse
+                                                                  String.Equals(job.AudioEntry & "|" & job.GraphicsEntry, storedPair, StringComparison.OrdinalIgnoreCase)).
+                                                        ToList(),
+                                                    budget.Token).ConfigureAwait(False)
+        End Using
+    End Function
+    ''' <summary>
+    ''' FormClosed handler attached by RefreshQueueTimingPreparation. The closed flag stops any
+    ''' further preparation before the timer and the running analysis are shut down.
+    ''' </summary>
+    Private Sub DisposeQueuedTimingAnalysis(sender As Object, e As FormClosedEventArgs)
+        Me.queueTimingClosed = True
+        If Me.queueTimingTimer IsNot Nothing Then
+            Me.queueTimingTimer.Stop()
+            Me.queueTimingTimer.Dispose()
+            Me.queueTimingTimer = Nothing
+        End If
+        CancelQueuedTimingAnalysis()
+        If Me.queueTimingCancellation IsNot Nothing Then
+            Me.queueTimingCancellation.Dispose()
+            Me.queueTimingCancellation = Nothing
+        End If
+    End Sub
     Private Sub ShowRepertoireSongAddedToQueueDialog(SingerName As String, SongTitle As String, ArtistName As String, MediaTypeText As String, DiscCode As String, AudioText As String)
         frmKaraPlayerDialog.ShowInformation(Me, "Song Added to Queue", "Added this song to the queue." & Environment.NewLine & Environment.NewLine &
             "Singer: " & SingerName & Environment.NewLine &

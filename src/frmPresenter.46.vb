@@ -544,7 +544,8 @@ Partial Public Class frmPresenter
             AddHandler chooseMatchButton.Click,
                 Sub(sender, e)
 
-                    ChooseLegacySingerCsvCandidateMatch(previewGrid, PreviewRows)
+                    ChooseLegacySingerCsvPreviewRowMatch(previewGrid, previewBindingSource, PreviewRows, SingerChoice,
+                                                         headingLabel, CsvFilePath, showingManualRowsOnly)
 
                     RefreshLegacySingerCsvImportPreviewDisplay(headingLabel, CsvFilePath, SingerChoice,
                                                                PreviewRows, previewBindingSource, previewGrid,
@@ -577,7 +578,8 @@ Partial Public Class frmPresenter
                     ' for.
                     If e.RowIndex < 0 Then Exit Sub
 
-                    ChooseLegacySingerCsvCandidateMatch(previewGrid, PreviewRows)
+                    ChooseLegacySingerCsvPreviewRowMatch(previewGrid, previewBindingSource, PreviewRows, SingerChoice,
+                                                         headingLabel, CsvFilePath, showingManualRowsOnly)
                     RefreshLegacySingerCsvImportPreviewDisplay(headingLabel, CsvFilePath, SingerChoice,
                                                                PreviewRows, previewBindingSource, previewGrid,
                                                                showingManualRowsOnly)
@@ -589,6 +591,41 @@ Partial Public Class frmPresenter
             dlg.ShowDialog(Me)
 
         End Using
+
+    End Sub
+
+    ''' <summary>
+    ''' Switches the preview between all rows and only the rows that still need the presenter.
+    ''' </summary>
+    Private Sub ToggleLegacySingerCsvManualRowFilter(ByVal HeadingLabel As Label,
+                                                     ByVal CsvFilePath As String,
+                                                     ByVal SingerChoice As LegacySingerCsvSingerChoiceResult,
+                                                     ByVal PreviewRows As List(Of LegacySingerCsvPreviewRow),
+                                                     ByVal PreviewBindingSource As BindingSource,
+                                                     ByVal PreviewGrid As DataGridView,
+                                                     ByRef ManualRowsOnly As Boolean)
+
+        ManualRowsOnly = Not ManualRowsOnly
+        RefreshLegacySingerCsvImportPreviewDisplay(HeadingLabel, CsvFilePath, SingerChoice,
+                                                   PreviewRows, PreviewBindingSource, PreviewGrid,
+                                                   ManualRowsOnly)
+
+    End Sub
+
+    ''' <summary>
+    ''' The selected preview row is left out of the import.
+    ''' </summary>
+    Private Sub MarkLegacySingerCsvRowSkipped(ByVal PreviewGrid As DataGridView,
+                                              ByVal PreviewRows As List(Of LegacySingerCsvPreviewRow))
+
+        Dim SelectedPreviewRow As LegacySingerCsvPreviewRow = GetSelectedLegacySingerCsvPreviewRow(PreviewGrid)
+
+        If SelectedPreviewRow Is Nothing OrElse PreviewRows Is Nothing OrElse Not PreviewRows.Contains(SelectedPreviewRow) Then
+            frmKaraPlayerDialog.ShowWarning(Me, "Singer CSV Import Preview", "Select a preview row first.", "OK")
+            Exit Sub
+        End If
+
+        SelectedPreviewRow.ActionText = "Skip"
 
     End Sub
 
@@ -823,5 +860,16 @@ Partial Public Class frmPresenter
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' Each switch to the Repertoire Management tab reloads the singer list from the database and
+    ''' keeps the selected singer.
+    ''' </summary>
+    Private Sub OnMainTabControlSelectedIndexChanged(sender As Object, e As EventArgs)
+        Dim tabs As TabControl = TryCast(sender, TabControl)
+        If tabs Is Nothing OrElse tabRepertoireManagement Is Nothing OrElse tabs.SelectedTab IsNot tabRepertoireManagement Then Return
+        Dim SelectedSinger As DatabaseHelper.SingerRepertoireSingerSummary = GetSelectedRepertoireManagementSinger()
+        RefreshRepertoireManagementSingerList(If(SelectedSinger Is Nothing, 0, SelectedSinger.SingerID))
+    End Sub
 
 End Class

@@ -720,4 +720,15 @@ Partial Public Class frmPresenter
 
     End Function
 
+    ''' <summary>
+    ''' Loads the singer list each time the Singer Management tab is shown, keeping the selected
+    ''' singer.
+    ''' </summary>
+    Private Sub MainTabControl_SelectedIndexChanged(sender As Object, e As EventArgs)
+        Dim tabs As TabControl = TryCast(sender, TabControl)
+        If tabs Is Nothing OrElse tabSingerManagement Is Nothing OrElse tabs.SelectedTab IsNot tabSingerManagement Then Return
+        Dim SelectedSinger As DatabaseHelper.SingerRepertoireSingerSummary = GetSelectedSingerManagementSinger()
+        RefreshSingerManagementSingerList(If(SelectedSinger Is Nothing, 0, SelectedSinger.SingerID))
+    End Sub
+
 End Class

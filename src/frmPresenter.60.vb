@@ -198,7 +198,10 @@ Partial Public Class frmPresenter
         Dim SourceSignature As String = "v2|" & SourceFileInfo.FullName.ToLowerInvariant() & "|" &
                                         SourceFileInfo.Length.ToString() & "|" &
                                         SourceFileInfo.LastWriteTimeUtc.Ticks.ToString()
-        Dim SourceHashBytes As Byte() = System.Security.Cryptography.SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(SourceSignature))
+        Dim SourceHashBytes As Byte()
+        Using SourceHasher As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create()
+            SourceHashBytes = SourceHasher.ComputeHash(System.Text.Encoding.UTF8.GetBytes(SourceSignature))
+        End Using
         ' Keeps 16 hex characters, which is 64 bits of the SHA-256 digest.
         Dim SourceHash As String = BitConverter.ToString(SourceHashBytes).Replace("-", "").ToLowerInvariant().Substring(0, 16)
         Dim SafeBaseName As String = Path.GetFileNameWithoutExtension(SourcePath)
@@ -223,8 +226,8 @@ Partial Public Class frmPresenter
         CandidatePaths.Add("C:\Program Files\ffmpeg\bin\ffmpeg.exe")
         CandidatePaths.Add("C:\Program Files\FFmpeg\bin\ffmpeg.exe")
 
-        ' Local copies beside the application come first, then fixed install folders, then PATH.
-        ' An empty string means FFmpeg was not found.
+        ' Local copies beside the application come first, then fixed install folders, then PATH,
+        ' where Linux installs it as plain "ffmpeg". An empty string means FFmpeg was not found.
         For Each CandidatePath In CandidatePaths
             If File.Exists(CandidatePath) Then Return CandidatePath
         Next
@@ -233,8 +236,10 @@ Partial Public Class frmPresenter
         If Not String.IsNullOrWhiteSpace(PathValue) Then
             For Each PathFolder In PathValue.Split(Path.PathSeparator)
                 If String.IsNullOrWhiteSpace(PathFolder) Then Continue For
-                Dim CandidatePath As String = Path.Combine(PathFolder.Trim(), "ffmpeg.exe")
-                If File.Exists(CandidatePath) Then Return CandidatePath
+                For Each ExecutableName In {"ffmpeg.exe", "ffmpeg"}
+                    Dim CandidatePath As String = Path.Combine(PathFolder.Trim(), ExecutableName)
+                    If File.Exists(CandidatePath) Then Return CandidatePath
+                Next
             Next
         End If
 
@@ -269,17 +274,26 @@ Partial Public Class frmPresenter
         ProcessStart.ArgumentList.Add("+faststart")
         ProcessStart.ArgumentList.Add(TargetPath)
 
-        ' ArgumentList passes each item as one argument, so paths containing spaces need no
-        ' quoting.
+        ' Mono's Process.Start ignores ArgumentList, so each item is quoted into Arguments and
+        ' the list is then emptied, as .NET refuses both together.
+        ' Windows file names cannot hold quotes, so quoting alone is enough there; Mono splits
+        ' the line like a shell, where a backslash or quote inside quotes needs a backslash.
+        Dim QuoteArgument = Function(Argument As String) As String
+                                If Path.DirectorySeparatorChar = "\"c Then Return """" & Argument & """"
+                                Return """" & Argument.Replace("\", "\\").Replace("""", "\""") & """"
+                            End Function
+        ProcessStart.Arguments = String.Join(" ", ProcessStart.ArgumentList.Select(QuoteArgument))
+        ProcessStart.ArgumentList.Clear()
+
         Using FfmpegProcess As Process = Process.Start(ProcessStart)
             If FfmpegProcess Is Nothing Then
                 Return "FFmpeg could not be started."
             End If
 
-            ' Waits at most 5 minutes. Kill(True) also ends any child processes.
+            ' Waits at most 5 minutes. FFmpeg starts no child processes, so Kill() ends it all.
             If Not FfmpegProcess.WaitForExit(300000) Then
                 Try
-                    FfmpegProcess.Kill(True)
+                    FfmpegProcess.Kill()
                 Catch
                 End Try
                 Return "FFmpeg timed out while creating the compatible MP4 copy."

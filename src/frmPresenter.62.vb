@@ -31,9 +31,9 @@ Partial Public Class frmPresenter
     '''
     ''' This keeps the two dialogs behaviourally in sync and avoids
     ''' relying on dialog Tag in order to recover the current singer
-    ''' selection.
+    ''' selection. Friend, so the match dialog's scope objects can hold it.
     ''' </summary>
-    Private NotInheritable Class OnlineSingerSelectionState
+    Friend NotInheritable Class OnlineSingerSelectionState
         Public Property SelectedSinger As DatabaseHelper.SingerSearchResult
         Public Property NewSingerNotes As String = ""
         Public Property SaveNotes As Action

@@ -160,6 +160,25 @@ Partial Public Class frmPresenter
         End Try
     End Function
 
+    ''' <summary>
+    ''' Shows KaraPlayer Online progress text in the settings venue label. Calls from other
+    ''' threads are reposted to the UI thread, as in ApplyCommercialOnlineV4HostedFeatureStateToUi.
+    ''' </summary>
+    Private Sub UpdateOnlineProEditionStatusLabel(StatusText As String)
+        If IsDisposed OrElse Disposing Then
+            Return
+        End If
+
+        If InvokeRequired Then
+            BeginInvoke(New Action(Of String)(AddressOf UpdateOnlineProEditionStatusLabel), StatusText)
+            Return
+        End If
+
+        If lblSettingsOnlineRequestsVenueCode IsNot Nothing Then
+            lblSettingsOnlineRequestsVenueCode.Text = StatusText
+        End If
+    End Sub
+
     Private Async Function ActivateOnlineRequestsForCurrentVenueAsync(OwnerForm As Form, SilentMode As Boolean) As Task(Of Boolean)
         If CurrentVenueID <= 0 Then
             If Not SilentMode Then

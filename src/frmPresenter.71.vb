@@ -19,7 +19,7 @@ Partial Public Class frmPresenter
     End Sub
 
     Private Async Function PrepareNextQueuedTimingCore() As Task
-        Dim selectedFile As VideoTimingService.VideoAudioTiming
+        Dim selectedTrackID As Integer
         Dim libraryFolder As String
         Dim libraryKey As String
         Dim timingStartupCancellation As CancellationTokenSource
@@ -36,7 +36,7 @@ Partial Public Class frmPresenter
 
         ' The entry is taken off the queue before the folder and key checks. If either check
         ' fails, the entry is not put back.
-        selectedFile = queueTimingPending(0)
+        selectedTrackID = queueTimingPending(0)
         queueTimingPending.RemoveAt(0)
 
         libraryFolder = txtLibraryFolder.Text.Trim()
@@ -52,20 +52,21 @@ Partial Public Class frmPresenter
         ' still current.
         preparationShowID = CurrentShowID
         Try
+            ' The worker analyses every available location of the track whose saved markers no
+            ' longer match, and saves the results for playback to read.
             Await Task.Run(Async Function()
-                               Await VideoTimingService.EnsureStartupAudioTimingAsync(libraryFolder,
-                                                                                     libraryKey,
-                                                                                     selectedFile.TrackID,
-                                                                                     selectedFile.QueueEntryID,
-                                                                                     timingStartupCancellation.Token)
+                               Await queueTimingWorker.PrepareAsync(Function() DatabaseHelper.TimingJobs(libraryFolder,
+                                                                                                        libraryKey,
+                                                                                                        selectedTrackID),
+                                                                    timingStartupCancellation.Token)
                            End Function)
         Catch ex As OperationCanceledException
             ' Only a cancellation while karaoke blocks analysis puts the entry back at the front.
             ' A budget timeout otherwise drops it. The Contains check avoids a duplicate.
             If Not queueTimingClosed AndAlso preparationShowID = CurrentShowID AndAlso
                KaraokeBlocksQueueAnalysis() AndAlso
-               Not queueTimingPending.Contains(selectedFile) Then
-                queueTimingPending.Insert(0, selectedFile)
+               Not queueTimingPending.Contains(selectedTrackID) Then
+                queueTimingPending.Insert(0, selectedTrackID)
             End If
         Catch ex As Exception
             KaraPlayerDiagnosticsHelper.LogEvent("Queue timing preparation skipped: " & ex.Message)

@@ -77,6 +77,25 @@ Partial Public Class frmPresenter
         Return venueCode
     End Function
     ''' <summary>
+    ''' Shows KaraPlayer Online progress text in the online requests status label. Calls from other
+    ''' threads are reposted to the UI thread, as in ApplyCommercialOnlineV4HostedFeatureStateToUi.
+    ''' </summary>
+    Private Sub UpdateCommercialOnlineV4VenueStatus(StatusText As String)
+        If IsDisposed OrElse Disposing Then
+            Return
+        End If
+
+        If InvokeRequired Then
+            BeginInvoke(New Action(Of String)(AddressOf UpdateCommercialOnlineV4VenueStatus), StatusText)
+            Return
+        End If
+
+        If lblOnlineRequestsStatus IsNot Nothing Then
+            lblOnlineRequestsStatus.Text = StatusText
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Fetches pending requests, stores them, acknowledges stored ones to the server, and refreshes
     ''' the requests tab.
     ''' </summary>
@@ -101,7 +120,7 @@ Partial Public Class frmPresenter
 
             Dim requestsToApply As New List(Of DatabaseHelper.OnlineRequestSummary)()
             Using pendingResponse As CommercialOnlineV4Response =
-                Await coordinator.ListPendingRequestsAsync()
+                Await coordinator.ListPendingRequestsAsync(CancellationToken.None)
                 ' A 5xx or 408 response raises the unavailable warning first. It still fails the
                 ' success check below and ends in the Catch block.
                 If CInt(pendingResponse.StatusCode) >= 500 OrElse
@@ -175,7 +194,7 @@ Partial Public Class frmPresenter
                 ' Acknowledgement comes only after the save above. If the save throws, the server
                 ' is never told these requests were fetched.
                 Using fetchedResponse As CommercialOnlineV4Response =
-                    Await coordinator.MarkRequestsFetchedAsync(remoteRequestIDs)
+                    Await coordinator.MarkRequestsFetchedAsync(remoteRequestIDs, CancellationToken.None)
                     If Not fetchedResponse.IsSuccessStatusCode Then
                         Throw New InvalidOperationException(
                         fetchedResponse.GetMessage("KaraPlayer Online could not acknowledge the requests."))
@@ -288,7 +307,7 @@ Partial Public Class frmPresenter
         _commercialOnlineV4SubscriptionCheckInProgress = True
         Try
             Using statusResponse As CommercialOnlineV4Response =
-                Await coordinator.CheckStatusAsync()
+                Await coordinator.CheckStatusAsync(CancellationToken.None)
                 If statusResponse.IsSuccessStatusCode Then
                     OnlineServerConnected()
                 ElseIf CInt(statusResponse.StatusCode) >= 500 OrElse

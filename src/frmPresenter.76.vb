@@ -14,6 +14,25 @@ Imports QRCoder
 Partial Public Class frmPresenter
     Inherits Form
 
+    ''' <summary>
+    ''' Shows KaraPlayer Online progress text in the songbook status label. Calls from other
+    ''' threads are reposted to the UI thread, as in ApplyCommercialOnlineV4HostedFeatureStateToUi.
+    ''' </summary>
+    Private Sub SetStatusText(StatusText As String)
+        If IsDisposed OrElse Disposing Then
+            Return
+        End If
+
+        If InvokeRequired Then
+            BeginInvoke(New Action(Of String)(AddressOf SetStatusText), StatusText)
+            Return
+        End If
+
+        If lblSongbookStatus IsNot Nothing Then
+            lblSongbookStatus.Text = StatusText
+        End If
+    End Sub
+
     Private Async Function FetchCommercialOnlineV4SongbooksAsync(ByVal venueID As Integer, ByVal venueName As String) As Task(Of List(Of OnlineSongbookSummary))
         If venueID <= 0 OrElse String.IsNullOrWhiteSpace(venueName) Then
             Throw New InvalidOperationException("Select a venue before loading its online songbooks.")

@@ -7,7 +7,6 @@ Imports System.Net.Mail
 Imports System.Net.Sockets
 Imports System.Runtime.InteropServices
 Imports System.Runtime.InteropServices.Marshal
-Imports System.Runtime.InteropServices.RuntimeInformation
 Imports System.Security.Cryptography
 Imports System.Text.Encodings.Web
 Imports System.Text.Json
@@ -185,7 +184,7 @@ Partial Public Class frmPresenter
                     End If
                 End Sub)
 
-            Dim fillMusicFilePaths As List(Of String) = Await Task.Run(Function() GetFillMusicFilePaths(fillMusicFolderPath, discoveryProgress))
+            Dim fillMusicFilePaths As List(Of String) = Await Task.Run(Function() GetFillMusicAudioFilesForScan(fillMusicFolderPath, discoveryProgress))
 
             If progressTracksBar IsNot Nothing Then
                 progressTracksBar.MarqueeAnimationSpeed = 0
@@ -224,9 +223,8 @@ Partial Public Class frmPresenter
                     End If
                 End Sub)
 
-            ' Both building track records from the paths and replacing the stored tracks run off
-            ' the UI thread.
-            Dim syncedTrackCount As Integer = Await Task.Run(Function() ReplaceFillMusicFolderTracks(GetFillMusicFolderTracksFromPaths(fillMusicFilePaths), storageProgress))
+            ' Reading the tags and replacing the stored tracks run off the UI thread.
+            Dim syncedTrackCount As Integer = Await Task.Run(Function() DatabaseHelper.SyncFillMusicTracksFromFiles(fillMusicFilePaths, storageProgress, fillMusicFolderPath))
 
             If txtFillMusicFolderTrackFilter IsNot Nothing Then
                 ' Clears the filter so the refreshed list shows every synced track.

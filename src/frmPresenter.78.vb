@@ -56,11 +56,18 @@ Partial Public Class frmPresenter
 
                 ' Progress(Of T) is built here on the UI thread, so its callbacks are posted back
                 ' to the UI thread and can update the dialog directly.
-                Dim scanProgress As New Progress(Of TrackLibraryHelper.LibraryScanProgress)(AddressOf progressDialog.UpdateLibraryScanProgress)
+                Dim scanProgress As New Progress(Of TrackLibraryHelper.LibraryScanProgress)(
+                    Sub(currentProgress)
+                        progressDialog.UpdateLibraryScanProgress("Scanning... " & currentProgress.Mp3FilesChecked.ToString("N0") & " MP3 files checked. " &
+                            currentProgress.Mp4FilesChecked.ToString("N0") & " MP4 files checked. " &
+                            currentProgress.ZipFilesChecked.ToString("N0") & " ZIP files checked. " &
+                            currentProgress.ValidTrackPairs.ToString("N0") & " valid tracks found.")
+                    End Sub)
                 ' Task.Run keeps the form responsive during the scan. The lambda uses only locals
                 ' read from the controls beforehand, so no control is touched off the UI thread.
+                ' This first pass only counts and fingerprints; filenames are parsed by the import.
                 Dim scanResult As TrackLibraryHelper.LibraryScanResult = Await Task.Run(
-                    Function() TrackLibraryHelper.ScanLibrary(selectedFolder, selectedFilenameFormat, includeZipMp3GFiles, scanProgress)
+                    Function() TrackLibraryHelper.CountValidTrackPairs(selectedFolder, scanProgress, includeZipMp3GFiles)
                 )
 
                 ' With no valid tracks, the handler stops before any marker file or summary is
@@ -94,18 +101,33 @@ Partial Public Class frmPresenter
                 Dim maximumProgress As Integer = Math.Max(1, totalElements)
                 progressDialog.BeginCatalogueProgress("Updating catalogue: 0 of " & totalElements.ToString("N0") & " files processed.", maximumProgress)
 
-                Dim importProgress As New Progress(Of TrackLibraryHelper.LibraryImportProgress)(AddressOf progressDialog.UpdateCatalogueProgress)
+                Dim importProgress As New Progress(Of TrackLibraryHelper.LibraryImportProgress)(
+                    Sub(currentProgress)
+                        Dim filesChecked As Integer = currentProgress.Mp3FilesChecked + currentProgress.Mp4FilesChecked + currentProgress.ZipFilesChecked
+                        ' The import walks the folder again and may see more files than the scan
+                        ' counted; the dialog clamps the bar to its maximum.
+                        progressDialog.UpdateCatalogueProgress("Updating catalogue: " & filesChecked.ToString("N0") & " of " & totalElements.ToString("N0") & " files processed. " &
+                            currentProgress.TracksInserted.ToString("N0") & " new tracks added. " &
+                            currentProgress.ExistingTracksSkipped.ToString("N0") & " existing tracks recognised.", filesChecked, maximumProgress)
+                    End Sub)
+                ' The import rescans the folder itself, this time parsing filenames in the selected
+                ' format.
                 Dim importResult As TrackLibraryHelper.LibraryImportResult = Await Task.Run(
-                    Function() TrackLibraryHelper.StoreScannedTracks(selectedFolder, selectedFilenameFormat, includeZipMp3GFiles, scanResult.DiscoveredTracks, importProgress)
+                    Function() TrackLibraryHelper.ImportValidTrackPairs(selectedFolder, importProgress, selectedFilenameFormat, includeZipMp3GFiles)
                 )
 
                 ' Track lengths are read after the catalogue is stored, and only for tracks that
                 ' still lack one, not for every scanned file.
                 scanPhase = "reading track lengths"
                 progressDialog.BeginCatalogueProgress("Reading track lengths: preparing missing tracks.", Math.Max(1, totalElements))
-                Dim durationProgress As New Progress(Of TrackLibraryHelper.DurationImportProgress)(AddressOf progressDialog.UpdateTrackLengthsProgress)
+                Dim durationProgress As New Progress(Of TrackLibraryHelper.DurationImportProgress)(
+                    Sub(currentProgress)
+                        ' A maximum of at least 1 keeps the bar valid when TotalTracks is 0.
+                        progressDialog.UpdateCatalogueProgress("Reading track lengths: " & currentProgress.TracksProcessed.ToString("N0") & " of " & currentProgress.TotalTracks.ToString("N0") & " checked. " &
+                            currentProgress.DurationsStored.ToString("N0") & " lengths found.", currentProgress.TracksProcessed, Math.Max(1, currentProgress.TotalTracks))
+                    End Sub)
                 Dim durationResult As TrackLibraryHelper.DurationImportResult = Await Task.Run(
-                    Function() TrackLibraryHelper.StoreMissingTrackLengths(durationProgress)
+                    Function() TrackLibraryHelper.PopulateMissingTrackDurations(selectedFolder, durationProgress)
                 )
                 progressDialog.CompleteCatalogueProgress("Track lengths complete: " & durationResult.DurationsStored.ToString("N0") & " stored.", Math.Max(1, durationResult.TotalTracks))
                 ' The count is read after both catalogue stages finish, so it includes the tracks
@@ -166,7 +188,10 @@ Partial Public Class frmPresenter
             Using progressDialog As New frmKaraPlayerProgressDialog()
                 progressDialog.Show(Me)
                 progressDialog.UpdateProgress("Karaoke Library Validation", "Validating active library drive.", 0, 100)
-                Dim validationProgress As New Progress(Of TrackLibraryHelper.LibraryScanProgress)(AddressOf progressDialog.UpdateLibraryScanProgress)
+                Dim validationProgress As New Progress(Of TrackLibraryHelper.LibraryScanProgress)(
+                    Sub(currentProgress)
+                        progressDialog.UpdateLibraryScanProgress("Validating... " & currentProgress.Mp3FilesChecked.ToString("N0") & " MP3 files checked.")
+                    End Sub)
                 Dim markerInfo As LibraryMarkerHelper.LibraryMarkerInfo = LibraryMarkerHelper.ReadMarkerFromDriveRoot(selectedDriveRoot)
                 Dim storedSummary As DatabaseHelper.StoredLibrarySummary = DatabaseHelper.GetStoredLibrarySummary(markerInfo.LibraryKey)
 
@@ -176,13 +201,12 @@ Partial Public Class frmPresenter
                     Throw New InvalidOperationException("The detected drive belongs to a KaraPlayer library, but no matching catalogue summary exists in the local database." & Environment.NewLine & Environment.NewLine & "Scan the folder to register this library on the current computer.")
                 End If
 
-                ' Validation scans with the default filename format and ZIP setting, not the
-                ' values currently selected on the form.
+                ' Validation scans with the default ZIP setting, not the value currently selected
+                ' on the form. The count-only scan parses no filenames, so no format is passed.
                 Dim currentScanResult As TrackLibraryHelper.LibraryScanResult = Await Task.Run(
-                    Function() TrackLibraryHelper.ScanLibrary(selectedFolder,
-                                                             LibraryFilenameFormatHelper.DefaultFilenameFormat,
-                                                             LibraryScanSettings.DefaultIncludeZipMp3GFiles,
-                                                             validationProgress)
+                    Function() TrackLibraryHelper.CountValidTrackPairs(selectedFolder,
+                                                                      validationProgress,
+                                                                      LibraryScanSettings.DefaultIncludeZipMp3GFiles)
                 )
 
                 progressDialog.UpdateProgress("Karaoke Library Validation", "Validation complete.", 100, 100)
@@ -268,7 +292,7 @@ Partial Public Class frmPresenter
             Dim importResult As DownloadedSongsImportHelper.DownloadedSongsImportResult =
                 Await Task.Run(
                     Function()
-                        Return DownloadedSongsImportHelper.ImportDownloadedSongsByArtistAndTitle(
+                        Return DownloadedSongsImportHelper.ImportDownloadedSongs(
                             downloadedSongsFolder,
                             activeLibraryFolder,
                             progress
@@ -323,4 +347,30 @@ Partial Public Class frmPresenter
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Runs on the UI thread through the Progress(Of T) built in cmdImportDownloadedSongs_Click.
+    ''' The bar ranges from 0 to 100, so the reported percentage is clamped into that range.
+    ''' </summary>
+    Private Sub UpdateDownloadedSongsImportProgress(p As DownloadedSongsImportHelper.DownloadedSongsImportProgress)
+        If p Is Nothing Then Exit Sub
+
+        If prgDownloadedSongsImport IsNot Nothing Then
+            prgDownloadedSongsImport.Value = Math.Max(0, Math.Min(100, p.ProgressPercent))
+        End If
+
+        ' For example, "Scanning and copying downloaded MP4 songs. 3 of 8".
+        If lblDownloadedSongsStatus IsNot Nothing Then
+            lblDownloadedSongsStatus.Text = p.Stage & If(p.TotalWorkItems > 0, " " & p.CompletedWorkItems.ToString("N0") & " of " & p.TotalWorkItems.ToString("N0"), "")
+        End If
+    End Sub
+
+End Class
+
+''' <summary>
+''' Scan options used when the form's own choices do not apply, as in library validation. Zipped
+''' MP3+G files are left out unless the "Include zipped MP3+G" box is ticked, matching the
+''' IncludeZipMp3GFiles default of TrackLibraryHelper.
+''' </summary>
+Friend NotInheritable Class LibraryScanSettings
+    Public Const DefaultIncludeZipMp3GFiles As Boolean = False
 End Class

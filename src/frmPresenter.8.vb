@@ -367,6 +367,166 @@ Partial Public Class frmPresenter
 
     End Sub
 
+    Private Sub tabSettings_SizeChanged(sender As Object, e As EventArgs)
+        ApplySettingsTabScaling()
+    End Sub
+
+    Private Function ScaleSettingsTabWidth(OriginalWidth As Integer, MinimumWidth As Integer) As Integer
+        Return Math.Max(MinimumWidth, ScaleControlWidth(tabSettings, SettingsTabScaleBaselineAvailableWidth, OriginalWidth))
+    End Function
+
+    Private Function ScaleSettingsTabHeight(OriginalHeight As Integer, MinimumHeight As Integer) As Integer
+        Return Math.Max(MinimumHeight, ScaleControlHeight(tabSettings, SettingsTabScaleBaselineAvailableHeight, OriginalHeight))
+    End Function
+
+    Private Function ScaleSettingsTabPadding(OriginalPadding As Padding) As Padding
+        Return New Padding(ScaleControlPadding(tabSettings, SettingsTabScaleBaselineAvailableWidth, SettingsTabScaleBaselineAvailableHeight, OriginalPadding.Left),
+                           ScaleControlPadding(tabSettings, SettingsTabScaleBaselineAvailableWidth, SettingsTabScaleBaselineAvailableHeight, OriginalPadding.Top),
+                           ScaleControlPadding(tabSettings, SettingsTabScaleBaselineAvailableWidth, SettingsTabScaleBaselineAvailableHeight, OriginalPadding.Right),
+                           ScaleControlPadding(tabSettings, SettingsTabScaleBaselineAvailableWidth, SettingsTabScaleBaselineAvailableHeight, OriginalPadding.Bottom))
+    End Function
+
+    Private Sub CaptureSettingsTabScalingBaselines()
+        For Each ChildControl As Control In tabSettings.Controls
+            CaptureSettingsTabControlScalingBaselineRecursive(ChildControl)
+        Next
+    End Sub
+
+    Private Sub CaptureSettingsTabControlScalingBaselineRecursive(TargetControl As Control)
+
+        If TargetControl Is Nothing OrElse TargetControl.IsDisposed Then Return
+
+        ' As on the Audience Screen tab, a baseline is taken once and never overwritten.
+        If Not SettingsTabControlScalingBaselines.ContainsKey(TargetControl) Then
+            Dim ControlBaseline As New SettingsTabControlScalingBaseline With {
+                .LocationValue = TargetControl.Location,
+                .MarginValue = TargetControl.Margin,
+                .PaddingValue = TargetControl.Padding,
+                .ControlWidth = TargetControl.Width,
+                .ControlHeight = TargetControl.Height,
+                .MinimumSizeValue = TargetControl.MinimumSize,
+                .MaximumSizeValue = TargetControl.MaximumSize,
+                .DockStyleValue = TargetControl.Dock,
+                .AutoSizeValue = TargetControl.AutoSize,
+                .HasFont = (TargetControl.Font IsNot Nothing)
+            }
+            If ControlBaseline.HasFont Then
+                ControlBaseline.FontFamilyName = TargetControl.Font.FontFamily.Name
+                ControlBaseline.FontSizeValue = TargetControl.Font.Size
+                ControlBaseline.FontStyleValue = TargetControl.Font.Style
+            End If
+            SettingsTabControlScalingBaselines.Add(TargetControl, ControlBaseline)
+        End If
+
+        Dim TargetLayout As TableLayoutPanel = TryCast(TargetControl, TableLayoutPanel)
+        If TargetLayout IsNot Nothing AndAlso Not SettingsTabTableLayoutScalingBaselines.ContainsKey(TargetLayout) Then
+            Dim LayoutBaseline As New SettingsTabTableLayoutScalingBaseline()
+            For Each RowStyle As RowStyle In TargetLayout.RowStyles
+                LayoutBaseline.RowSizeTypes.Add(RowStyle.SizeType)
+                LayoutBaseline.RowValues.Add(RowStyle.Height)
+            Next
+            For Each ColumnStyle As ColumnStyle In TargetLayout.ColumnStyles
+                LayoutBaseline.ColumnSizeTypes.Add(ColumnStyle.SizeType)
+                LayoutBaseline.ColumnValues.Add(ColumnStyle.Width)
+            Next
+            SettingsTabTableLayoutScalingBaselines.Add(TargetLayout, LayoutBaseline)
+        End If
+
+        For Each ChildControl As Control In TargetControl.Controls
+            CaptureSettingsTabControlScalingBaselineRecursive(ChildControl)
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' Scales every captured control from its baseline against the 1912 x 942 reference. A call
+    ''' made while a pass is running is remembered and repeated once that pass ends.
+    ''' </summary>
+    Private Sub ApplySettingsTabScaling()
+
+        If tabSettings Is Nothing OrElse tabSettings.IsDisposed OrElse SettingsTabControlScalingBaselines.Count = 0 Then Return
+        If tabSettings.ClientSize.Width <= 0 OrElse tabSettings.ClientSize.Height <= 0 Then Return
+
+        If SettingsTabScalingInProgress Then
+            SettingsTabScalingPending = True
+            Return
+        End If
+
+        SettingsTabScalingInProgress = True
+        Try
+            Do
+                SettingsTabScalingPending = False
+                SettingsTabLastScaledClientSize = tabSettings.ClientSize
+                tabSettings.SuspendLayout()
+                For Each ChildControl As Control In tabSettings.Controls
+                    ApplySettingsTabControlScalingRecursive(ChildControl)
+                Next
+                tabSettings.ResumeLayout(True)
+            Loop While SettingsTabScalingPending AndAlso tabSettings.ClientSize <> SettingsTabLastScaledClientSize
+        Finally
+            SettingsTabScalingInProgress = False
+        End Try
+
+    End Sub
+
+    Private Sub ApplySettingsTabControlScalingRecursive(TargetControl As Control)
+
+        If TargetControl Is Nothing OrElse TargetControl.IsDisposed OrElse Not SettingsTabControlScalingBaselines.ContainsKey(TargetControl) Then Return
+
+        Dim ControlBaseline As SettingsTabControlScalingBaseline = SettingsTabControlScalingBaselines(TargetControl)
+
+        Dim TargetLayout As TableLayoutPanel = TryCast(TargetControl, TableLayoutPanel)
+        If TargetLayout IsNot Nothing AndAlso SettingsTabTableLayoutScalingBaselines.ContainsKey(TargetLayout) Then
+            Dim LayoutBaseline As SettingsTabTableLayoutScalingBaseline = SettingsTabTableLayoutScalingBaselines(TargetLayout)
+            ' Only Absolute rows and columns are rescaled.
+            For Index As Integer = 0 To Math.Min(TargetLayout.RowStyles.Count, LayoutBaseline.RowValues.Count) - 1
+                If LayoutBaseline.RowSizeTypes(Index) = SizeType.Absolute Then
+                    TargetLayout.RowStyles(Index).Height = ScaleSettingsTabHeight(CInt(LayoutBaseline.RowValues(Index)), 1)
+                End If
+            Next
+            For Index As Integer = 0 To Math.Min(TargetLayout.ColumnStyles.Count, LayoutBaseline.ColumnValues.Count) - 1
+                If LayoutBaseline.ColumnSizeTypes(Index) = SizeType.Absolute Then
+                    TargetLayout.ColumnStyles(Index).Width = ScaleSettingsTabWidth(CInt(LayoutBaseline.ColumnValues(Index)), 1)
+                End If
+            Next
+        End If
+
+        TargetControl.Margin = ScaleSettingsTabPadding(ControlBaseline.MarginValue)
+        TargetControl.Padding = ScaleSettingsTabPadding(ControlBaseline.PaddingValue)
+
+        If ControlBaseline.HasFont AndAlso TypeOf TargetControl IsNot GroupBox Then
+            TargetControl.Font = New Font(ControlBaseline.FontFamilyName,
+                                          ScaleControlFontSize(tabSettings, SettingsTabScaleBaselineAvailableHeight, ControlBaseline.FontSizeValue, SettingsTabMinimumFontSize),
+                                          ControlBaseline.FontStyleValue, GraphicsUnit.Point)
+        End If
+
+        ' Free controls keep their place relative to the reference size; docked ones are placed by
+        ' layout, and auto-sized ones keep the size their content gives them.
+        If ControlBaseline.DockStyleValue = DockStyle.None Then
+            TargetControl.Location = New Point(CInt(ControlBaseline.LocationValue.X * GetControlScaleX(tabSettings, SettingsTabScaleBaselineAvailableWidth)),
+                                               CInt(ControlBaseline.LocationValue.Y * GetControlScaleY(tabSettings, SettingsTabScaleBaselineAvailableHeight)))
+            If Not ControlBaseline.AutoSizeValue Then
+                If ControlBaseline.ControlWidth > 0 Then TargetControl.Width = ScaleSettingsTabWidth(ControlBaseline.ControlWidth, 1)
+                If ControlBaseline.ControlHeight > 0 Then TargetControl.Height = ScaleSettingsTabHeight(ControlBaseline.ControlHeight, 1)
+            End If
+        End If
+
+        If ControlBaseline.MinimumSizeValue.Width > 0 OrElse ControlBaseline.MinimumSizeValue.Height > 0 Then
+            TargetControl.MinimumSize = New Size(If(ControlBaseline.MinimumSizeValue.Width > 0, ScaleSettingsTabWidth(ControlBaseline.MinimumSizeValue.Width, 1), 0),
+                                                 If(ControlBaseline.MinimumSizeValue.Height > 0, ScaleSettingsTabHeight(ControlBaseline.MinimumSizeValue.Height, 1), 0))
+        End If
+
+        If ControlBaseline.MaximumSizeValue.Width > 0 OrElse ControlBaseline.MaximumSizeValue.Height > 0 Then
+            TargetControl.MaximumSize = New Size(If(ControlBaseline.MaximumSizeValue.Width > 0, ScaleSettingsTabWidth(ControlBaseline.MaximumSizeValue.Width, 1), 0),
+                                                 If(ControlBaseline.MaximumSizeValue.Height > 0, ScaleSettingsTabHeight(ControlBaseline.MaximumSizeValue.Height, 1), 0))
+        End If
+
+        For Each ChildControl As Control In TargetControl.Controls
+            ApplySettingsTabControlScalingRecursive(ChildControl)
+        Next
+
+    End Sub
+
     Private Sub RefreshAudioOutputDeviceLists()
 
         If cboKaraokeAudioOutputDevice Is Nothing OrElse cboFillMusicAudioOutputDevice Is Nothing Then

@@ -126,6 +126,7 @@ Partial Public Class frmPresenter
         Public RefreshQueueButtons As Action
         Public StatusLabel As Label
         Public DialogScope As MatchDialogScope
+        Public SingerSelection As OnlineSingerSelectionState
 
         Friend Sub ShowKeyAndTempo()
             ' Key is shown as a signed count and tempo as a signed percentage. For example, key 2
@@ -271,7 +272,7 @@ Partial Public Class frmPresenter
         Friend Sub SaveSingerNotes()
             ' The ?. operators make this a no-op when either part is Nothing, so closing the form
             ' never fails here.
-            ayh?.SaveNotes?.Invoke()
+            SingerSelection?.SaveNotes?.Invoke()
         End Sub
 
         Friend Sub SingerSelectionChanged(ByVal sender As Object, ByVal e As EventArgs)
@@ -357,7 +358,7 @@ Partial Public Class frmPresenter
             If createNewSinger Then
                 Dim notes As String
                 If selectedSinger IsNot Nothing Then
-                    notes = If(ayh?.NewSingerNotes, "")
+                    notes = If(SingerSelection?.NewSingerNotes, "")
                 Else
                     notes = CType(DialogScope.MatchForm.Controls.Find("lblOnlineRequestSingerStatus", True).First(), TextBox).Text
                 End If

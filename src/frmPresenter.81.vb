@@ -3,6 +3,8 @@ Imports System.Threading
 Partial Public Class frmPresenter
     Inherits Form
 
+    ' Another version's online request dialog state (nothing creates it and its fields are absent); kept out of the build.
+#If KARAPLAYER_OTHER_VERSION Then
     Partial Friend NotInheritable Class OnlineRequestDialogState
 
         Friend Async Sub LoadSingerRepertoire()
@@ -125,20 +127,21 @@ Partial Public Class frmPresenter
         End Sub
 
     End Class
+#End If
 
     Private Async Sub ActivateVenueOnlineRequestsFromSettings(sender As Object, e As EventArgs, dlg As Form,
                                                               btnActivateOnlineRequests As Button,
-                                                              txtSettingsVenueCode As TextBox,
-                                                              txtSettingsVenueCodeShareText As TextBox)
+                                                              txtApiBaseUrl As TextBox,
+                                                              txtVenueCode As TextBox)
         Try
             ' Stays disabled while registering so a second click cannot start another
             ' registration.
             btnActivateOnlineRequests.Enabled = False
-            Await RegisterVenueCodeOnlineFromSettingsDialogAsync(dlg, txtSettingsVenueCode, txtSettingsVenueCodeShareText)
+            Await RegisterVenueCodeOnlineFromSettingsDialogAsync(dlg, txtApiBaseUrl, txtVenueCode)
             ' Success is judged by whether a code is now stored for the venue, not by the
             ' registration call returning.
             If DatabaseHelper.VenueHasOnlineRequestCode(CurrentVenueID) Then
-                txtSettingsVenueCodeShareText.Text = DatabaseHelper.GetVenueOnlineRequestCode(CurrentVenueID)
+                txtVenueCode.Text = DatabaseHelper.GetVenueOnlineRequestCode(CurrentVenueID)
                 btnActivateOnlineRequests.Text = "Online Requests Active"
                 btnActivateOnlineRequests.Enabled = False
             Else
@@ -150,17 +153,17 @@ Partial Public Class frmPresenter
         End Try
     End Sub
 
-    Private Async Function SetOnlineRequesterBlockedAsync(requesterID As String,
+    Private Async Function SetOnlineRequesterBlockedAsync(requesterToken As String,
                                                           blocked As Boolean,
-                                                          requesterName As String,
-                                                          requesterPhone As String,
-                                                          requesterEmail As String,
-                                                          blockReason As String,
-                                                          venueID As Integer) As Task(Of Boolean)
+                                                          displayName As String,
+                                                          singerName As String,
+                                                          artist As String,
+                                                          title As String,
+                                                          remoteRequestID As Integer) As Task(Of Boolean)
         ' ConfigureAwait(False) means the code after each await may not run on the UI thread, so
         ' nothing after it touches controls.
         Await EnsureCommercialOnlineV4VenueContextForCurrentVenueAsync(Nothing, Nothing).ConfigureAwait(False)
-        Using response As CommercialOnlineV4Response = Await GetCommercialOnlineV4Coordinator().SetRequesterBlockedAsync(requesterID, blocked, requesterName, requesterPhone, requesterEmail, blockReason, venueID, CancellationToken.None).ConfigureAwait(False)
+        Using response As CommercialOnlineV4Response = Await GetCommercialOnlineV4Coordinator().SetRequesterBlockedAsync(requesterToken, blocked, displayName, singerName, artist, title, remoteRequestID, CancellationToken.None).ConfigureAwait(False)
             If Not response.IsSuccessStatusCode Then
                 ' Failure is reported only by throwing, so a returned value is always True.
                 Throw New InvalidOperationException(response.GetMessage("KaraPlayer Online could not update the requester block."))
@@ -229,7 +232,7 @@ Partial Public Class frmPresenter
 
 #Region "Singer Notes"
 
-    Partial Friend NotInheritable Class SingerNotesDialogState
+    Partial Private NotInheritable Class SingerNotesDialogState
         Public SelectedNotesSinger As DatabaseHelper.SingerSearchResult
         Public txtSingerNotes As TextBox
         Public CurrentNotes As String
@@ -247,6 +250,7 @@ Partial Public Class frmPresenter
         Public ClearSingerSelection As Action
         Public InitialSingerSearchText As String
         Public RunSingerSearch As MethodInvoker
+        Public NotesContext As OnlineSingerSelectionState
 
         ''' <summary>
         ''' Persists any notes edits for the currently-selected or newly-entered singer.

@@ -41,18 +41,18 @@ Partial Class frmPresenter
         End Sub
     End Class
 
-    Friend NotInheritable Class ResetConfirmState
-        Public ConfirmButton As Button
-        Public ConfirmText As TextBox
+    Friend NotInheritable Class FactoryResetConfirmationDialogState
+        Public FactoryResetButton As Button
+        Public ConfirmationText As TextBox
 
-        Friend Sub ConfirmText_TextChanged(ByVal sender As Object, ByVal e As EventArgs)
+        Friend Sub HandleConfirmationTextChanged(ByVal sender As Object, ByVal e As EventArgs)
             UpdateConfirmButton()
         End Sub
 
         Friend Sub UpdateConfirmButton()
             ' The confirm button is enabled only for an exact, case-sensitive "FACTORY RESET".
             ' Surrounding spaces are ignored, but "factory reset" does not match.
-            ConfirmButton.Enabled = String.Equals(ConfirmText.Text.Trim(), "FACTORY RESET", StringComparison.Ordinal)
+            FactoryResetButton.Enabled = String.Equals(ConfirmationText.Text.Trim(), "FACTORY RESET", StringComparison.Ordinal)
         End Sub
     End Class
 
@@ -391,7 +391,7 @@ Partial Class frmPresenter
         Public FailedCount As Integer
         Public AverageSeconds As Double
         Public ScanProgressBar As ProgressBar
-        Public ScanDialog As hw
+        Public ScanDialog As Form
         Public StatusHandler As Action(Of String)
 
         ''' <summary>
@@ -431,7 +431,7 @@ Partial Class frmPresenter
                 StopButton.Enabled = False
                 StatusLabel.Text = "Stopping scan; completed results are saved…"
             Else
-                ScanDialog.brk.Close()
+                ScanDialog.Close()
             End If
         End Sub
 
@@ -445,7 +445,66 @@ Partial Class frmPresenter
         End Sub
 
         Friend Sub StartButton_Click(ByVal sender As Object, ByVal e As EventArgs)
-            bri()
+            StartScan()
+        End Sub
+
+        ''' <summary>
+        ''' Analyses Jobs from ProcessedCount on, one at a time on a pool thread, so a stopped scan
+        ''' resumes where it ended. Saved markers that still match are kept unless OptionCheckBox
+        ''' asks for every track to be analysed again.
+        ''' </summary>
+        Friend Async Sub StartScan()
+            If ScanRunning OrElse Jobs Is Nothing Then Return
+            ScanRunning = True
+            Cancellation = New System.Threading.CancellationTokenSource()
+            Dim token As System.Threading.CancellationToken = Cancellation.Token
+            Dim reanalyse As Boolean = OptionCheckBox IsNot Nothing AndAlso OptionCheckBox.Checked
+            StartButton.Enabled = False
+            StopButton.Enabled = True
+            ScanProgressBar.Maximum = Math.Max(1, Jobs.Count)
+            Try
+                While ProcessedCount < Jobs.Count
+                    Dim job As TrackTimingJob = Jobs(ProcessedCount)
+                    ShowStatusMessage($"Analysing {ProcessedCount + 1:N0} of {Jobs.Count:N0}: {IO.Path.GetFileName(job.Audio)}")
+                    Dim watch As Stopwatch = Stopwatch.StartNew()
+                    ' 1 = analysed and saved, 0 = saved markers kept, -1 = failed.
+                    Dim outcome As Integer = Await Task.Run(Function()
+                                                                If Not job.Supported Then Return 0
+                                                                Try
+                                                                    If Not reanalyse AndAlso job.Matches(DatabaseHelper.ReadTiming(job.LocationID)) Then Return 0
+                                                                    Dim markers As TrackTimingMarkers = job.Analyse(token)
+                                                                    token.ThrowIfCancellationRequested()
+                                                                    DatabaseHelper.SaveTiming(job.LocationID, markers)
+                                                                    Return 1
+                                                                Catch ex As OperationCanceledException
+                                                                    Throw
+                                                                Catch ex As Exception
+                                                                    KaraPlayerDiagnosticsHelper.LogEvent("Intensive scan failed: " & job.Audio & "; " & ex.Message)
+                                                                    Return -1
+                                                                End Try
+                                                            End Function, token)
+                    Select Case outcome
+                        Case 1 : UpdatedCount += 1
+                        Case 0 : SkippedCount += 1
+                        Case Else : FailedCount += 1
+                    End Select
+                    ProcessedCount += 1
+                    ' A running average over every processed job, kept markers included.
+                    AverageSeconds += (watch.Elapsed.TotalSeconds - AverageSeconds) / ProcessedCount
+                    ScanProgressBar.Value = Math.Min(ScanProgressBar.Maximum, ProcessedCount)
+                End While
+                ShowStatusMessage($"Scan complete: {UpdatedCount:N0} analysed; {SkippedCount:N0} kept; {FailedCount:N0} failed.")
+            Catch ex As OperationCanceledException
+                ShowStatusMessage($"Scan stopped after {ProcessedCount:N0} of {Jobs.Count:N0}; completed results are saved.")
+            Catch ex As Exception
+                ShowStatusMessage("Scan could not continue: " & ex.Message)
+            Finally
+                ScanRunning = False
+                Cancellation.Dispose()
+                Cancellation = Nothing
+                StopButton.Enabled = True
+                StartButton.Enabled = ProcessedCount < Jobs.Count
+            End Try
         End Sub
 
         Friend Sub ShowStatusMessage(ByVal message As String)

@@ -28,6 +28,9 @@ Partial Public Class frmPresenter
         AddToEndOfLiveFillQueue = 2
     End Enum
 
+' Lines below are another version's intensive scan and import handlers, wired to controls this
+' version does not have; they stay out of the build (see README).
+#If KARAPLAYER_OTHER_VERSION Then
     Private IntensiveScanRunning As Boolean
     Private IntensiveScanCancellation As Threading.CancellationTokenSource
     ''' <summary>
@@ -458,4 +461,5 @@ Do you want to import information into the karaoke catalogue with this informati
         End Select
     End Sub
 
+#End If
 End Class

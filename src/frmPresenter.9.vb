@@ -35,8 +35,8 @@ Partial Public Class frmPresenter
                      Try
                          ' 1.2 seconds of 44.1 kHz, 16-bit stereo PCM. The format here must match
                          ' the layout written by GenerateAudioOutputTestToneBytes.
-                         Dim Provider As IWaveProvider = New RawBytesWaveProvider(
-                             GenerateAudioOutputTestToneBytes(44100, 2, Frequency, 1.2),
+                         Dim Provider As IWaveProvider = New RawSourceWaveStream(
+                             New IO.MemoryStream(GenerateAudioOutputTestToneBytes(44100, 2, Frequency, 1.2)),
                              New WaveFormat(44100, 16, 2))
                          Monitor = New KaraokeAudioMonitorWaveProvider(Provider)
                          OutputEvent = New QuiescentWaveOutEvent(AddressOf KaraPlayerDiagnosticsHelper.LogEvent) With {

@@ -192,8 +192,8 @@ Partial Class frmPresenter
     Private SettingsTabScalingInProgress As Boolean
     Private SettingsTabScalingPending As Boolean
     Private SettingsTabLastScaledClientSize As Size
-    Private ReadOnly SettingsTabControlScalingBaselines As Dictionary(Of Control, SettingsTabControlScalingBaseline)
-    Private ReadOnly SettingsTabTableLayoutScalingBaselines As Dictionary(Of TableLayoutPanel, SettingsTabTableLayoutScalingBaseline)
+    Private ReadOnly SettingsTabControlScalingBaselines As New Dictionary(Of Control, SettingsTabControlScalingBaseline)
+    Private ReadOnly SettingsTabTableLayoutScalingBaselines As New Dictionary(Of TableLayoutPanel, SettingsTabTableLayoutScalingBaseline)
 
     Private components As System.ComponentModel.IContainer
     Friend WithEvents tmrPosition As Timer
@@ -236,7 +236,7 @@ Partial Class frmPresenter
     Friend WithEvents grdSingerQueue As KaraPlayerSafeDataGridView
     Private Const FillIntakeSetting As String = "FillMusicIntakeFolder"
     Private fillIntakePath As TextBox
-    Private ReadOnly FillToKaraokeEnvelope As FillTransitionEnvelope
+    Private ReadOnly FillToKaraokeEnvelope As New FillTransitionEnvelope
     Private intensiveScanOpen As Boolean
     Private activeTrackTiming As TrackTimingMarkers
     Private activeTrackTimingPath As String
@@ -436,7 +436,7 @@ Partial Class frmPresenter
     Private Const LiveFillMusicButtonGap As Integer = 10
     Private Const LiveFillMusicSymbolButtonFontSize As Single = 16.0!
     Private Const LiveFillMusicJumpNearEndFontSize As Single = 13.0!
-    Private CurrentLiveSearchResults As List(Of TrackSearchResult)
+    Private CurrentLiveSearchResults As New List(Of TrackSearchResult)
     Private CurrentLiveSearchSortColumnName As String
     Private CurrentLiveSearchSortAscending As Boolean
     Private CurrentLiveSearchShowAllMode As Boolean
@@ -450,15 +450,15 @@ Partial Class frmPresenter
     Private LiveSearchMenu As ContextMenuStrip
     Private LiveSearchMenuSource As Object
     Private LiveSearchMenuTrack As TrackSearchResult
-    Private ReadOnly AudienceScreenControlScalingBaselines As Dictionary(Of Control, AudienceScreenControlScalingBaseline)
-    Private ReadOnly AudienceScreenTableLayoutScalingBaselines As Dictionary(Of TableLayoutPanel, AudienceScreenTableLayoutScalingBaseline)
+    Private ReadOnly AudienceScreenControlScalingBaselines As New Dictionary(Of Control, AudienceScreenControlScalingBaseline)
+    Private ReadOnly AudienceScreenTableLayoutScalingBaselines As New Dictionary(Of TableLayoutPanel, AudienceScreenTableLayoutScalingBaseline)
     Private MainTabHeaderBaselineFontFamily As String
     Private MainTabHeaderBaselineFontSize As Single
     Private MainTabHeaderBaselineFontStyle As FontStyle
     Private MainTabHeaderFittedFont As Font
     Private MainTabHeaderFitInProgress As Boolean
     Private MainTabOnlineRequestCount As Integer
-    Private ReadOnly OnlineConnectionAlert As OnlineConnectionAlertState
+    Private ReadOnly OnlineConnectionAlert As New OnlineConnectionAlertState
     Private OnlineConnectionWarning As Form
     Private OnlineRequestsContextMenu As ContextMenuStrip
     Private OnlineRequestsContextIgnoreItem As ToolStripMenuItem
@@ -472,7 +472,7 @@ Partial Class frmPresenter
     Private LastLyricsTickTimestamp As Long
     Private LastLyricsDelayLogTimestamp As Long
 
-    Private ReadOnly PreparedFill As AsyncPreparedResource(Of PreparedFillTrack)
+    Private ReadOnly PreparedFill As New AsyncPreparedResource(Of PreparedFillTrack)
     Private FillHandoverGeneration As Integer
     Private FillHandoverPending As Boolean
 
@@ -484,7 +484,7 @@ Partial Class frmPresenter
     Private PendingSingerQueueEntryIDToSelect As Integer
     Private PendingSingerQueueRefreshReason As String
     Private PendingSingerQueuePlaceholderDepth As Integer
-    Private ReadOnly queueTimingWorker As QueueTimingPreparation
+    Private ReadOnly queueTimingWorker As New QueueTimingPreparation
     Private queueTimingTimer As Timer
     Private queueTimingCancellation As System.Threading.CancellationTokenSource
     Private queueTimingBusy As Boolean
@@ -577,7 +577,7 @@ Partial Class frmPresenter
     Private InterruptedFillMusicPosition As TimeSpan
     Private IgnoreNextFillMusicStoppedEvent As Boolean
 
-    Private ReadOnly FillMusicRandom As Random
+    Private ReadOnly FillMusicRandom As New Random
     Private chkFillMusicIntroFill As CheckBox
     Private chkPauseInterruptedFillMusic As CheckBox
 
@@ -640,8 +640,8 @@ Partial Class frmPresenter
     Private MiniPlayerIdleBackgroundImageEnabled As Boolean
     Private IgnoreAudienceMessageSelectionChanged As Boolean
     Private lblCurrentAudienceMessageStatus As Label
-    Private ReadOnly MissingQueueFileEntryIDs As HashSet(Of Integer)
-    Private ReadOnly QueueTrackDurationSecondsCache As Dictionary(Of String, Integer)
+    Private ReadOnly MissingQueueFileEntryIDs As New HashSet(Of Integer)
+    Private ReadOnly QueueTrackDurationSecondsCache As New Dictionary(Of String, Integer)
     Private cboFillMusicSavedPlaylists As ComboBox
     Private KaraokeToFillMp3TransitionAudioMonitor As KaraokeAudioMonitorWaveProvider
     Private KaraokeToFillMp3TransitionQuietMilliseconds As Integer
@@ -753,7 +753,7 @@ Partial Class frmPresenter
     Private CurrentFillMusicPlaylistID As Integer
     Private CurrentFillMusicPlaylistName As String
     Private IgnoreFillMusicSavedPlaylistSelectionChanged As Boolean
-    Private CurrentFillMusicQueue As List(Of DatabaseHelper.FillMusicPlaylistTrackSummary)
+    Private CurrentFillMusicQueue As New List(Of DatabaseHelper.FillMusicPlaylistTrackSummary)
     Private cmdFillMusicJumpNearEnd As Button
     Private txtFillMusicSavedPlaylistFilter As System.Windows.Forms.TextBox
     Private cmdFillMusicShufflePlaylist As System.Windows.Forms.Button
@@ -953,7 +953,7 @@ Partial Class frmPresenter
     Private Const KaraokeSwitchFadeTimerIntervalMilliseconds As Integer = 50
     Private Const KaraokeSwitchFadeTotalSteps As Integer = 20
     Private IgnoreNextPlaybackStoppedEvent As Boolean
-    Private ReadOnly LyricsRenderer As CdgRenderer
+    Private ReadOnly LyricsRenderer As New CdgRenderer
     Private KaraokeLyricsPlaybackTime As TimeSpan
     Private KaraokeLyricsLastOutputPositionBytes As Long
     Private KaraokeLyricsClockInitialised As Boolean

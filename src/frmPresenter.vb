@@ -74,6 +74,14 @@ Partial Class frmPresenter
         End If
     End Sub
 
+    Private Sub HoldFillButtonClicked(sender As Object, e As EventArgs)
+        ChangeHoldFill(False)
+    End Sub
+
+    Private Sub RestoreHoldFillDetectionClicked(sender As Object, e As EventArgs)
+        ChangeHoldFill(True)
+    End Sub
+
     ''' <summary>
     ''' The Enabled check also gates the context menu, so neither a click nor "Restore" can change
     ''' the setting after the ending boundary has begun.

@@ -9,7 +9,9 @@ Namespace My
             Me.EnableVisualStyles = True
             Me.SaveMySettingsOnExit = True
             Me.ShutDownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
-            Me.HighDpiMode = System.Windows.Forms.HighDpiMode.SystemAware
+            ' Me.HighDpiMode = System.Windows.Forms.HighDpiMode.SystemAware
+            ' Left out: Mono's WinForms and VB application model have no HighDpiMode (it came with
+            ' .NET Core 3), and Mono's forms are not DPI-scaled by the system anyway.
 
         End Sub
 
