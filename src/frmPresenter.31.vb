@@ -250,7 +250,7 @@ Partial Public Class frmPresenter
             End If
 
             Dim AddSongToQueueMenuItem As New ToolStripMenuItem("Add song to queue…")
-            AddHandler AddSongToQueueMenuItem.Click, Sub(sender As Object, e As EventArgs) AddSelectedSearchTrackToQueue()
+            AddHandler AddSongToQueueMenuItem.Click, Sub(menuSender As Object, menuArgs As EventArgs) AddSelectedSearchTrackToQueue()
             LiveSearchMenu.Items.Add(AddSongToQueueMenuItem)
         End If
 
@@ -347,8 +347,9 @@ Partial Public Class frmPresenter
             .Name = "TrackID"
             .DataPropertyName = "TrackID"
             .Visible = False
-            .Width = 2
+            ' MinimumWidth goes first: Mono refuses a Width below the current minimum of 5.
             .MinimumWidth = 2
+            .Width = 2
             .AutoSizeMode = DataGridViewAutoSizeColumnMode.None
             .SortMode = DataGridViewColumnSortMode.NotSortable
         End With
@@ -751,7 +752,11 @@ Partial Public Class frmPresenter
     Private Sub HidePresenterMenuBars()
         ' The form's main menu reference is cleared before the menu bars in the control tree are
         ' hidden.
-        MainMenuStrip = Nothing
+        Try
+            MainMenuStrip = Nothing
+        Catch ex As NullReferenceException
+            ' Mono's setter does not accept Nothing; the menu bars are still hidden below.
+        End Try
         HideMenuBarsInControlTree(Me)
     End Sub
 

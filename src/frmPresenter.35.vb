@@ -249,8 +249,19 @@ Partial Public Class frmPresenter
                 root.RowStyles.Add(New RowStyle(SizeType.Absolute, 58))
 
                 Dim detailsPanel As New OnlineRequestDetailsPanel(selectedRequest)
+                ' Other version: key and tempo were locals of this method.
+#If KARAPLAYER_OTHER_VERSION Then
                 Dim singerAudioValue As Integer = 0
                 Dim trackAudioValue As Integer = 0
+#End If
+                ' Key, tempo and the dialog's controls live on one scope object, so the audio buttons, the
+                ' grids and both queue buttons share the same values.
+                Dim matchScope As New RequestMatchScope With {
+                    .DialogScope = New MatchDialogScope With {
+                        .MatchForm = matchDialog,
+                        .RequestScope = New OnlineRequestScope With {.Request = selectedRequest, .Presenter = Me}
+                    }
+                }
 
                 Dim singerAudioValueLabel As New Label() With {
                    .Dock = DockStyle.Fill,
@@ -276,10 +287,18 @@ Partial Public Class frmPresenter
                                                                        End If
                                                                    End Function
 
+                ' Other version: the labels showed its local key and tempo values.
+#If KARAPLAYER_OTHER_VERSION Then
                 Dim updateAudioValueDisplay As Action = Sub()
                                                             singerAudioValueLabel.Text = formatAudioValue(singerAudioValue)
                                                             tempoValueLabel.Text = formatAudioValue(trackAudioValue)
                                                         End Sub
+#End If
+                Dim updateAudioValueDisplay As Action = AddressOf matchScope.ShowKeyAndTempo
+                matchScope.KeyStatusLabel = singerAudioValueLabel
+                matchScope.TempoStatusLabel = tempoValueLabel
+                matchScope.FormatChange = formatAudioValue
+                matchScope.UpdateStatusLabels = updateAudioValueDisplay
 
                 Dim styleAudioButton = Function(ButtonText As String) As Button
                                            Dim btn As New Button()
@@ -298,6 +317,8 @@ Partial Public Class frmPresenter
                 Dim trackAudioZeroButton As Button = styleAudioButton("0")
                 Dim trackAudioUpButton As Button = styleAudioButton("+5")
 
+                ' Other version: key and tempo both moved in steps of 1 within -5 to +5 on local values.
+#If KARAPLAYER_OTHER_VERSION Then
                 AddHandler singerAudioDownButton.Click, Sub(sender As Object, e As EventArgs)
                                                             ' Key and tempo offsets both stay within -5 to +5. A
                                                             ' click at a limit changes nothing and does not
@@ -333,6 +354,14 @@ Partial Public Class frmPresenter
                                                              updateAudioValueDisplay()
                                                          End If
                                                      End Sub
+#End If
+                ' Key moves in steps of 1 and tempo in steps of 5 percent, as the button captions show.
+                AddHandler singerAudioDownButton.Click, AddressOf matchScope.KeyDownButton_Click
+                AddHandler singerAudioZeroButton.Click, AddressOf matchScope.KeyResetButton_Click
+                AddHandler singerAudioUpButton.Click, AddressOf matchScope.KeyUpButton_Click
+                AddHandler trackAudioDownButton.Click, AddressOf matchScope.TempoDownButton_Click
+                AddHandler trackAudioZeroButton.Click, AddressOf matchScope.TempoResetButton_Click
+                AddHandler trackAudioUpButton.Click, AddressOf matchScope.TempoUpButton_Click
 
                 Dim audioGroup As New GroupBox() With {
                     .Text = "Starting Audio",
@@ -471,7 +500,22 @@ Partial Public Class frmPresenter
                 Dim openedRepertoireMatchGrid = FindControlByName(Of DataGridView)(matchDialog, "grdOnlineRequestRepertoireMatches")
                 Dim trackSourceTabs = FindControlByName(Of TabControl)(matchDialog, "tabOnlineRequestTrackSource")
                 Dim singerSearchInput = FindControlByName(Of TextBox)(matchDialog, "txtOnlineRequestSingerSearch")
+                ' The scope's handlers act on the controls just found. The singer search text is also the
+                ' name of a new singer, and the helper label shows the scope's messages.
+                matchScope.MatchSplitContainer = matchSplit
+                matchScope.SingerGrid = openedSingerMatchGrid
+                matchScope.SongbookGrid = openedTrackMatchGrid
+                matchScope.RepertoireGrid = openedRepertoireMatchGrid
+                matchScope.TrackTabs = trackSourceTabs
+                matchScope.AddToQueueButton = btnAddAndPinQueue
+                matchScope.CreateSingerButton = btnCreateNewSinger
+                matchScope.NewSingerNameTextBox = singerSearchInput
+                matchScope.StatusLabel = helperLabel
+                matchScope.RefreshQueueButtons = AddressOf matchScope.UpdateQueueButtons
 
+                ' Other version: a track choice set its original-sung control; in this version it loads the
+                ' key and tempo to start with.
+#If KARAPLAYER_OTHER_VERSION Then
                 Dim updateOriginalSungFromSelectedTrack As Action(Of TrackSearchResult) = Sub(TrackResult As TrackSearchResult)
                                                                                               ' A missing result or a track_id of zero or less
                                                                                               ' counts as no track and disables the original-sung
@@ -488,26 +532,46 @@ Partial Public Class frmPresenter
                                                                                               nudOriginalSungTrackLarge.Value = CInt(TrackResult.original_sung)
                                                                                               TrackSelectedOriginalSung = CInt(TrackResult.original_sung)
                                                                                           End Sub
+#End If
+                Dim updateOriginalSungFromSelectedTrack As Action(Of TrackSearchResult) = AddressOf matchScope.LoadTrackSettings
+                matchScope.ApplyTrackSettings = updateOriginalSungFromSelectedTrack
 
                 If openedTrackMatchGrid IsNot Nothing Then
                     AddHandler openedTrackMatchGrid.SelectionChanged, Sub(sender, e)
-                                                                          updateOriginalSungFromSelectedTrack(GetSelectedMatchResult(openedTrackMatchGrid))
+                                                                          updateOriginalSungFromSelectedTrack(GetSelectedOnlineRequestTrackMatch(openedTrackMatchGrid))
                                                                       End Sub
                 End If
                 If openedRepertoireMatchGrid IsNot Nothing Then
                     AddHandler openedRepertoireMatchGrid.SelectionChanged, Sub(sender, e)
-                                                                               updateOriginalSungFromSelectedTrack(GetSelectedMatchResult(openedRepertoireMatchGrid))
+                                                                               updateOriginalSungFromSelectedTrack(GetSelectedOnlineRequestTrackMatch(openedRepertoireMatchGrid))
                                                                            End Sub
                 End If
                 If trackSourceTabs IsNot Nothing Then
                     AddHandler trackSourceTabs.SelectedIndexChanged, Sub(sender, e)
-                                                                         updateOriginalSungFromSelectedTrack(GetSelectedMatchResult(openedTrackMatchGrid))
+                                                                         updateOriginalSungFromSelectedTrack(GetSelectedOnlineRequestTrackMatch(trackSourceTabs, openedTrackMatchGrid, openedRepertoireMatchGrid))
                                                                      End Sub
+                End If
+                ' Every selection, click, tab and name change refreshes both queue buttons.
+                If openedTrackMatchGrid IsNot Nothing Then
+                    AddHandler openedTrackMatchGrid.SelectionChanged, AddressOf matchScope.SongbookSelectionChanged
+                    AddHandler openedTrackMatchGrid.CellClick, AddressOf matchScope.SongbookCellClick
+                End If
+                If openedRepertoireMatchGrid IsNot Nothing Then
+                    AddHandler openedRepertoireMatchGrid.SelectionChanged, AddressOf matchScope.RepertoireSelectionChanged
+                    AddHandler openedRepertoireMatchGrid.CellClick, AddressOf matchScope.RepertoireCellClick
+                End If
+                If trackSourceTabs IsNot Nothing Then
+                    AddHandler trackSourceTabs.SelectedIndexChanged, AddressOf matchScope.TrackTabChanged
+                End If
+                If singerSearchInput IsNot Nothing Then
+                    AddHandler singerSearchInput.TextChanged, AddressOf matchScope.NewSingerNameChanged
                 End If
 
                 ' The variable is declared before the lambda so the lambda captures it. It is
                 ' assigned from the grid's Tag before updateSingerSelection first runs.
                 Dim selectedSingerState As OnlineSingerSelectionState = Nothing
+                ' Other version: a count of the singer's audio tracks in a label this version does not have.
+#If KARAPLAYER_OTHER_VERSION Then
                 Dim updateSingerSelection As Action = Sub()
                                                           ' -1 means no singer is selected.
                                                           Dim selectedOnlineSingerId = If(selectedSingerState Is Nothing OrElse selectedSingerState.Singer Is Nothing, -1, NormalizeSingerId(selectedSingerState.Singer.singer_id))
@@ -515,11 +579,15 @@ Partial Public Class frmPresenter
                                                           selectionParts.Add("Audio tracks: " & CalculateTracksSelectedbySinger(selectedOnlineSingerId).ToString())
                                                           lblRacksSelectedbySinger.Text = String.Join("  |  ", selectionParts)
                                                       End Sub
+#End If
                 ' This captures the state object held in the Tag at this moment. The Changed
                 ' handler below stays attached to this same instance even if the Tag is replaced
                 ' later.
                 selectedSingerState = TryCast(openedSingerMatchGrid.Tag, OnlineSingerSelectionState)
+                matchScope.SingerSelection = selectedSingerState
 
+                ' Other version: closing reset its nud* controls and original-sung/forced-replacing state, which this version does not have.
+#If KARAPLAYER_OTHER_VERSION Then
                 AddHandler matchDialog.FormClosing, Sub(sender, e)
                                                         ' On close, ensure audio variables are neutral ready for next time.
                                                         singerAudioValue = 0
@@ -535,10 +603,15 @@ Partial Public Class frmPresenter
                                                         TrackForcedReplacingSinger = Nothing
                                                         TrackForcedReplacingChangedPosition = False
                                                     End Sub
+#End If
+                ' Closing saves any notes edited for the chosen singer.
+                AddHandler matchDialog.FormClosing, AddressOf matchScope.MatchForm_FormClosing
 
                 If selectedSingerState IsNot Nothing Then
-                    AddHandler selectedSingerState.Changed, Sub(sender, e) updateSingerSelection()
+                    AddHandler selectedSingerState.Changed, AddressOf matchScope.SingerSelectionChanged
                 End If
+                ' Other version: its repertoire panel (RepertoireSinger, LoadOnlineRequestRepertoirePanel) followed the track grids; here the track panel's own scope runs the repertoire search.
+#If KARAPLAYER_OTHER_VERSION Then
                 If openedTrackMatchGrid IsNot Nothing Then
                     ' This is a second SelectionChanged handler on the same grid. Handlers run in
                     ' the order they are added, so original-sung is updated before the repertoire
@@ -585,13 +658,16 @@ Partial Public Class frmPresenter
                                                                          LoadOnlineRequestRepertoirePanel(openedRepertoireMatchGrid, TryCast(openedSingerMatchGrid.Tag, RepertoireSinger))
                                                                      End Sub
                 End If
+#End If
                 ' On Shown the group title colours are set again by walking the whole control
                 ' tree.
                 AddHandler matchDialog.Shown, Sub(sender, e) ApplyOnlineRequestMatchDialogGroupTitleTheme(matchDialog)
-                updateSingerSelection()
+                matchScope.RefreshQueueButtons.Invoke()
 
                 ' One handler serves both buttons and tells them apart by sender identity. The
                 ' sender is passed on unchanged to the handler that is called.
+                ' Other version: the two buttons called its own click handlers.
+#If KARAPLAYER_OTHER_VERSION Then
                 Dim queueButtonClick As EventHandler = Sub(sender, e)
                                                            If sender Is btnCreateNewSinger Then
                                                                btnCreateNewSingerFromMatch_Click(sender, e)
@@ -599,13 +675,15 @@ Partial Public Class frmPresenter
                                                                btnAddOnlineRequestAndPinQueue_Click(sender, e)
                                                            End If
                                                        End Sub
+#End If
+                Dim queueButtonClick As EventHandler = AddressOf matchScope.QueueButton_Click
                 AddHandler btnAddAndPinQueue.Click, queueButtonClick
                 AddHandler btnCreateNewSinger.Click, queueButtonClick
                 If openedTrackMatchGrid IsNot Nothing Then
-                    AddHandler openedTrackMatchGrid.CellDoubleClick, Sub(sender, e) grdOnlineRequestTrackMatches_CellDoubleClick(sender, e)
+                    AddHandler openedTrackMatchGrid.CellDoubleClick, AddressOf matchScope.SongbookGrid_CellDoubleClick
                 End If
                 If openedRepertoireMatchGrid IsNot Nothing Then
-                    AddHandler openedRepertoireMatchGrid.CellDoubleClick, Sub(sender, e) grdOnlineRequestRepertoireMatches_CellDoubleClick(sender, e)
+                    AddHandler openedRepertoireMatchGrid.CellDoubleClick, AddressOf matchScope.RepertoireGrid_CellDoubleClick
                 End If
                 ' ShowDialog blocks until the dialog closes. The Using then disposes the dialog
                 ' with all its child controls and event wiring.
@@ -614,6 +692,63 @@ Partial Public Class frmPresenter
         Catch ex As Exception
             frmKaraPlayerDialog.ShowError(Me, "Add Online Request Error", "KaraPlayer could not open the online request queue window." & Environment.NewLine & Environment.NewLine & ex.Message, "OK")
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Sizes the match dialog's rows, buttons and grids from the presenter's size against the
+    ''' 1912 × 942 baseline, and splits the width between the singer and track panels. It runs
+    ''' again on every resize, so the split keeps its proportion (a dragged splitter is reset) and
+    ''' the grid columns follow the grid widths. Parts that are missing or not yet sized are left
+    ''' as they are.
+    ''' </summary>
+    Private Sub ApplySimpleOnlineRequestMatchDialogScaling(matchDialog As Form, matchSplit As SplitContainer)
+        If matchDialog Is Nothing OrElse matchDialog.IsDisposed Then
+            Return
+        End If
+
+        ' Rows of the dialog's root layout: details and audio, the split view, the helper text and
+        ' the buttons. The minimums keep the fixed-size fonts readable on a small presenter.
+        Dim root = matchDialog.Controls.OfType(Of TableLayoutPanel)().FirstOrDefault()
+        If root IsNot Nothing AndAlso root.RowStyles.Count >= 4 Then
+            root.Padding = New Padding(ScaleOnlineRequestMatchDialogPadding(OnlineRequestMatchDialogPadding))
+            root.RowStyles(0).Height = ScaleOnlineRequestMatchDialogHeight(OnlineRequestMatchDialogSummaryRowHeight, 96)
+            root.RowStyles(2).Height = ScaleOnlineRequestMatchDialogHeight(OnlineRequestMatchDialogStatusRowHeight, 40)
+            root.RowStyles(3).Height = ScaleOnlineRequestMatchDialogHeight(OnlineRequestMatchDialogButtonRowHeight, 52)
+
+            ' Cancel is the narrow button; Create New Singer and Add to Queue share the wide size.
+            Dim buttonPanel = TryCast(root.GetControlFromPosition(0, 3), FlowLayoutPanel)
+            If buttonPanel IsNot Nothing Then
+                For Each actionButton As Button In buttonPanel.Controls.OfType(Of Button)()
+                    Dim buttonWidth = If(actionButton.DialogResult = DialogResult.Cancel,
+                                         ScaleOnlineRequestMatchDialogWidth(OnlineRequestMatchDialogCancelButtonWidth, 100),
+                                         ScaleOnlineRequestMatchDialogWidth(OnlineRequestMatchDialogAddButtonWidth, 136))
+                    actionButton.Size = New Size(buttonWidth, ScaleOnlineRequestMatchDialogHeight(OnlineRequestMatchDialogActionButtonHeight, 38))
+                Next
+            End If
+        End If
+
+        For Each matchGridName In {"grdOnlineRequestSingerMatches", "grdOnlineRequestTrackMatches", "grdOnlineRequestRepertoireMatches"}
+            ApplyOnlineRequestMatchGridScaling(FindControlByName(Of DataGridView)(matchDialog, matchGridName))
+        Next
+        ' The repertoire grid has the songbook grid's columns, so it takes the same widths.
+        ApplyOnlineRequestTrackMatchGridColumnScaling(FindControlByName(Of DataGridView)(matchDialog, "grdOnlineRequestRepertoireMatches"))
+
+        ' The singer panel gets 40 percent of the width and the track panel the rest, each kept
+        ' above a scaled minimum. A split too narrow for both minimums keeps its current layout.
+        If matchSplit IsNot Nothing AndAlso Not matchSplit.IsDisposed Then
+            Dim singerMinimum = ScaleOnlineRequestMatchDialogWidth(320, 240)
+            Dim trackMinimum = ScaleOnlineRequestMatchDialogWidth(480, 360)
+            Dim availableWidth = matchSplit.Width - matchSplit.SplitterWidth
+            If availableWidth >= singerMinimum + trackMinimum Then
+                Try
+                    matchSplit.SplitterDistance = Math.Max(singerMinimum, Math.Min(availableWidth - trackMinimum, CInt(availableWidth * 0.4)))
+                    matchSplit.Panel1MinSize = singerMinimum
+                    matchSplit.Panel2MinSize = trackMinimum
+                Catch ex As Exception
+                    KaraPlayerDiagnosticsHelper.LogEvent("Online request match dialog split not scaled: " & ex.Message)
+                End Try
+            End If
+        End If
     End Sub
 
     ''' <summary>

@@ -85,17 +85,22 @@ Partial Public Class frmPresenter
         Dim SongbookTrackMatchGrid As New DataGridView With {.Name = "grdOnlineRequestTrackMatches", .Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AllowUserToResizeRows = False, .MultiSelect = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .RowHeadersVisible = False, .AutoGenerateColumns = False, .BackgroundColor = Color.White, .RowTemplate = New DataGridViewRow() With {.Height = 30}}
         ConfigureOnlineRequestTrackMatchGrid(SongbookTrackMatchGrid)
         Dim SongbookSearchStatusLabel As New Label With {.Dock = DockStyle.Fill, .AutoSize = False, .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Arial Narrow", 10.5, FontStyle.Bold), .Text = ""}
+        ' Other version: state of its songbook status label.
+#If KARAPLAYER_OTHER_VERSION Then
         Dim SongbookSearchIsPending As Boolean = True
         Dim SongbookRepertoireCanBeTrusted As Boolean = False
         Dim SongbookPreferScopedResults As Boolean
         Dim SongbookVisibleSongCount As Integer = 0
         Dim SongbookVisibleSongCountText As String
+#End If
         ' This is a 350 ms debounce: every keystroke restarts the timer, so one search runs after
         ' typing pauses. It is the Windows Forms timer, so Tick runs on the UI thread and the
         ' search lambdas can touch the grid and label directly.
         Dim SongbookSearchTimer As New Timer With {.Interval = 350, .Enabled = False}
         Dim SongbookSearchRequest As LatestUiSearch
 
+        ' Other version: songbook search through the XML database API; the scope's RunLocalSearch below takes its place.
+#If KARAPLAYER_OTHER_VERSION Then
         ' While a search is pending only the colour changes to orange. The text keeps the previous
         ' count until the completion callback clears the pending flag.
         Dim UpdateSongbookSearchStatusLabel = Sub()
@@ -167,9 +172,12 @@ Partial Public Class frmPresenter
                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                        UpdateSongbookSearchStatusLabel()
                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                    End Sub))
                                   End Sub
-        ' The search lambdas above capture this variable rather than its value, so they use this
-        ' instance as long as it is assigned before the first timer tick.
+#End If
+        ' Each search takes a new ticket from this object, so results of a superseded search are
+        ' dropped.
         SongbookSearchRequest = New LatestUiSearch()
+        ' Other version: presentation state and songbook handlers (row selection helper, album art); the scope's handlers below take their place.
+#If KARAPLAYER_OTHER_VERSION Then
         ' Runs on selection changes and handle creation. It only relabels and does not re-run the
         ' search, so the grid keeps its current rows until the text or tab changes.
         Dim RefreshSongbookPresentationState = Sub()
@@ -207,21 +215,24 @@ Partial Public Class frmPresenter
                                                          Dim SelectedTrack As TrackSearchResult = GetSelectedLiveTrackSelection(SongbookTrackMatchGrid)
                                                          Dim HasAlbumArt As Boolean = SelectedTrack IsNot Nothing AndAlso LoadMatchedOnlineRequestTrackAlbumArt(SelectedTrack)
                                                      End Sub
+#End If
 
         ' Singer Repertoire tab
         Dim RepertoireSearchPanel As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 3, .Padding = New Padding(0), .Margin = New Padding(0)}
         RepertoireSearchPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, 42))
         RepertoireSearchPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
         RepertoireSearchPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, OnlineRequestMatchDialogTrackStatusRowHeight))
-        ' Starts with the same best-guess title and artist text as the songbook box. The two boxes
-        ' are edited independently afterwards.
-        Dim RepertoireSearchTextBox As New TextBox With {.Name = "txtOnlineRequestRepertoireSearch", .Dock = DockStyle.Fill, .Font = New Font("Arial Narrow", LiveAudienceMessagePreviewFontSize, FontStyle.Regular), .Text = SongbookSearchText, .Margin = New Padding(0, 4, 0, 6)}
+        ' Starts empty, so the whole repertoire of the chosen singer is listed: this version's
+        ' repertoire filter matches one phrase, which the best-guess title and artist text never is.
+        Dim RepertoireSearchTextBox As New TextBox With {.Name = "txtOnlineRequestRepertoireSearch", .Dock = DockStyle.Fill, .Font = New Font("Arial Narrow", LiveAudienceMessagePreviewFontSize, FontStyle.Regular), .Text = "", .Margin = New Padding(0, 4, 0, 6)}
         Dim RepertoireTrackMatchGrid As New DataGridView With {.Name = "grdOnlineRequestRepertoireMatches", .Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AllowUserToResizeRows = False, .MultiSelect = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .RowHeadersVisible = False, .AutoGenerateColumns = False, .BackgroundColor = Color.White, .RowTemplate = New DataGridViewRow() With {.Height = 30}}
         ConfigureOnlineRequestTrackMatchGrid(RepertoireTrackMatchGrid)
         Dim RepertoireSearchStatusLabel As New Label With {.Dock = DockStyle.Fill, .AutoSize = False, .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Arial Narrow", 10.5, FontStyle.Bold), .Text = ""}
         Dim RepertoireSearchTimer As New Timer With {.Interval = 350, .Enabled = False}
         Dim RepertoireSearchRequest As LatestUiSearch
 
+        ' Other version: repertoire search through the XML database API; the scope's RunRepertoireSearch below takes its place.
+#If KARAPLAYER_OTHER_VERSION Then
         Dim ApplyRepertoireSearch = Sub()
                                         RepertoireSearchTimer.Stop()
                                         RepertoireTrackMatchGrid.Rows.Clear()
@@ -251,7 +262,10 @@ Partial Public Class frmPresenter
                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                            RepertoireSearchStatusLabel.ForeColor = Color.DarkGreen
                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                                        End Sub))
                                     End Sub
+#End If
         RepertoireSearchRequest = New LatestUiSearch()
+        ' Other version: repertoire trigger, singer-grid and album-art handlers; the scope's handlers below take their place.
+#If KARAPLAYER_OTHER_VERSION Then
         ' Blank text leaves the label orange and stops the timer without clearing the grid.
         Dim TriggerRepertoireSearch = Sub()
                                           Dim SearchText As String = RepertoireSearchTextBox.Text.Trim
@@ -294,6 +308,7 @@ Partial Public Class frmPresenter
                                                            Dim SelectedTrack As TrackSearchResult = GetSelectedLiveTrackSelection(RepertoireTrackMatchGrid)
                                                            Dim HasAlbumArt As Boolean = SelectedTrack IsNot Nothing AndAlso LoadMatchedOnlineRequestTrackAlbumArt(SelectedTrack)
                                                        End Sub
+#End If
 
         RepertoireSearchPanel.Controls.Add(RepertoireSearchTextBox, 0, 0)
         RepertoireSearchPanel.Controls.Add(RepertoireTrackMatchGrid, 0, 1)
@@ -323,20 +338,150 @@ Partial Public Class frmPresenter
             TrackSourceTab.BackColor = SongbookTabPalette.PanelBackColour
             TrackSourceTab.ForeColor = SongbookTabPalette.BodyTextColour
         Next
-        AddHandler SongbookTabControl.DrawItem, Sub(TabSender As Object, TabEventArgs As DrawItemEventArgs) DrawCompactManagementSubTab(SongbookTabControl, TabEventArgs.Index, TabEventArgs.State, TabEventArgs.Bounds)
+        ' This version's track search: the searches, grids, timers and status labels of both tabs
+        ' share one scope, and its handlers stand in for the other version's lambdas above.
+        Dim TrackSearchScope As New TrackMatchSearchScope(Nothing) With {
+            .Presenter = Me,
+            .OnlineRequest = SelectedRequest,
+            .MatchGroupBox = TrackMatchPanel,
+            .MatchTabs = SongbookTabControl,
+            .RepertoireTabPage = RepertoireTabPage,
+            .Theme = SongbookTabPalette,
+            .SingerGrid = SelectedSingerGrid,
+            .LocalTrackGrid = SongbookTrackMatchGrid,
+            .LocalTrackStatusLabel = SongbookSearchStatusLabel,
+            .LocalSearchTextBox = SongbookSearchTextBox,
+            .LocalSearchTimer = SongbookSearchTimer,
+            .LocalSearch = SongbookSearchRequest,
+            .LocalSearchResults = New List(Of TrackSearchResult)(),
+            .RepertoireGrid = RepertoireTrackMatchGrid,
+            .RepertoireStatusLabel = RepertoireSearchStatusLabel,
+            .RepertoireSearchTextBox = RepertoireSearchTextBox,
+            .RepertoireSearchTimer = RepertoireSearchTimer,
+            .RepertoireSearch = RepertoireSearchRequest
+        }
+        TrackSearchScope.ShowLocalMatchStatus = AddressOf TrackSearchScope.ShowNoTrackSelectedStatus
+        TrackSearchScope.ClearLocalSelection = AddressOf TrackSearchScope.ClearLocalTrackSelection
+        TrackSearchScope.ResetLocalSelection = AddressOf TrackSearchScope.ScheduleLocalSelectionReset
+        ' Typed text searches the available tracks. Blank text searches for the request's own
+        ' artist and title, and preview tracks, when given, stand in for the lookup.
+        TrackSearchScope.RunLocalSearch = Async Sub()
+                                              Dim SearchTicket As Integer = TrackSearchScope.LocalSearch.Invalidate()
+                                              Dim SearchText As String = If(SongbookSearchTextBox.Text, "").Trim()
+                                              Dim RequestArtist As String = If(SelectedRequest.Artist, "").Trim()
+                                              Dim RequestTitle As String = If(SelectedRequest.Title, "").Trim()
+                                              Try
+                                                  Dim FoundTracks As List(Of TrackSearchResult) = Await TrackSearchScope.LocalSearch.RunAsync(SearchTicket,
+                                                      Function() As List(Of TrackSearchResult)
+                                                          If previewTracks IsNot Nothing Then Return previewTracks
+                                                          If String.IsNullOrWhiteSpace(SearchText) Then Return DatabaseHelper.SearchAvailableTracksForOnlineRequest(RequestArtist, RequestTitle, 200)
+                                                          Return DatabaseHelper.SearchAvailableTracks(SearchText, 200)
+                                                      End Function)
+                                                  ' Results of a superseded search or a closed dialog are dropped.
+                                                  If Not TrackSearchScope.LocalSearch.IsCurrent(SearchTicket) OrElse TrackMatchPanel.IsDisposed Then Return
+                                                  TrackSearchScope.LocalSearchResults = If(FoundTracks, New List(Of TrackSearchResult)())
+                                                  TrackSearchScope.LastLocalSearchText = SearchText
+                                                  TrackSearchScope.LocalMatchCount = TrackSearchScope.LocalSearchResults.Count
+                                                  TrackSearchScope.SuppressLocalSelectionEvents = True
+                                                  Try
+                                                      SongbookTrackMatchGrid.DataSource = Nothing
+                                                      SongbookTrackMatchGrid.DataSource = TrackSearchScope.LocalSearchResults
+                                                      ' The current row goes first, so the queue buttons, which
+                                                      ' follow the selection change below, see no track.
+                                                      SongbookTrackMatchGrid.CurrentCell = Nothing
+                                                  Finally
+                                                      TrackSearchScope.SuppressLocalSelectionEvents = False
+                                                  End Try
+                                                  ' Binding selects the first row. It is cleared, so no track is
+                                                  ' chosen until the host clicks one.
+                                                  TrackSearchScope.LocalTrackRowClicked = False
+                                                  TrackSearchScope.ClearLocalSelection.Invoke()
+                                                  TrackSearchScope.ShowLocalMatchStatus.Invoke()
+                                              Catch ex As Exception
+                                                  If Not TrackSearchScope.LocalSearch.IsCurrent(SearchTicket) OrElse TrackMatchPanel.IsDisposed Then Return
+                                                  TrackSearchScope.LocalMatchCount = 0
+                                                  SongbookTrackMatchGrid.DataSource = Nothing
+                                                  SongbookSearchStatusLabel.Text = "Track search error: " & ex.Message
+                                              End Try
+                                          End Sub
+        ' The repertoire is that of the singer chosen in the singer panel. A new singer has none,
+        ' so the tab stays empty until an existing singer is chosen.
+        TrackSearchScope.RunRepertoireSearch = Async Sub()
+                                                   Dim SearchTicket As Integer = TrackSearchScope.RepertoireSearch.Invalidate()
+                                                   Dim SearchText As String = If(RepertoireSearchTextBox.Text, "").Trim()
+                                                   Dim CurrentSinger As DatabaseHelper.SingerSearchResult = GetSelectedOnlineRequestSingerMatch(SelectedSingerGrid)
+                                                   If CurrentSinger Is Nothing Then
+                                                       RepertoireTrackMatchGrid.DataSource = Nothing
+                                                       RepertoireSearchStatusLabel.Text = "Current Singer's Repertoire (0 repertoire)"
+                                                       RepertoireSearchStatusLabel.ForeColor = Color.DarkGreen
+                                                       Return
+                                                   End If
+                                                   Dim ScopedSingerID As Integer = CurrentSinger.SingerID
+                                                   Try
+                                                       Dim RepertoireSongs As List(Of DatabaseHelper.SingerRepertoireSongSummary) = Await TrackSearchScope.RepertoireSearch.RunAsync(SearchTicket, Function() DatabaseHelper.GetSingerRepertoireSongs(ScopedSingerID, SearchText))
+                                                       If Not TrackSearchScope.RepertoireSearch.IsCurrent(SearchTicket) OrElse TrackMatchPanel.IsDisposed Then Return
+                                                       ' Each song keeps the key and tempo of the singer's latest
+                                                       ' performance of it.
+                                                       Dim RepertoireTracks As New List(Of TrackSearchResult)
+                                                       For Each RepertoireSong As DatabaseHelper.SingerRepertoireSongSummary In If(RepertoireSongs, New List(Of DatabaseHelper.SingerRepertoireSongSummary)())
+                                                           RepertoireTracks.Add(New TrackSearchResult With {
+                                                               .TrackID = RepertoireSong.TrackID,
+                                                               .DiscCode = RepertoireSong.DiscCode,
+                                                               .MediaType = RepertoireSong.MediaType,
+                                                               .Artist = RepertoireSong.Artist,
+                                                               .Title = RepertoireSong.Title,
+                                                               .LastKeyChange = RepertoireSong.KeyChange,
+                                                               .LastTempoChange = RepertoireSong.TempoChange
+                                                           })
+                                                       Next
+                                                       RepertoireTrackMatchGrid.DataSource = Nothing
+                                                       RepertoireTrackMatchGrid.DataSource = RepertoireTracks
+                                                       RepertoireTrackMatchGrid.CurrentCell = Nothing
+                                                       TrackSearchScope.ClearRepertoireSelection()
+                                                       RepertoireSearchStatusLabel.Text = $"Current Singer's Repertoire ({RepertoireTracks.Count} repertoire)"
+                                                       RepertoireSearchStatusLabel.ForeColor = Color.DarkGreen
+                                                   Catch ex As Exception
+                                                       If Not TrackSearchScope.RepertoireSearch.IsCurrent(SearchTicket) OrElse TrackMatchPanel.IsDisposed Then Return
+                                                       RepertoireTrackMatchGrid.DataSource = Nothing
+                                                       RepertoireSearchStatusLabel.Text = "Repertoire search error: " & ex.Message
+                                                   End Try
+                                               End Sub
+        AddHandler SongbookSearchTimer.Tick, AddressOf TrackSearchScope.LocalSearchTimer_Tick
+        AddHandler TrackMatchPanel.Disposed, AddressOf TrackSearchScope.LocalSearchDisposed
+        AddHandler SongbookSearchTextBox.TextChanged, AddressOf TrackSearchScope.LocalSearchTextBox_TextChanged
+        AddHandler SongbookTrackMatchGrid.MouseDown, AddressOf TrackSearchScope.LocalTrackGrid_MouseDown
+        AddHandler SongbookTrackMatchGrid.SelectionChanged, AddressOf TrackSearchScope.LocalTrackGrid_SelectionChanged
+        AddHandler SongbookTrackMatchGrid.CellClick, AddressOf TrackSearchScope.LocalTrackGrid_CellClick
+        AddHandler RepertoireSearchTimer.Tick, AddressOf TrackSearchScope.RepertoireSearchTimer_Tick
+        AddHandler TrackMatchPanel.Disposed, AddressOf TrackSearchScope.RepertoireSearchDisposed
+        AddHandler RepertoireSearchTextBox.TextChanged, AddressOf TrackSearchScope.RepertoireSearchTextBox_TextChanged
+        AddHandler RepertoireTrackMatchGrid.CellClick, AddressOf TrackSearchScope.RepertoireGrid_CellClick
+        AddHandler SongbookTabControl.SelectedIndexChanged, AddressOf TrackSearchScope.MatchTabs_SelectedIndexChanged
+        ' The repertoire follows the singer chosen in the singer panel: through the selection-state
+        ' object in the grid's Tag when there is one, otherwise through the grid's own selection.
+        If SelectedSingerGrid IsNot Nothing Then
+            Dim ChosenSingerState As OnlineSingerSelectionState = TryCast(SelectedSingerGrid.Tag, OnlineSingerSelectionState)
+            If ChosenSingerState IsNot Nothing Then
+                AddHandler ChosenSingerState.Changed, AddressOf TrackSearchScope.RepertoireSearchRequested
+            Else
+                AddHandler SelectedSingerGrid.SelectionChanged, AddressOf TrackSearchScope.RepertoireSearchRefreshRequested
+            End If
+        End If
+        AddHandler SongbookTabControl.DrawItem, AddressOf TrackSearchScope.MatchTabs_DrawItem
+        ' Other version: switching tabs restarted both searches; the scope's tab handler above runs the repertoire search.
+#If KARAPLAYER_OTHER_VERSION Then
         ' Switching tabs restarts both debounce timers, so both grids search again with their
         ' current text, not only the visible one.
         AddHandler SongbookTabControl.SelectedIndexChanged, Sub()
                                                                 TriggerSongbookSearch()
                                                                 TriggerRepertoireSearch()
                                                             End Sub
+#End If
 
         TrackMatchPanel.Controls.Add(SongbookTabControl)
-        ' The singer selection is read once the panel has a handle, so the label reflects the
-        ' singer selected when the panel is shown.
-        AddHandler TrackMatchPanel.HandleCreated, Sub()
-                                                      RefreshSongbookPresentationState()
-                                                  End Sub
+        ' Both searches run once the panel has a handle, so the singer selected when the panel is
+        ' shown scopes the repertoire.
+        AddHandler TrackMatchPanel.HandleCreated, AddressOf TrackSearchScope.MatchForm_Shown
         Return TrackMatchPanel
     End Function
 

@@ -186,8 +186,8 @@ Partial Public Class frmPresenter
             .Name = "QueueEntryID",
             .DataPropertyName = "QueueEntryID",
             .Visible = False,
-            .Width = 2,
             .MinimumWidth = 2,
+            .Width = 2,
             .AutoSizeMode = DataGridViewAutoSizeColumnMode.None,
             .Resizable = DataGridViewTriState.False
         }

@@ -470,8 +470,16 @@ Partial Class frmPresenter
                     ' 1 = analysed and saved, 0 = saved markers kept, -1 = failed.
                     Dim outcome As Integer = Await Task.Run(Function()
                                                                 If Not job.Supported Then Return 0
+                                                                If Not reanalyse Then
+                                                                    ' Markers that cannot be read count as missing.
+                                                                    Dim saved As TrackTimingMarkers = Nothing
+                                                                    Try
+                                                                        saved = DatabaseHelper.ReadTiming(job.LocationID)
+                                                                    Catch
+                                                                    End Try
+                                                                    If job.Matches(saved) Then Return 0
+                                                                End If
                                                                 Try
-                                                                    If Not reanalyse AndAlso job.Matches(DatabaseHelper.ReadTiming(job.LocationID)) Then Return 0
                                                                     Dim markers As TrackTimingMarkers = job.Analyse(token)
                                                                     token.ThrowIfCancellationRequested()
                                                                     DatabaseHelper.SaveTiming(job.LocationID, markers)

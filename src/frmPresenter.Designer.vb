@@ -489,7 +489,7 @@ Partial Class frmPresenter
     Private queueTimingCancellation As System.Threading.CancellationTokenSource
     Private queueTimingBusy As Boolean
     Private queueTimingClosed As Boolean
-    Private queueTimingPending As List(Of Integer)
+    Private queueTimingPending As New List(Of Integer)
 
     Private Const QueueTimingBudgetMilliseconds As Integer = 2500
 
@@ -513,7 +513,7 @@ Partial Class frmPresenter
     Private cmdRepertoireManagementEditPreference As System.Windows.Forms.Button
     Private cmdRepertoireManagementRemove As System.Windows.Forms.Button
     Private txtRepertoireManagementSongFilter As System.Windows.Forms.TextBox
-    Private CurrentRepertoireManagementSongs As List(Of DatabaseHelper.SingerRepertoireTrackSummary)
+    Private CurrentRepertoireManagementSongs As New List(Of DatabaseHelper.SingerRepertoireTrackSummary)
 
     Private cmdVenueShowHistory As Button
     Private grdVenueShowHistory As DataGridView
@@ -791,8 +791,8 @@ Partial Class frmPresenter
     Private lblOnlineRequestsLimit As Label
     Private cboOnlineRequestsLimit As ComboBox
     Private cmdOnlineRequestsUnblockRequester As Button
-    Private CurrentOnlineRequests As List(Of DatabaseHelper.OnlineRequestSummary)
-    Private CurrentBlockedOnlineRequesters As List(Of DatabaseHelper.OnlineBlockedRequesterSummary)
+    Private CurrentOnlineRequests As New List(Of DatabaseHelper.OnlineRequestSummary)
+    Private CurrentBlockedOnlineRequesters As New List(Of DatabaseHelper.OnlineBlockedRequesterSummary)
     Private IgnoreOnlineRequestsSelectionChanged As Boolean
     Private cmdOnlineRequestsCheck As Button
     Private cmdOnlineRequestsSettings As Button
@@ -847,12 +847,12 @@ Partial Class frmPresenter
     Private cboSongbookOnlineSongbooks As ComboBox
     Private cmdSongbookRefreshOnlineSongbooks As Button
     Private lblSongbookSelectedOnlineSongbook As Label
-    Private CurrentOnlineSongbooks As List(Of OnlineSongbookSummary)
+    Private CurrentOnlineSongbooks As New List(Of OnlineSongbookSummary)
     Private CurrentOnlineSongbooksLoadedSuccessfully As Boolean
     Private cmdSongbookAssignSelectedToVenue As Button
     Private cboSongbookVenues As ComboBox
     Private txtSongbookAssignmentStatus As TextBox
-    Private CurrentSongbookVenues As List(Of DatabaseHelper.VenueSearchResult)
+    Private CurrentSongbookVenues As New List(Of DatabaseHelper.VenueSearchResult)
     Private CurrentSongbookAssignedSongbookID As Integer
     Private CurrentSongbookAssignedSongbookName As String
     Private CurrentSongbookAssignedSongbookCount As Integer
@@ -901,7 +901,7 @@ Partial Class frmPresenter
     Private cmdVenueManagementArchive As Button
     Private cmdVenueManagementRestore As Button
     Private cmdVenueManagementRefresh As Button
-    Private CurrentVenueManagementVenues As List(Of DatabaseHelper.VenueManagementSummary)
+    Private CurrentVenueManagementVenues As New List(Of DatabaseHelper.VenueManagementSummary)
     Private IgnoreVenueManagementSelectionChanged As Boolean
     Private cmdVenueManagementEditNotes As Button
     Private Const VenueManagementShowArchivedSettingName As String = "VenueManagementShowArchived"

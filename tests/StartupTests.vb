@@ -12,3 +12,22 @@ Public Class StartupTests
     End Sub
 
 End Class
+
+Public Class PresenterLoadTests
+
+    <Fact>
+    Public Sub MainWindowLoadsWithAllItsTabs()
+        FreshDatabase()
+        RunOnSta(Sub()
+                     Using Presenter = LoadPresenter()
+                         Dim Tabs As Windows.Forms.TabControl = DirectCast(DirectCast(GetPrivate(Presenter, "tabQueue"), Windows.Forms.TabPage).Parent, Windows.Forms.TabControl)
+                         Dim Names = Tabs.TabPages.Cast(Of Windows.Forms.TabPage)().Select(Function(t) t.Text).ToList()
+                         Assert.True(Names.Count >= 10, String.Join(", ", Names))
+                         For Each Expected In {"Repertoire Management", "Singer Management"}
+                             Assert.Contains(Expected, Names)
+                         Next
+                     End Using
+                 End Sub)
+    End Sub
+
+End Class

@@ -1,4 +1,4 @@
-Imports System.Windows.Forms
+
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -66,6 +66,33 @@ Friend Module TestEnvironment
                 Return Command.ExecuteScalar()
             End Using
         End Using
+    End Function
+
+End Module
+
+Friend Module FormRunner
+
+    ''' <summary>Runs the work on a single-threaded apartment thread, as the program's UI runs.</summary>
+    Friend Sub RunOnSta(Work As Action)
+        Dim Failure As Exception = Nothing
+        Dim Worker As New Threading.Thread(Sub()
+                                               Try
+                                                   Work()
+                                               Catch ex As Exception
+                                                   Failure = ex
+                                               End Try
+                                           End Sub)
+        Worker.SetApartmentState(Threading.ApartmentState.STA)
+        Worker.Start()
+        Worker.Join()
+        If Failure IsNot Nothing Then Throw New Exception(Failure.ToString(), Failure)
+    End Sub
+
+    ''' <summary>Creates the main window and runs its Load handler, as the first Show would.</summary>
+    Friend Function LoadPresenter() As KaraPlayer.frmPresenter
+        Dim Presenter As New KaraPlayer.frmPresenter()
+        CallPrivate(Presenter, "frmPresenter_Load", Presenter, EventArgs.Empty)
+        Return Presenter
     End Function
 
 End Module
