@@ -91,6 +91,7 @@ Friend Module FormRunner
     ''' <summary>Creates the main window and runs its Load handler, as the first Show would.</summary>
     Friend Function LoadPresenter() As KaraPlayer.frmPresenter
         Dim Presenter As New KaraPlayer.frmPresenter()
+        Dim Handle As IntPtr = Presenter.Handle
         CallPrivate(Presenter, "frmPresenter_Load", Presenter, EventArgs.Empty)
         Return Presenter
     End Function
