@@ -567,8 +567,8 @@ Partial Public Class frmPresenter
                     AddHandler singerSearchInput.TextChanged, AddressOf matchScope.NewSingerNameChanged
                 End If
 
-                ' The variable is declared before the lambda so the lambda captures it. It is
-                ' assigned from the grid's Tag before updateSingerSelection first runs.
+                ' The singer panel's selection state, from its grid's Tag. The scope reads the chosen
+                ' singer and the new singer's notes from it.
                 Dim selectedSingerState As OnlineSingerSelectionState = Nothing
                 ' Other version: a count of the singer's audio tracks in a label this version does not have.
 #If KARAPLAYER_OTHER_VERSION Then
