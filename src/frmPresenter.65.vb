@@ -130,10 +130,10 @@ Partial Public Class frmPresenter
         Dim LimitEnabled As Boolean = chkOnlineRequestsLimitUnlimited IsNot Nothing AndAlso chkOnlineRequestsLimitUnlimited.Checked = False
         Dim LimitPerPhone As Integer = GetSelectedOnlineRequestLimitPerPhone()
 
-        ' The server is updated only when the commercial desktop mode is off and this venue's
-        ' online requests are active. If the server save fails, the controls revert and the local
-        ' save is skipped, so local settings never get ahead of the server.
-        If CommercialOnlineV4Configuration.IsDesktopEnabled = False AndAlso CurrentVenueOnlineRequestsAreActive() Then
+        ' The server is updated only while hosted features are available and this venue's online
+        ' requests are active. If the server save fails, the controls revert and the local save is
+        ' skipped, so local settings never get ahead of the server.
+        If (Not CommercialOnlineV4Configuration.IsDesktopEnabled OrElse CommercialOnlineV4HostedFeaturesAvailable()) AndAlso CurrentVenueOnlineRequestsAreActive() Then
             Try
                 Await SyncOnlineRequestLimitToServerAsync(LimitEnabled, LimitPerPhone)
             Catch ex As Exception
