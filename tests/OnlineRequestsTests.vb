@@ -1,5 +1,6 @@
 Imports System.Windows.Forms
 Imports KaraPlayer
+Imports KaraPlayerOnlineStandIn
 
 ''' <summary>
 ''' Helpers for the online request and songbook tests: a show at a venue whose online requests are
@@ -37,6 +38,7 @@ Friend Module OnlineTestKit
     ''' </summary>
     Friend Function SeedShow() As Integer
         FreshDatabase()
+        FreshIdentity()
         Dim VenueID As Integer = DatabaseHelper.GetOrCreateVenue("The Crown")
         DatabaseHelper.StartNewShow(VenueID)
         DatabaseHelper.SaveVenueOnlineRequestCode(VenueID, VenueCode)
@@ -83,13 +85,12 @@ Friend Module OnlineTestKit
         Return Parent.Controls.Find(Name, True).OfType(Of T)().FirstOrDefault()
     End Function
 
+    Friend Function AllControls(Parent As Control) As IEnumerable(Of Control)
+        Return Parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
     Friend Function FindButton(Parent As Control, Text As String) As Button
-        For Each Child As Control In Parent.Controls
-            If TypeOf Child Is Button AndAlso Child.Text = Text Then Return DirectCast(Child, Button)
-            Dim Found = FindButton(Child, Text)
-            If Found IsNot Nothing Then Return Found
-        Next
-        Return Nothing
+        Return AllControls(Parent).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = Text)
     End Function
 
     ''' <summary>
@@ -113,17 +114,22 @@ Friend Module OnlineTestKit
 
     ''' <summary>
     ''' Answers the modal windows the program opens next, one step at a time: each step gets the
-    ''' topmost open window and returns True once it has acted. The titles of every window seen
-    ''' are collected in Seen.
+    ''' topmost open window and returns True once it has acted. A window no step answers within
+    ''' five seconds is closed and listed in Unanswered, so a failing test ends. The titles of every
+    ''' window seen are collected in Seen.
     ''' </summary>
     Friend Class ModalDriver
         Implements IDisposable
 
         Private ReadOnly Steps As New Queue(Of Func(Of Form, Boolean))
         Private ReadOnly Ticker As New Timer With {.Interval = 50}
+        Private Waited As Integer
         Friend ReadOnly Seen As New List(Of String)
+        Friend ReadOnly Unanswered As New List(Of String)
+        Friend Shared Latest As ModalDriver
 
         Friend Sub New(ParamArray Answers As Func(Of Form, Boolean)())
+            Latest = Me
             For Each Answer In Answers
                 Steps.Enqueue(Answer)
             Next
@@ -135,14 +141,22 @@ Friend Module OnlineTestKit
             Dim Window = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Modal)
             If Window Is Nothing Then Return
             If Seen.Count = 0 OrElse Seen(Seen.Count - 1) <> Window.Text Then Seen.Add(Window.Text)
-            If Steps.Count > 0 AndAlso Steps.Peek()(Window) Then Steps.Dequeue()
+            If Steps.Count > 0 AndAlso Steps.Peek()(Window) Then
+                Steps.Dequeue()
+                Waited = 0
+                Return
+            End If
+            Waited += 1
+            If Waited < 100 Then Return
+            Waited = 0
+            Unanswered.Add(Window.Text)
+            Window.BeginInvoke(New Action(AddressOf Window.Close))
         End Sub
 
-        Friend ReadOnly Property Done As Boolean
-            Get
-                Return Steps.Count = 0
-            End Get
-        End Property
+        ''' <summary>Every step taken and no window left unanswered; the message lists what was seen.</summary>
+        Friend Sub AssertDone()
+            Assert.True(Steps.Count = 0 AndAlso Unanswered.Count = 0, "Seen: " & String.Join(" / ", Seen) & "; unanswered: " & String.Join(" / ", Unanswered))
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Ticker.Dispose()
@@ -153,7 +167,7 @@ Friend Module OnlineTestKit
     Friend Sub PumpUntil(Condition As Func(Of Boolean), Optional Seconds As Integer = 20)
         Dim Deadline = DateTime.UtcNow.AddSeconds(Seconds)
         While Not Condition()
-            If DateTime.UtcNow > Deadline Then Throw New TimeoutException("The program did not finish in time.")
+            If DateTime.UtcNow > Deadline Then Throw New TimeoutException("The program did not finish in time. Windows: " & String.Join(" / ", ModalDriver.Latest?.Seen))
             Application.DoEvents()
             Threading.Thread.Sleep(10)
         End While
@@ -175,6 +189,73 @@ Friend Module OnlineTestKit
                End Function
     End Function
 
+    ''' <summary>
+    ''' Awaits one of the program's async methods, running this thread's messages meanwhile. Its
+    ''' continuations, and those of work it leaves running, come back through the WinForms context
+    ''' to this window (see LoadShow).
+    ''' </summary>
+    Friend Function Run(Of T)(Presenter As frmPresenter, Name As String, ParamArray Arguments As Object()) As T
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        Dim Pending = DirectCast(CallPrivate(Presenter, Name, Arguments), Task)
+        PumpUntil(Function() Pending.IsCompleted)
+        Pending.GetAwaiter().GetResult()
+        Dim Result = Pending.GetType().GetProperty("Result")
+        Return If(Result Is Nothing, Nothing, DirectCast(Result.GetValue(Pending), T))
+    End Function
+
+    ''' <summary>
+    ''' Behind the gate: a paid account on the stand-in, this computer activated for it through the
+    ''' account dialog's own method, and the show's venue registered. Returns the venue's online code.
+    ''' </summary>
+    Friend Function GoPaid(Presenter As frmPresenter, Optional ByRef Email As String = Nothing) As String
+        Dim Code As String = Nothing
+        Email = NewAccount(True, Code)
+        Using EmailBox As New TextBox() With {.Text = Email}, CodeBox As New TextBox() With {.Text = Code}
+            Assert.True(Run(Of Boolean)(Presenter, "TryActivateCommercialOnlineV4Coordinator", TrustStandIn(Presenter), EmailBox, CodeBox, False))
+        End Using
+        ' Turning online requests on from the Settings tab saves the service address shown there.
+        DatabaseHelper.SaveOnlineRequestsApiBaseUrl(DirectCast(GetPrivate(Presenter, "txtSettingsOnlineRequestsApiBaseUrl"), TextBox).Text)
+        Return Run(Of String)(Presenter, "EnsureCommercialOnlineV4VenueContextForCurrentVenueAsync", Nothing, Threading.CancellationToken.None)
+    End Function
+
+    ''' <summary>Public requests open at the service and in the program, as after Open Requests.</summary>
+    Friend Function OpenForPhones(Presenter As frmPresenter, Code As String) As StandInVenue
+        Dim Venue = Server.Service.FindVenue(Code)
+        Venue.Settings("PublicRequestsOpen") = 1
+        CallPrivate(Presenter, "SetCurrentVenuePublicRequestsOpen", True)
+        Return Venue
+    End Function
+
+    Friend Function Stored(Optional Condition As String = "1 = 1") As Long
+        Return CLng(QueryScalar("SELECT COUNT(*) FROM OnlineRequests WHERE " & Condition))
+    End Function
+
+    Friend Function Waiting() As Long
+        Return CLng(QueryScalar("SELECT COUNT(*) FROM OnlineRequestStatusOutbox"))
+    End Function
+
+    Friend Function Shown(Presenter As frmPresenter, GridName As String) As Integer
+        Return DirectCast(GetPrivate(Presenter, GridName), DataGridView).Rows.Count
+    End Function
+
+    ''' <summary>Queues a stored request for a new singer through the match dialog's kernel.</summary>
+    Friend Function QueueRequest(Presenter As frmPresenter, RemoteID As Integer) As DatabaseHelper.QueueEntrySummary
+        Dim Show = DatabaseHelper.GetRecoverableShowSummary()
+        Dim Request = DatabaseHelper.GetNewLocalOnlineRequests(Show.ShowID, Show.VenueID).Single(Function(r) r.RemoteRequestID = RemoteID)
+        Dim Track = DatabaseHelper.SearchAvailableTracks(Request.Title, 1).Single()
+        CallPrivate(Presenter, "QueueMatchedOnlineRequestInKernel", Presenter, Request, Track, Request.SingerName, Nothing, 0, 0, False, True, "")
+        Return DatabaseHelper.GetActiveQueueEntries(Show.ShowID).Last()
+    End Function
+
+    ''' <summary>A step that writes a message in the singer message window and sends it.</summary>
+    Friend Function Compose(Message As String) As Func(Of Form, Boolean)
+        Return Function(Window)
+                   If Window.Text <> "Message singer" Then Return False
+                   AllControls(Window).OfType(Of TextBox)().First(Function(t) t.MaxLength = 300).Text = Message
+                   Return Click("Message singer", "Send message")(Window)
+               End Function
+    End Function
+
 End Module
 
 Public Class OnlineRequestMatchTests
@@ -190,7 +271,7 @@ Public Class OnlineRequestMatchTests
                                                      Click("Add to Queue", "Confirm"))
                          SelectRequest(Presenter, 101)
                          CallPrivate(Presenter, "cmdOnlineRequestsAddToQueue_Click", Presenter, EventArgs.Empty)
-                         Assert.True(Driver.Done, String.Join(" / ", Driver.Seen))
+                         Driver.AssertDone()
                      End Using
                  End Sub)
 
@@ -221,7 +302,7 @@ Public Class OnlineRequestMatchTests
                                                      Click("Create New Singer", "Confirm"))
                          SelectRequest(Presenter, 102)
                          CallPrivate(Presenter, "cmdOnlineRequestsAddToQueue_Click", Presenter, EventArgs.Empty)
-                         Assert.True(Driver.Done, String.Join(" / ", Driver.Seen))
+                         Driver.AssertDone()
                      End Using
                  End Sub)
 
@@ -230,6 +311,301 @@ Public Class OnlineRequestMatchTests
         Assert.Equal("Dancing Queen", Entry.Song)
         Assert.Equal("First time here", QueryScalar("SELECT Notes FROM Singers WHERE DisplayName = 'Bob Jones'"))
         Assert.Equal("Queued", QueryScalar("SELECT LocalStatus FROM OnlineRequests WHERE RemoteRequestID = 102"))
+    End Sub
+
+End Class
+
+''' <summary>The online request jobs against the stand-in, behind the gate with a paid account.</summary>
+Public Class OnlineRequestServiceTests
+
+    <Fact>
+    Public Sub CheckingOnlineStoresEachRequestOnceAndMarksThemFetchedAHundredAtATime()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                         Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
+                         For Index = 1 To 150
+                             Server.Service.SubmitRequest(Venue.VenueCode, "Singer " & Index, "Oasis", "Wonderwall", "tok-" & Index)
+                         Next
+
+                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", False)
+                         Assert.Equal(150L, Stored())
+                         Assert.Equal(100, Venue.Requests.Where(Function(r) r.Fetched).Count())
+                         ' The next check gets the other fifty again: they are stored once and marked now.
+                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", False)
+                         Assert.Equal(150L, Stored())
+                         Assert.True(Venue.Requests.All(Function(r) r.Fetched))
+                         Assert.Equal(150, Shown(Presenter, "grdOnlineRequests"))
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub PollingFetchesNewRequestsFlashesTheTabAndWarnsOnceWhenTheServiceCannotBeReached()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                         Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
+                         Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "Oasis", "Wonderwall", "tok-carol")
+                         Dim Poll = Sub()
+                                        CallPrivate(Presenter, "tmrOnlineRequestsAutoCheck_Tick", Presenter, EventArgs.Empty)
+                                        PumpUntil(Function() Not CBool(GetPrivate(Presenter, "OnlineRequestsAutoCheckInProgress")))
+                                    End Sub
+
+                         Poll()
+                         Assert.Equal(1L, Stored())
+                         Assert.True(DirectCast(GetPrivate(Presenter, "tmrOnlineRequestsTabFlash"), Timer).Enabled)
+
+                         ' Nothing answers (the client's way to the service leads nowhere): one
+                         ' warning, however many polls fail.
+                         Dim Coordinator = CallPrivate(Presenter, "GetCommercialOnlineV4Coordinator")
+                         Dim Outage = NewClient(Coordinator, OnlineServer.KeyID, Server.PublicKeyPem)
+                         Outage.GetType().GetField("_httpClient", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Outage,
+                             New Net.Http.HttpClient(New Net.Http.HttpClientHandler With {.Proxy = New Net.WebProxy("http://127.0.0.1:9"), .UseProxy = True}))
+                         Dim Working = SwapClient(Coordinator, Outage)
+                         Dim Warning As Form
+                         Try
+                             Poll()
+                             Warning = DirectCast(GetPrivate(Presenter, "OnlineConnectionWarning"), Form)
+                             Poll()
+                         Finally
+                             SwapClient(Coordinator, Working)
+                         End Try
+                         Assert.Equal("Online server connection unavailable", Warning.Text)
+                         Assert.Same(Warning, GetPrivate(Presenter, "OnlineConnectionWarning"))
+                         ' Back again: the warning closes.
+                         Poll()
+                         Assert.True(Warning.IsDisposed)
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ChecksStopAtTheGateOnceTheSubscriptionLapses()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                         Dim Email As String = Nothing
+                         Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter, Email))
+                         Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "Oasis", "Wonderwall", "tok-carol")
+                         Server.Service.SetAccountPaid(Email, False)
+                         Run(Of Object)(Presenter, "CheckCommercialOnlineV4SubscriptionAsync")
+
+                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+                         Assert.Equal(0L, Stored())
+                         Assert.False(Venue.Requests.Single().Fetched)
+                         Assert.False(DirectCast(GetPrivate(Presenter, "cmdOnlineRequestsOpenClose"), Button).Enabled)
+                         Assert.False(CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub OpeningAndClosingPublicRequestsChangesThemAtTheService()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Close Song Requests", "Close Requests"))
+                         Dim Venue = Server.Service.FindVenue(GoPaid(Presenter))
+                         ' The schedule's Refresh reads the state from the service: closed.
+                         Run(Of Object)(Presenter, "RefreshOnlineRequestOpeningScheduleStatusAsync")
+                         Assert.False(CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
+                         ' Opening needs an assigned songbook, as the service has it after Assign.
+                         Dim Songbook As New StandInSongbook With {.SongbookID = 9001, .OwnerEmail = Venue.OwnerEmail, .SongbookName = "Master Songbook"}
+                         Server.Service.Songbooks.Add(Songbook)
+                         Venue.AssignedSongbookID = Songbook.SongbookID
+                         Run(Of Object)(Presenter, "LoadOnlineSongbooksForSongbookTabAsync", False)
+
+                         CallPrivate(Presenter, "cmdOnlineRequestsOpenClose_Click", Presenter, EventArgs.Empty)
+                         PumpUntil(Function() CInt(Venue.Settings("PublicRequestsOpen")) = 1 AndAlso CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
+                         CallPrivate(Presenter, "cmdOnlineRequestsOpenClose_Click", Presenter, EventArgs.Empty)
+                         PumpUntil(Function() CInt(Venue.Settings("PublicRequestsOpen")) = 0 AndAlso Not CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RequestLimitPerPhoneIsSentToTheService()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                         Dim Venue = Server.Service.FindVenue(GoPaid(Presenter))
+                         DirectCast(GetPrivate(Presenter, "cboOnlineRequestsLimit"), ComboBox).SelectedItem = "4"
+                         DirectCast(GetPrivate(Presenter, "chkOnlineRequestsLimitUnlimited"), CheckBox).Checked = False
+                         PumpUntil(Function() Venue.RequestLimitEnabled AndAlso Venue.RequestLimitPerSession = 4)
+
+                         DirectCast(GetPrivate(Presenter, "chkOnlineRequestsLimitUnlimited"), CheckBox).Checked = True
+                         PumpUntil(Function() Not Venue.RequestLimitEnabled)
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub OpeningScheduleIsSavedAtTheServiceInItsFormat()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                         Dim Settings = Server.Service.FindVenue(GoPaid(Presenter)).Settings
+                         Dim Save = Sub(Mode As String)
+                                        CallPrivate(Presenter, "cmdOnlineRequestsSaveSchedule_Click", Presenter, EventArgs.Empty)
+                                        PumpUntil(Function() CStr(GetPrivate(Presenter, "CurrentOnlineRequestsScheduleMode")) = Mode)
+                                    End Sub
+                         DirectCast(GetPrivate(Presenter, "radOnlineRequestsScheduleWeekly"), RadioButton).Checked = True
+                         Dim Days = DirectCast(GetPrivate(Presenter, "cboOnlineRequestsWeeklyDay"), ComboBox)
+                         Days.SelectedItem = Days.Items.Cast(Of Object)().Single(Function(d) CInt(GetPrivate(d, "DayNumber")) = 5)
+                         DirectCast(GetPrivate(Presenter, "dtpOnlineRequestsWeeklyTime"), DateTimePicker).Value = DateTime.Today.AddHours(19.5)
+                         Save("Weekly")
+                         Assert.Equal(5, CInt(Settings("PublicRequestsWeeklyDay")))
+                         Assert.Equal("19:30:00", Settings("PublicRequestsWeeklyTime"))
+                         Assert.Equal("Europe/London", Settings("PublicRequestsScheduleTimezone"))
+
+                         DirectCast(GetPrivate(Presenter, "radOnlineRequestsScheduleOneOff"), RadioButton).Checked = True
+                         DirectCast(GetPrivate(Presenter, "dtpOnlineRequestsOneOffDate"), DateTimePicker).Value = New DateTime(2031, 3, 9)
+                         DirectCast(GetPrivate(Presenter, "dtpOnlineRequestsOneOffTime"), DateTimePicker).Value = New DateTime(2031, 3, 9, 20, 15, 0)
+                         Save("OneOff")
+                         Assert.Equal("2031-03-09 20:15:00", Settings("PublicRequestsOneOffDateTime"))
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub StatusUpdatesThatFailOrWaitBehindTheGateAreDeliveredLater()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Ignore Online Request", "Ignore Request"))
+                         Dim Email As String = Nothing
+                         Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter, Email))
+                         Dim Dave = Server.Service.SubmitRequest(Venue.VenueCode, "Dave", "Oasis", "Wonderwall", "tok-dave")
+                         Dim Carol = Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "ABBA", "Dancing Queen", "tok-carol")
+                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+                         Dim Delivering = Function() CBool(GetPrivate(Presenter, "OnlineRequestStatusOutboxDeliveryInProgress"))
+
+                         ' The service has lost the request: the update fails and stays in the outbox.
+                         Venue.Requests.Remove(Dave)
+                         SelectRequest(Presenter, Dave.RequestID)
+                         CallPrivate(Presenter, "cmdOnlineRequestsIgnore_Click", Presenter, EventArgs.Empty)
+                         PumpUntil(Function() Not Delivering() AndAlso CLng(QueryScalar("SELECT AttemptCount FROM OnlineRequestStatusOutbox")) = 1)
+                         Assert.Contains("not at this venue", CStr(QueryScalar("SELECT LastError FROM OnlineRequestStatusOutbox")))
+                         Assert.Equal("Ignored", QueryScalar("SELECT LocalStatus FROM OnlineRequests WHERE RemoteRequestID = " & Dave.RequestID))
+                         Assert.Equal(1, Shown(Presenter, "grdOnlineRequests"))
+
+                         ' Found again: the next refresh delivers it.
+                         Venue.Requests.Add(Dave)
+                         CallPrivate(Presenter, "RefreshOnlineRequestsTab", True)
+                         PumpUntil(Function() Not Delivering() AndAlso Waiting() = 0)
+                         Assert.Equal("Ignored", Dave.Status)
+
+                         ' Lapsed: the queued status waits untried until access is confirmed again.
+                         Server.Service.SetAccountPaid(Email, False)
+                         Run(Of Object)(Presenter, "CheckCommercialOnlineV4SubscriptionAsync")
+                         QueueRequest(Presenter, Carol.RequestID)
+                         Assert.Equal(0L, CLng(QueryScalar("SELECT AttemptCount FROM OnlineRequestStatusOutbox")))
+                         Assert.Equal("Pending", Carol.Status)
+                         Server.Service.SetAccountPaid(Email, True)
+                         Run(Of Object)(Presenter, "CheckCommercialOnlineV4SubscriptionAsync")
+                         CallPrivate(Presenter, "RefreshOnlineRequestsTab", True)
+                         PumpUntil(Function() Not Delivering() AndAlso Waiting() = 0)
+                         Assert.Equal("Queued", Carol.Status)
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub BlockingHidesTheRequestersRequestsAtTheServiceAndUnblockingRestoresThem()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Block Online Requester", "Block Requester"), Click("Unblock Online Requester", "Unblock"))
+                         Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
+                         Dim Dave = Server.Service.SubmitRequest(Venue.VenueCode, "Dave", "Oasis", "Wonderwall", "tok-dave")
+                         Server.Service.SubmitRequest(Venue.VenueCode, "Dave again", "Queen", "Bohemian Rhapsody", "tok-dave")
+                         Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "ABBA", "Dancing Queen", "tok-carol")
+                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+
+                         SelectRequest(Presenter, Dave.RequestID)
+                         CallPrivate(Presenter, "cmdOnlineRequestsBlockRequester_Click", Presenter, EventArgs.Empty)
+                         PumpUntil(Function() Dave.Status = "Ignored")
+                         Assert.Contains("tok-dave", Venue.BlockedRequesters)
+                         Assert.Throws(Of InvalidOperationException)(Sub() Server.Service.SubmitRequest(Venue.VenueCode, "Dave", "Oasis", "Wonderwall", "tok-dave"))
+                         Assert.Equal(1, Shown(Presenter, "grdOnlineRequests"))
+                         Assert.Equal(1, Shown(Presenter, "grdBlockedOnlineRequesters"))
+
+                         DirectCast(GetPrivate(Presenter, "grdBlockedOnlineRequesters"), DataGridView).Rows(0).Selected = True
+                         CallPrivate(Presenter, "cmdOnlineRequestsUnblockRequester_Click", Presenter, EventArgs.Empty)
+                         Assert.DoesNotContain("tok-dave", Venue.BlockedRequesters)
+                         Assert.Equal(3, Shown(Presenter, "grdOnlineRequests"))
+                         Assert.Equal(0, Shown(Presenter, "grdBlockedOnlineRequesters"))
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub BlockingAQueuedSingerBlocksTheRequesterOfTheLinkedRequest()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Block Online Singer", "Block Singer"))
+                         Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
+                         Dim Dave = Server.Service.SubmitRequest(Venue.VenueCode, "Dave", "Oasis", "Wonderwall", "tok-dave")
+                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+                         Dim Entry = QueueRequest(Presenter, Dave.RequestID)
+
+                         CallPrivate(Presenter, "BlockLinkedOnlineRequesterFromQueue", Entry)
+                         Assert.Contains("tok-dave", Venue.BlockedRequesters)
+                         Assert.Equal(1L, Stored("RequesterToken = 'tok-dave'"))
+                         Assert.Equal(1, Shown(Presenter, "grdBlockedOnlineRequesters"))
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MessagesReachTheSingersPhoneFromTheRequestListAndFromTheQueue()
+        SeedShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver(Compose("Carol, you are on after Bob."), Click("Message sent", "OK"),
+                                                                            Compose("Please come to the stage."), Click("Message sent", "OK"))
+                         Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
+                         Dim Carol = Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "Oasis", "Wonderwall", "tok-carol")
+                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+
+                         SelectRequest(Presenter, Carol.RequestID)
+                         CallPrivate(Presenter, "MessageOnlineSinger_Click", Presenter, EventArgs.Empty)
+                         PumpUntil(Function() Not CBool(GetPrivate(Presenter, "SingerMessageSending")) AndAlso Carol.Messages.Count = 1)
+
+                         Dim Entry = QueueRequest(Presenter, Carol.RequestID)
+                         Run(Of Object)(Presenter, "SendSingerMessageAsync", CallPrivate(Presenter, "GetLinkedOnlineRequestForQueueEntry", Entry), Entry)
+                         Assert.Equal({"Carol, you are on after Bob.", "Please come to the stage."}, Carol.Messages)
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SoftResetRetiresTheVenueOnlineAndClearsItsLocalSetup()
+        Dim VenueID = SeedShow()
+        StoreRequests(Request(101, "Alice Smith", "Queen", "Bohemian Rhapsody", "tok-alice"))
+        RunOnSta(Sub()
+                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Soft Reset Online Setup", "Soft Reset"), Click("Soft Reset Online Setup", "OK"))
+                         ' A venue activated by an earlier version, through the legacy service.
+                         DatabaseHelper.SaveOnlineRequestsApiBaseUrl(LegacyApiBaseUrl)
+                         Dim Registered = Run(Of Object)(Presenter, "RegisterVenueCodeOnlineAsync", LegacyApiBaseUrl, Server.Service.RegistrationKey,
+                                                         DatabaseHelper.GetOrCreateKaraPlayerAppInstanceGuid(), DatabaseHelper.GetOrCreateVenueOnlineRequestGuid(VenueID), "The Crown")
+                         Dim Code = CStr(GetPrivate(Registered, "VenueCode"))
+                         DatabaseHelper.SaveServerIssuedVenueOnlineRequestCode(VenueID, Code, CInt(GetPrivate(Registered, "OnlineVenueID")), "Active online", CStr(GetPrivate(Registered, "PrivateApiKey")), 1)
+
+                         CallPrivate(Presenter, "cmdSoftResetOnlineSetup_Click", Presenter, EventArgs.Empty)
+                         PumpUntil(Function() Server.Service.FindVenue(Code).Status = "Retired" AndAlso DatabaseHelper.GetVenueOnlineRequestCode(VenueID) = "")
+                         Assert.Equal(0L, Stored())
+                         Assert.Equal("", DatabaseHelper.GetVenueOnlineRequestPrivateApiKey(VenueID))
+                         Driver.AssertDone()
+                     End Using
+                 End Sub)
     End Sub
 
 End Class
