@@ -348,6 +348,7 @@ Public NotInheritable Class OnlineService
                 Dim Songs As JsonElement
                 Dim Received, Inserted, Duplicates, Skipped As Integer
                 If body.TryGetProperty("songs", Songs) AndAlso Songs.ValueKind = JsonValueKind.Array Then
+                    If Songs.GetArrayLength() > 1000 Then Return Failure(400, "BATCH_TOO_LARGE", "A songbook batch holds at most 1000 songs.")
                     For Each Song In Songs.EnumerateArray()
                         Received += 1
                         Dim Artist = If(Song.ValueKind = JsonValueKind.Object, Text(Song, "artist"), "")
