@@ -153,6 +153,14 @@ Friend Module OnlineTestKit
             Window.BeginInvoke(New Action(AddressOf Window.Close))
         End Sub
 
+        ''' <summary>
+        ''' Every step taken. Checked from PumpUntil, it holds only once the last window answered
+        ''' has closed and the code that opened it has run on.
+        ''' </summary>
+        Friend Function Finished() As Boolean
+            Return Steps.Count = 0
+        End Function
+
         ''' <summary>Every step taken and no window left unanswered; the message lists what was seen.</summary>
         Friend Sub AssertDone()
             Assert.True(Steps.Count = 0 AndAlso Unanswered.Count = 0, "Seen: " & String.Join(" / ", Seen) & "; unanswered: " & String.Join(" / ", Unanswered))
