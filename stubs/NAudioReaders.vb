@@ -80,7 +80,7 @@ Namespace Global.NAudio.Wave
             Get
                 SyncLock Gate
                     If Mpeg IsNot Nothing Then Return Mpeg.Length
-                    Return Pcm.Length \ Pcm.WaveFormat.BlockAlign * FloatFormat.BlockAlign
+                    Return (Pcm.Length \ Pcm.WaveFormat.BlockAlign) * FloatFormat.BlockAlign
                 End SyncLock
             End Get
         End Property
@@ -89,7 +89,7 @@ Namespace Global.NAudio.Wave
             Get
                 SyncLock Gate
                     If Mpeg IsNot Nothing Then Return Mpeg.Position
-                    Return Pcm.Position \ Pcm.WaveFormat.BlockAlign * FloatFormat.BlockAlign
+                    Return (Pcm.Position \ Pcm.WaveFormat.BlockAlign) * FloatFormat.BlockAlign
                 End SyncLock
             End Get
             Set(value As Long)
@@ -99,7 +99,7 @@ Namespace Global.NAudio.Wave
                     If Mpeg IsNot Nothing Then
                         Mpeg.Position = value
                     Else
-                        Pcm.Position = value \ FloatFormat.BlockAlign * Pcm.WaveFormat.BlockAlign
+                        Pcm.Position = (value \ FloatFormat.BlockAlign) * Pcm.WaveFormat.BlockAlign
                     End If
                 End SyncLock
             End Set
