@@ -84,16 +84,16 @@ Namespace Global.NAudio.Wave
             End SyncLock
         End Sub
 
+        ' As in NAudio, Stop returns at once and the worker raises PlaybackStopped when it has
+        ' finished. Waiting for the worker here would block a caller holding a lock that the
+        ' PlaybackStopped handler needs.
         Public Sub [Stop]() Implements IWavePlayer.Stop
-            Dim Running As Thread
             SyncLock Gate
                 If State = PlaybackState.Stopped AndAlso Worker Is Nothing Then Return
                 State = PlaybackState.Stopped
                 StopRequested = True
                 Monitor.PulseAll(Gate)
-                Running = Worker
             End SyncLock
-            If Running IsNot Nothing AndAlso Running IsNot Thread.CurrentThread Then Running.Join(2000)
         End Sub
 
         Private Sub PlaybackThread()
