@@ -222,13 +222,13 @@ Partial Public Class frmPresenter
                                                    ' Once the import returns, the database is saved and
                                                    ' the lists are refreshed before the summary is
                                                    ' shown and the Close button is enabled.
+                                                   ' Persist the updated fill library.
+                                                   DatabaseHelper.SyncFillMusicTracksFromFiles(result.Paths, Nothing, Nothing)
+
                                                    KaraPlayerUiHost.SafeInvoke(dlg,
                                                        Sub()
 
                                                            txtStatus.AppendText(Environment.NewLine)
-
-                                                           ' Persist the updated fill library.
-                                                           DatabaseHelper.SyncFillMusicTracksFromFiles(result.Paths, Nothing, Nothing)
 
                                                            ' Refresh playlist editor
                                                            ' without suppressing UI feedback.
@@ -243,6 +243,19 @@ Partial Public Class frmPresenter
                                                                $"Issues: {result.Issues.Count}{Environment.NewLine}" &
                                                                String.Join(Environment.NewLine, result.Issues)
                                                            )
+                                                           btnClose.Enabled = True
+                                                           importCanClose = True
+                                                           Cursor.Current = Cursors.Default
+                                                       End Sub)
+                                               End Sub).ContinueWith(Sub(importTask)
+
+                                                   ' A failed import or save still lets the dialog
+                                                   ' close; files already copied stay in place.
+                                                   If Not importTask.IsFaulted Then Return
+                                                   KaraPlayerUiHost.SafeInvoke(dlg,
+                                                       Sub()
+                                                           txtStatus.AppendText(Environment.NewLine & "Import could not finish: " & importTask.Exception.GetBaseException().Message & Environment.NewLine &
+                                                               "Copied files are retained. Retry the import to register them.")
                                                            btnClose.Enabled = True
                                                            importCanClose = True
                                                            Cursor.Current = Cursors.Default
