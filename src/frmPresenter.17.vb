@@ -562,9 +562,9 @@ Partial Public Class frmPresenter
         NextFillMusicPath = NextPath
 
         ' The paused state is kept: a paused player loads the new track without playing it, and a
-        ' playing one starts the next queued track.
+        ' playing one starts the next queued track. Either way the track leaves the live queue.
         If WasPaused Then
-            TryLoadPausedFillMusicFile(NextPath)
+            If TryLoadPausedFillMusicFile(NextPath) Then RemoveCurrentFillMusicQueueTrackByPath(NextPath)
         Else
             StartNextRandomFillMusicTrack(False, False)
         End If
