@@ -40,7 +40,7 @@ Namespace Global.NAudio.Wave
                         OpenWave(fileName)
                     Case Else
                         TemporaryWave = DecodeWithFfmpeg(fileName)
-                        OpenWave(TemporaryWave)
+                        OpenWave(TemporaryWave, True)
                 End Select
             End If
             If Mpeg IsNot Nothing Then
@@ -50,9 +50,15 @@ Namespace Global.NAudio.Wave
             End If
         End Sub
 
-        Private Sub OpenWave(wavePath As String)
+        Private Sub OpenWave(wavePath As String, Optional decodedFloat As Boolean = False)
             Pcm = New WaveFileReader(wavePath)
-            PcmSamples = Pcm.ToSampleProvider()
+            ' ffmpeg labels its 32-bit float output WAVE_FORMAT_EXTENSIBLE, which ToSampleProvider
+            ' refuses; the samples are read as the plain float format they are.
+            If decodedFloat Then
+                PcmSamples = New RawSourceWaveStream(Pcm, WaveFormat.CreateIeeeFloatWaveFormat(Pcm.WaveFormat.SampleRate, Pcm.WaveFormat.Channels)).ToSampleProvider()
+            Else
+                PcmSamples = Pcm.ToSampleProvider()
+            End If
         End Sub
 
         Private Shared Function DecodeWithFfmpeg(sourcePath As String) As String
@@ -80,7 +86,7 @@ Namespace Global.NAudio.Wave
             Get
                 SyncLock Gate
                     If Mpeg IsNot Nothing Then Return Mpeg.Length
-                    Return Pcm.Length \ Pcm.WaveFormat.BlockAlign * FloatFormat.BlockAlign
+                    Return (Pcm.Length \ Pcm.WaveFormat.BlockAlign) * FloatFormat.BlockAlign
                 End SyncLock
             End Get
         End Property
@@ -89,7 +95,7 @@ Namespace Global.NAudio.Wave
             Get
                 SyncLock Gate
                     If Mpeg IsNot Nothing Then Return Mpeg.Position
-                    Return Pcm.Position \ Pcm.WaveFormat.BlockAlign * FloatFormat.BlockAlign
+                    Return (Pcm.Position \ Pcm.WaveFormat.BlockAlign) * FloatFormat.BlockAlign
                 End SyncLock
             End Get
             Set(value As Long)
@@ -99,7 +105,7 @@ Namespace Global.NAudio.Wave
                     If Mpeg IsNot Nothing Then
                         Mpeg.Position = value
                     Else
-                        Pcm.Position = value \ FloatFormat.BlockAlign * Pcm.WaveFormat.BlockAlign
+                        Pcm.Position = (value \ FloatFormat.BlockAlign) * Pcm.WaveFormat.BlockAlign
                     End If
                 End SyncLock
             End Set
