@@ -63,7 +63,9 @@ Namespace Global.NAudio.Wave
 
         Private Shared Function DecodeWithFfmpeg(sourcePath As String) As String
             Dim Target As String = Path.Combine(Path.GetTempPath(), "KaraPlayerDecoded-" & Guid.NewGuid().ToString("N") & ".wav")
-            Dim Info As New ProcessStartInfo("ffmpeg", "-nostdin -hide_banner -loglevel error -y -i """ & sourcePath & """ -vn -acodec pcm_f32le """ & Target & """") With {
+            ' MONO_IOMAP maps "\" in library paths for Mono's own file calls only, so ffmpeg is given
+            ' the mapped full path.
+            Dim Info As New ProcessStartInfo("ffmpeg", "-nostdin -hide_banner -loglevel error -y -i """ & Path.GetFullPath(sourcePath) & """ -vn -acodec pcm_f32le """ & Target & """") With {
                 .UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardError = True}
             Using Decoder As Process = Process.Start(Info)
                 Dim Errors As String = Decoder.StandardError.ReadToEnd()
