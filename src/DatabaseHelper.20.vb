@@ -457,7 +457,7 @@ Partial Public Class DatabaseHelper
     End Sub
     Friend Shared Function TimingJobs(folder As String, libraryKey As String, Optional trackID As Integer = 0, Optional relativeFile As String = Nothing) As List(Of TrackTimingJob)
         Dim jobs As New List(Of TrackTimingJob)
-        Dim root = Path.GetPathRoot(Path.GetFullPath(folder))
+        Dim root = LibraryMarkerHelper.GetDriveRoot(Path.GetFullPath(folder))
         ' The trailing separator keeps sibling folders out of the prefix test. With folder
         ' "D:\Kara" the prefix is "D:\Kara\", so "D:\Karaoke\a.mp3" is rejected.
         Dim folderPrefix = Path.GetFullPath(folder).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
@@ -550,7 +550,7 @@ Partial Public Class DatabaseHelper
                 ' ExecuteScalar yields Nothing when no row matches, and Convert.ToInt32 turns that
                 ' into 0, which the next check rejects. Despite its name, trackID holds a
                 ' TrackLocationID, which is the key ReadTiming expects.
-                cmd.Parameters.AddWithValue("$path", relativeFile) : cmd.Parameters.AddWithValue("$key", GetSettingValue("ActiveLibraryKey")) : Dim activeRoot = Path.GetPathRoot(folder) : cmd.Parameters.AddWithValue("$folder", Path.GetRelativePath(activeRoot, folder)) : trackID = Convert.ToInt32(cmd.ExecuteScalar())
+                cmd.Parameters.AddWithValue("$path", relativeFile) : cmd.Parameters.AddWithValue("$key", GetSettingValue("ActiveLibraryKey")) : Dim activeRoot = LibraryMarkerHelper.GetDriveRoot(folder) : cmd.Parameters.AddWithValue("$folder", Path.GetRelativePath(activeRoot, folder)) : trackID = Convert.ToInt32(cmd.ExecuteScalar())
             End Using
         End Using
         If trackID <= 0 Then Return Nothing

@@ -1214,7 +1214,7 @@ Public Class DownloadedSongsImportHelper
     ''' drive root itself is looked up as ".".
     ''' </summary>
     Private Shared Function GetRegisteredLibraryFolderIDForActiveFolder(ActiveLibraryFolder As String) As Integer
-        Dim DriveRoot = Path.GetPathRoot(ActiveLibraryFolder)
+        Dim DriveRoot = LibraryMarkerHelper.GetDriveRoot(ActiveLibraryFolder)
         If String.IsNullOrWhiteSpace(DriveRoot) Then
             Throw New InvalidOperationException("The active library drive root could not be identified.")
         End If

@@ -239,7 +239,7 @@ Public Class LibraryMarkerHelper
         End If
 
         Dim FullSelectedFolder As String = Path.GetFullPath(SelectedFolder)
-        Dim DriveRoot As String = Path.GetPathRoot(FullSelectedFolder)
+        Dim DriveRoot As String = GetDriveRoot(FullSelectedFolder)
 
         If String.IsNullOrWhiteSpace(DriveRoot) Then
             Throw New InvalidOperationException("The drive root could not be identified.")
@@ -270,6 +270,24 @@ Public Class LibraryMarkerHelper
         WriteMarkerFile(MarkerInfo)
 
         Return MarkerInfo
+    End Function
+
+    ''' <summary>
+    ''' The root of the drive that holds the path, as DriveInfo lists drives. Under Mono on Linux
+    ''' Path.GetPathRoot gives "/" for every path, while a drive is a mount point, so the deepest
+    ''' listed mount point holding the path is taken there.
+    ''' </summary>
+    Public Shared Function GetDriveRoot(FullPath As String) As String
+        Dim DriveRoot As String = Path.GetPathRoot(FullPath)
+        If Path.DirectorySeparatorChar <> "/"c OrElse String.IsNullOrEmpty(DriveRoot) Then Return DriveRoot
+        Dim FullTargetPath As String = Path.GetFullPath(FullPath).TrimEnd("/"c) & "/"
+        For Each Drive As DriveInfo In DriveInfo.GetDrives()
+            Dim MountPoint As String = Drive.RootDirectory.FullName.TrimEnd("/"c) & "/"
+            If MountPoint.Length > DriveRoot.Length + 1 AndAlso FullTargetPath.StartsWith(MountPoint, StringComparison.Ordinal) Then
+                DriveRoot = Drive.RootDirectory.FullName
+            End If
+        Next
+        Return DriveRoot
     End Function
 
     Public Shared Function ReadMarkerFromDriveRoot(DriveRoot As String) As LibraryMarkerInfo
@@ -308,7 +326,7 @@ Public Class LibraryMarkerHelper
 
         Try
             Dim FullTargetPath As String = Path.GetFullPath(FullPath)
-            Dim DriveRoot As String = Path.GetPathRoot(FullTargetPath)
+            Dim DriveRoot As String = GetDriveRoot(FullTargetPath)
 
             If String.IsNullOrWhiteSpace(DriveRoot) Then
                 Return False
@@ -346,7 +364,7 @@ Public Class LibraryMarkerHelper
 
         Try
             Dim FullTargetPath As String = Path.GetFullPath(FullPath)
-            Dim DriveRoot As String = Path.GetPathRoot(FullTargetPath)
+            Dim DriveRoot As String = GetDriveRoot(FullTargetPath)
 
             If String.IsNullOrWhiteSpace(DriveRoot) Then
                 Return False
@@ -577,7 +595,7 @@ Public Class LibraryMarkerHelper
     Private Shared Function ReadMarkerFile(MarkerPath As String) As LibraryMarkerInfo
         Dim MarkerInfo As New LibraryMarkerInfo() With {
             .MarkerPath = MarkerPath,
-            .DriveRoot = Path.GetPathRoot(MarkerPath)
+            .DriveRoot = GetDriveRoot(MarkerPath)
         }
 
         Dim MarkerLines() As String = File.ReadAllLines(MarkerPath)

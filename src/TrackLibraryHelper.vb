@@ -178,7 +178,7 @@ Public Class TrackLibraryHelper
         End If
 
         Dim FullRootFolder As String = Path.GetFullPath(RootFolder)
-        Dim DriveRoot As String = Path.GetPathRoot(FullRootFolder)
+        Dim DriveRoot As String = LibraryMarkerHelper.GetDriveRoot(FullRootFolder)
 
         If String.IsNullOrWhiteSpace(DriveRoot) Then
             Throw New InvalidOperationException("The drive root could not be identified.")
@@ -588,7 +588,7 @@ Public Class TrackLibraryHelper
         End If
 
         Dim FullRoot As String = Path.GetFullPath(RootFolder)
-        Dim DriveRoot As String = Path.GetPathRoot(FullRoot)
+        Dim DriveRoot As String = LibraryMarkerHelper.GetDriveRoot(FullRoot)
 
         Dim MarkerInfo =
         LibraryMarkerHelper.ReadMarkerFromDriveRoot(DriveRoot)

@@ -300,7 +300,7 @@ Partial Public Class frmPresenter
         ' failure to read it aborts the scan before the open flag is set.
         Dim libraryKey As String
         Try
-            libraryKey = LibraryMarkerHelper.ReadMarkerFromDriveRoot(Path.GetPathRoot(rootPath)).LibraryKey
+            libraryKey = LibraryMarkerHelper.ReadMarkerFromDriveRoot(LibraryMarkerHelper.GetDriveRoot(rootPath)).LibraryKey
         Catch ex As Exception
             frmKaraPlayerDialog.ShowError(Me, "Intensive Scan", ex.Message, "OK")
             Return

@@ -119,7 +119,7 @@ Partial Public Class frmPresenter
             Return True
         End If
         Try
-            Return String.Equals(LibraryMarkerHelper.ReadMarkerFromDriveRoot(Path.GetPathRoot(Path.GetFullPath(folder))).LibraryKey, libraryKey, StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(LibraryMarkerHelper.ReadMarkerFromDriveRoot(LibraryMarkerHelper.GetDriveRoot(Path.GetFullPath(folder))).LibraryKey, libraryKey, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False
         End Try
@@ -412,7 +412,7 @@ Partial Public Class frmPresenter
         lblScanStatus.Text = "Selected folder: " & SelectedFolder
         cmdScanLibrary.Enabled = True
         DatabaseHelper.SaveSettingValue("ActiveLibraryFolderPath", SelectedFolder)
-        Dim driveRoot As String = Path.GetPathRoot(Path.GetFullPath(SelectedFolder))
+        Dim driveRoot As String = LibraryMarkerHelper.GetDriveRoot(Path.GetFullPath(SelectedFolder))
         ' Validation is offered only when the folder's drive holds a library marker.
         cmdValidateLibrary.Enabled = LibraryMarkerHelper.MarkerExistsOnDrive(driveRoot)
         If Not cmdValidateLibrary.Enabled Then
@@ -453,7 +453,7 @@ Partial Public Class frmPresenter
             If Directory.Exists(activeFolderPath) Then
                 lblScanStatus.Text = "Active library folder: " & activeFolderPath
                 cmdScanLibrary.Enabled = True
-                Dim driveRoot As String = Path.GetPathRoot(Path.GetFullPath(activeFolderPath))
+                Dim driveRoot As String = LibraryMarkerHelper.GetDriveRoot(Path.GetFullPath(activeFolderPath))
                 cmdValidateLibrary.Enabled = LibraryMarkerHelper.MarkerExistsOnDrive(driveRoot)
                 Return
             End If

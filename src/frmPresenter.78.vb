@@ -171,7 +171,7 @@ Partial Public Class frmPresenter
 
         ' The marker is looked up at the drive root, so the path is made absolute first. For
         ' example, D:\Karaoke\Songs gives D:\.
-        Dim selectedDriveRoot As String = Path.GetPathRoot(Path.GetFullPath(selectedFolder))
+        Dim selectedDriveRoot As String = LibraryMarkerHelper.GetDriveRoot(Path.GetFullPath(selectedFolder))
 
         ' These early exits run before the buttons are disabled, so there is nothing to restore.
         If Not LibraryMarkerHelper.MarkerExistsOnDrive(selectedDriveRoot) Then

@@ -250,7 +250,7 @@ Public Class LibraryTests
     End Sub
 
     Private Shared Function BelowRoot(NewRoot As String, OldPath As String) As String
-        Return Path.Combine(NewRoot, OldPath.Substring(Path.GetPathRoot(OldPath).Length))
+        Return Path.Combine(NewRoot, Path.GetRelativePath(LibraryMarkerHelper.GetDriveRoot(OldPath), OldPath))
     End Function
 
     Private Shared Function WriteMarker(DriveRoot As String, Key As String, ParamArray Folders As String()) As LibraryMarkerHelper.LibraryMarkerInfo
