@@ -9,22 +9,10 @@ Partial Public Class frmPresenter
 #Region "Online Request Opening Schedule"
 
     ''' <summary>
-    ''' Shows KaraPlayer Online progress text in the schedule status label. Calls from other
-    ''' threads are reposted to the UI thread, as in ApplyCommercialOnlineV4HostedFeatureStateToUi.
+    ''' Shows KaraPlayer Online progress text in lblOnlineRequestsScheduleStatus, from any thread.
     ''' </summary>
     Private Sub UpdateOnlineRequestsScheduleDebug(StatusText As String)
-        If IsDisposed OrElse Disposing Then
-            Return
-        End If
-
-        If InvokeRequired Then
-            BeginInvoke(New Action(Of String)(AddressOf UpdateOnlineRequestsScheduleDebug), StatusText)
-            Return
-        End If
-
-        If lblOnlineRequestsScheduleStatus IsNot Nothing Then
-            lblOnlineRequestsScheduleStatus.Text = StatusText
-        End If
+        KaraPlayerUiHost.SafeInvoke(Me, Sub() If lblOnlineRequestsScheduleStatus IsNot Nothing Then lblOnlineRequestsScheduleStatus.Text = StatusText)
     End Sub
 
     Private Async Function LoadOnlineRequestOpeningScheduleAsync(ByVal ApiBaseUrl As String, ByVal ApiKey As String, ByVal VenueCode As String) As Task(Of OnlineRequestOpeningScheduleInfo)

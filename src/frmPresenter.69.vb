@@ -161,22 +161,10 @@ Partial Public Class frmPresenter
     End Function
 
     ''' <summary>
-    ''' Shows KaraPlayer Online progress text in the settings venue label. Calls from other
-    ''' threads are reposted to the UI thread, as in ApplyCommercialOnlineV4HostedFeatureStateToUi.
+    ''' Shows KaraPlayer Online progress text in lblSettingsOnlineRequestsVenueCode, from any thread.
     ''' </summary>
     Private Sub UpdateOnlineProEditionStatusLabel(StatusText As String)
-        If IsDisposed OrElse Disposing Then
-            Return
-        End If
-
-        If InvokeRequired Then
-            BeginInvoke(New Action(Of String)(AddressOf UpdateOnlineProEditionStatusLabel), StatusText)
-            Return
-        End If
-
-        If lblSettingsOnlineRequestsVenueCode IsNot Nothing Then
-            lblSettingsOnlineRequestsVenueCode.Text = StatusText
-        End If
+        KaraPlayerUiHost.SafeInvoke(Me, Sub() If lblSettingsOnlineRequestsVenueCode IsNot Nothing Then lblSettingsOnlineRequestsVenueCode.Text = StatusText)
     End Sub
 
     Private Async Function ActivateOnlineRequestsForCurrentVenueAsync(OwnerForm As Form, SilentMode As Boolean) As Task(Of Boolean)

@@ -77,22 +77,10 @@ Partial Public Class frmPresenter
         Return venueCode
     End Function
     ''' <summary>
-    ''' Shows KaraPlayer Online progress text in the online requests status label. Calls from other
-    ''' threads are reposted to the UI thread, as in ApplyCommercialOnlineV4HostedFeatureStateToUi.
+    ''' Shows KaraPlayer Online progress text in lblOnlineRequestsStatus, from any thread.
     ''' </summary>
     Private Sub UpdateCommercialOnlineV4VenueStatus(StatusText As String)
-        If IsDisposed OrElse Disposing Then
-            Return
-        End If
-
-        If InvokeRequired Then
-            BeginInvoke(New Action(Of String)(AddressOf UpdateCommercialOnlineV4VenueStatus), StatusText)
-            Return
-        End If
-
-        If lblOnlineRequestsStatus IsNot Nothing Then
-            lblOnlineRequestsStatus.Text = StatusText
-        End If
+        KaraPlayerUiHost.SafeInvoke(Me, Sub() If lblOnlineRequestsStatus IsNot Nothing Then lblOnlineRequestsStatus.Text = StatusText)
     End Sub
 
     ''' <summary>

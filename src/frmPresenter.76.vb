@@ -15,22 +15,10 @@ Partial Public Class frmPresenter
     Inherits Form
 
     ''' <summary>
-    ''' Shows KaraPlayer Online progress text in the songbook status label. Calls from other
-    ''' threads are reposted to the UI thread, as in ApplyCommercialOnlineV4HostedFeatureStateToUi.
+    ''' Shows KaraPlayer Online progress text in lblSongbookStatus, from any thread.
     ''' </summary>
     Private Sub SetStatusText(StatusText As String)
-        If IsDisposed OrElse Disposing Then
-            Return
-        End If
-
-        If InvokeRequired Then
-            BeginInvoke(New Action(Of String)(AddressOf SetStatusText), StatusText)
-            Return
-        End If
-
-        If lblSongbookStatus IsNot Nothing Then
-            lblSongbookStatus.Text = StatusText
-        End If
+        KaraPlayerUiHost.SafeInvoke(Me, Sub() If lblSongbookStatus IsNot Nothing Then lblSongbookStatus.Text = StatusText)
     End Sub
 
     Private Async Function FetchCommercialOnlineV4SongbooksAsync(ByVal venueID As Integer, ByVal venueName As String) As Task(Of List(Of OnlineSongbookSummary))
