@@ -377,6 +377,10 @@ Partial Class frmPresenter
         End Function
     End Class
 
+    ' The intensive scan's state in another shape; the live scan runs in OpenIntensiveScan
+    ' (frmPresenter.24.vb). Nothing creates this class and it calls a missing lambda, so it stays
+    ' out of the build.
+#If KARAPLAYER_OTHER_VERSION Then
     Partial Friend NotInheritable Class TimingScanState
         Public ScanRunning As Boolean
         Public Cancellation As System.Threading.CancellationTokenSource
@@ -391,7 +395,7 @@ Partial Class frmPresenter
         Public FailedCount As Integer
         Public AverageSeconds As Double
         Public ScanProgressBar As ProgressBar
-        Public ScanDialog As Form
+        Public ScanDialog As hw
         Public StatusHandler As Action(Of String)
 
         ''' <summary>
@@ -431,7 +435,7 @@ Partial Class frmPresenter
                 StopButton.Enabled = False
                 StatusLabel.Text = "Stopping scan; completed results are saved…"
             Else
-                ScanDialog.Close()
+                ScanDialog.brk.Close()
             End If
         End Sub
 
@@ -445,79 +449,13 @@ Partial Class frmPresenter
         End Sub
 
         Friend Sub StartButton_Click(ByVal sender As Object, ByVal e As EventArgs)
-            StartScan()
-        End Sub
-
-        ''' <summary>
-        ''' Analyses Jobs from ProcessedCount on, one at a time on a pool thread, so a stopped scan
-        ''' resumes where it ended. Saved markers that still match are kept unless OptionCheckBox
-        ''' asks for every track to be analysed again.
-        ''' </summary>
-        Friend Async Sub StartScan()
-            If ScanRunning OrElse Jobs Is Nothing Then Return
-            ScanRunning = True
-            Cancellation = New System.Threading.CancellationTokenSource()
-            Dim token As System.Threading.CancellationToken = Cancellation.Token
-            Dim reanalyse As Boolean = OptionCheckBox IsNot Nothing AndAlso OptionCheckBox.Checked
-            StartButton.Enabled = False
-            StopButton.Enabled = True
-            ScanProgressBar.Maximum = Math.Max(1, Jobs.Count)
-            Try
-                While ProcessedCount < Jobs.Count
-                    Dim job As TrackTimingJob = Jobs(ProcessedCount)
-                    ShowStatusMessage($"Analysing {ProcessedCount + 1:N0} of {Jobs.Count:N0}: {IO.Path.GetFileName(job.Audio)}")
-                    Dim watch As Stopwatch = Stopwatch.StartNew()
-                    ' 1 = analysed and saved, 0 = saved markers kept, -1 = failed.
-                    Dim outcome As Integer = Await Task.Run(Function()
-                                                                If Not job.Supported Then Return 0
-                                                                If Not reanalyse Then
-                                                                    ' Markers that cannot be read count as missing.
-                                                                    Dim saved As TrackTimingMarkers = Nothing
-                                                                    Try
-                                                                        saved = DatabaseHelper.ReadTiming(job.LocationID)
-                                                                    Catch
-                                                                    End Try
-                                                                    If job.Matches(saved) Then Return 0
-                                                                End If
-                                                                Try
-                                                                    Dim markers As TrackTimingMarkers = job.Analyse(token)
-                                                                    token.ThrowIfCancellationRequested()
-                                                                    DatabaseHelper.SaveTiming(job.LocationID, markers)
-                                                                    Return 1
-                                                                Catch ex As OperationCanceledException
-                                                                    Throw
-                                                                Catch ex As Exception
-                                                                    KaraPlayerDiagnosticsHelper.LogEvent("Intensive scan failed: " & job.Audio & "; " & ex.Message)
-                                                                    Return -1
-                                                                End Try
-                                                            End Function, token)
-                    Select Case outcome
-                        Case 1 : UpdatedCount += 1
-                        Case 0 : SkippedCount += 1
-                        Case Else : FailedCount += 1
-                    End Select
-                    ProcessedCount += 1
-                    ' A running average over every processed job, kept markers included.
-                    AverageSeconds += (watch.Elapsed.TotalSeconds - AverageSeconds) / ProcessedCount
-                    ScanProgressBar.Value = Math.Min(ScanProgressBar.Maximum, ProcessedCount)
-                End While
-                ShowStatusMessage($"Scan complete: {UpdatedCount:N0} analysed; {SkippedCount:N0} kept; {FailedCount:N0} failed.")
-            Catch ex As OperationCanceledException
-                ShowStatusMessage($"Scan stopped after {ProcessedCount:N0} of {Jobs.Count:N0}; completed results are saved.")
-            Catch ex As Exception
-                ShowStatusMessage("Scan could not continue: " & ex.Message)
-            Finally
-                ScanRunning = False
-                Cancellation.Dispose()
-                Cancellation = Nothing
-                StopButton.Enabled = True
-                StartButton.Enabled = ProcessedCount < Jobs.Count
-            End Try
+            bri()
         End Sub
 
         Friend Sub ShowStatusMessage(ByVal message As String)
             StatusLabel.Text = message
         End Sub
     End Class
+#End If
 
 End Class
