@@ -31,6 +31,13 @@ Friend NotInheritable Class AudienceDisplayHost
 
     Public Sub New(Optional previewOnly As Boolean = False)
         Me.previewOnly = previewOnly
+        ' Mono: its X11 driver handles one thread's window events on whichever UI thread reads them
+        ' and libgdiplus text drawing is not thread-safe, so a second UI thread corrupts the first.
+        ' There the form runs on the creating thread's message loop instead.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            Run()
+            Return
+        End If
         ' Background thread, so an open audience form never keeps the process alive.
         worker = New Thread(AddressOf Run) With {
             .IsBackground = True,
@@ -106,7 +113,7 @@ Friend NotInheritable Class AudienceDisplayHost
         If discard IsNot Nothing Then discard()
     End Sub
 
-    Private Sub Run()
+    Private Async Sub Run()
         Volatile.Write(threadId, Environment.CurrentManagedThreadId)
         Try
             Using form As New frmAudienceDisplay(), renderer As New CdgRenderer(),
@@ -212,7 +219,14 @@ Friend NotInheritable Class AudienceDisplayHost
                                             End Sub
 
                     timer.Start()
-                    Application.Run(context)
+                    If worker Is Nothing Then
+                        ' Mono: the creating thread's loop runs the form; the rest follows the context's end.
+                        Dim ended As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
+                        AddHandler context.ThreadExit, Sub() ended.TrySetResult(True)
+                        Await ended.Task
+                    Else
+                        Application.Run(context)
+                    End If
                     timer.Stop()
                     ' Cleared while the form still exists, before Using disposes it.
                     form.UpdateLyricsImage(Nothing)
