@@ -26,6 +26,8 @@ Friend NotInheritable Class AudienceDisplayHost
     Private threadId As Integer
     Private stopped As Integer
     Private ReadOnly previewOnly As Boolean
+    ''' <summary>Mono only: continues Run after the shared message loop ends the context.</summary>
+    Private ReadOnly resumeRun As IEnumerator(Of Boolean)
 
     Public Event FormClosed As FormClosedEventHandler
 
@@ -35,11 +37,12 @@ Friend NotInheritable Class AudienceDisplayHost
         ' and libgdiplus text drawing is not thread-safe, so a second UI thread corrupts the first.
         ' There the form runs on the creating thread's message loop instead.
         If Type.GetType("Mono.Runtime") IsNot Nothing Then
-            Run()
+            resumeRun = Run().GetEnumerator()
+            resumeRun.MoveNext()
             Return
         End If
         ' Background thread, so an open audience form never keeps the process alive.
-        worker = New Thread(AddressOf Run) With {
+        worker = New Thread(Sub() Run().GetEnumerator().MoveNext()) With {
             .IsBackground = True,
             .Name = "KaraPlayer audience graphics",
             .Priority = ThreadPriority.AboveNormal
@@ -113,7 +116,7 @@ Friend NotInheritable Class AudienceDisplayHost
         If discard IsNot Nothing Then discard()
     End Sub
 
-    Private Async Sub Run()
+    Private Iterator Function Run() As IEnumerable(Of Boolean)
         Volatile.Write(threadId, Environment.CurrentManagedThreadId)
         Try
             Using form As New frmAudienceDisplay(), renderer As New CdgRenderer(),
@@ -220,10 +223,9 @@ Friend NotInheritable Class AudienceDisplayHost
 
                     timer.Start()
                     If worker Is Nothing Then
-                        ' Mono: the creating thread's loop runs the form; the rest follows the context's end.
-                        Dim ended As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
-                        AddHandler context.ThreadExit, Sub() ended.TrySetResult(True)
-                        Await ended.Task
+                        ' Mono: the creating thread's loop runs the form; the context's end resumes here.
+                        AddHandler context.ThreadExit, Sub() resumeRun.MoveNext()
+                        Yield True
                     Else
                         Application.Run(context)
                     End If
@@ -255,7 +257,7 @@ Friend NotInheritable Class AudienceDisplayHost
                     "Audience close notification failed: " & ex.ToString())
             End Try
         End Try
-    End Sub
+    End Function
 
     Public Sub SetIdleQrCodeImage(image As Image)
         ' The host owns the image from here: if the command never runs or fails, the image is
