@@ -77,11 +77,21 @@ Friend Module OnlineStandIn
         Return Email
     End Function
 
-    ''' <summary>Activates the coordinator through the account dialog's own method; returns its result.</summary>
+    ''' <summary>
+    ''' Activates the coordinator through the account dialog's own method and returns its result,
+    ''' once the subscription check that activation posts has finished too.
+    ''' </summary>
     Friend Function Activate(Presenter As KaraPlayer.frmPresenter, Coordinator As Object, Email As String, Code As String) As Boolean
+        Dim Activated As Boolean
         Using EmailBox As New TextBox() With {.Text = Email}, CodeBox As New TextBox() With {.Text = Code}
-            Return CallAsync(Of Boolean)(Presenter, "TryActivateCommercialOnlineV4Coordinator", Coordinator, EmailBox, CodeBox, False)
+            Activated = CallAsync(Of Boolean)(Presenter, "TryActivateCommercialOnlineV4Coordinator", Coordinator, EmailBox, CodeBox, False)
         End Using
+        Dim Deadline = DateTime.UtcNow.AddSeconds(60)
+        Do
+            If DateTime.UtcNow > Deadline Then Throw New TimeoutException("The subscription check did not finish.")
+            RunPosted()
+        Loop While CBool(GetPrivate(Presenter, "_commercialOnlineV4SubscriptionCheckInProgress"))
+        Return Activated
     End Function
 
     ''' <summary>
@@ -91,22 +101,30 @@ Friend Module OnlineStandIn
     ''' stands in for it while the call runs.
     ''' </summary>
     Friend Function CallAsync(Of T)(Target As Object, Name As String, ParamArray Arguments As Object()) As T
-        Dim Context As New TestThreadContext()
-        Threading.SynchronizationContext.SetSynchronizationContext(Context)
+        If ThreadContext Is Nothing Then ThreadContext = New TestThreadContext()
+        Threading.SynchronizationContext.SetSynchronizationContext(ThreadContext)
         Dim Pending = DirectCast(CallPrivate(Target, Name, Arguments), Task)
         Dim Deadline = DateTime.UtcNow.AddSeconds(60)
         Do Until Pending.IsCompleted
             If DateTime.UtcNow > Deadline Then Throw New TimeoutException("The online call did not finish.")
-            Context.RunPosted()
-            Application.DoEvents()
-            ' Mono puts its own context back whenever a control is created.
-            Threading.SynchronizationContext.SetSynchronizationContext(Context)
-            Threading.Thread.Sleep(5)
+            RunPosted()
         Loop
         Pending.GetAwaiter().GetResult()
         Dim Result = Pending.GetType().GetProperty("Result")
         Return If(Result Is Nothing, Nothing, DirectCast(Result.GetValue(Pending), T))
     End Function
+
+    <ThreadStatic>
+    Private ThreadContext As TestThreadContext
+
+    ''' <summary>Runs what was posted to this thread, its window messages included.</summary>
+    Private Sub RunPosted()
+        ThreadContext.RunPosted()
+        Application.DoEvents()
+        ' Mono puts its own context back whenever a control is created.
+        Threading.SynchronizationContext.SetSynchronizationContext(ThreadContext)
+        Threading.Thread.Sleep(5)
+    End Sub
 
     Private NotInheritable Class TestThreadContext
         Inherits Threading.SynchronizationContext
