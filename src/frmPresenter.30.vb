@@ -533,7 +533,9 @@ Partial Public Class frmPresenter
             CurrentLiveSearchSortAscending = True
         End If
         ' Sorting restarts the query from offset 0, so the order comes from the database across
-        ' all pages, not just the loaded rows.
+        ' all pages, not just the loaded rows. The glyph is set first: Show All keeps a sort
+        ' column only while its header shows one.
+        UpdateLiveSearchSortGlyph()
         If CurrentLiveSearchShowAllMode Then
             RunLiveSongShowAll()
         Else
