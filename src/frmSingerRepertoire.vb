@@ -201,6 +201,22 @@ Partial Public Class frmSingerRepertoire
 
     End Sub
 
+    ''' <summary>
+    ''' Mono's DataGridView binds again when its handle is created at the first show and selects
+    ''' its first row, which would pick a singer and a song and reset Starting Audio. The
+    ''' selections and audio that BuildInterface left are put back.
+    ''' </summary>
+    Protected Overrides Sub OnShown(e As EventArgs)
+        MyBase.OnShown(e)
+        If layoutPreview Then Return
+        RefreshSingerList()
+        ClearGridSelection(grdSongbook)
+        ClearGridSelection(grdRepertoire)
+        If IsEditMode AndAlso QueueEntryToEdit.TrackID > 0 AndAlso Not QueueEntryToEdit.IsSingerPlaceholder Then
+            SetStartingAudioSettings(QueueEntryToEdit.KeyChange, QueueEntryToEdit.TempoChange)
+        End If
+    End Sub
+
 #End Region
 
 #Region "Initialization And Shared Layout"
@@ -258,8 +274,13 @@ Partial Public Class frmSingerRepertoire
             chkKeepSingerInQueue.Checked = QueueEntryToEdit.KeepSingerInQueue
             UpdateCurrentQueueDetails()
             ' Only a real song is put into the Songbook search, so editing a singer-only entry
-            ' opens with an empty Songbook list.
-            If QueueEntryToEdit.TrackID > 0 AndAlso Not QueueEntryToEdit.IsSingerPlaceholder Then txtSongbookSearch.Text = QueueEntryToEdit.Song
+            ' opens with an empty Songbook list. The search is not debounced: RefreshSongbookList
+            ' below runs it at once, and a later timer tick would reset the entry's key and tempo.
+            If QueueEntryToEdit.TrackID > 0 AndAlso Not QueueEntryToEdit.IsSingerPlaceholder Then
+                SuppressSongbookSearchRefresh = True
+                txtSongbookSearch.Text = QueueEntryToEdit.Song
+                SuppressSongbookSearchRefresh = False
+            End If
         End If
         RefreshSingerList()
         RefreshSongbookList()
