@@ -2057,6 +2057,8 @@ Partial Public Class frmSingerRepertoire
             RaiseEvent OnlineRequestStatusChangeRequested(RemoteRequestID, "Removed")
         Next
         RefreshSingerQueueSongsList()
+        ' The top song is the one shown in the main queue, so the presenter refreshes it.
+        RaiseEvent QueueChanged()
 
     End Sub
 
@@ -2089,6 +2091,7 @@ Partial Public Class frmSingerRepertoire
                 Exit For
             End If
         Next
+        RaiseEvent QueueChanged()
 
     End Sub
 
