@@ -125,7 +125,7 @@ Friend Module QueueTestKit
     End Sub
 
     ''' <summary>Runs the message loop until the condition holds or ten seconds pass.</summary>
-    Friend Function PumpUntil(Condition As Func(Of Boolean)) As Boolean
+    Friend Function PumpMessagesUntil(Condition As Func(Of Boolean)) As Boolean
         Dim Clock = Stopwatch.StartNew()
         Do Until Condition() OrElse Clock.Elapsed.TotalSeconds > 10
             Application.DoEvents()
@@ -206,7 +206,7 @@ Public Class QueueJobTests
                          SearchBox.Text = "abba"
                          Assert.True(Debounce.Enabled)
                          Assert.Equal(0, Results.Rows.Count)
-                         Assert.True(PumpUntil(Function() Results.Rows.Count = 2))
+                         Assert.True(PumpMessagesUntil(Function() Results.Rows.Count = 2))
                          Assert.Equal({"Dancing Queen", "Waterloo"}, Results.Rows.Cast(Of DataGridViewRow)().Select(Function(r) DirectCast(r.DataBoundItem, TrackSearchResult).Title).OrderBy(Function(t) t))
                          SearchBox.Text = "a"
                          Assert.Equal(0, Results.Rows.Count)
@@ -236,7 +236,7 @@ Public Class QueueJobTests
                          Dim SearchBox As TextBox = GetPrivate(Presenter, "txtLiveSearch")
                          Dim Results As DataGridView = GetPrivate(Presenter, "grdLiveSearchResults")
                          SearchBox.Text = "hello"
-                         Assert.True(PumpUntil(Function() Results.Rows.Count = 1))
+                         Assert.True(PumpMessagesUntil(Function() Results.Rows.Count = 1))
                          CallPrivate(Presenter, "grdLiveSearchResults_CellMouseDown", Results, New DataGridViewCellMouseEventArgs(1, 0, 5, 5, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0)))
                          Dim Menu As ContextMenuStrip = GetPrivate(Presenter, "LiveSearchMenu")
                          Using Answers As New DialogAnswers(TypeSinger("Alice"), Press("Create New Singer"), Press("Create Singer"))
@@ -247,7 +247,7 @@ Public Class QueueJobTests
                          Assert.Equal("", SearchBox.Text)
 
                          SearchBox.Text = "waterloo"
-                         Assert.True(PumpUntil(Function() Results.Rows.Count = 1))
+                         Assert.True(PumpMessagesUntil(Function() Results.Rows.Count = 1))
                          Using Answers As New DialogAnswers(TypeSinger("Bob"), Press("Create New Singer"), Press("Create Singer"))
                              CallPrivate(Presenter, "grdLiveSearchResults_CellDoubleClick", Results, New DataGridViewCellEventArgs(1, 0))
                              Assert.Empty(Answers.Unexpected)
@@ -440,7 +440,7 @@ Public Class QueueJobTests
                          CallPrivate(Presenter, "StartSelectedQueuedPerformance")
                          Assert.Equal("Playing", Stored("Status", IDs(0)))
                          Assert.Equal("Waiting", Stored("CallStatus", IDs(1)))
-                         Assert.True(PumpUntil(Function() Stored("CallStatus", IDs(1)) = "Called"))
+                         Assert.True(PumpMessagesUntil(Function() Stored("CallStatus", IDs(1)) = "Called"))
                          CallPrivate(Presenter, "DisposeAudio")
                      End Using
                  End Sub)
@@ -494,7 +494,7 @@ Public Class QueueRuleTests
                               Dim Results As DataGridView = GetPrivate(Presenter, "grdLiveSearchResults")
                               For Each Title In {"hello", "waterloo"}
                                   SearchBox.Text = Title
-                                  Assert.True(PumpUntil(Function() Results.Rows.Count = 1))
+                                  Assert.True(PumpMessagesUntil(Function() Results.Rows.Count = 1))
                                   ' The second time the name is known and the existing singer is offered.
                                   Using Answers As New DialogAnswers(TypeSinger("Alice"), Press("Create New Singer"), Press(If(Title = "hello", "Create Singer", "Use Current Singer Name")))
                                       CallPrivate(Presenter, "AddSelectedSearchTrackToQueue")
@@ -527,7 +527,7 @@ Public Class QueueRuleTests
                               Dim SearchBox As TextBox = GetPrivate(Presenter, "txtLiveSearch")
                               Dim Results As DataGridView = GetPrivate(Presenter, "grdLiveSearchResults")
                               SearchBox.Text = "hello"
-                              Assert.True(PumpUntil(Function() Results.Rows.Count = 1))
+                              Assert.True(PumpMessagesUntil(Function() Results.Rows.Count = 1))
                               Using Answers As New DialogAnswers(TypeSinger("   "),
                                                                  OnDialog(Of frmAddSingerToQueue)(Sub(Dialog) CreateEnabled = DirectCast(GetPrivate(Dialog, "cmdAddNewSinger"), Button).Enabled),
                                                                  Press("Cancel"))
