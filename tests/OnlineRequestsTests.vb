@@ -9,9 +9,9 @@ Imports KaraPlayerOnlineStandIn
 ''' </summary>
 Friend Module OnlineTestKit
 
-    Friend Const VenueCode As String = "CROWN42"
+    Friend Const SeededVenueCode As String = "CROWN42"
 
-    Friend Sub Execute(Sql As String, ParamArray Values As Object())
+    Friend Sub SqlExecute(Sql As String, ParamArray Values As Object())
         Using Connection = DatabaseHelper.GetConnection()
             Connection.Open()
             Using Command = Connection.CreateCommand()
@@ -25,40 +25,40 @@ Friend Module OnlineTestKit
     End Sub
 
     ''' <summary>Adds an active library song with one available location.</summary>
-    Friend Sub AddSong(Disc As String, Artist As String, Title As String)
-        Execute("INSERT OR IGNORE INTO Libraries(LibraryKey, LibraryName) VALUES ('tests', 'Tests');")
-        Execute("INSERT OR IGNORE INTO LibraryFolders(LibraryID, RelativeFolderPath) VALUES (1, '');")
-        Execute("INSERT INTO Tracks(DiscCode, Artist, Title, NormalisedDiscCode, NormalisedArtist, NormalisedTitle) VALUES ($p0, $p1, $p2, UPPER($p0), UPPER($p1), UPPER($p2));", Disc, Artist, Title)
-        Execute("INSERT INTO TrackLocations(TrackID, LibraryFolderID, RelativeMp3Path, RelativeCdgPath) VALUES (last_insert_rowid(), 1, $p0, $p1);", Disc & ".mp3", Disc & ".cdg")
+    Friend Sub AddLibrarySong(Disc As String, Artist As String, Title As String)
+        SqlExecute("INSERT OR IGNORE INTO Libraries(LibraryKey, LibraryName) VALUES ('tests', 'Tests');")
+        SqlExecute("INSERT OR IGNORE INTO LibraryFolders(LibraryID, RelativeFolderPath) VALUES (1, '');")
+        SqlExecute("INSERT INTO Tracks(DiscCode, Artist, Title, NormalisedDiscCode, NormalisedArtist, NormalisedTitle) VALUES ($p0, $p1, $p2, UPPER($p0), UPPER($p1), UPPER($p2));", Disc, Artist, Title)
+        SqlExecute("INSERT INTO TrackLocations(TrackID, LibraryFolderID, RelativeMp3Path, RelativeCdgPath) VALUES (last_insert_rowid(), 1, $p0, $p1);", Disc & ".mp3", Disc & ".cdg")
     End Sub
 
     ''' <summary>
     ''' A fresh database with a running show at "The Crown", whose online requests are active under
-    ''' VenueCode, three songs and one singer known at the venue. Returns the venue ID.
+    ''' SeededVenueCode, three songs and one singer known at the venue. Returns the venue ID.
     ''' </summary>
-    Friend Function SeedShow() As Integer
+    Friend Function SeedOnlineShow() As Integer
         FreshDatabase()
         FreshIdentity()
         Dim VenueID As Integer = DatabaseHelper.GetOrCreateVenue("The Crown")
         DatabaseHelper.StartNewShow(VenueID)
-        DatabaseHelper.SaveVenueOnlineRequestCode(VenueID, VenueCode)
+        DatabaseHelper.SaveVenueOnlineRequestCode(VenueID, SeededVenueCode)
         DatabaseHelper.SaveVenueOnlineRequestStatus(VenueID, "Active online")
-        AddSong("SF001", "Queen", "Bohemian Rhapsody")
-        AddSong("SF002", "ABBA", "Dancing Queen")
-        AddSong("SF003", "Oasis", "Wonderwall")
-        Execute("INSERT INTO Singers(DisplayName, NormalisedDisplayName) VALUES ('Alice Smith', 'ALICE SMITH');")
-        Execute("INSERT INTO SingerVenues(SingerID, VenueID, TimesUsed) VALUES (last_insert_rowid(), $p0, 2);", VenueID)
+        AddLibrarySong("SF001", "Queen", "Bohemian Rhapsody")
+        AddLibrarySong("SF002", "ABBA", "Dancing Queen")
+        AddLibrarySong("SF003", "Oasis", "Wonderwall")
+        SqlExecute("INSERT INTO Singers(DisplayName, NormalisedDisplayName) VALUES ('Alice Smith', 'ALICE SMITH');")
+        SqlExecute("INSERT INTO SingerVenues(SingerID, VenueID, TimesUsed) VALUES (last_insert_rowid(), $p0, 2);", VenueID)
         Return VenueID
     End Function
 
-    Friend Function Request(RemoteID As Integer, Singer As String, Artist As String, Title As String, Token As String) As DatabaseHelper.OnlineRequestSummary
-        Return New DatabaseHelper.OnlineRequestSummary With {.RemoteRequestID = RemoteID, .VenueCode = VenueCode, .SingerName = Singer, .Artist = Artist, .Title = Title, .RequesterToken = Token}
+    Friend Function PhoneRequest(RemoteID As Integer, Singer As String, Artist As String, Title As String, Token As String) As DatabaseHelper.OnlineRequestSummary
+        Return New DatabaseHelper.OnlineRequestSummary With {.RemoteRequestID = RemoteID, .VenueCode = SeededVenueCode, .SingerName = Singer, .Artist = Artist, .Title = Title, .RequesterToken = Token}
     End Function
 
     ''' <summary>Stores requests for the running show as a fetch does.</summary>
     Friend Sub StoreRequests(ParamArray Requests As DatabaseHelper.OnlineRequestSummary())
         Dim Show = DatabaseHelper.GetRecoverableShowSummary()
-        DatabaseHelper.SaveFetchedOnlineRequests(Show.ShowID, Show.VenueID, VenueCode, Requests.ToList())
+        DatabaseHelper.SaveFetchedOnlineRequests(Show.ShowID, Show.VenueID, SeededVenueCode, Requests.ToList())
     End Sub
 
     ''' <summary>
@@ -66,7 +66,7 @@ Friend Module OnlineTestKit
     ''' WinForms context posts every await's continuation through one control made on the first UI
     ''' thread of the process, an earlier test's thread; it is pointed at this test's window.
     ''' </summary>
-    Friend Function LoadShow() As frmPresenter
+    Friend Function LoadOnlineShow() As frmPresenter
         Dim Presenter As frmPresenter = LoadPresenter()
         GetType(WindowsFormsSynchronizationContext).GetField("invoke_control", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Presenter)
         CallPrivate(Presenter, "ApplyCurrentShow", DatabaseHelper.GetRecoverableShowSummary())
@@ -81,26 +81,26 @@ Friend Module OnlineTestKit
         Next
     End Sub
 
-    Friend Function Find(Of T As Control)(Parent As Control, Name As String) As T
+    Friend Function FindNamed(Of T As Control)(Parent As Control, Name As String) As T
         Return Parent.Controls.Find(Name, True).OfType(Of T)().FirstOrDefault()
     End Function
 
-    Friend Function AllControls(Parent As Control) As IEnumerable(Of Control)
-        Return Parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    Friend Function ControlsWithin(Parent As Control) As IEnumerable(Of Control)
+        Return Parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(ControlsWithin(c)))
     End Function
 
-    Friend Function FindButton(Parent As Control, Text As String) As Button
-        Return AllControls(Parent).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = Text)
+    Friend Function FindButtonByText(Parent As Control, Text As String) As Button
+        Return ControlsWithin(Parent).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = Text)
     End Function
 
     ''' <summary>
     ''' A step that clicks a button in the window with the given title, once it is enabled. The
     ''' click is posted, so a window it opens does not stop the driver's timer.
     ''' </summary>
-    Friend Function Click(Title As String, ButtonText As String) As Func(Of Form, Boolean)
+    Friend Function ClickOn(Title As String, ButtonText As String) As Func(Of Form, Boolean)
         Return Function(Window)
                    If Window.Text <> Title Then Return False
-                   Dim Target = FindButton(Window, ButtonText)
+                   Dim Target = FindButtonByText(Window, ButtonText)
                    If Target Is Nothing OrElse Not Target.Enabled Then Return False
                    Window.BeginInvoke(New Action(AddressOf Target.PerformClick))
                    Return True
@@ -108,7 +108,7 @@ Friend Module OnlineTestKit
     End Function
 
     ''' <summary>Clicks a row of a grid as a user would, so the grid's click handlers run.</summary>
-    Friend Sub ClickRow(Grid As DataGridView, RowIndex As Integer)
+    Friend Sub ClickGridRow(Grid As DataGridView, RowIndex As Integer)
         CallPrivate(Grid, "OnCellClick", New DataGridViewCellEventArgs(0, RowIndex))
     End Sub
 
@@ -154,7 +154,7 @@ Friend Module OnlineTestKit
         End Sub
 
         ''' <summary>
-        ''' Every step taken. Checked from PumpUntil, it holds only once the last window answered
+        ''' Every step taken. Checked from PumpFor, it holds only once the last window answered
         ''' has closed and the code that opened it has run on.
         ''' </summary>
         Friend Function Finished() As Boolean
@@ -172,7 +172,7 @@ Friend Module OnlineTestKit
     End Class
 
     ''' <summary>Runs the UI thread's messages until the condition holds, as the program's loop would.</summary>
-    Friend Sub PumpUntil(Condition As Func(Of Boolean), Optional Seconds As Integer = 20)
+    Friend Sub PumpFor(Condition As Func(Of Boolean), Optional Seconds As Integer = 20)
         Dim Deadline = DateTime.UtcNow.AddSeconds(Seconds)
         While Not Condition()
             If DateTime.UtcNow > Deadline Then Throw New TimeoutException("The program did not finish in time. Windows: " & String.Join(" / ", ModalDriver.Latest?.Seen))
@@ -185,13 +185,13 @@ Friend Module OnlineTestKit
     Friend Function ChooseMatches(Optional ChooseSinger As Boolean = True, Optional KeyUps As Integer = 0) As Func(Of Form, Boolean)
         Return Function(Window)
                    If Window.Text <> "Add Online Request to Queue" Then Return False
-                   Dim Tracks = Find(Of DataGridView)(Window, "grdOnlineRequestTrackMatches")
-                   Dim Singers = Find(Of DataGridView)(Window, "grdOnlineRequestSingerMatches")
+                   Dim Tracks = FindNamed(Of DataGridView)(Window, "grdOnlineRequestTrackMatches")
+                   Dim Singers = FindNamed(Of DataGridView)(Window, "grdOnlineRequestSingerMatches")
                    If Tracks.Rows.Count = 0 OrElse (ChooseSinger AndAlso Singers.Rows.Count = 0) Then Return False
-                   ClickRow(Tracks, 0)
-                   If ChooseSinger Then ClickRow(Singers, 0)
+                   ClickGridRow(Tracks, 0)
+                   If ChooseSinger Then ClickGridRow(Singers, 0)
                    For Index = 1 To KeyUps
-                       FindButton(Window, "+1").PerformClick()
+                       FindButtonByText(Window, "+1").PerformClick()
                    Next
                    Return True
                End Function
@@ -200,12 +200,12 @@ Friend Module OnlineTestKit
     ''' <summary>
     ''' Awaits one of the program's async methods, running this thread's messages meanwhile. Its
     ''' continuations, and those of work it leaves running, come back through the WinForms context
-    ''' to this window (see LoadShow).
+    ''' to this window (see LoadOnlineShow).
     ''' </summary>
-    Friend Function Run(Of T)(Presenter As frmPresenter, Name As String, ParamArray Arguments As Object()) As T
+    Friend Function AwaitProgram(Of T)(Presenter As frmPresenter, Name As String, ParamArray Arguments As Object()) As T
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Dim Pending = DirectCast(CallPrivate(Presenter, Name, Arguments), Task)
-        PumpUntil(Function() Pending.IsCompleted)
+        PumpFor(Function() Pending.IsCompleted)
         Pending.GetAwaiter().GetResult()
         Dim Result = Pending.GetType().GetProperty("Result")
         Return If(Result Is Nothing, Nothing, DirectCast(Result.GetValue(Pending), T))
@@ -213,17 +213,20 @@ Friend Module OnlineTestKit
 
     ''' <summary>
     ''' Behind the gate: a paid account on the stand-in, this computer activated for it through the
-    ''' account dialog's own method, and the show's venue registered. Returns the venue's online code.
+    ''' account dialog's own method, and the show's venue registered, until the window is disposed.
+    ''' Returns the venue's online code.
     ''' </summary>
     Friend Function GoPaid(Presenter As frmPresenter, Optional ByRef Email As String = Nothing) As String
+        ' Later tests start on an unactivated computer again.
+        AddHandler Presenter.Disposed, Sub() FreshIdentity()
         Dim Code As String = Nothing
         Email = NewAccount(True, Code)
         Using EmailBox As New TextBox() With {.Text = Email}, CodeBox As New TextBox() With {.Text = Code}
-            Assert.True(Run(Of Boolean)(Presenter, "TryActivateCommercialOnlineV4Coordinator", TrustStandIn(Presenter), EmailBox, CodeBox, False))
+            Assert.True(AwaitProgram(Of Boolean)(Presenter, "TryActivateCommercialOnlineV4Coordinator", TrustStandIn(Presenter), EmailBox, CodeBox, False))
         End Using
         ' Turning online requests on from the Settings tab saves the service address shown there.
         DatabaseHelper.SaveOnlineRequestsApiBaseUrl(DirectCast(GetPrivate(Presenter, "txtSettingsOnlineRequestsApiBaseUrl"), TextBox).Text)
-        Return Run(Of String)(Presenter, "EnsureCommercialOnlineV4VenueContextForCurrentVenueAsync", Nothing, Threading.CancellationToken.None)
+        Return AwaitProgram(Of String)(Presenter, "EnsureCommercialOnlineV4VenueContextForCurrentVenueAsync", Nothing, Threading.CancellationToken.None)
     End Function
 
     ''' <summary>Public requests open at the service and in the program, as after Open Requests.</summary>
@@ -234,20 +237,20 @@ Friend Module OnlineTestKit
         Return Venue
     End Function
 
-    Friend Function Stored(Optional Condition As String = "1 = 1") As Long
+    Friend Function StoredRequests(Optional Condition As String = "1 = 1") As Long
         Return CLng(QueryScalar("SELECT COUNT(*) FROM OnlineRequests WHERE " & Condition))
     End Function
 
-    Friend Function Waiting() As Long
+    Friend Function WaitingStatuses() As Long
         Return CLng(QueryScalar("SELECT COUNT(*) FROM OnlineRequestStatusOutbox"))
     End Function
 
-    Friend Function Shown(Presenter As frmPresenter, GridName As String) As Integer
+    Friend Function GridRows(Presenter As frmPresenter, GridName As String) As Integer
         Return DirectCast(GetPrivate(Presenter, GridName), DataGridView).Rows.Count
     End Function
 
     ''' <summary>Queues a stored request for a new singer through the match dialog's kernel.</summary>
-    Friend Function QueueRequest(Presenter As frmPresenter, RemoteID As Integer) As DatabaseHelper.QueueEntrySummary
+    Friend Function QueueOnlineRequest(Presenter As frmPresenter, RemoteID As Integer) As DatabaseHelper.QueueEntrySummary
         Dim Show = DatabaseHelper.GetRecoverableShowSummary()
         Dim Request = DatabaseHelper.GetNewLocalOnlineRequests(Show.ShowID, Show.VenueID).Single(Function(r) r.RemoteRequestID = RemoteID)
         Dim Track = DatabaseHelper.SearchAvailableTracks(Request.Title, 1).Single()
@@ -256,11 +259,11 @@ Friend Module OnlineTestKit
     End Function
 
     ''' <summary>A step that writes a message in the singer message window and sends it.</summary>
-    Friend Function Compose(Message As String) As Func(Of Form, Boolean)
+    Friend Function ComposeMessage(Message As String) As Func(Of Form, Boolean)
         Return Function(Window)
                    If Window.Text <> "Message singer" Then Return False
-                   AllControls(Window).OfType(Of TextBox)().First(Function(t) t.MaxLength = 300).Text = Message
-                   Return Click("Message singer", "Send message")(Window)
+                   ControlsWithin(Window).OfType(Of TextBox)().First(Function(t) t.MaxLength = 300).Text = Message
+                   Return ClickOn("Message singer", "Send message")(Window)
                End Function
     End Function
 
@@ -270,13 +273,13 @@ Public Class OnlineRequestMatchTests
 
     <Fact>
     Public Sub RequestIsQueuedForAnExistingSingerThroughTheMatchDialog()
-        Dim VenueID = SeedShow()
-        StoreRequests(Request(101, "Alice Smith", "Queen", "Bohemian Rhapsody", "tok-alice"))
+        Dim VenueID = SeedOnlineShow()
+        StoreRequests(PhoneRequest(101, "Alice Smith", "Queen", "Bohemian Rhapsody", "tok-alice"))
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(),
+                     Using Presenter = LoadOnlineShow(),
                            Driver As New ModalDriver(ChooseMatches(KeyUps:=2),
-                                                     Click("Add Online Request to Queue", "Add to Queue"),
-                                                     Click("Add to Queue", "Confirm"))
+                                                     ClickOn("Add Online Request to Queue", "Add to Queue"),
+                                                     ClickOn("Add to Queue", "Confirm"))
                          SelectRequest(Presenter, 101)
                          CallPrivate(Presenter, "cmdOnlineRequestsAddToQueue_Click", Presenter, EventArgs.Empty)
                          Driver.AssertDone()
@@ -297,17 +300,17 @@ Public Class OnlineRequestMatchTests
 
     <Fact>
     Public Sub RequestIsQueuedForANewSingerWithNotesThroughTheMatchDialog()
-        SeedShow()
-        StoreRequests(Request(102, "Bob Jones", "ABBA", "Dancing Queen", "tok-bob"))
+        SeedOnlineShow()
+        StoreRequests(PhoneRequest(102, "Bob Jones", "ABBA", "Dancing Queen", "tok-bob"))
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(),
+                     Using Presenter = LoadOnlineShow(),
                            Driver As New ModalDriver(ChooseMatches(ChooseSinger:=False),
                                                      Function(Window)
-                                                         Find(Of TextBox)(Window, "lblOnlineRequestSingerStatus").Text = "First time here"
+                                                         FindNamed(Of TextBox)(Window, "lblOnlineRequestSingerStatus").Text = "First time here"
                                                          Return True
                                                      End Function,
-                                                     Click("Add Online Request to Queue", "Create New Singer"),
-                                                     Click("Create New Singer", "Confirm"))
+                                                     ClickOn("Add Online Request to Queue", "Create New Singer"),
+                                                     ClickOn("Create New Singer", "Confirm"))
                          SelectRequest(Presenter, 102)
                          CallPrivate(Presenter, "cmdOnlineRequestsAddToQueue_Click", Presenter, EventArgs.Empty)
                          Driver.AssertDone()
@@ -328,22 +331,22 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub CheckingOnlineStoresEachRequestOnceAndMarksThemFetchedAHundredAtATime()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver()
                          Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
                          For Index = 1 To 150
                              Server.Service.SubmitRequest(Venue.VenueCode, "Singer " & Index, "Oasis", "Wonderwall", "tok-" & Index)
                          Next
 
-                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", False)
-                         Assert.Equal(150L, Stored())
+                         AwaitProgram(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", False)
+                         Assert.Equal(150L, StoredRequests())
                          Assert.Equal(100, Venue.Requests.Where(Function(r) r.Fetched).Count())
                          ' The next check gets the other fifty again: they are stored once and marked now.
-                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", False)
-                         Assert.Equal(150L, Stored())
+                         AwaitProgram(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", False)
+                         Assert.Equal(150L, StoredRequests())
                          Assert.True(Venue.Requests.All(Function(r) r.Fetched))
-                         Assert.Equal(150, Shown(Presenter, "grdOnlineRequests"))
+                         Assert.Equal(150, GridRows(Presenter, "grdOnlineRequests"))
                          Driver.AssertDone()
                      End Using
                  End Sub)
@@ -351,18 +354,18 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub PollingFetchesNewRequestsFlashesTheTabAndWarnsOnceWhenTheServiceCannotBeReached()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver()
                          Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
                          Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "Oasis", "Wonderwall", "tok-carol")
                          Dim Poll = Sub()
                                         CallPrivate(Presenter, "tmrOnlineRequestsAutoCheck_Tick", Presenter, EventArgs.Empty)
-                                        PumpUntil(Function() Not CBool(GetPrivate(Presenter, "OnlineRequestsAutoCheckInProgress")))
+                                        PumpFor(Function() Not CBool(GetPrivate(Presenter, "OnlineRequestsAutoCheckInProgress")))
                                     End Sub
 
                          Poll()
-                         Assert.Equal(1L, Stored())
+                         Assert.Equal(1L, StoredRequests())
                          Assert.True(DirectCast(GetPrivate(Presenter, "tmrOnlineRequestsTabFlash"), Timer).Enabled)
 
                          ' Nothing answers (the client's way to the service leads nowhere): one
@@ -392,17 +395,17 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub ChecksStopAtTheGateOnceTheSubscriptionLapses()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver()
                          Dim Email As String = Nothing
                          Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter, Email))
                          Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "Oasis", "Wonderwall", "tok-carol")
                          Server.Service.SetAccountPaid(Email, False)
-                         Run(Of Object)(Presenter, "CheckCommercialOnlineV4SubscriptionAsync")
+                         AwaitProgram(Of Object)(Presenter, "CheckCommercialOnlineV4SubscriptionAsync")
 
-                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
-                         Assert.Equal(0L, Stored())
+                         AwaitProgram(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+                         Assert.Equal(0L, StoredRequests())
                          Assert.False(Venue.Requests.Single().Fetched)
                          Assert.False(DirectCast(GetPrivate(Presenter, "cmdOnlineRequestsOpenClose"), Button).Enabled)
                          Assert.False(CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
@@ -413,23 +416,23 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub OpeningAndClosingPublicRequestsChangesThemAtTheService()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Close Song Requests", "Close Requests"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ClickOn("Close Song Requests", "Close Requests"))
                          Dim Venue = Server.Service.FindVenue(GoPaid(Presenter))
                          ' The schedule's Refresh reads the state from the service: closed.
-                         Run(Of Object)(Presenter, "RefreshOnlineRequestOpeningScheduleStatusAsync")
+                         AwaitProgram(Of Object)(Presenter, "RefreshOnlineRequestOpeningScheduleStatusAsync")
                          Assert.False(CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
                          ' Opening needs an assigned songbook, as the service has it after Assign.
                          Dim Songbook As New StandInSongbook With {.SongbookID = 9001, .OwnerEmail = Venue.OwnerEmail, .SongbookName = "Master Songbook"}
                          Server.Service.Songbooks.Add(Songbook)
                          Venue.AssignedSongbookID = Songbook.SongbookID
-                         Run(Of Object)(Presenter, "LoadOnlineSongbooksForSongbookTabAsync", False)
+                         AwaitProgram(Of Object)(Presenter, "LoadOnlineSongbooksForSongbookTabAsync", False)
 
                          CallPrivate(Presenter, "cmdOnlineRequestsOpenClose_Click", Presenter, EventArgs.Empty)
-                         PumpUntil(Function() CInt(Venue.Settings("PublicRequestsOpen")) = 1 AndAlso CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
+                         PumpFor(Function() CInt(Venue.Settings("PublicRequestsOpen")) = 1 AndAlso CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
                          CallPrivate(Presenter, "cmdOnlineRequestsOpenClose_Click", Presenter, EventArgs.Empty)
-                         PumpUntil(Function() CInt(Venue.Settings("PublicRequestsOpen")) = 0 AndAlso Not CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
+                         PumpFor(Function() CInt(Venue.Settings("PublicRequestsOpen")) = 0 AndAlso Not CBool(CallPrivate(Presenter, "IsCurrentVenuePublicRequestsOpen")))
                          Driver.AssertDone()
                      End Using
                  End Sub)
@@ -437,16 +440,18 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub RequestLimitPerPhoneIsSentToTheService()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver()
                          Dim Venue = Server.Service.FindVenue(GoPaid(Presenter))
+                         ' Each change is saved at once, so each is waited for in turn.
                          DirectCast(GetPrivate(Presenter, "cboOnlineRequestsLimit"), ComboBox).SelectedItem = "4"
+                         PumpFor(Function() Venue.RequestLimitPerSession = 4)
                          DirectCast(GetPrivate(Presenter, "chkOnlineRequestsLimitUnlimited"), CheckBox).Checked = False
-                         PumpUntil(Function() Venue.RequestLimitEnabled AndAlso Venue.RequestLimitPerSession = 4)
+                         PumpFor(Function() Venue.RequestLimitEnabled AndAlso Venue.RequestLimitPerSession = 4)
 
                          DirectCast(GetPrivate(Presenter, "chkOnlineRequestsLimitUnlimited"), CheckBox).Checked = True
-                         PumpUntil(Function() Not Venue.RequestLimitEnabled)
+                         PumpFor(Function() Not Venue.RequestLimitEnabled)
                          Driver.AssertDone()
                      End Using
                  End Sub)
@@ -454,13 +459,13 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub OpeningScheduleIsSavedAtTheServiceInItsFormat()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver()
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver()
                          Dim Settings = Server.Service.FindVenue(GoPaid(Presenter)).Settings
                          Dim Save = Sub(Mode As String)
                                         CallPrivate(Presenter, "cmdOnlineRequestsSaveSchedule_Click", Presenter, EventArgs.Empty)
-                                        PumpUntil(Function() CStr(GetPrivate(Presenter, "CurrentOnlineRequestsScheduleMode")) = Mode)
+                                        PumpFor(Function() CStr(GetPrivate(Presenter, "CurrentOnlineRequestsScheduleMode")) = Mode)
                                     End Sub
                          DirectCast(GetPrivate(Presenter, "radOnlineRequestsScheduleWeekly"), RadioButton).Checked = True
                          Dim Days = DirectCast(GetPrivate(Presenter, "cboOnlineRequestsWeeklyDay"), ComboBox)
@@ -483,41 +488,41 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub StatusUpdatesThatFailOrWaitBehindTheGateAreDeliveredLater()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Ignore Online Request", "Ignore Request"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ClickOn("Ignore Online Request", "Ignore Request"))
                          Dim Email As String = Nothing
                          Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter, Email))
                          Dim Dave = Server.Service.SubmitRequest(Venue.VenueCode, "Dave", "Oasis", "Wonderwall", "tok-dave")
                          Dim Carol = Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "ABBA", "Dancing Queen", "tok-carol")
-                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+                         AwaitProgram(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
                          Dim Delivering = Function() CBool(GetPrivate(Presenter, "OnlineRequestStatusOutboxDeliveryInProgress"))
 
                          ' The service has lost the request: the update fails and stays in the outbox.
                          Venue.Requests.Remove(Dave)
                          SelectRequest(Presenter, Dave.RequestID)
                          CallPrivate(Presenter, "cmdOnlineRequestsIgnore_Click", Presenter, EventArgs.Empty)
-                         PumpUntil(Function() Not Delivering() AndAlso CLng(QueryScalar("SELECT AttemptCount FROM OnlineRequestStatusOutbox")) = 1)
+                         PumpFor(Function() Not Delivering() AndAlso CLng(QueryScalar("SELECT AttemptCount FROM OnlineRequestStatusOutbox")) = 1)
                          Assert.Contains("not at this venue", CStr(QueryScalar("SELECT LastError FROM OnlineRequestStatusOutbox")))
                          Assert.Equal("Ignored", QueryScalar("SELECT LocalStatus FROM OnlineRequests WHERE RemoteRequestID = " & Dave.RequestID))
-                         Assert.Equal(1, Shown(Presenter, "grdOnlineRequests"))
+                         Assert.Equal(1, GridRows(Presenter, "grdOnlineRequests"))
 
                          ' Found again: the next refresh delivers it.
                          Venue.Requests.Add(Dave)
                          CallPrivate(Presenter, "RefreshOnlineRequestsTab", True)
-                         PumpUntil(Function() Not Delivering() AndAlso Waiting() = 0)
+                         PumpFor(Function() Not Delivering() AndAlso WaitingStatuses() = 0)
                          Assert.Equal("Ignored", Dave.Status)
 
                          ' Lapsed: the queued status waits untried until access is confirmed again.
                          Server.Service.SetAccountPaid(Email, False)
-                         Run(Of Object)(Presenter, "CheckCommercialOnlineV4SubscriptionAsync")
-                         QueueRequest(Presenter, Carol.RequestID)
+                         AwaitProgram(Of Object)(Presenter, "CheckCommercialOnlineV4SubscriptionAsync")
+                         QueueOnlineRequest(Presenter, Carol.RequestID)
                          Assert.Equal(0L, CLng(QueryScalar("SELECT AttemptCount FROM OnlineRequestStatusOutbox")))
                          Assert.Equal("Pending", Carol.Status)
                          Server.Service.SetAccountPaid(Email, True)
-                         Run(Of Object)(Presenter, "CheckCommercialOnlineV4SubscriptionAsync")
+                         AwaitProgram(Of Object)(Presenter, "CheckCommercialOnlineV4SubscriptionAsync")
                          CallPrivate(Presenter, "RefreshOnlineRequestsTab", True)
-                         PumpUntil(Function() Not Delivering() AndAlso Waiting() = 0)
+                         PumpFor(Function() Not Delivering() AndAlso WaitingStatuses() = 0)
                          Assert.Equal("Queued", Carol.Status)
                          Driver.AssertDone()
                      End Using
@@ -526,28 +531,28 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub BlockingHidesTheRequestersRequestsAtTheServiceAndUnblockingRestoresThem()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Block Online Requester", "Block Requester"), Click("Unblock Online Requester", "Unblock"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ClickOn("Block Online Requester", "Block Requester"), ClickOn("Unblock Online Requester", "Unblock"))
                          Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
                          Dim Dave = Server.Service.SubmitRequest(Venue.VenueCode, "Dave", "Oasis", "Wonderwall", "tok-dave")
                          Server.Service.SubmitRequest(Venue.VenueCode, "Dave again", "Queen", "Bohemian Rhapsody", "tok-dave")
                          Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "ABBA", "Dancing Queen", "tok-carol")
-                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+                         AwaitProgram(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
 
                          SelectRequest(Presenter, Dave.RequestID)
                          CallPrivate(Presenter, "cmdOnlineRequestsBlockRequester_Click", Presenter, EventArgs.Empty)
-                         PumpUntil(Function() Dave.Status = "Ignored")
+                         PumpFor(Function() Dave.Status = "Ignored")
                          Assert.Contains("tok-dave", Venue.BlockedRequesters)
                          Assert.Throws(Of InvalidOperationException)(Sub() Server.Service.SubmitRequest(Venue.VenueCode, "Dave", "Oasis", "Wonderwall", "tok-dave"))
-                         Assert.Equal(1, Shown(Presenter, "grdOnlineRequests"))
-                         Assert.Equal(1, Shown(Presenter, "grdBlockedOnlineRequesters"))
+                         Assert.Equal(1, GridRows(Presenter, "grdOnlineRequests"))
+                         Assert.Equal(1, GridRows(Presenter, "grdBlockedOnlineRequesters"))
 
                          DirectCast(GetPrivate(Presenter, "grdBlockedOnlineRequesters"), DataGridView).Rows(0).Selected = True
                          CallPrivate(Presenter, "cmdOnlineRequestsUnblockRequester_Click", Presenter, EventArgs.Empty)
                          Assert.DoesNotContain("tok-dave", Venue.BlockedRequesters)
-                         Assert.Equal(3, Shown(Presenter, "grdOnlineRequests"))
-                         Assert.Equal(0, Shown(Presenter, "grdBlockedOnlineRequesters"))
+                         Assert.Equal(3, GridRows(Presenter, "grdOnlineRequests"))
+                         Assert.Equal(0, GridRows(Presenter, "grdBlockedOnlineRequesters"))
                          Driver.AssertDone()
                      End Using
                  End Sub)
@@ -555,18 +560,18 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub BlockingAQueuedSingerBlocksTheRequesterOfTheLinkedRequest()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Block Online Singer", "Block Singer"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ClickOn("Block Online Singer", "Block Singer"))
                          Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
                          Dim Dave = Server.Service.SubmitRequest(Venue.VenueCode, "Dave", "Oasis", "Wonderwall", "tok-dave")
-                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
-                         Dim Entry = QueueRequest(Presenter, Dave.RequestID)
+                         AwaitProgram(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+                         Dim Entry = QueueOnlineRequest(Presenter, Dave.RequestID)
 
                          CallPrivate(Presenter, "BlockLinkedOnlineRequesterFromQueue", Entry)
                          Assert.Contains("tok-dave", Venue.BlockedRequesters)
-                         Assert.Equal(1L, Stored("RequesterToken = 'tok-dave'"))
-                         Assert.Equal(1, Shown(Presenter, "grdBlockedOnlineRequesters"))
+                         Assert.Equal(1L, StoredRequests("RequesterToken = 'tok-dave'"))
+                         Assert.Equal(1, GridRows(Presenter, "grdBlockedOnlineRequesters"))
                          Driver.AssertDone()
                      End Using
                  End Sub)
@@ -574,20 +579,20 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub MessagesReachTheSingersPhoneFromTheRequestListAndFromTheQueue()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(Compose("Carol, you are on after Bob."), Click("Message sent", "OK"),
-                                                                            Compose("Please come to the stage."), Click("Message sent", "OK"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ComposeMessage("Carol, you are on after Bob."), ClickOn("Message sent", "OK"),
+                                                                            ComposeMessage("Please come to the stage."), ClickOn("Message sent", "OK"))
                          Dim Venue = OpenForPhones(Presenter, GoPaid(Presenter))
                          Dim Carol = Server.Service.SubmitRequest(Venue.VenueCode, "Carol", "Oasis", "Wonderwall", "tok-carol")
-                         Run(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
+                         AwaitProgram(Of Object)(Presenter, "CheckOnlineRequestsNowAsync", True)
 
                          SelectRequest(Presenter, Carol.RequestID)
                          CallPrivate(Presenter, "MessageOnlineSinger_Click", Presenter, EventArgs.Empty)
-                         PumpUntil(Function() Not CBool(GetPrivate(Presenter, "SingerMessageSending")) AndAlso Carol.Messages.Count = 1)
+                         PumpFor(Function() Not CBool(GetPrivate(Presenter, "SingerMessageSending")) AndAlso Carol.Messages.Count = 1)
 
-                         Dim Entry = QueueRequest(Presenter, Carol.RequestID)
-                         Run(Of Object)(Presenter, "SendSingerMessageAsync", CallPrivate(Presenter, "GetLinkedOnlineRequestForQueueEntry", Entry), Entry)
+                         Dim Entry = QueueOnlineRequest(Presenter, Carol.RequestID)
+                         AwaitProgram(Of Object)(Presenter, "SendSingerMessageAsync", CallPrivate(Presenter, "GetLinkedOnlineRequestForQueueEntry", Entry), Entry)
                          Assert.Equal({"Carol, you are on after Bob.", "Please come to the stage."}, Carol.Messages)
                          Driver.AssertDone()
                      End Using
@@ -596,20 +601,20 @@ Public Class OnlineRequestServiceTests
 
     <Fact>
     Public Sub SoftResetRetiresTheVenueOnlineAndClearsItsLocalSetup()
-        Dim VenueID = SeedShow()
-        StoreRequests(Request(101, "Alice Smith", "Queen", "Bohemian Rhapsody", "tok-alice"))
+        Dim VenueID = SeedOnlineShow()
+        StoreRequests(PhoneRequest(101, "Alice Smith", "Queen", "Bohemian Rhapsody", "tok-alice"))
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Soft Reset Online Setup", "Soft Reset"), Click("Soft Reset Online Setup", "OK"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ClickOn("Soft Reset Online Setup", "Soft Reset"), ClickOn("Soft Reset Online Setup", "OK"))
                          ' A venue activated by an earlier version, through the legacy service.
                          DatabaseHelper.SaveOnlineRequestsApiBaseUrl(LegacyApiBaseUrl)
-                         Dim Registered = Run(Of Object)(Presenter, "RegisterVenueCodeOnlineAsync", LegacyApiBaseUrl, Server.Service.RegistrationKey,
+                         Dim Registered = AwaitProgram(Of Object)(Presenter, "RegisterVenueCodeOnlineAsync", LegacyApiBaseUrl, Server.Service.RegistrationKey,
                                                          DatabaseHelper.GetOrCreateKaraPlayerAppInstanceGuid(), DatabaseHelper.GetOrCreateVenueOnlineRequestGuid(VenueID), "The Crown")
                          Dim Code = CStr(GetPrivate(Registered, "VenueCode"))
                          DatabaseHelper.SaveServerIssuedVenueOnlineRequestCode(VenueID, Code, CInt(GetPrivate(Registered, "OnlineVenueID")), "Active online", CStr(GetPrivate(Registered, "PrivateApiKey")), 1)
 
                          CallPrivate(Presenter, "cmdSoftResetOnlineSetup_Click", Presenter, EventArgs.Empty)
-                         PumpUntil(Function() Server.Service.FindVenue(Code).Status = "Retired" AndAlso DatabaseHelper.GetVenueOnlineRequestCode(VenueID) = "")
-                         Assert.Equal(0L, Stored())
+                         PumpFor(Function() Server.Service.FindVenue(Code).Status = "Retired" AndAlso DatabaseHelper.GetVenueOnlineRequestCode(VenueID) = "")
+                         Assert.Equal(0L, StoredRequests())
                          Assert.Equal("", DatabaseHelper.GetVenueOnlineRequestPrivateApiKey(VenueID))
                          Driver.AssertDone()
                      End Using

@@ -10,8 +10,8 @@ Friend Module SongbookTestKit
     Friend Function ChooseFile(Title As String, FilePath As String) As Func(Of Form, Boolean)
         Return Function(Window)
                    If Window.Text <> Title Then Return False
-                   AllControls(Window).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = FilePath
-                   Dim Accept = AllControls(Window).OfType(Of Button)().First(Function(b) b.Text = "Save" OrElse b.Text = "Open")
+                   ControlsWithin(Window).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = FilePath
+                   Dim Accept = ControlsWithin(Window).OfType(Of Button)().First(Function(b) b.Text = "Save" OrElse b.Text = "Open")
                    Window.BeginInvoke(New Action(AddressOf Accept.PerformClick))
                    Return True
                End Function
@@ -33,14 +33,14 @@ Public Class SongbookTests
 
     <Fact>
     Public Sub CsvExportWritesEachAvailableSongOnceWithItsFieldsQuoted()
-        SeedShow()
-        AddSong("SF004", "Simon & Garfunkel, The", "Say ""Hello""")
-        Execute("INSERT INTO TrackLocations(TrackID, LibraryFolderID, RelativeMp3Path, RelativeCdgPath) VALUES (1, 1, 'copy/SF001.mp3', 'copy/SF001.cdg');")
-        Execute("UPDATE TrackLocations SET IsAvailable = 0 WHERE TrackID = (SELECT TrackID FROM Tracks WHERE DiscCode = 'SF003');")
+        SeedOnlineShow()
+        AddLibrarySong("SF004", "Simon & Garfunkel, The", "Say ""Hello""")
+        SqlExecute("INSERT INTO TrackLocations(TrackID, LibraryFolderID, RelativeMp3Path, RelativeCdgPath) VALUES (1, 1, 'copy/SF001.mp3', 'copy/SF001.cdg');")
+        SqlExecute("UPDATE TrackLocations SET IsAvailable = 0 WHERE TrackID = (SELECT TrackID FROM Tracks WHERE DiscCode = 'SF003');")
         Dim Target = Path.Combine(NewFolder("export"), "songbook.csv")
         ' Not paid: the export is local and not behind the gate.
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(ChooseFile("Export Full Songbook CSV", Target), Click("Export Full Songbook CSV", "OK"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ChooseFile("Export Full Songbook CSV", Target), ClickOn("Export Full Songbook CSV", "OK"))
                          CallPrivate(Presenter, "cmdSongbookExportCsv_Click", Presenter, EventArgs.Empty)
                          Driver.AssertDone()
                      End Using
@@ -52,11 +52,11 @@ Public Class SongbookTests
 
     <Fact>
     Public Sub PublicLinkAndQrCodeAreBuiltOnlyBehindTheGate()
-        SeedShow()
+        SeedOnlineShow()
         Dim Target = Path.Combine(NewFolder("qr"), "crown.png")
         Dim Link As String = Nothing
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(ChooseFile("Save Venue QR Code", Target), Click("Save QR Code", "OK"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ChooseFile("Save Venue QR Code", Target), ClickOn("Save QR Code", "OK"))
                          Assert.Equal("", CallPrivate(Presenter, "GetSongbookPublicLandingPageUrl"))
                          Assert.False(DirectCast(GetPrivate(Presenter, "cmdSongbookSaveQrCode"), Button).Enabled)
 
@@ -64,7 +64,7 @@ Public Class SongbookTests
                          ' Still none until a songbook is assigned to the venue.
                          Assert.Equal("", CallPrivate(Presenter, "GetSongbookPublicLandingPageUrl"))
                          Venue.AssignedSongbookID = PublishedSongbook(Venue, "Master Songbook", "Queen|Bohemian Rhapsody").SongbookID
-                         Run(Of Object)(Presenter, "LoadOnlineSongbooksForSongbookTabAsync", False)
+                         AwaitProgram(Of Object)(Presenter, "LoadOnlineSongbooksForSongbookTabAsync", False)
 
                          Link = "https://songbook-links.example/karaplayer-v4/venue.php?v=" & Venue.VenueCode
                          CallPrivate(Presenter, "cmdSongbookCopyPublicLink_Click", Presenter, EventArgs.Empty)
@@ -89,21 +89,21 @@ Public Class SongbookTests
 
     <Fact>
     Public Sub SongbooksAreListedAndTheChosenOneIsAssignedToTheVenue()
-        Dim VenueID = SeedShow()
+        Dim VenueID = SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Assign Songbook To Venue", "Assign"), Click("Assign Songbook", "OK"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ClickOn("Assign Songbook To Venue", "Assign"), ClickOn("Assign Songbook", "OK"))
                          Dim Venue = Server.Service.FindVenue(GoPaid(Presenter))
                          Venue.AssignedSongbookID = PublishedSongbook(Venue, "Master Songbook", "Queen|Bohemian Rhapsody", "ABBA|Dancing Queen").SongbookID
                          Dim PubClassics = PublishedSongbook(Venue, "Pub Classics", "Oasis|Wonderwall")
 
-                         Run(Of Object)(Presenter, "LoadOnlineSongbooksForSongbookTabAsync", True)
+                         AwaitProgram(Of Object)(Presenter, "LoadOnlineSongbooksForSongbookTabAsync", True)
                          Dim Songbooks = DirectCast(GetPrivate(Presenter, "cboSongbookOnlineSongbooks"), ComboBox)
                          Assert.Equal(2, Songbooks.Items.Count)
                          Assert.Equal(Venue.AssignedSongbookID, CInt(Songbooks.SelectedValue))
                          Songbooks.SelectedValue = PubClassics.SongbookID
 
                          CallPrivate(Presenter, "cmdSongbookAssignSelectedToVenue_Click", Presenter, EventArgs.Empty)
-                         PumpUntil(AddressOf Driver.Finished)
+                         PumpFor(AddressOf Driver.Finished)
                          Assert.Equal(PubClassics.SongbookID, Venue.AssignedSongbookID)
                          Assert.Equal(PubClassics.SongbookID, CInt(CallPrivate(Presenter, "GetCachedVenueSongbookAssignmentID", VenueID)))
                          Driver.AssertDone()
@@ -113,21 +113,21 @@ Public Class SongbookTests
 
     <Fact>
     Public Sub MasterSongbookUploadSendsTheLibraryInBatchesOfAtMostAThousand()
-        SeedShow()
-        Execute("INSERT INTO Tracks(DiscCode, Artist, Title, NormalisedDiscCode, NormalisedArtist, NormalisedTitle) " &
+        SeedOnlineShow()
+        SqlExecute("INSERT INTO Tracks(DiscCode, Artist, Title, NormalisedDiscCode, NormalisedArtist, NormalisedTitle) " &
                 "WITH RECURSIVE Numbers(N) AS (SELECT 1 UNION ALL SELECT N + 1 FROM Numbers WHERE N < 2497) " &
                 "SELECT 'BK' || N, 'Band ' || N, 'Song ' || N, 'BK' || N, 'BAND ' || N, 'SONG ' || N FROM Numbers;")
-        Execute("INSERT INTO TrackLocations(TrackID, LibraryFolderID, RelativeMp3Path, RelativeCdgPath) SELECT TrackID, 1, DiscCode || '.mp3', DiscCode || '.cdg' FROM Tracks WHERE DiscCode LIKE 'BK%';")
+        SqlExecute("INSERT INTO TrackLocations(TrackID, LibraryFolderID, RelativeMp3Path, RelativeCdgPath) SELECT TrackID, 1, DiscCode || '.mp3', DiscCode || '.cdg' FROM Tracks WHERE DiscCode LIKE 'BK%';")
         ' Left out: a second copy of a song, one without an artist, one not available.
-        AddSong("SF901", "queen", "Bohemian Rhapsody!")
-        AddSong("SF902", "", "No Artist")
-        AddSong("SF903", "Gone", "Missing Disc")
-        Execute("UPDATE TrackLocations SET IsAvailable = 0 WHERE RelativeMp3Path = 'SF903.mp3';")
+        AddLibrarySong("SF901", "queen", "Bohemian Rhapsody!")
+        AddLibrarySong("SF902", "", "No Artist")
+        AddLibrarySong("SF903", "Gone", "Missing Disc")
+        SqlExecute("UPDATE TrackLocations SET IsAvailable = 0 WHERE RelativeMp3Path = 'SF903.mp3';")
         DatabaseHelper.SaveSettingValue("ActiveLibraryFolderPath", NewFolder("library"))
         Dim Calls As New List(Of String)
         Dim Owner As String = Nothing
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Upload Master Songbook", "Upload"), Click("Upload Master Songbook", "OK"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ClickOn("Upload Master Songbook", "Upload"), ClickOn("Upload Master Songbook", "OK"))
                          Owner = Server.Service.FindVenue(GoPaid(Presenter)).OwnerEmail
                          Server.Log = Sub(Line)
                                           SyncLock Calls
@@ -136,7 +136,7 @@ Public Class SongbookTests
                                       End Sub
                          Try
                              CallPrivate(Presenter, "cmdSongbookUploadFromLibrary_Click", Presenter, EventArgs.Empty)
-                             PumpUntil(AddressOf Driver.Finished)
+                             PumpFor(AddressOf Driver.Finished)
                          Finally
                              Server.Log = Nothing
                          End Try
@@ -153,15 +153,15 @@ Public Class SongbookTests
 
     <Fact>
     Public Sub NamedSongbookIsUploadedFromACsvFileUnderItsName()
-        SeedShow()
+        SeedOnlineShow()
         Dim Source = Path.Combine(NewFolder("named"), "Pub Classics.csv")
         File.WriteAllLines(Source, {"DiscID,Artist,Title", "SF003,Oasis,Wonderwall", "SF004,""Simon & Garfunkel, The"",""Say """"Hello""""""", "SF005,oasis,wonderwall", "SF006,,No Artist"})
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(ChooseFile("Select Edited Songbook CSV", Source), Click("Named Songbook", "OK"),
-                                                                            Click("Upload Songbook From CSV", "Upload"), Click("Upload Songbook From CSV", "OK"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ChooseFile("Select Edited Songbook CSV", Source), ClickOn("Named Songbook", "OK"),
+                                                                            ClickOn("Upload Songbook From CSV", "Upload"), ClickOn("Upload Songbook From CSV", "OK"))
                          GoPaid(Presenter)
                          CallPrivate(Presenter, "cmdSongbookUploadCsv_Click", Presenter, EventArgs.Empty)
-                         PumpUntil(AddressOf Driver.Finished)
+                         PumpFor(AddressOf Driver.Finished)
                          Driver.AssertDone()
                      End Using
                  End Sub)
@@ -173,20 +173,20 @@ Public Class SongbookTests
 
     <Fact>
     Public Sub DeletingANamedSongbookRemovesItAtTheService()
-        SeedShow()
+        SeedOnlineShow()
         RunOnSta(Sub()
-                     Using Presenter = LoadShow(), Driver As New ModalDriver(Click("Delete Online Songbook", "Delete"), Click("Delete Online Songbook", "OK"))
+                     Using Presenter = LoadOnlineShow(), Driver As New ModalDriver(ClickOn("Delete Online Songbook", "Delete"), ClickOn("Delete Online Songbook", "OK"))
                          Dim Venue = Server.Service.FindVenue(GoPaid(Presenter))
                          Dim Master = PublishedSongbook(Venue, "Master Songbook", "Queen|Bohemian Rhapsody")
                          Dim QuizNight = PublishedSongbook(Venue, "Quiz Night", "ABBA|Dancing Queen")
-                         Run(Of Object)(Presenter, "LoadOnlineSongbooksForSongbookTabAsync", True)
+                         AwaitProgram(Of Object)(Presenter, "LoadOnlineSongbooksForSongbookTabAsync", True)
                          Dim Deletable = DirectCast(GetPrivate(Presenter, "cboSongbookDeleteOnlineSongbooks"), ComboBox)
                          ' The master is never offered for deletion.
                          Assert.Equal(QuizNight.SongbookID, CInt(Deletable.SelectedValue))
                          Assert.Equal(1, Deletable.Items.Count)
 
                          CallPrivate(Presenter, "cmdSongbookDeleteSelectedSongbook_Click", Presenter, EventArgs.Empty)
-                         PumpUntil(AddressOf Driver.Finished)
+                         PumpFor(AddressOf Driver.Finished)
                          Assert.DoesNotContain(QuizNight, Server.Service.Songbooks)
                          Assert.Equal(0, Deletable.Items.Count)
                          Assert.Contains(Master, Server.Service.Songbooks)
