@@ -613,7 +613,8 @@ Partial Public Class frmPresenter
     End Sub
 
     ''' <summary>
-    ''' The selected preview row is left out of the import.
+    ''' The selected preview row is left out of the import: the import commits every row with a
+    ''' track, so the chosen track is cleared, and "Manually skipped" settles the row.
     ''' </summary>
     Private Sub MarkLegacySingerCsvRowSkipped(ByVal PreviewGrid As DataGridView,
                                               ByVal PreviewRows As List(Of LegacySingerCsvPreviewRow))
@@ -625,6 +626,8 @@ Partial Public Class frmPresenter
             Exit Sub
         End If
 
+        SelectedPreviewRow.SelectedTrackID = 0
+        SelectedPreviewRow.MatchStatus = "Manually skipped"
         SelectedPreviewRow.ActionText = "Skip"
 
     End Sub
