@@ -368,7 +368,9 @@ Partial Public Class frmPresenter
     End Sub
 
     Private Sub tabSettings_SizeChanged(sender As Object, e As EventArgs)
-        ApplySettingsTabScaling()
+        ' The panels' columns and widths follow the new tab width first; the positioning then
+        ' scales the rest from the captured baselines.
+        ShiftSettingsPanelsForAudioOutput()
     End Sub
 
     Private Function ScaleSettingsTabWidth(OriginalWidth As Integer, MinimumWidth As Integer) As Integer
@@ -501,12 +503,15 @@ Partial Public Class frmPresenter
         End If
 
         ' Free controls keep their place relative to the reference size; docked ones are placed by
-        ' layout, and auto-sized ones keep the size their content gives them.
+        ' layout, and auto-sized ones keep the size their content gives them. The tab's own panels
+        ' already get their column and width from the tab's current width in
+        ' ShiftSettingsPanelsForAudioOutput, so only their top and height are scaled here.
+        Dim PlacedByLayout As Boolean = TargetControl.Parent Is tabSettings
         If ControlBaseline.DockStyleValue = DockStyle.None Then
-            TargetControl.Location = New Point(CInt(ControlBaseline.LocationValue.X * GetControlScaleX(tabSettings, SettingsTabScaleBaselineAvailableWidth)),
+            TargetControl.Location = New Point(If(PlacedByLayout, TargetControl.Left, CInt(ControlBaseline.LocationValue.X * GetControlScaleX(tabSettings, SettingsTabScaleBaselineAvailableWidth))),
                                                CInt(ControlBaseline.LocationValue.Y * GetControlScaleY(tabSettings, SettingsTabScaleBaselineAvailableHeight)))
             If Not ControlBaseline.AutoSizeValue Then
-                If ControlBaseline.ControlWidth > 0 Then TargetControl.Width = ScaleSettingsTabWidth(ControlBaseline.ControlWidth, 1)
+                If ControlBaseline.ControlWidth > 0 AndAlso Not PlacedByLayout Then TargetControl.Width = ScaleSettingsTabWidth(ControlBaseline.ControlWidth, 1)
                 If ControlBaseline.ControlHeight > 0 Then TargetControl.Height = ScaleSettingsTabHeight(ControlBaseline.ControlHeight, 1)
             End If
         End If
