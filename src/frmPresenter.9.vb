@@ -70,8 +70,9 @@ Partial Public Class frmPresenter
                          End If
                      Finally
                          ' Runs on success and on failure, so the output and monitor created here
-                         ' never outlive the task.
-                         QuiescentWaveOutEvent.RetirePipeline(OutputEvent, Monitor)
+                         ' never outlive the task. The monitor is not IDisposable, so a plain
+                         ' conversion failed the cast and left the task faulted; TryCast gives Nothing.
+                         QuiescentWaveOutEvent.RetirePipeline(OutputEvent, TryCast(Monitor, IDisposable))
                      End Try
                  End Sub)
     End Sub
