@@ -13,6 +13,7 @@ Friend NotInheritable Class DialogAnswers
     Private ReadOnly Pending As New Queue(Of Object)
     Private ReadOnly Ticker As New Timer With {.Interval = 50}
     Private WaitingTicks As Integer
+    Private Answering As Boolean
     Friend ReadOnly Seen As New List(Of String)
 
     Friend Sub New(ParamArray Answers As Object())
@@ -55,30 +56,35 @@ Friend NotInheritable Class DialogAnswers
         Loop
     End Sub
 
+    ''' <summary>
+    ''' The answer is given after the tick returns: a timer does not tick again while its handler
+    ''' runs, and an answer may open the next dialog.
+    ''' </summary>
     Private Sub AnswerOpenDialog(sender As Object, e As EventArgs)
         Dim Dialog As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-        If Dialog Is Nothing Then Return
+        If Dialog Is Nothing OrElse Answering Then Return
         WaitingTicks += 1
+        Dim Answer As Action = Nothing
         If Pending.Count > 0 Then
             Dim DialogAction = TryCast(Pending.Peek(), Action(Of Form))
             If DialogAction IsNot Nothing Then
-                Pending.Dequeue()
-                WaitingTicks = 0
-                Seen.Add(TextOf(Dialog))
-                DialogAction(Dialog)
-                Return
-            End If
-            Dim Caption As String = CStr(Pending.Peek())
-            Dim Target As Button = Controls(Dialog).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = Caption AndAlso b.Enabled)
-            If Target IsNot Nothing Then
-                Pending.Dequeue()
-                WaitingTicks = 0
-                Seen.Add(TextOf(Dialog))
-                Target.PerformClick()
-                Return
+                Answer = Sub() DialogAction(Dialog)
+            Else
+                Dim Caption As String = CStr(Pending.Peek())
+                Dim Target As Button = Controls(Dialog).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = Caption AndAlso b.Enabled)
+                If Target IsNot Nothing Then Answer = AddressOf Target.PerformClick
             End If
         End If
-        If WaitingTicks > 60 Then
+        If Answer IsNot Nothing Then
+            Pending.Dequeue()
+            WaitingTicks = 0
+            Seen.Add(TextOf(Dialog))
+            Answering = True
+            Dialog.BeginInvoke(New MethodInvoker(Sub()
+                                                     Answering = False
+                                                     Answer()
+                                                 End Sub))
+        ElseIf WaitingTicks > 60 Then
             WaitingTicks = 0
             Seen.Add("UNEXPECTED: " & TextOf(Dialog))
             Dialog.Close()
