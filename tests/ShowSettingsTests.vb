@@ -24,7 +24,7 @@ Public Class ShowTests
         ActiveShow()
         RunOnSta(Sub()
                      Using Presenter = LoadPresenter()
-                         Using Answers As New DialogAnswers("Resume Previous Show")
+                         Using Answers As New HostAnswers("Resume Previous Show")
                              CallPrivate(Presenter, "InitialiseShowAtStartup")
                              Assert.Contains("Active singers in queue: 2", Answers.AllText)
                          End Using
@@ -38,17 +38,17 @@ Public Class ShowTests
     <Fact>
     Public Sub AStartUpNewShowIsForTheVenueChosenAndAVenuePickerCancelResumesTheOldShow()
         ActiveShow()
-        Dim TypeVenue As Action(Of Form) = Sub(Picker) DialogAnswers.Controls(Picker).OfType(Of TextBox)().First(Function(t) t.Name = "txtVenueSearch").Text = "The Anchor"
+        Dim TypeVenue As Action(Of Form) = Sub(Picker) HostAnswers.Controls(Picker).OfType(Of TextBox)().First(Function(t) t.Name = "txtVenueSearch").Text = "The Anchor"
         RunOnSta(Sub()
                      Using Presenter = LoadPresenter()
-                         Using Answers As New DialogAnswers("Start a New Show", "Cancel")
+                         Using Answers As New HostAnswers("Start a New Show", "Cancel")
                              CallPrivate(Presenter, "InitialiseShowAtStartup")
                              Assert.True(Answers.AllAnswered)
                          End Using
                          Assert.Equal(ShowID, CInt(GetPrivate(Presenter, "CurrentShowID")))
                      End Using
                      Using Presenter = LoadPresenter()
-                         Using Answers As New DialogAnswers("Start a New Show", TypeVenue, "Add New Venue", "Create Venue")
+                         Using Answers As New HostAnswers("Start a New Show", TypeVenue, "Add New Venue", "Create Venue")
                              CallPrivate(Presenter, "InitialiseShowAtStartup")
                              Assert.True(Answers.AllAnswered, Answers.AllText)
                          End Using
@@ -65,7 +65,7 @@ Public Class ShowTests
         Dim Closing As New FormClosingEventArgs(CloseReason.UserClosing, False)
         RunOnSta(Sub()
                      Using Presenter = LoadPresenterWithShow()
-                         Using Answers As New DialogAnswers(Answer)
+                         Using Answers As New HostAnswers(Answer)
                              CallPrivate(Presenter, "frmPresenter_FormClosing", Presenter, Closing)
                              Assert.True(Answers.AllAnswered)
                          End Using
@@ -148,7 +148,7 @@ Public Class SettingsTests
         DatabaseHelper.AddNewSingerToQueue(Show, Venue, AddTrack("SF001", "Abba", "Waterloo"), "Alice")
         RunOnSta(Sub()
                      Using Presenter = LoadPresenterWithShow()
-                         Using Answers As New DialogAnswers("Create Backup", "OK")
+                         Using Answers As New HostAnswers("Create Backup", "OK")
                              Click(Presenter, "cmdBackupKaraPlayer_Click")
                              Assert.Contains("backup created successfully", Answers.AllText)
                          End Using
@@ -191,7 +191,7 @@ Public Class SettingsTests
         RunOnSta(Sub()
                      Using Presenter = LoadPresenter()
                          Choose(Presenter, "cboCallNextSingerMode", "Ask")
-                         Using Answers As New DialogAnswers("OK")
+                         Using Answers As New HostAnswers("OK")
                              Click(Presenter, "cmdApplyCallNextSingerMode_Click")
                              Assert.True(Answers.AllAnswered)
                          End Using
@@ -212,7 +212,7 @@ Public Class SettingsTests
         RunOnSta(Sub()
                      Using Presenter = LoadPresenter()
                          CallPrivate(Presenter, "ApplyInitialLiveSplitterPositions")
-                         Using Answers As New DialogAnswers("OK")
+                         Using Answers As New HostAnswers("OK")
                              Click(Presenter, "cmdResetLiveLayout_Click")
                              Assert.True(Answers.AllAnswered)
                          End Using
@@ -261,14 +261,14 @@ Public Class SettingsTests
         Dim Confirmed As New List(Of Boolean)
         Dim TypePhrase As Func(Of String, Action(Of Form)) =
             Function(Phrase) Sub(Dialog)
-                                 DialogAnswers.Controls(Dialog).OfType(Of TextBox)().Single().Text = Phrase
-                                 Dim Reset As Button = DialogAnswers.Controls(Dialog).OfType(Of Button)().First(Function(b) b.Text = "Factory Reset")
+                                 HostAnswers.Controls(Dialog).OfType(Of TextBox)().Single().Text = Phrase
+                                 Dim Reset As Button = HostAnswers.Controls(Dialog).OfType(Of Button)().First(Function(b) b.Text = "Factory Reset")
                                  If Reset.Enabled Then Reset.PerformClick() Else Dialog.Close()
                              End Sub
         RunOnSta(Sub()
                      Using Presenter = LoadPresenter()
                          For Each Phrase In {"factory reset", " FACTORY RESET "}
-                             Using Answers As New DialogAnswers(TypePhrase(Phrase))
+                             Using Answers As New HostAnswers(TypePhrase(Phrase))
                                  Confirmed.Add(CBool(CallPrivate(Presenter, "ShowFactoryResetKaraPlayerConfirmation")))
                              End Using
                          Next

@@ -7,7 +7,7 @@ Imports KaraPlayer
 ''' kept. A dialog nobody expects is closed after a few seconds and noted, so a test fails rather
 ''' than waiting for ever.
 ''' </summary>
-Friend NotInheritable Class DialogAnswers
+Friend NotInheritable Class HostAnswers
     Implements IDisposable
 
     Private ReadOnly Pending As New Queue(Of Object)
@@ -169,7 +169,7 @@ Friend Module ShowData
         Return DirectCast(GetPrivate(Presenter, Name), DataGridView)
     End Function
 
-    Friend Sub SelectRow(Rows As DataGridView, Matches As Func(Of Object, Boolean))
+    Friend Sub PickRow(Rows As DataGridView, Matches As Func(Of Object, Boolean))
         For Each Row As DataGridViewRow In Rows.Rows
             If Matches(Row.DataBoundItem) Then
                 Rows.CurrentCell = Row.Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
@@ -230,10 +230,10 @@ Public Class SingerTests
 
                          DirectCast(GetPrivate(Presenter, "txtSingerManagementSearch"), TextBox).Text = "alic"
                          Assert.Equal({"Alice", "Alicia"}, Singers.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(Value(r.DataBoundItem, "DisplayName"))).OrderBy(Function(n) n).ToArray())
-                         SelectRow(Singers, Function(s) CStr(Value(s, "DisplayName")) = "Alice")
+                         PickRow(Singers, Function(s) CStr(Value(s, "DisplayName")) = "Alice")
                          DirectCast(GetPrivate(Presenter, "txtSingerManagementDisplayName"), TextBox).Text = "Alice B"
                          DirectCast(GetPrivate(Presenter, "txtSingerManagementNotes"), TextBox).Text = "Sings alto"
-                         Using Answers As New DialogAnswers("Save Name Change")
+                         Using Answers As New HostAnswers("Save Name Change")
                              Click(Presenter, "cmdSingerManagementSavePreferences_Click")
                              Assert.Contains("From: Alice", Answers.AllText)
                          End Using
@@ -249,9 +249,9 @@ Public Class SingerTests
         RunOnSta(Sub()
                      Using Presenter = LoadPresenterWithShow()
                          ShowTab(Presenter, "tabSingerManagement")
-                         SelectRow(Grid(Presenter, "grdSingerManagementSingers"), Function(s) CStr(Value(s, "DisplayName")) = "Dave")
+                         PickRow(Grid(Presenter, "grdSingerManagementSingers"), Function(s) CStr(Value(s, "DisplayName")) = "Dave")
                          DirectCast(GetPrivate(Presenter, "txtSingerManagementDisplayName"), TextBox).Text = "Alice"
-                         Using Answers As New DialogAnswers("OK")
+                         Using Answers As New HostAnswers("OK")
                              Click(Presenter, "cmdSingerManagementSavePreferences_Click")
                              Assert.Contains("already exists at this venue", Answers.AllText)
                          End Using
@@ -267,13 +267,13 @@ Public Class SingerTests
                      Using Presenter = LoadPresenterWithShow()
                          ShowTab(Presenter, "tabSingerManagement")
                          Dim Singers As DataGridView = Grid(Presenter, "grdSingerManagementSingers")
-                         SelectRow(Singers, Function(s) CStr(Value(s, "DisplayName")) = "Carol")
-                         Using Answers As New DialogAnswers("Continue", "Delete Singer")
+                         PickRow(Singers, Function(s) CStr(Value(s, "DisplayName")) = "Carol")
+                         Using Answers As New HostAnswers("Continue", "Delete Singer")
                              Click(Presenter, "cmdSingerManagementDeleteSinger_Click")
                              Assert.Contains("PerformanceHistory: 1", Answers.AllText)
                          End Using
-                         SelectRow(Singers, Function(s) CStr(Value(s, "DisplayName")) = "Dave")
-                         Using Answers As New DialogAnswers("OK")
+                         PickRow(Singers, Function(s) CStr(Value(s, "DisplayName")) = "Dave")
+                         Using Answers As New HostAnswers("OK")
                              Click(Presenter, "cmdSingerManagementDeleteSinger_Click")
                              Assert.Contains("active queue", Answers.AllText)
                          End Using
@@ -293,11 +293,11 @@ Public Class SingerTests
                      Using Presenter = LoadPresenterWithShow()
                          ShowTab(Presenter, "tabSingerManagement")
                          Dim Singers As DataGridView = Grid(Presenter, "grdSingerManagementSingers")
-                         SelectRow(Singers, Function(s) CInt(Value(s, "SingerID")) = Alicia)
+                         PickRow(Singers, Function(s) CInt(Value(s, "SingerID")) = Alicia)
                          Click(Presenter, "cmdSingerManagementStartMerge_Click")
-                         SelectRow(Singers, Function(s) CInt(Value(s, "SingerID")) = Alice)
+                         PickRow(Singers, Function(s) CInt(Value(s, "SingerID")) = Alice)
                          Click(Presenter, "cmdSingerManagementUseSelectedAsTarget_Click")
-                         Using Answers As New DialogAnswers("Merge Singer", "Yes, Merge Now", "OK")
+                         Using Answers As New HostAnswers("Merge Singer", "Yes, Merge Now", "OK")
                              Click(Presenter, "cmdSingerManagementMerge_Click")
                              Assert.Contains("PerformanceHistory: source rows 1, target rows 3", Answers.AllText)
                          End Using
@@ -342,17 +342,17 @@ Public Class SingerTests
                          Dim DryRunRows As Object = CallPrivate(Presenter, "ReadLegacySingerCsvDryRunRows", CsvPath)
                          CallPrivate(Presenter, "AnalyseLegacySingerCsvDryRunRows", DryRunRows)
                          Dim Choice As Object
-                         Using Answers As New DialogAnswers("Continue")
+                         Using Answers As New HostAnswers("Continue")
                              Choice = CallPrivate(Presenter, "ChooseLegacySingerCsvImportSinger", DryRunRows, CsvPath)
                          End Using
                          Assert.Equal(SingerID("Dave"), CInt(Value(Choice, "SingerID")))
                          Dim Rows As Object = CallPrivate(Presenter, "BuildLegacySingerCsvPreviewRows", DryRunRows, CInt(Value(Choice, "SingerID")))
                          Dim SkipAdele As Action(Of Form) = Sub(Preview)
-                                                                Dim PreviewGrid = DialogAnswers.Controls(Preview).OfType(Of DataGridView)().First()
-                                                                SelectRow(PreviewGrid, Function(r) CStr(Value(r, "CsvArtist")) = "Adele")
-                                                                DialogAnswers.Controls(Preview).OfType(Of Button)().First(Function(b) b.Text = "Skip Row").PerformClick()
+                                                                Dim PreviewGrid = HostAnswers.Controls(Preview).OfType(Of DataGridView)().First()
+                                                                PickRow(PreviewGrid, Function(r) CStr(Value(r, "CsvArtist")) = "Adele")
+                                                                HostAnswers.Controls(Preview).OfType(Of Button)().First(Function(b) b.Text = "Skip Row").PerformClick()
                                                             End Sub
-                         Using Answers As New DialogAnswers(SkipAdele, "Import Matched Rows")
+                         Using Answers As New HostAnswers(SkipAdele, "Import Matched Rows")
                              CallPrivate(Presenter, "ShowLegacySingerCsvImportPreview", CsvPath, Choice, Rows)
                              Assert.True(Answers.AllAnswered, Answers.AllText)
                          End Using
@@ -390,11 +390,11 @@ Public Class SingerTests
                          SingNew(ShowID, VenueID, Waterloo, "Erin", 3, 0)
                          ShowTab(Presenter, "tabRepertoireManagement")
                          Dim Singers As DataGridView = Grid(Presenter, "grdRepertoireManagementSingers")
-                         SelectRow(Singers, Function(s) CStr(Value(s, "DisplayName")) = "Erin")
+                         PickRow(Singers, Function(s) CStr(Value(s, "DisplayName")) = "Erin")
                          Dim Songs As DataGridView = Grid(Presenter, "grdRepertoireManagementSongs")
                          Assert.Equal(1, Songs.Rows.Count)
-                         SelectRow(Songs, Function(s) CInt(Value(s, "TrackID")) = Waterloo)
-                         Using Answers As New DialogAnswers("OK")
+                         PickRow(Songs, Function(s) CInt(Value(s, "TrackID")) = Waterloo)
+                         Using Answers As New HostAnswers("OK")
                              Click(Presenter, "cmdRepertoireManagementViewHistory_Click")
                              Assert.Contains("Venue: The Crown", Answers.AllText)
                              Assert.Contains("Audio: Key +3", Answers.AllText)
@@ -411,10 +411,10 @@ Public Class SingerTests
         RunOnSta(Sub()
                      Using Presenter = LoadPresenterWithShow()
                          ShowTab(Presenter, "tabRepertoireManagement")
-                         SelectRow(Grid(Presenter, "grdRepertoireManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Alice)
+                         PickRow(Grid(Presenter, "grdRepertoireManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Alice)
                          For Each Track In {Waterloo, Rhapsody}
-                             SelectRow(Grid(Presenter, "grdRepertoireManagementSongs"), Function(s) CInt(Value(s, "TrackID")) = Track)
-                             Using Answers As New DialogAnswers("OK")
+                             PickRow(Grid(Presenter, "grdRepertoireManagementSongs"), Function(s) CInt(Value(s, "TrackID")) = Track)
+                             Using Answers As New HostAnswers("OK")
                                  Click(Presenter, "cmdRepertoireManagementAddToQueue_Click")
                                  Assert.True(Answers.AllAnswered)
                              End Using
@@ -430,18 +430,18 @@ Public Class SingerTests
         TwoShows()
         Dim Alice As Integer = SingerID("Alice")
         Dim SetDetails As Action(Of Form) = Sub(Editor)
-                                                Dim Numbers = DialogAnswers.Controls(Editor).OfType(Of NumericUpDown)().ToList()
+                                                Dim Numbers = HostAnswers.Controls(Editor).OfType(Of NumericUpDown)().ToList()
                                                 Numbers(0).Value = -2
                                                 Numbers(1).Value = 5
-                                                DialogAnswers.Controls(Editor).OfType(Of TextBox)().Last(Function(t) t.Multiline).Text = "Lower please"
-                                                DialogAnswers.Controls(Editor).OfType(Of Button)().First(Function(b) b.Text = "Save Details").PerformClick()
+                                                HostAnswers.Controls(Editor).OfType(Of TextBox)().Last(Function(t) t.Multiline).Text = "Lower please"
+                                                HostAnswers.Controls(Editor).OfType(Of Button)().First(Function(b) b.Text = "Save Details").PerformClick()
                                             End Sub
         RunOnSta(Sub()
                      Using Presenter = LoadPresenterWithShow()
                          ShowTab(Presenter, "tabRepertoireManagement")
-                         SelectRow(Grid(Presenter, "grdRepertoireManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Alice)
-                         SelectRow(Grid(Presenter, "grdRepertoireManagementSongs"), Function(s) CInt(Value(s, "TrackID")) = Waterloo)
-                         Using Answers As New DialogAnswers(SetDetails)
+                         PickRow(Grid(Presenter, "grdRepertoireManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Alice)
+                         PickRow(Grid(Presenter, "grdRepertoireManagementSongs"), Function(s) CInt(Value(s, "TrackID")) = Waterloo)
+                         Using Answers As New HostAnswers(SetDetails)
                              Click(Presenter, "cmdRepertoireManagementEditPreference_Click")
                              Assert.True(Answers.AllAnswered)
                          End Using
@@ -459,9 +459,9 @@ Public Class SingerTests
         RunOnSta(Sub()
                      Using Presenter = LoadPresenterWithShow()
                          ShowTab(Presenter, "tabRepertoireManagement")
-                         SelectRow(Grid(Presenter, "grdRepertoireManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Alice)
-                         SelectRow(Grid(Presenter, "grdRepertoireManagementSongs"), Function(s) CInt(Value(s, "TrackID")) = Rhapsody)
-                         Using Answers As New DialogAnswers("Remove Version", "OK")
+                         PickRow(Grid(Presenter, "grdRepertoireManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Alice)
+                         PickRow(Grid(Presenter, "grdRepertoireManagementSongs"), Function(s) CInt(Value(s, "TrackID")) = Rhapsody)
+                         Using Answers As New HostAnswers("Remove Version", "OK")
                              Click(Presenter, "cmdRepertoireManagementRemove_Click")
                              Assert.Contains("Performance history rows deleted: 1", Answers.AllText)
                          End Using
@@ -497,12 +497,12 @@ Public Class VenueTests
     Public Sub VenueManagementFindsAVenueAndSavesItsNameAndNotes()
         TwoVenues()
         Dim TypeName As Action(Of Form) = Sub(Input)
-                                              DialogAnswers.Controls(Input).OfType(Of TextBox)().First().Text = "The Red Lion"
-                                              DialogAnswers.Controls(Input).OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+                                              HostAnswers.Controls(Input).OfType(Of TextBox)().First().Text = "The Red Lion"
+                                              HostAnswers.Controls(Input).OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
                                           End Sub
         Dim TypeNotes As Action(Of Form) = Sub(Editor)
-                                               DialogAnswers.Controls(Editor).OfType(Of TextBox)().First().Text = "Thursdays, small stage"
-                                               DialogAnswers.Controls(Editor).OfType(Of Button)().First(Function(b) b.Text = "Save").PerformClick()
+                                               HostAnswers.Controls(Editor).OfType(Of TextBox)().First().Text = "Thursdays, small stage"
+                                               HostAnswers.Controls(Editor).OfType(Of Button)().First(Function(b) b.Text = "Save").PerformClick()
                                            End Sub
         RunOnSta(Sub()
                      Using Presenter = LoadPresenterWithShow()
@@ -510,8 +510,8 @@ Public Class VenueTests
                          DirectCast(GetPrivate(Presenter, "txtVenueManagementSearch"), TextBox).Text = "lion"
                          Dim Venues As DataGridView = Grid(Presenter, "grdVenueManagementVenues")
                          Assert.Equal(1, Venues.Rows.Count)
-                         SelectRow(Venues, Function(v) CInt(Value(v, "VenueID")) = LionID)
-                         Using Answers As New DialogAnswers(TypeName, "Rename", TypeNotes)
+                         PickRow(Venues, Function(v) CInt(Value(v, "VenueID")) = LionID)
+                         Using Answers As New HostAnswers(TypeName, "Rename", TypeNotes)
                              Click(Presenter, "cmdVenueManagementEditName_Click")
                              Click(Presenter, "cmdVenueManagementEditNotes_Click")
                              Assert.True(Answers.AllAnswered, Answers.AllText)
@@ -528,7 +528,7 @@ Public Class VenueTests
         RunOnSta(Sub()
                      Using Presenter = LoadPresenterWithShow()
                          SelectVenue(Presenter, LionID)
-                         Using Answers As New DialogAnswers("Archive", "OK")
+                         Using Answers As New HostAnswers("Archive", "OK")
                              Answers.WaitUntilAnswered(Sub() Click(Presenter, "cmdVenueManagementArchive_Click"))
                              Assert.Contains("only the local archive flag", Answers.AllText)
                          End Using
@@ -536,7 +536,7 @@ Public Class VenueTests
                          Assert.DoesNotContain(DatabaseHelper.GetVenueManagementSummaries("", False, 50), Function(v) v.VenueID = LionID)
                          Assert.Throws(Of InvalidOperationException)(Sub() DatabaseHelper.StartNewShow(LionID))
 
-                         Using Answers As New DialogAnswers("OK")
+                         Using Answers As New HostAnswers("OK")
                              Click(Presenter, "cmdVenueManagementRestore_Click")
                              Assert.True(Answers.AllAnswered)
                          End Using
@@ -556,12 +556,12 @@ Public Class VenueTests
         RunOnSta(Sub()
                      Using Presenter = LoadPresenterWithShow()
                          SelectVenue(Presenter, CrownID)
-                         Using Answers As New DialogAnswers("OK")
+                         Using Answers As New HostAnswers("OK")
                              Click(Presenter, "cmdVenueManagementArchive_Click")
                              Assert.Contains("currently being used by the active show", Answers.AllText)
                          End Using
                          SelectVenue(Presenter, LionID)
-                         Using Answers As New DialogAnswers("Archive", "OK")
+                         Using Answers As New HostAnswers("Archive", "OK")
                              Answers.WaitUntilAnswered(Sub() Click(Presenter, "cmdVenueManagementArchive_Click"))
                              Assert.Contains("could not archive the venue", Answers.AllText)
                          End Using
@@ -581,7 +581,7 @@ Public Class VenueTests
                          SelectVenue(Presenter, LionID)
                          Dim Events As DataTable = DirectCast(GetPrivate(Presenter, "VenueHistoryEvents"), DataTable)
                          Assert.Equal(2L, CLng(Events.Rows.Cast(Of DataRow)().Single()("Songs")))
-                         Using Answers As New DialogAnswers("View event")
+                         Using Answers As New HostAnswers("View event")
                              Click(Presenter, "ShowVenueHistory_Click")
                              Assert.True(Answers.AllAnswered)
                          End Using
