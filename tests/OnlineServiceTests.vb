@@ -151,6 +151,13 @@ Friend Module OnlineStandIn
 End Module
 
 Public Class OnlineServiceTests
+    Implements IDisposable
+
+    ''' <summary>No activated identity is left for the tests that run after these.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        FreshIdentity()
+    End Sub
+
 
     <Fact>
     Public Sub ActivationRegistersThisComputersKeyAndConfirmsAccess()
