@@ -55,9 +55,12 @@ Namespace Global.NAudio.Wave
             PcmSamples = Pcm.ToSampleProvider()
         End Sub
 
+        ''' <summary>16-bit PCM: ffmpeg writes wider samples with an extensible header that NAudio.Core does not convert.</summary>
         Private Shared Function DecodeWithFfmpeg(sourcePath As String) As String
             Dim Target As String = Path.Combine(Path.GetTempPath(), "KaraPlayerDecoded-" & Guid.NewGuid().ToString("N") & ".wav")
-            Dim Info As New ProcessStartInfo("ffmpeg", "-nostdin -hide_banner -loglevel error -y -i """ & sourcePath & """ -vn -acodec pcm_f32le """ & Target & """") With {
+            ' The library stores backslash paths, which Mono's IO maps but ffmpeg does not.
+            sourcePath = sourcePath.Replace("\"c, Path.DirectorySeparatorChar)
+            Dim Info As New ProcessStartInfo("ffmpeg", "-nostdin -hide_banner -loglevel error -y -i """ & sourcePath & """ -vn -acodec pcm_s16le """ & Target & """") With {
                 .UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardError = True}
             Using Decoder As Process = Process.Start(Info)
                 Dim Errors As String = Decoder.StandardError.ReadToEnd()
@@ -80,7 +83,7 @@ Namespace Global.NAudio.Wave
             Get
                 SyncLock Gate
                     If Mpeg IsNot Nothing Then Return Mpeg.Length
-                    Return Pcm.Length \ Pcm.WaveFormat.BlockAlign * FloatFormat.BlockAlign
+                    Return (Pcm.Length \ Pcm.WaveFormat.BlockAlign) * FloatFormat.BlockAlign
                 End SyncLock
             End Get
         End Property
@@ -89,7 +92,7 @@ Namespace Global.NAudio.Wave
             Get
                 SyncLock Gate
                     If Mpeg IsNot Nothing Then Return Mpeg.Position
-                    Return Pcm.Position \ Pcm.WaveFormat.BlockAlign * FloatFormat.BlockAlign
+                    Return (Pcm.Position \ Pcm.WaveFormat.BlockAlign) * FloatFormat.BlockAlign
                 End SyncLock
             End Get
             Set(value As Long)
@@ -99,7 +102,7 @@ Namespace Global.NAudio.Wave
                     If Mpeg IsNot Nothing Then
                         Mpeg.Position = value
                     Else
-                        Pcm.Position = value \ FloatFormat.BlockAlign * Pcm.WaveFormat.BlockAlign
+                        Pcm.Position = (value \ FloatFormat.BlockAlign) * Pcm.WaveFormat.BlockAlign
                     End If
                 End SyncLock
             End Set
