@@ -73,6 +73,8 @@ Namespace Global.NAudio.Wave
                     Return
                 End If
                 StopRequested = False
+                ' As winmm's reset after Stop, a new run counts its position from zero.
+                PlayedBytes = 0
                 Worker = New Thread(AddressOf PlaybackThread) With {.IsBackground = True, .Name = "WaveOutEvent stand-in"}
             End SyncLock
             Worker.Start()

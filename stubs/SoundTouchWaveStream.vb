@@ -9,6 +9,8 @@ Namespace Global.SoundTouch.Net.NAudioSupport
         Inherits WaveStream
 
         Private ReadOnly Source As WaveStream
+        ''' <summary>Flush and seeks come from the UI thread while the output reads on its own.</summary>
+        Private ReadOnly Gate As New Object()
         Private ReadOnly Channels As Integer
         Private Frames As Single() = New Single() {}
         Private FrameCount As Integer
@@ -40,18 +42,28 @@ Namespace Global.SoundTouch.Net.NAudioSupport
                 Return Source.Position
             End Get
             Set(value As Long)
-                Source.Position = value
-                Flush()
+                SyncLock Gate
+                    Source.Position = value
+                    Flush()
+                End SyncLock
             End Set
         End Property
 
         ''' <summary>Drops what was read ahead, after a seek of the source.</summary>
-        Public Sub Flush()
-            FrameCount = 0
-            Cursor = 0
+        Public Overrides Sub Flush()
+            SyncLock Gate
+                FrameCount = 0
+                Cursor = 0
+            End SyncLock
         End Sub
 
         Public Overrides Function Read(buffer As Byte(), offset As Integer, count As Integer) As Integer
+            SyncLock Gate
+                Return ReadResampled(buffer, offset, count)
+            End SyncLock
+        End Function
+
+        Private Function ReadResampled(buffer As Byte(), offset As Integer, count As Integer) As Integer
             Dim Rate As Double = Math.Max(0.1, 1.0 + TempoChange / 100.0)
             Dim OutFrames As Integer = count \ (4 * Channels)
             Dim Output(OutFrames * Channels - 1) As Single
