@@ -276,11 +276,12 @@ Partial Public Class frmPresenter
 
         ' Mono's Process.Start ignores ArgumentList, so each item is quoted into Arguments and
         ' the list is then emptied, as .NET refuses both together.
-        ' Windows file names cannot hold quotes, so quoting alone is enough there; Mono splits
-        ' the line like a shell, where a backslash or quote inside quotes needs a backslash.
+        ' Windows file names cannot hold quotes, so quoting alone is enough there. Elsewhere the
+        ' library's backslash paths, which Mono's IO maps, become slashes for ffmpeg, and Mono
+        ' splits the line like a shell, where a quote inside quotes needs a backslash.
         Dim QuoteArgument = Function(Argument As String) As String
                                 If Path.DirectorySeparatorChar = "\"c Then Return """" & Argument & """"
-                                Return """" & Argument.Replace("\", "\\").Replace("""", "\""") & """"
+                                Return """" & Argument.Replace("\", "/").Replace("""", "\""") & """"
                             End Function
         ProcessStart.Arguments = String.Join(" ", ProcessStart.ArgumentList.Select(QuoteArgument))
         ProcessStart.ArgumentList.Clear()

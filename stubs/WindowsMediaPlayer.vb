@@ -155,6 +155,8 @@ Namespace Global.AxWMPLib
 
         Private Shared Function ProbeDurationSeconds(mediaPath As String) As Double
             Try
+                ' The library stores backslash paths, which Mono's IO maps but ffprobe does not.
+                mediaPath = mediaPath.Replace("\"c, IO.Path.DirectorySeparatorChar)
                 Dim Info As New ProcessStartInfo("ffprobe", "-v error -show_entries format=duration -of default=noprint_wrappers=1:nokey=1 """ & mediaPath & """") With {
                     .UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardOutput = True}
                 Using Probe As Process = Process.Start(Info)
