@@ -677,6 +677,8 @@ Partial Public Class frmPresenter
 
         ' Reset playback controls.
         lblPosition.Text = "00:00 / 00:00"
+        UpdatePlaybackPositionSlider()
+        UpdateAudioAdjustmentDisplay()
         cmdPlay.Enabled = False
         cmdPause.Enabled = False
         cmdRestart.Enabled = False
