@@ -26,13 +26,23 @@ Friend NotInheritable Class AudienceDisplayHost
     Private threadId As Integer
     Private stopped As Integer
     Private ReadOnly previewOnly As Boolean
+    ''' <summary>Mono only: continues Run after the shared message loop ends the context.</summary>
+    Private ReadOnly resumeRun As IEnumerator(Of Boolean)
 
     Public Event FormClosed As FormClosedEventHandler
 
     Public Sub New(Optional previewOnly As Boolean = False)
         Me.previewOnly = previewOnly
+        ' Mono: its X11 driver handles one thread's window events on whichever UI thread reads them
+        ' and libgdiplus text drawing is not thread-safe, so a second UI thread corrupts the first.
+        ' There the form runs on the creating thread's message loop instead.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            resumeRun = Run().GetEnumerator()
+            resumeRun.MoveNext()
+            Return
+        End If
         ' Background thread, so an open audience form never keeps the process alive.
-        worker = New Thread(AddressOf Run) With {
+        worker = New Thread(Sub() Run().GetEnumerator().MoveNext()) With {
             .IsBackground = True,
             .Name = "KaraPlayer audience graphics",
             .Priority = ThreadPriority.AboveNormal
@@ -106,7 +116,7 @@ Friend NotInheritable Class AudienceDisplayHost
         If discard IsNot Nothing Then discard()
     End Sub
 
-    Private Sub Run()
+    Private Iterator Function Run() As IEnumerable(Of Boolean)
         Volatile.Write(threadId, Environment.CurrentManagedThreadId)
         Try
             Using form As New frmAudienceDisplay(), renderer As New CdgRenderer(),
@@ -212,7 +222,13 @@ Friend NotInheritable Class AudienceDisplayHost
                                             End Sub
 
                     timer.Start()
-                    Application.Run(context)
+                    If worker Is Nothing Then
+                        ' Mono: the creating thread's loop runs the form; the context's end resumes here.
+                        AddHandler context.ThreadExit, Sub() resumeRun.MoveNext()
+                        Yield True
+                    Else
+                        Application.Run(context)
+                    End If
                     timer.Stop()
                     ' Cleared while the form still exists, before Using disposes it.
                     form.UpdateLyricsImage(Nothing)
@@ -241,7 +257,7 @@ Friend NotInheritable Class AudienceDisplayHost
                     "Audience close notification failed: " & ex.ToString())
             End Try
         End Try
-    End Sub
+    End Function
 
     Public Sub SetIdleQrCodeImage(image As Image)
         ' The host owns the image from here: if the command never runs or fails, the image is

@@ -40,7 +40,7 @@ Namespace Global.NAudio.Wave
                         OpenWave(fileName)
                     Case Else
                         TemporaryWave = DecodeWithFfmpeg(fileName)
-                        OpenWave(TemporaryWave)
+                        OpenWave(TemporaryWave, True)
                 End Select
             End If
             If Mpeg IsNot Nothing Then
@@ -50,17 +50,22 @@ Namespace Global.NAudio.Wave
             End If
         End Sub
 
-        Private Sub OpenWave(wavePath As String)
+        Private Sub OpenWave(wavePath As String, Optional decodedFloat As Boolean = False)
             Pcm = New WaveFileReader(wavePath)
-            PcmSamples = Pcm.ToSampleProvider()
+            ' ffmpeg labels its 32-bit float output WAVE_FORMAT_EXTENSIBLE, which ToSampleProvider
+            ' refuses; the samples are read as the plain float format they are.
+            If decodedFloat Then
+                PcmSamples = New RawSourceWaveStream(Pcm, WaveFormat.CreateIeeeFloatWaveFormat(Pcm.WaveFormat.SampleRate, Pcm.WaveFormat.Channels)).ToSampleProvider()
+            Else
+                PcmSamples = Pcm.ToSampleProvider()
+            End If
         End Sub
 
-        ''' <summary>16-bit PCM: ffmpeg writes wider samples with an extensible header that NAudio.Core does not convert.</summary>
         Private Shared Function DecodeWithFfmpeg(sourcePath As String) As String
             Dim Target As String = Path.Combine(Path.GetTempPath(), "KaraPlayerDecoded-" & Guid.NewGuid().ToString("N") & ".wav")
-            ' The library stores backslash paths, which Mono's IO maps but ffmpeg does not.
-            sourcePath = sourcePath.Replace("\"c, Path.DirectorySeparatorChar)
-            Dim Info As New ProcessStartInfo("ffmpeg", "-nostdin -hide_banner -loglevel error -y -i """ & sourcePath & """ -vn -acodec pcm_s16le """ & Target & """") With {
+            ' MONO_IOMAP maps "\" in library paths for Mono's own file calls only, so ffmpeg is given
+            ' the mapped full path.
+            Dim Info As New ProcessStartInfo("ffmpeg", "-nostdin -hide_banner -loglevel error -y -i """ & Path.GetFullPath(sourcePath) & """ -vn -acodec pcm_f32le """ & Target & """") With {
                 .UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardError = True}
             Using Decoder As Process = Process.Start(Info)
                 Dim Errors As String = Decoder.StandardError.ReadToEnd()
