@@ -102,10 +102,29 @@ Public Class PlaybackTests
     ''' <summary>Loads the main window, resumes the show and selects the queue entry, as the host does before pressing Play.</summary>
     Private Shared Function PresenterWithSelection(QueueEntryID As Integer) As frmPresenter
         Dim Presenter As frmPresenter = LoadPresenter()
+        Threading.SynchronizationContext.SetSynchronizationContext(New PresenterContext(Presenter))
         CallPrivate(Presenter, "ApplyCurrentShow", DatabaseHelper.GetRecoverableShowSummary())
         SelectQueueEntry(Presenter, QueueEntryID)
         Return Presenter
     End Function
+
+    ''' <summary>
+    ''' Posts to the presenter's thread, as the program's one UI thread does. Mono's WinForms context
+    ''' posts to the first UI thread of the process, which in a test run is an earlier test's.
+    ''' </summary>
+    Private NotInheritable Class PresenterContext
+        Inherits Threading.SynchronizationContext
+
+        Private ReadOnly Target As Control
+
+        Public Sub New(Target As Control)
+            Me.Target = Target
+        End Sub
+
+        Public Overrides Sub Post(d As Threading.SendOrPostCallback, state As Object)
+            Target.BeginInvoke(d, state)
+        End Sub
+    End Class
 
     Private Shared Sub SelectQueueEntry(Presenter As frmPresenter, QueueEntryID As Integer)
         Dim Grid = DirectCast(GetPrivate(Presenter, "grdSingerQueue"), DataGridView)
