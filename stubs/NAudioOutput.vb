@@ -86,16 +86,14 @@ Namespace Global.NAudio.Wave
             End SyncLock
         End Sub
 
+        ''' <summary>Reports Stopped at once; the worker ends by itself and then raises PlaybackStopped, as winmm's does.</summary>
         Public Sub [Stop]() Implements IWavePlayer.Stop
-            Dim Running As Thread
             SyncLock Gate
                 If State = PlaybackState.Stopped AndAlso Worker Is Nothing Then Return
                 State = PlaybackState.Stopped
                 StopRequested = True
                 Monitor.PulseAll(Gate)
-                Running = Worker
             End SyncLock
-            If Running IsNot Nothing AndAlso Running IsNot Thread.CurrentThread Then Running.Join(2000)
         End Sub
 
         Private Sub PlaybackThread()

@@ -303,6 +303,25 @@ Public Class PlaybackTests
     End Sub
 
     <Fact>
+    Public Sub SongEndHandsOverToTheQueuedFillMusic()
+        NewShow()
+        Dim Entry As Integer = QueueSong("Ian", "MP3G", MakeCdgSong("Ian", 3) & ".mp3", "Pop\Ian.cdg")
+        Dim Fill As String = Path.Combine(NewFolder("fill"), "Fill Band - Between Songs.mp3")
+        Ffmpeg("-f lavfi -i sine=frequency=660:duration=20 -ar 44100 -ac 2 """ & Fill & """")
+        RunOnSta(Sub()
+                     Using Presenter = PresenterWithSelection(Entry)
+                         DirectCast(GetPrivate(Presenter, "CurrentFillMusicQueue"), List(Of DatabaseHelper.FillMusicPlaylistTrackSummary)).Add(
+                             New DatabaseHelper.FillMusicPlaylistTrackSummary With {.FilePath = Fill, .FileName = Path.GetFileName(Fill), .Artist = "Fill Band", .Title = "Between Songs", .DurationSeconds = 20})
+                         DirectCast(GetPrivate(Presenter, "chkFillMusicAutoStart"), CheckBox).Checked = True
+                         Click(Presenter, "cmdPlay_Click")
+                         Assert.True(PumpUntil(Function() Status(Entry) = "Completed", 8000))
+                         Assert.True(PumpUntil(Function() CBool(CallPrivate(Presenter, "IsFillMusicPlaying")), 3000))
+                         Assert.Equal(Fill, CStr(GetPrivate(Presenter, "CurrentFillMusicPath")))
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ZippedSongPlaysFromTheZipCache()
         NewShow()
         Dim Source As String = NewFolder("zipsource")
@@ -409,7 +428,7 @@ Public Class PlaybackTests
     <Fact>
     Public Sub VideoPlaysOnItsAudioClockPausesAndCompletesAtTheEndOfTheMedia()
         NewShow()
-        Dim Entry As Integer = QueueSong("Lou", "MP4", MakeVideo("Lou", False), "", TempoChange:=10)
+        Dim Entry As Integer = QueueSong("Lou", "MP4", MakeVideo("Lou", False), "")
         RunOnSta(Sub()
                      Using Presenter = PresenterWithSelection(Entry)
                          Using Answerer = AnswerDialogs()
@@ -418,12 +437,17 @@ Public Class PlaybackTests
                          Assert.Equal("Playing", Status(Entry))
                          Dim Player = DirectCast(GetPrivate(Presenter, "PresenterVideoPlayer"), AxWMPLib.AxWindowsMediaPlayer)
                          Assert.Equal(WMPLib.WMPPlayState.wmppsPlaying, Player.playState)
-                         Assert.Equal(1.1, Player.settings.rate, 3)
                          Assert.True(Player.settings.mute)
+
+                         ' Tempo reaches the separate audio path and the picture's rate alike.
+                         Click(Presenter, "cmdTempoFaster_Click")
+                         Click(Presenter, "cmdTempoFaster_Click")
+                         Assert.Equal(10.0, CDbl(GetPrivate(Presenter, "VideoAudioProcessingStream").TempoChange))
+                         Assert.Equal(1.1, Player.settings.rate, 3)
 
                          Pump(1000)
                          Dim AudioClock As TimeSpan = DirectCast(CallPrivate(Presenter, "GetCurrentVideoPosition"), TimeSpan)
-                         Assert.InRange(AudioClock.TotalSeconds, 0.8, 1.6)
+                         Assert.InRange(AudioClock.TotalSeconds, 0.9, 1.8)
                          Assert.InRange(Player.Ctlcontrols.currentPosition, AudioClock.TotalSeconds - 0.3, AudioClock.TotalSeconds + 0.3)
 
                          Click(Presenter, "cmdPause_Click")
