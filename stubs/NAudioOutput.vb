@@ -86,7 +86,9 @@ Namespace Global.NAudio.Wave
             End SyncLock
         End Sub
 
-        ''' <summary>Reports Stopped at once; the worker ends by itself and then raises PlaybackStopped, as winmm's does.</summary>
+        ' As in NAudio, Stop returns at once and the worker raises PlaybackStopped when it has
+        ' finished. Waiting for the worker here would block a caller holding a lock that the
+        ' PlaybackStopped handler needs.
         Public Sub [Stop]() Implements IWavePlayer.Stop
             SyncLock Gate
                 If State = PlaybackState.Stopped AndAlso Worker Is Nothing Then Return
