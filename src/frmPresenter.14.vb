@@ -186,6 +186,12 @@ Partial Public Class frmPresenter
 
         AddHandler spltMainContainer.SizeChanged,
             Sub()
+                ' The first usable size places the splitter at the designed share, once; later
+                ' sizes keep what the host has dragged.
+                If Not InitialSplitterDistanceApplied AndAlso spltMainContainer.Height > LiveFillMusicMinimumPanelHeight + CurrentPerformanceMinimumPanelHeight + spltMainContainer.SplitterWidth Then
+                    InitialSplitterDistanceApplied = True
+                    spltMainContainer.SplitterDistance = CInt((spltMainContainer.Height - spltMainContainer.SplitterWidth) * CurrentPerformancePanelSplitRatio)
+                End If
                 ApplySimpleCurrentPerformanceContentLayoutScaling()
             End Sub
 
