@@ -713,17 +713,9 @@ Partial Public Class frmPresenter
             _commercialOnlineV4SubscriptionTimer.Interval = 900000
             AddHandler _commercialOnlineV4SubscriptionTimer.Tick,
                 Async Sub(sender, e)
-                    ' A failed check (no connection, or no activation any more) is logged and
-                    ' marks access Unavailable; an exception here would escape the Async Sub.
-                    Try
-                        Using response = Await GetCommercialOnlineV4Coordinator().CheckStatusAsync(CancellationToken.None)
-                            UpdateCommercialOnlineV4EntitlementStateFromResponse(response)
-                        End Using
-                    Catch ex As Exception
-                        KaraPlayerDiagnosticsHelper.LogEvent(
-                            "KaraPlayer Online subscription check could not complete. Exception=" & ex.Message)
-                        SetCommercialOnlineV4EntitlementState(CommercialOnlineV4EntitlementState.Unavailable)
-                    End Try
+                    ' The periodic check updates the state from the reply, or marks access
+                    ' Unavailable when no reply comes.
+                    Await CheckCommercialOnlineV4SubscriptionAsync()
                 End Sub
         End If
 
