@@ -364,12 +364,8 @@ Friend Module FillMusicTestHelpers
     ''' </summary>
     Friend Function LoadFillPresenter() As frmPresenter
         Dim Presenter = LoadPresenter()
-        Dim PostingControl = GetType(WindowsFormsSynchronizationContext).GetField("invoke_control", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-        If PostingControl IsNot Nothing Then
-            Dim Previous = PostingControl.GetValue(Nothing)
-            PostingControl.SetValue(Nothing, Presenter)
-            AddHandler Presenter.Disposed, Sub() PostingControl.SetValue(Nothing, Previous)
-        End If
+        Dim Previous = PostAwaitsTo(Presenter)
+        AddHandler Presenter.Disposed, Sub() PostAwaitsTo(TryCast(Previous, Control))
         Return Presenter
     End Function
 

@@ -68,7 +68,7 @@ Friend Module OnlineTestKit
     ''' </summary>
     Friend Function LoadOnlineShow() As frmPresenter
         Dim Presenter As frmPresenter = LoadPresenter()
-        GetType(WindowsFormsSynchronizationContext).GetField("invoke_control", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Presenter)
+        PostAwaitsTo(Presenter)
         CallPrivate(Presenter, "ApplyCurrentShow", DatabaseHelper.GetRecoverableShowSummary())
         Return Presenter
     End Function

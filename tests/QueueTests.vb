@@ -119,7 +119,7 @@ Friend Module QueueTestKit
         RunOnSta(Sub()
                      Dim Target As New Control()
                      Target.CreateControl()
-                     GetType(WindowsFormsSynchronizationContext).GetField("invoke_control", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Target)
+                     PostAwaitsTo(Target)
                      Work()
                  End Sub)
     End Sub

@@ -42,12 +42,9 @@ Friend NotInheritable Class HostAnswers
     ''' finished thread, so that control is first replaced by one made on this thread.
     ''' </summary>
     Friend Sub WaitUntilAnswered(Work As Action, Optional Seconds As Integer = 20)
-        Dim PostingControl = GetType(WindowsFormsSynchronizationContext).GetField("invoke_control", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-        If PostingControl IsNot Nothing Then
-            Dim Target As New Control()
-            Target.CreateControl()
-            PostingControl.SetValue(Nothing, Target)
-        End If
+        Dim Target As New Control()
+        Target.CreateControl()
+        PostAwaitsTo(Target)
         Work()
         Dim Deadline As DateTime = DateTime.Now.AddSeconds(Seconds)
         Do While Pending.Count > 0 AndAlso DateTime.Now < Deadline

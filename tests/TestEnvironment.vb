@@ -88,6 +88,20 @@ Friend Module FormRunner
         If Failure IsNot Nothing Then Throw New Exception(Failure.ToString(), Failure)
     End Sub
 
+    ''' <summary>
+    ''' Mono's WindowsFormsSynchronizationContext posts every await continuation through one
+    ''' static control made on the first UI thread of the process, which in a test run is an
+    ''' earlier test's finished thread. This points it at the given control and returns the one it
+    ''' had.
+    ''' </summary>
+    Friend Function PostAwaitsTo(Target As Windows.Forms.Control) As Object
+        Dim PostingControl = GetType(Windows.Forms.WindowsFormsSynchronizationContext).GetField("invoke_control", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        If PostingControl Is Nothing Then Return Nothing
+        Dim Previous = PostingControl.GetValue(Nothing)
+        PostingControl.SetValue(Nothing, Target)
+        Return Previous
+    End Function
+
     ''' <summary>Creates the main window and runs its Load handler, as the first Show would.</summary>
     Friend Function LoadPresenter() As KaraPlayer.frmPresenter
         Dim Presenter As New KaraPlayer.frmPresenter()
