@@ -146,18 +146,22 @@ Partial Public Class frmPresenter
                         AskForm.DialogResult = DialogResult.OK
                     End Sub
 
-                ' Matching the initial value against saved names ignores case.
-                If Not String.IsNullOrWhiteSpace(InitialValue) Then
-                    For Each RowItem As DataGridViewRow In SavedPlaylistGrid.Rows
-                        Dim PlaylistSummary As DatabaseHelper.FillMusicPlaylistSummary = TryCast(RowItem.DataBoundItem, DatabaseHelper.FillMusicPlaylistSummary)
+                ' The bound grid has its rows only once the dialog is shown, so the row matching the
+                ' initial value is made current then. Matching against saved names ignores case.
+                AddHandler AskForm.Shown,
+                    Sub(formSender As Object, formArgs As EventArgs)
+                        If Not String.IsNullOrWhiteSpace(InitialValue) Then
+                            For Each RowItem As DataGridViewRow In SavedPlaylistGrid.Rows
+                                Dim PlaylistSummary As DatabaseHelper.FillMusicPlaylistSummary = TryCast(RowItem.DataBoundItem, DatabaseHelper.FillMusicPlaylistSummary)
 
-                        If PlaylistSummary IsNot Nothing AndAlso String.Equals(PlaylistSummary.PlaylistName, InitialValue, StringComparison.OrdinalIgnoreCase) Then
-                            RowItem.Selected = True
-                            SavedPlaylistGrid.CurrentCell = RowItem.Cells("PlaylistName")
-                            Exit For
+                                If PlaylistSummary IsNot Nothing AndAlso String.Equals(PlaylistSummary.PlaylistName, InitialValue, StringComparison.OrdinalIgnoreCase) Then
+                                    RowItem.Selected = True
+                                    SavedPlaylistGrid.CurrentCell = RowItem.Cells("PlaylistName")
+                                    Exit For
+                                End If
+                            Next
                         End If
-                    Next
-                End If
+                    End Sub
 
             End If
 

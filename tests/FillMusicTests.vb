@@ -125,6 +125,24 @@ Public Class FillMusicTests
     End Sub
 
     <Fact>
+    Public Sub SaveDialogOpensOnTheInitialPlaylistNotTheFirst()
+        FreshDatabase()
+        DatabaseHelper.SaveFillMusicPlaylistFromTrackIDs("Party Mix", New List(Of Integer), False)
+        RunOnSta(Sub()
+                     Using Presenter = LoadFillPresenter(), Confirm As New Timer With {.Interval = 100}
+                         AddHandler Confirm.Tick, Sub()
+                                                      Dim Dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "Save Live Fill Queue")
+                                                      If Dialog Is Nothing Then Return
+                                                      Confirm.Stop()
+                                                      DirectCast(Dialog.AcceptButton, Button).PerformClick()
+                                                  End Sub
+                         Confirm.Start()
+                         Assert.Equal("Party Mix", CallPrivate(Presenter, "AskForFillMusicPlaylistName", "Save Live Fill Queue", "", "Party Mix", True))
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub FillPlaysPausesSkipsAndStopsByHand()
         FreshDatabase()
         Dim Folder = FolderOfTones(3, 3)
