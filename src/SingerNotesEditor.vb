@@ -32,9 +32,6 @@ Friend Class SingerNotesEditor
     End Sub
 
     Friend Sub SaveCurrent()
-        ' The draft is kept even when the write is skipped or fails, so reselecting the singer
-        ' shows what was typed.
-        drafts(ownerID) = editor.Text
         ' ID 0 is never written. A write happens only when the text differs from what was last
         ' read or saved.
         If ownerID <> 0 AndAlso Not editor.ReadOnly AndAlso editor.Text <> loaded Then
@@ -47,6 +44,9 @@ Friend Class SingerNotesEditor
                 KaraPlayerDiagnosticsHelper.LogEvent("Singer notes save failed: " & ex.Message)
             End Try
         End If
+        ' Only text that differs from what was last read or saved is kept as a draft, so a skipped
+        ' or failed write still shows what was typed when the singer is reselected.
+        If editor.Text <> loaded Then drafts(ownerID) = editor.Text Else drafts.Remove(ownerID)
     End Sub
 
     Friend Function NewSingerDraft() As String

@@ -450,6 +450,34 @@ Public Class SingerTests
     End Sub
 
     <Fact>
+    Public Sub RepertoireNotesShowNotesSavedOnSingerManagementAndKeepWhatIsTyped()
+        TwoShows()
+        Dim Alice As Integer = SingerID("Alice"), Carol As Integer = SingerID("Carol")
+        RunOnSta(Sub()
+                     Using Presenter = LoadPresenterWithShow()
+                         Dim Notes As TextBox = DirectCast(Presenter.Controls.Find("txtSingerNotes", True).Single(Function(t) t.Parent.Name = "RepertoireManagementSingerNotes"), TextBox)
+                         ShowTab(Presenter, "tabRepertoireManagement")
+                         PickRow(Grid(Presenter, "grdRepertoireManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Alice)
+                         ShowTab(Presenter, "tabSingerManagement")
+                         PickRow(Grid(Presenter, "grdSingerManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Alice)
+                         DirectCast(GetPrivate(Presenter, "txtSingerManagementNotes"), TextBox).Text = "Alto now"
+                         Click(Presenter, "cmdSingerManagementSavePreferences_Click")
+                         ShowTab(Presenter, "tabRepertoireManagement")
+                         Dim Reselect As Action = Sub()
+                                                      PickRow(Grid(Presenter, "grdRepertoireManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Carol)
+                                                      PickRow(Grid(Presenter, "grdRepertoireManagementSingers"), Function(s) CInt(Value(s, "SingerID")) = Alice)
+                                                  End Sub
+                         Reselect()
+                         Assert.Equal("Alto now", Notes.Text)
+                         Notes.Text = "Bass now"
+                         Reselect()
+                         Assert.Equal("Bass now", Notes.Text)
+                     End Using
+                 End Sub)
+        Assert.Equal("Bass now", CStr(Sql("SELECT Notes FROM Singers WHERE SingerID = $p0;", Alice)))
+    End Sub
+
+    <Fact>
     Public Sub RemovingAVersionLeavesTheSingersOtherVersionOfTheSong()
         TwoShows()
         Dim Alice As Integer = SingerID("Alice")
