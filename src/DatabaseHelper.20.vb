@@ -470,7 +470,7 @@ Partial Public Class DatabaseHelper
                 ' This narrows the query to one file. The folder is compared as its path relative
                 ' to its drive root, matching how RelativeFolderPath is resolved below. Both
                 ' comparisons ignore case.
-                If relativeFile IsNot Nothing Then cmd.CommandText = cmd.CommandText.TrimEnd(";"c) & " AND l.RelativeMp3Path=$file COLLATE NOCASE AND f.RelativeFolderPath=$folder COLLATE NOCASE;" : cmd.Parameters.AddWithValue("$file", relativeFile) : cmd.Parameters.AddWithValue("$folder", Path.GetRelativePath(root, folder))
+                If relativeFile IsNot Nothing Then cmd.CommandText = cmd.CommandText.TrimEnd(";"c) & " AND l.RelativeMp3Path=$file COLLATE NOCASE AND f.RelativeFolderPath=$folder COLLATE NOCASE;" : cmd.Parameters.AddWithValue("$file", relativeFile.Replace("/"c, "\"c)) : cmd.Parameters.AddWithValue("$folder", LibraryMarkerHelper.NormaliseRelativeFolder(Path.GetRelativePath(root, folder)))
                 Using r = cmd.ExecuteReader()
                     Do While r.Read()
                         ' RelativeFolderPath is resolved against the drive root of the given
@@ -550,7 +550,7 @@ Partial Public Class DatabaseHelper
                 ' ExecuteScalar yields Nothing when no row matches, and Convert.ToInt32 turns that
                 ' into 0, which the next check rejects. Despite its name, trackID holds a
                 ' TrackLocationID, which is the key ReadTiming expects.
-                cmd.Parameters.AddWithValue("$path", relativeFile) : cmd.Parameters.AddWithValue("$key", GetSettingValue("ActiveLibraryKey")) : Dim activeRoot = LibraryMarkerHelper.GetDriveRoot(folder) : cmd.Parameters.AddWithValue("$folder", Path.GetRelativePath(activeRoot, folder)) : trackID = Convert.ToInt32(cmd.ExecuteScalar())
+                cmd.Parameters.AddWithValue("$path", relativeFile.Replace("/"c, "\"c)) : cmd.Parameters.AddWithValue("$key", GetSettingValue("ActiveLibraryKey")) : Dim activeRoot = LibraryMarkerHelper.GetDriveRoot(folder) : cmd.Parameters.AddWithValue("$folder", LibraryMarkerHelper.NormaliseRelativeFolder(Path.GetRelativePath(activeRoot, folder))) : trackID = Convert.ToInt32(cmd.ExecuteScalar())
             End Using
         End Using
         If trackID <= 0 Then Return Nothing

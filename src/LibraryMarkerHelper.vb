@@ -709,7 +709,7 @@ Public Class LibraryMarkerHelper
     ''' which every caller reads as the drive root. Trim is called on the argument, so Nothing
     ''' throws.
     ''' </summary>
-    Private Shared Function NormaliseRelativeFolder(RelativeFolder As String) As String
+    Friend Shared Function NormaliseRelativeFolder(RelativeFolder As String) As String
         Dim CleanRelativeFolder As String = RelativeFolder.Trim().Replace("/"c, "\"c)
 
         If CleanRelativeFolder = "" Then

@@ -418,6 +418,24 @@ Public Class PlaybackTests
                  End Sub)
     End Sub
 
+    <Fact>
+    Public Sub TimingPreparedBeforeLoadIsFoundForPlaybackInTheRootAndASubfolder()
+        NewShow()
+        DatabaseHelper.SaveSettingValue("ActiveLibraryKey", LibraryKey)
+        Ffmpeg("-f lavfi -i sine=frequency=440:duration=4 -ar 44100 -ac 2 """ & Path.Combine(Library, "Ann.mp3") & """")
+        MakeCdg(Path.Combine(Library, "Ann.cdg"), 4)
+        QueueSong("Ann", "MP3G", "Ann.mp3", "Ann.cdg")
+        QueueSong("Kim", "MP3G", MakeCdgSong("Kim", 4) & ".mp3", "Pop\Kim.cdg")
+        RunOnSta(Sub()
+                     Using Presenter = LoadPresenter()
+                         For Each Audio In {Path.Combine(Library, "Ann.mp3"), Path.Combine(Library, "Pop", "Kim.mp3")}
+                             DirectCast(CallPrivate(Presenter, "PreparePresenterTrackTimingAsync", LibraryKey, Path.GetRelativePath(Library, Audio), Library, Nothing, 20000, Threading.CancellationToken.None), Task).Wait()
+                             Assert.NotNull(CallPrivate(GetType(DatabaseHelper), "TimingForPlayback", Audio, Nothing, Nothing))
+                         Next
+                     End Using
+                 End Sub)
+    End Sub
+
     ''' <summary>A 4 s test-card MP4 with a tone, plain or fragmented.</summary>
     Private Function MakeVideo(Name As String, Fragmented As Boolean) As String
         Ffmpeg("-f lavfi -i testsrc=duration=4:size=160x120:rate=25 -f lavfi -i sine=frequency=550:duration=4 -shortest -c:v libx264 -pix_fmt yuv420p -c:a aac " &
