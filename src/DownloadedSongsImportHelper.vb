@@ -1335,7 +1335,7 @@ Public Class DownloadedSongsImportHelper
 
 
     Private Shared Sub RefreshLibraryMarkerSummary(ActiveLibraryFolder As String)
-        Dim LibraryScanResult = TrackLibraryHelper.CountValidTrackPairs(ActiveLibraryFolder, Nothing, False)
+        Dim LibraryScanResult = TrackLibraryHelper.CountValidTrackPairs(ActiveLibraryFolder, Nothing, LibraryScanSettings.DefaultIncludeZipMp3GFiles)
         Dim MarkerInformation = LibraryMarkerHelper.EnsureMarkerForSelectedFolder(ActiveLibraryFolder)
         LibraryMarkerHelper.UpdateMarkerScanSummary(MarkerInformation, LibraryScanResult.ValidTrackPairs, LibraryScanResult.ContentFingerprint)
         DatabaseHelper.SaveLibraryScanSummary(MarkerInformation)

@@ -201,8 +201,8 @@ Partial Public Class frmPresenter
                     Throw New InvalidOperationException("The detected drive belongs to a KaraPlayer library, but no matching catalogue summary exists in the local database." & Environment.NewLine & Environment.NewLine & "Scan the folder to register this library on the current computer.")
                 End If
 
-                ' Validation scans with the default ZIP setting, not the value currently selected
-                ' on the form. The count-only scan parses no filenames, so no format is passed.
+                ' Validation counts with the stored ZIP setting, the choice Quick Scan stored its
+                ' count with. The count-only scan parses no filenames, so no format is passed.
                 Dim currentScanResult As TrackLibraryHelper.LibraryScanResult = Await Task.Run(
                     Function() TrackLibraryHelper.CountValidTrackPairs(selectedFolder,
                                                                       validationProgress,
@@ -368,9 +368,11 @@ End Class
 
 ''' <summary>
 ''' Scan options used when the form's own choices do not apply, as in library validation. Zipped
-''' MP3+G files are left out unless the "Include zipped MP3+G" box is ticked, matching the
-''' IncludeZipMp3GFiles default of TrackLibraryHelper.
+''' MP3+G files are left out unless the "Include zipped MP3+G" box is ticked, as its stored
+''' setting says, so the count matches the one Quick Scan stored.
 ''' </summary>
 Friend NotInheritable Class LibraryScanSettings
-    Public Const DefaultIncludeZipMp3GFiles As Boolean = False
+    Public Shared Function DefaultIncludeZipMp3GFiles() As Boolean
+        Return String.Equals(DatabaseHelper.GetSettingValue("LibraryIncludeZipMp3GFiles"), "1", StringComparison.OrdinalIgnoreCase)
+    End Function
 End Class

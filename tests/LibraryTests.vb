@@ -165,6 +165,27 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub ValidationCountsZippedTracksAsTheQuickScanThatIncludedThem()
+        FreshDatabase()
+        Dim Library As String = NewFolder("zipped")
+        MakePair(Library, "SC1001 - Alpha Band - First Song", 1)
+        MakeZip(Path.Combine(Library, "SC2001 - Zip Artist - Zipped Song.zip"), "SC2001 - Zip Artist - Zipped Song")
+
+        ' Quick Scan with "Include zipped" ticked: the box stores its setting, the scan counts the zip.
+        DatabaseHelper.SaveSettingValue("LibraryIncludeZipMp3GFiles", "1")
+        Dim Stored = TrackLibraryHelper.CountValidTrackPairs(Library, Nothing, True)
+        ' The zip choice Validate and the downloads import's marker refresh count with.
+        Dim Validate = Function() TrackLibraryHelper.CountValidTrackPairs(Library, Nothing, CBool(Program.GetType("KaraPlayer.LibraryScanSettings").InvokeMember("DefaultIncludeZipMp3GFiles",
+                           Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.GetField Or Reflection.BindingFlags.InvokeMethod, Nothing, Nothing, Nothing)))
+        Dim Current = Validate()
+        Assert.Equal(Stored.ValidTrackPairs, Current.ValidTrackPairs)
+        Assert.Equal(Stored.ContentFingerprint, Current.ContentFingerprint)
+
+        File.Delete(Path.Combine(Library, "SC1001 - Alpha Band - First Song.cdg"))
+        Assert.Equal(Stored.ValidTrackPairs - 1, Validate().ValidTrackPairs)
+    End Sub
+
+    <Fact>
     Public Sub FileNamesGiveDiscArtistAndTitleInTheChosenFormat()
         AssertParsed("SF001 - Abba - Waterloo - Live.mp3", "", "SF001", "Abba", "Waterloo - Live")
         AssertParsed("Abba - Waterloo.mp3", "", "", "Abba", "Waterloo")
