@@ -370,8 +370,9 @@ Partial Public Class frmPresenter
         lblScanStatus.Text = "Active library drive: " & libraryFolderPath
         cmdScanLibrary.Enabled = True
         cmdValidateLibrary.Enabled = True
-        DatabaseHelper.SaveActiveLibrarySelection(DetectedDrive.LibraryKey, DetectedDrive.DriveRoot, libraryFolderPath)
+        ' Mapped before the selection is saved, while the old drive root is still the stored one.
         Dim downloadedFolderPath As String = LibraryPathRemapping.MapCompanion(DatabaseHelper.GetSettingValue(DownloadedSongsFolderSettingName), previousFolderPath, DetectedDrive.DriveRoot)
+        DatabaseHelper.SaveActiveLibrarySelection(DetectedDrive.LibraryKey, DetectedDrive.DriveRoot, libraryFolderPath)
         ' The remapped downloaded-songs folder replaces the setting only if it exists, otherwise
         ' the stored value stays as it was.
         If Not String.IsNullOrWhiteSpace(downloadedFolderPath) AndAlso Directory.Exists(downloadedFolderPath) Then

@@ -69,6 +69,25 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub LibraryOnAMovedDriveKeepsItsPlaceBelowTheStoredDriveRoot()
+        FreshDatabase()
+        Dim OldRoot As String = Path.Combine(Root, "media-old", "drive")
+        DatabaseHelper.SaveActiveLibrarySelection("library-key", OldRoot, Path.Combine(OldRoot, "Karaoke"))
+        DatabaseHelper.SaveSettingValue("DownloadedSongsFolder", Path.Combine(OldRoot, "Downloads"))
+        Dim NewRoot As String = NewFolder("moved")
+        Directory.CreateDirectory(Path.Combine(NewRoot, "Karaoke"))
+        Directory.CreateDirectory(Path.Combine(NewRoot, "Downloads"))
+
+        RunOnSta(Sub()
+                     Using Presenter = LoadPresenter()
+                         CallPrivate(Presenter, "ApplyDetectedLibraryDrive", New LibraryMarkerHelper.DetectedLibraryDriveInfo With {.DriveRoot = NewRoot, .LibraryKey = "library-key", .IsUsable = True})
+                     End Using
+                 End Sub)
+        Assert.Equal(Path.Combine(NewRoot, "Karaoke"), DatabaseHelper.GetSettingValue("ActiveLibraryFolderPath"))
+        Assert.Equal(Path.Combine(NewRoot, "Downloads"), DatabaseHelper.GetSettingValue("DownloadedSongsFolder"))
+    End Sub
+
+    <Fact>
     Public Sub BlankPathsAreLeftUnmapped()
         Dim Remapping As Type = Program.GetType("KaraPlayer.LibraryPathRemapping")
         Dim NewRoot As String = NewFolder("drive")
