@@ -194,8 +194,7 @@ Public Class LibraryTests
         DatabaseHelper.SaveSettingValue("LibraryIncludeZipMp3GFiles", "1")
         Dim Stored = TrackLibraryHelper.CountValidTrackPairs(Library, Nothing, True)
         ' The zip choice Validate and the downloads import's marker refresh count with.
-        Dim Validate = Function() TrackLibraryHelper.CountValidTrackPairs(Library, Nothing, CBool(Program.GetType("KaraPlayer.LibraryScanSettings").InvokeMember("DefaultIncludeZipMp3GFiles",
-                           Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.GetField Or Reflection.BindingFlags.InvokeMethod, Nothing, Nothing, Nothing)))
+        Dim Validate = Function() TrackLibraryHelper.CountValidTrackPairs(Library, Nothing, CBool(CallPrivate(Program.GetType("KaraPlayer.LibraryScanSettings"), "DefaultIncludeZipMp3GFiles")))
         Dim Current = Validate()
         Assert.Equal(Stored.ValidTrackPairs, Current.ValidTrackPairs)
         Assert.Equal(Stored.ContentFingerprint, Current.ContentFingerprint)
