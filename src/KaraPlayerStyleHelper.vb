@@ -477,11 +477,25 @@ Public Module KaraPlayerStyleHelper
         TargetGrid.DefaultCellStyle.SelectionBackColor = ThemePalette.GridSelectionBackColour
         TargetGrid.DefaultCellStyle.SelectionForeColor = ThemePalette.GridSelectionTextColour
         TargetGrid.DefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Regular, GraphicsUnit.Point)
+        FitGridRowsToCellFont(TargetGrid)
 
         TargetGrid.AlternatingRowsDefaultCellStyle.BackColor = ThemePalette.GridAlternateBackColour
         TargetGrid.AlternatingRowsDefaultCellStyle.ForeColor = ThemePalette.BodyTextColour
         TargetGrid.AlternatingRowsDefaultCellStyle.SelectionBackColor = ThemePalette.GridSelectionBackColour
         TargetGrid.AlternatingRowsDefaultCellStyle.SelectionForeColor = ThemePalette.GridSelectionTextColour
+
+    End Sub
+
+    ''' <summary>
+    ''' Mono draws a cell's text only where one whole line of it fits in the row less 4 pixels, so a
+    ''' lower row shows none. Under Mono the rows the grid adds are kept that high for its cell font;
+    ''' elsewhere nothing changes.
+    ''' </summary>
+    Public Sub FitGridRowsToCellFont(ByVal TargetGrid As DataGridView)
+
+        If Type.GetType("Mono.Runtime") Is Nothing Then Exit Sub
+
+        TargetGrid.RowTemplate.MinimumHeight = TextRenderer.MeasureText("Ag", TargetGrid.DefaultCellStyle.Font).Height + 4
 
     End Sub
 

@@ -146,6 +146,9 @@ Partial Public Class frmPresenter
                 WarningGlyph.ForeColor = Color.Goldenrod
             Catch
             End Try
+            ' Mono sizes an AutoSize label by its unwrapped lines, so the lines wrapped at its
+            ' maximum width fell off the bottom; there it is kept as high as its wrapped text.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then WarningText.MinimumSize = New Size(0, WarningText.GetPreferredSize(WarningText.MaximumSize).Height)
             DialogState.ConfirmationText.Focus()
             Return Dlg.ShowDialog(Me) = DialogResult.OK
         End Using

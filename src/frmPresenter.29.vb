@@ -393,6 +393,7 @@ Partial Public Class frmPresenter
         grdSingerQueue.Font = New Font("Arial Narrow", GridFontSize, FontStyle.Regular)
         grdSingerQueue.DefaultCellStyle.Font = New Font("Arial Narrow", GridFontSize, FontStyle.Regular)
         grdSingerQueue.ColumnHeadersDefaultCellStyle.Font = New Font("Arial Narrow", GridHeaderFontSize, FontStyle.Bold)
+        KaraPlayerStyleHelper.FitGridRowsToCellFont(grdSingerQueue)
         ' Automatic row sizing is turned off first, so the fixed heights set below are not
         ' recalculated.
         grdSingerQueue.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None

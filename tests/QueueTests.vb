@@ -335,6 +335,22 @@ Public Class QueueJobTests
     End Function
 
     <Fact>
+    Public Sub C1_LiveGridRowsAreTallEnoughForTheirText()
+        Dim ShowID As Integer
+        ThreeSingers(ShowID)
+        RunOnUiThread(Sub()
+                     Using Presenter = PresenterOnShow()
+                         CallPrivate(Presenter, "RunLiveSongShowAll")
+                         For Each GridName In {"grdLiveSearchResults", "grdSingerQueue"}
+                             Dim Grid As DataGridView = GetPrivate(Presenter, GridName)
+                             ' Mono draws a cell's text only where a whole line fits in the row less 4 pixels.
+                             Assert.True(Grid.Rows(0).Height - 4 >= TextRenderer.MeasureText("Ag", Grid.DefaultCellStyle.Font).Height, GridName & ": " & Grid.Rows(0).Height)
+                         Next
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub C6_RemovingASingerClosesTheGapInTheQueue()
         Dim ShowID As Integer
         Dim IDs = ThreeSingers(ShowID)
