@@ -561,13 +561,24 @@ Partial Public Class frmPresenter
 
             ' On .NET 8, UseShellExecute defaults to False, and starting a folder path that way
             ' fails. True hands the path to the shell, which opens it in Explorer.
-            Process.Start(New ProcessStartInfo With {.FileName = BackupFolder, .UseShellExecute = True})
+            StartInShell(New ProcessStartInfo With {.FileName = BackupFolder, .UseShellExecute = True})
 
         Catch ex As Exception
 
             frmKaraPlayerDialog.ShowError(Me, "Backup Folder Error", "KaraPlayer could not open the backup folder." & Environment.NewLine & Environment.NewLine & ex.Message, "OK")
 
         End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' Opens a folder or URL in the desktop's default handler. Mono's shell execution never reaches
+    ''' the Linux desktop, so under Mono the folder or URL is handed to xdg-open instead.
+    ''' </summary>
+    Private Shared Sub StartInShell(Info As ProcessStartInfo)
+
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then Info = New ProcessStartInfo("xdg-open", """" & Info.FileName & """") With {.UseShellExecute = False}
+        Process.Start(Info)
 
     End Sub
 

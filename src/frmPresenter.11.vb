@@ -535,7 +535,7 @@ Partial Public Class frmPresenter
                 Try
                     ' On .NET 8 UseShellExecute defaults to False. It must be True for the URL to
                     ' open in the default browser instead of being run as a file.
-                    Process.Start(New ProcessStartInfo(CommercialOnlineV4BillingUrl) With {.UseShellExecute = True})
+                    StartInShell(New ProcessStartInfo(CommercialOnlineV4BillingUrl) With {.UseShellExecute = True})
                 Catch ex As Exception
                     KaraPlayerDiagnosticsHelper.LogHandledError(
                         "Open KaraPlayer Online plans",

@@ -136,7 +136,7 @@ Partial Public Class frmPresenter
                     Try
                         ' UseShellExecute is needed to open the URL in the default handler, because
                         ' .NET defaults it to False.
-                        Process.Start(New ProcessStartInfo(TargetUrl) With {.UseShellExecute = True})
+                        StartInShell(New ProcessStartInfo(TargetUrl) With {.UseShellExecute = True})
                     Catch ex As Exception
                         ' No browser or URL handler: the failure is logged and reported instead of
                         ' ending the program.

@@ -744,7 +744,7 @@ Partial Public Class frmPresenter
         Try
             ' On .NET 8, UseShellExecute defaults to False. It must be True to open a folder in
             ' the shell.
-            Process.Start(New ProcessStartInfo() With {
+            StartInShell(New ProcessStartInfo() With {
                 .FileName = FolderPath,
                 .UseShellExecute = True
             })

@@ -106,7 +106,7 @@ Partial Public Class frmPresenter
         Dim intakeFolder As String = fillIntakePath.Text.Trim()
         If Not IO.Directory.Exists(intakeFolder) Then Return
         Try
-            Process.Start(New ProcessStartInfo() With {.FileName = intakeFolder, .UseShellExecute = True})
+            StartInShell(New ProcessStartInfo() With {.FileName = intakeFolder, .UseShellExecute = True})
         Catch ex As Exception
             frmKaraPlayerDialog.ShowWarning(Me, "Fill music intake", "The intake folder could not be opened." & Environment.NewLine & ex.Message, "OK")
         End Try

@@ -104,7 +104,7 @@ Partial Public Class frmPresenter
         End If
         Try
             ' UseShellExecute must be True on .NET for a folder path to open in the shell.
-            Process.Start(New ProcessStartInfo() With {.FileName = folderPath, .UseShellExecute = True})
+            StartInShell(New ProcessStartInfo() With {.FileName = folderPath, .UseShellExecute = True})
         Catch ex As Exception
             frmKaraPlayerDialog.ShowError(Me, "Open Folder Error", "The downloaded-songs folder could not be opened." & Environment.NewLine & Environment.NewLine & ex.Message, "OK")
         End Try
