@@ -287,7 +287,7 @@ Partial Public Class frmPresenter
             .Text = "Include zipped MP3+G files during library scans",
             .TextAlign = ContentAlignment.MiddleLeft,
             .Font = New Font("Arial Narrow", 11.5!, FontStyle.Regular),
-            .Checked = String.Equals(DatabaseHelper.GetSettingValue(LibraryIncludeZipMp3GFilesSettingName), "1", StringComparison.OrdinalIgnoreCase),
+            .Checked = LibraryScanSettings.DefaultIncludeZipMp3GFiles(),
             .Margin = New Padding(LiveSongSearchTitleColumnMinimumWidth, 0, 0, 0)
         }
 
