@@ -93,9 +93,8 @@ Public Class CdgRenderer
 
         ' Packets build up canvas state, so seeking backwards has to clear everything and replay
         ' from packet 0.
-        If TargetPacketIndex < NextPacketIndex Then Reset()
-
-        Dim CanvasChanged As Boolean = False
+        Dim CanvasChanged As Boolean = TargetPacketIndex < NextPacketIndex
+        If CanvasChanged Then Reset()
 
         While NextPacketIndex < TargetPacketIndex
             If ProcessPacket(NextPacketIndex) Then CanvasChanged = True

@@ -540,6 +540,20 @@ Public Class PlaybackTests
     End Sub
 
     <Fact>
+    Public Sub CdgSeekBackToTheStartReportsTheClearedCanvas()
+        Dim Data(2 * 24 - 1) As Byte
+        Put(Data, 0, 30, {0, 15})                         ' colour 0 blue
+        Put(Data, 1, 1, {0, 0})                           ' clear to blue
+        Using Renderer As New CdgRenderer()
+            Dim CdgPath As String = Path.Combine(NewFolder("cdg"), "Seek.cdg")
+            File.WriteAllBytes(CdgPath, Data)
+            Renderer.LoadFile(CdgPath)
+            Renderer.RenderToTime(TimeSpan.FromSeconds(2.5 / 300))
+            Assert.True(Renderer.RenderToTime(TimeSpan.Zero))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OutputStopsHandOverOnlyForTheCurrentOutputAndNotWhenMeantOrMidSwitch()
         NewShow()
         Dim Entry As Integer = QueueSong("Ned", "MP3G", MakeCdgSong("Ned", 8) & ".mp3", "Pop\Ned.cdg")
