@@ -66,7 +66,7 @@ Partial Public Class DatabaseHelper
                         Command.Transaction = Transaction
                         ' Removes requests tied either by venue ID or by the old venue code, so
                         ' requests that carry only the code are cleared as well.
-                        Command.CommandText = "DELETE FROM OnlineRequests WHERE VenueID = $VenueID OR UPPER(COALESCE(VenueCode, '')) = $VenueCode;"
+                        Command.CommandText = "DELETE FROM OnlineRequests WHERE VenueID = $VenueID OR ($VenueCode <> '' AND UPPER(COALESCE(VenueCode, '')) = $VenueCode);"
                         Command.Parameters.AddWithValue("$VenueID", VenueID)
                         Command.Parameters.AddWithValue("$VenueCode", PreviousVenueCodeName)
                         Command.ExecuteNonQuery()

@@ -621,4 +621,13 @@ Public Class OnlineRequestServiceTests
                  End Sub)
     End Sub
 
+    <Fact>
+    Public Sub SoftResetOfAVenueWithoutACodeKeepsAnotherVenuesRequests()
+        Dim VenueID = SeedOnlineShow()
+        ' A request stored before requests carried their venue code.
+        SqlExecute("INSERT INTO OnlineRequests(ShowID, VenueID, RemoteRequestID) VALUES ($p0, $p1, 101);", DatabaseHelper.GetRecoverableShowSummary().ShowID, VenueID)
+        DatabaseHelper.SoftResetVenueOnlineRequestSetup(DatabaseHelper.GetOrCreateVenue("The Bell"), "")
+        Assert.Equal(1L, StoredRequests())
+    End Sub
+
 End Class
