@@ -150,7 +150,7 @@ Partial Public Class DatabaseHelper
 
             ' This reports after every 25 prepared tracks (25, 50, 75...) and once on the final
             ' index. The count is of prepared tracks, so skipped files don't advance it.
-            If SyncProgress IsNot Nothing AndAlso (preparedTracks.Count Mod CallNextSingerTriggerMinimumPercentage = 0 OrElse index = FillMusicFiles.Count - 1) Then
+            If SyncProgress IsNot Nothing AndAlso (preparedTracks.Count Mod 25 = 0 OrElse index = FillMusicFiles.Count - 1) Then
                 SyncProgress.Report(preparedTracks.Count)
             End If
         Next
