@@ -557,7 +557,12 @@ Partial Public Class DatabaseHelper
                     Command.CommandText = "UPDATE Venues SET OnlineRequestVenueGuid = $OnlineRequestVenueGuid WHERE VenueID = $VenueID;"
                     Command.Parameters.AddWithValue("$VenueID", VenueID)
                     Command.Parameters.AddWithValue("$OnlineRequestVenueGuid", NewGuid)
-                    Command.ExecuteNonQuery()
+
+                    If Command.ExecuteNonQuery() = 0 Then
+
+                        Throw New ArgumentException("The selected venue is missing.")
+
+                    End If
 
                 End Using
 
