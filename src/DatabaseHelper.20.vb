@@ -542,7 +542,7 @@ Partial Public Class DatabaseHelper
         ' "..\Other\a.mp3". Both cases return Nothing.
         Dim relativeFile = Path.GetRelativePath(folder, audio) : If relativeFile.StartsWith("..") OrElse Path.IsPathRooted(relativeFile) Then Return Nothing
         Dim trackID As Integer
-        Using c = GetConnection()
+        Using c = GetConnection() : EnsureTimingTable(c)
             ' The inner join on TrackTimingMarkers means only locations that already have saved
             ' markers can be found.
             Using cmd = c.CreateCommand() : cmd.CommandText = "SELECT l.TrackLocationID FROM TrackLocations l JOIN LibraryFolders f ON f.LibraryFolderID=l.LibraryFolderID JOIN Libraries b ON b.LibraryID=f.LibraryID JOIN TrackTimingMarkers t ON t.TrackLocationID=l.TrackLocationID WHERE l.RelativeMp3Path=$path AND b.LibraryKey=$key AND f.RelativeFolderPath=$folder LIMIT 1;"

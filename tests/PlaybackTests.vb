@@ -436,6 +436,12 @@ Public Class PlaybackTests
                  End Sub)
     End Sub
 
+    <Fact>
+    Public Sub PlaybackBeforeAnyTimingAnalysisFindsNoStoredTiming()
+        NewShow()
+        Assert.Null(CallPrivate(GetType(DatabaseHelper), "TimingForPlayback", Path.Combine(Library, "Ann.mp3"), Nothing, Nothing))
+    End Sub
+
     ''' <summary>A 4 s test-card MP4 with a tone, plain or fragmented.</summary>
     Private Function MakeVideo(Name As String, Fragmented As Boolean) As String
         Ffmpeg("-f lavfi -i testsrc=duration=4:size=160x120:rate=25 -f lavfi -i sine=frequency=550:duration=4 -shortest -c:v libx264 -pix_fmt yuv420p -c:a aac " &
