@@ -568,8 +568,8 @@ Partial Public Class DatabaseHelper
                 Command.Parameters.AddWithValue("$NormalisedArtist", NormalisedArtistName)
                 Command.Parameters.AddWithValue("$NormalisedTitle", NormalisedTrackName)
                 Command.Parameters.AddWithValue("$NormalisedDiscCode", NormalisedDiscCode)
-                Command.Parameters.AddWithValue("$ArtistLike", "%" & CleanArtistName.ToUpperInvariant() & "%")
-                Command.Parameters.AddWithValue("$TitleLike", "%" & CleanTrackName.ToUpperInvariant() & "%")
+                Command.Parameters.AddWithValue("$ArtistLike", "%" & ToAsciiUpper(CleanArtistName) & "%")
+                Command.Parameters.AddWithValue("$TitleLike", "%" & ToAsciiUpper(CleanTrackName) & "%")
                 Command.Parameters.AddWithValue("$MaximumResults", MaximumResults)
 
                 Using Reader = Command.ExecuteReader()

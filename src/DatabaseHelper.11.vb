@@ -561,7 +561,7 @@ Partial Public Class DatabaseHelper
 
         ' Each column is wrapped in UPPER in the query, so the filter is case-insensitive. An
         ' empty filter lists every song the singer has history for.
-        Dim TrimmedFilterText As String = If(FilterText, "").Trim().ToUpperInvariant()
+        Dim TrimmedFilterText As String = ToAsciiUpper(If(FilterText, "").Trim())
 
         Using Connection As SqliteConnection = GetConnection()
             Using Command As SqliteCommand = Connection.CreateCommand()

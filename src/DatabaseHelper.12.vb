@@ -20,7 +20,7 @@ Partial Public Class DatabaseHelper
 
         ' Upper-cased because the query compares it against UPPER(Singers.DisplayName). A null or
         ' blank search becomes empty and matches every singer, up to the limit.
-        Dim CleanSearchText As String = If(SearchText, "").Trim().ToUpperInvariant()
+        Dim CleanSearchText As String = ToAsciiUpper(If(SearchText, "").Trim())
 
         Using Connection As SqliteConnection = GetConnection()
             Using Command As SqliteCommand = Connection.CreateCommand()

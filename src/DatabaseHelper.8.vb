@@ -393,6 +393,13 @@ Partial Public Class DatabaseHelper
 
         Return Results
     End Function
+    Private Shared Function ToAsciiUpper(Value As String) As String
+        Dim Buffer() As Char = Value.ToCharArray()
+        For Index As Integer = 0 To Buffer.Length - 1
+            If Buffer(Index) >= "a"c AndAlso Buffer(Index) <= "z"c Then Buffer(Index) = ChrW(AscW(Buffer(Index)) - 32)
+        Next
+        Return New String(Buffer)
+    End Function
     ''' <summary>
     ''' Returns active tracks with at least one available location. Every space-separated term must
     ''' match at least one field, in any order.
@@ -403,8 +410,8 @@ Partial Public Class DatabaseHelper
         ' Zero or a negative number means the default limit of 200.
         If MaximumResults <= 0 Then MaximumResults = 200
 
-        ' Terms are upper-cased here because the columns are compared through UPPER.
-        Dim SearchTerms() As String = SearchText.Trim().ToUpperInvariant().Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+        ' Terms are upper-cased here, ASCII letters only, because the columns are compared through UPPER.
+        Dim SearchTerms() As String = ToAsciiUpper(SearchText.Trim()).Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         If SearchTerms.Length = 0 Then Return Results
 
         Using Connection As SqliteConnection = GetConnection()

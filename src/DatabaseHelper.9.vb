@@ -21,7 +21,7 @@ Partial Public Class DatabaseHelper
             ResultOffset = 0
         End If
         ' Words are upper-cased to match the UPPER() columns, and only spaces separate words.
-        Dim SearchWords As String() = SearchText.Trim().ToUpperInvariant().Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim SearchWords As String() = ToAsciiUpper(SearchText.Trim()).Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         If SearchWords.Length = 0 Then
             Return results
         End If
@@ -583,7 +583,7 @@ Partial Public Class DatabaseHelper
         If String.IsNullOrWhiteSpace(CleanSearchText) Then
             Return "No search text was entered."
         End If
-        Dim SearchPattern As String = "%" & CleanSearchText.ToUpperInvariant() & "%"
+        Dim SearchPattern As String = "%" & ToAsciiUpper(CleanSearchText) & "%"
         Dim ReportText As New System.Text.StringBuilder
         Using Connection As SqliteConnection = GetConnection()
             ReportText.AppendLine("KaraPlayer live search diagnostic")

@@ -215,6 +215,14 @@ Public Class QueueJobTests
     End Sub
 
     <Fact>
+    Public Sub C1_SearchFindsAnAccentedSongTypedAsItIsShown()
+        FreshDatabase()
+        AddLibrarySong("SF005", "Beyoncé", "Café")
+        Assert.Single(DatabaseHelper.SearchAvailableTracks("beyoncé Café", 10))
+        Assert.Single(DatabaseHelper.SearchAvailableTracksPage("café", "Title", True, 250, 0))
+    End Sub
+
+    <Fact>
     Public Sub C1_ShowAllSortsByTheClickedColumn()
         NewShowWithCatalogue()
         RunOnUiThread(Sub()
