@@ -491,7 +491,7 @@ Public Class DownloadedSongsImportHelper
 
                         If DestinationMp3CopyDecision = FileCopyDecision.Collision Then
                             Result.CollisionPairsSkipped += 1
-                        ElseIf CataloguedDestinationPrimaryPaths.Contains(FullDestinationZipMp3Path) Then
+                        ElseIf DestinationMp3CopyDecision <> FileCopyDecision.AddFile AndAlso CataloguedDestinationPrimaryPaths.Contains(FullDestinationZipMp3Path) Then
                             ' Re-import: this ZIP is already catalogued at its destination.
                             Result.ExistingDestinationZipTracks += 1
                         Else

@@ -271,6 +271,21 @@ Public Class LibraryTests
         Assert.Throws(Of InvalidOperationException)(Function() DownloadedSongsImportHelper.ImportDownloadedSongs(Nested, Library, Nothing))
     End Sub
 
+    <Fact>
+    Public Sub CataloguedZipMissingFromThePermanentFolderIsCopiedAgain()
+        Dim Intake As String = NewFolder("downloads")
+        Dim Permanent As String = Path.Combine(NewFolder("library"), DownloadedSongsImportHelper.PermanentFolderName)
+        MakeZip(Path.Combine(Intake, "Pack.zip"), "Foxtrot Band - Zipped Song")
+        Dim TrackType As Type = GetType(DownloadedSongsImportHelper).GetNestedType("ImportedDownloadedTrack", Reflection.BindingFlags.NonPublic)
+        Dim Catalogued As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {Path.GetFullPath(Path.Combine(Permanent, "Pack.zip"))}
+        Dim Result As New DownloadedSongsImportHelper.DownloadedSongsImportResult()
+        CallPrivate(GetType(DownloadedSongsImportHelper), "ProcessDownloadedZipFiles", Intake, Permanent, New List(Of String) From {Path.Combine(Intake, "Pack.zip")},
+                    Catalogued, Activator.CreateInstance(GetType(List(Of )).MakeGenericType(TrackType)),
+                    New HashSet(Of String)(StringComparer.OrdinalIgnoreCase), Result, Nothing, 1, 0)
+        Assert.Equal(1, Result.ZipTracksCopied)
+        Assert.True(File.Exists(Path.Combine(Permanent, "Pack.zip")))
+    End Sub
+
     ''' <summary>Runs the MP3+CDG stage of the downloaded-songs import over every MP3 in the intake.</summary>
     Private Shared Function CopyDownloadedPairs(Intake As String, Permanent As String) As DownloadedSongsImportHelper.DownloadedSongsImportResult
         Dim TrackType As Type = GetType(DownloadedSongsImportHelper).GetNestedType("ImportedDownloadedTrack", Reflection.BindingFlags.NonPublic)
