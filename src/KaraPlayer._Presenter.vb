@@ -298,17 +298,14 @@ Partial Public Class frmPresenter
                 Summary.SongbookName)
 
             ' Local assignment state is cleared only when the deleted songbook is the one
-            ' currently assigned. The cache entry is reset for the selected venue only, so when
-            ' the venue came from the CurrentVenueID fallback no cache entry changes.
+            ' currently assigned. The cache entry is reset for the venue resolved before the
+            ' delete, including the CurrentVenueID fallback.
             If CurrentSongbookAssignedSongbookID = Summary.SongbookID Then
                 CurrentSongbookAssignedSongbookID = 0
                 CurrentSongbookAssignedSongbookName = ""
                 CurrentSongbookAssignedSongbookCount = 0
 
-                Dim AssignedVenue As DatabaseHelper.VenueSearchResult = GetSelectedSongbookVenue()
-                If AssignedVenue IsNot Nothing Then
-                    CacheVenueSongbookAssignment(AssignedVenue.VenueID, 0)
-                End If
+                CacheVenueSongbookAssignment(VenueID, 0)
             End If
 
             ' The list is reloaded so the deleted songbook no longer appears.
