@@ -81,9 +81,11 @@ Module KaraPlayerDiagnosticsHelper
         ' Disk errors are swallowed so logging never throws into its caller. The in-memory copy is
         ' kept even if the file write fails.
         Try
-            Dim logPath As String = GetDiagnosticsLogPath()
-            RotateLogIfNeeded(logPath)
-            File.AppendAllText(logPath, line & Environment.NewLine)
+            SyncLock SyncRoot
+                Dim logPath As String = GetDiagnosticsLogPath()
+                RotateLogIfNeeded(logPath)
+                File.AppendAllText(logPath, line & Environment.NewLine)
+            End SyncLock
         Catch
         End Try
     End Sub
