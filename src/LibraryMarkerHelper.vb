@@ -675,15 +675,17 @@ Public Class LibraryMarkerHelper
     Private Shared Sub AddRelativeFolder(MarkerInfo As LibraryMarkerInfo, RelativeFolder As String)
         Dim CleanRelativeFolder As String = NormaliseRelativeFolder(RelativeFolder)
 
+        ' The selected folder is always listed, since the scan registers only listed folders. A
+        ' listed folder inside it is replaced by it; a listed folder around it stays.
         ' Walks backwards so RemoveAt cannot shift an entry that has not been checked yet.
         For FolderIndex As Integer = MarkerInfo.RelativeFolders.Count - 1 To 0 Step -1
             Dim ExistingFolder As String = NormaliseRelativeFolder(MarkerInfo.RelativeFolders(FolderIndex))
 
-            If PathsMatch(ExistingFolder, CleanRelativeFolder) OrElse IsSameFolderOrChild(CleanRelativeFolder, ExistingFolder) Then
+            If PathsMatch(ExistingFolder, CleanRelativeFolder) Then
                 Return
             End If
 
-            If IsSameFolderOrChild(ExistingFolder, CleanRelativeFolder) Then
+            If IsSameFolderOrChild(CleanRelativeFolder, ExistingFolder) Then
                 MarkerInfo.RelativeFolders.RemoveAt(FolderIndex)
             End If
         Next

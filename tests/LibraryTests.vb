@@ -119,6 +119,16 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub ChosenFolderIsListedInTheMarkerWhetherWiderOrNarrowerThanAListedOne()
+        Dim Info As New LibraryMarkerHelper.LibraryMarkerInfo()
+        Info.RelativeFolders.Add("Karaoke\Pop")
+        CallPrivate(GetType(LibraryMarkerHelper), "AddRelativeFolder", Info, "Karaoke")
+        Assert.Equal({"Karaoke"}, Info.RelativeFolders.ToArray())
+        CallPrivate(GetType(LibraryMarkerHelper), "AddRelativeFolder", Info, "Karaoke\Pop")
+        Assert.Equal({"Karaoke", "Karaoke\Pop"}, Info.RelativeFolders.ToArray())
+    End Sub
+
+    <Fact>
     Public Sub DetectedDriveUsesItsFirstListedFolderThatExists()
         Dim DriveRoot As String = NewFolder("drive")
         Directory.CreateDirectory(Path.Combine(DriveRoot, "Karaoke"))
