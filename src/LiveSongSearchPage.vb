@@ -19,6 +19,7 @@ Friend NotInheritable Class LiveSongSearchPage
         ' HasMore starts True so at least one page is read; a pageSize of zero or less returns
         ' at once with no read.
         Dim page As New LiveSongSearchPage() With {.NextOffset = offset, .HasMore = True}
+        Dim largestRead As Integer = 0
         While page.Tracks.Count < pageSize AndAlso page.HasMore
             token.ThrowIfCancellationRequested()
             Dim raw = readPage(page.NextOffset)
@@ -44,10 +45,12 @@ Friend NotInheritable Class LiveSongSearchPage
                 ' unread.
                 If page.Tracks.Count >= pageSize Then Exit For
             Next
-            ' A short read that was consumed completely means the source is exhausted.
-            If consumed = raw.Count AndAlso raw.Count < pageSize Then
+            ' A read shorter than an earlier read of this source, consumed completely, means
+            ' the source is exhausted.
+            If consumed = raw.Count AndAlso raw.Count < largestRead Then
                 page.HasMore = False
             End If
+            largestRead = Math.Max(largestRead, raw.Count)
         End While
         Return page
     End Function
