@@ -6,9 +6,9 @@ Friend Class OnlineRequestDetailsPanel
 
     Private ReadOnly content As New Panel With {.Dock = DockStyle.Fill, .AutoScroll = True}
 
-    Private ReadOnly singer As New Label With {.AutoSize = False, .UseCompatibleTextRendering = True}
-    Private ReadOnly song As New Label With {.AutoSize = False, .UseCompatibleTextRendering = True}
-    Private ReadOnly detail As New Label With {.AutoSize = False, .UseCompatibleTextRendering = True}
+    Private ReadOnly singer As New Label With {.AutoSize = False, .UseCompatibleTextRendering = False}
+    Private ReadOnly song As New Label With {.AutoSize = False, .UseCompatibleTextRendering = False}
+    Private ReadOnly detail As New Label With {.AutoSize = False, .UseCompatibleTextRendering = False}
 
     Public Sub New(request As DatabaseHelper.OnlineRequestSummary)
         Text = "Request details"
