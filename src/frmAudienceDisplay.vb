@@ -345,7 +345,7 @@ Public Class frmAudienceDisplay
         Dim QrSize As Integer = GetAudienceQrCodePixelSize()
         ' The margin is 3.5% of the panel's shorter side, at least 20 px. For example, a 1920×950
         ' panel gives 33 px.
-        Dim Margin As Integer = Math.Max(TickerTimerInterval, CInt(Math.Min(pnlMainDisplay.ClientSize.Width, pnlMainDisplay.ClientSize.Height) * 0.035))
+        Dim Margin As Integer = Math.Max(20, CInt(Math.Min(pnlMainDisplay.ClientSize.Width, pnlMainDisplay.ClientSize.Height) * 0.035))
         Dim Left As Integer = Margin
         Dim Top As Integer = Margin
 
@@ -1037,7 +1037,12 @@ Public Class frmAudienceDisplay
         ' A new font is created only when the size differs by 0.5 pt or more, or the style
         ' changes.
         If TargetLabel.Font Is Nothing OrElse Not (Math.Abs(TargetLabel.Font.Size - FontSize) < 0.5F) OrElse TargetLabel.Font.Style <> FontStyleValue Then
+            Dim OldFont As Font = TargetLabel.Font
             TargetLabel.Font = New Font("Arial Narrow", FontSize, FontStyleValue, GraphicsUnit.Point)
+            ' Only a font created here is released. An inherited font belongs to the parent.
+            If OldFont IsNot Nothing AndAlso Not Object.ReferenceEquals(OldFont, Control.DefaultFont) AndAlso (TargetLabel.Parent Is Nothing OrElse Not Object.ReferenceEquals(OldFont, TargetLabel.Parent.Font)) Then
+                OldFont.Dispose()
+            End If
         End If
     End Sub
 
