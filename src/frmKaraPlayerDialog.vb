@@ -414,15 +414,21 @@ Public Class frmKaraPlayerDialog
         MessageLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
         MessageLayout.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
 
+        Dim DialogIconImage As Image = GetDialogIconImage(DialogIcon)
         Dim IconCell As New PictureBox() With {
             .Dock = DockStyle.Top,
             .Height = 48,
             .Width = 48,
             .Margin = New Padding(4, 6, 12, 0),
             .SizeMode = PictureBoxSizeMode.CenterImage,
-            .Image = GetDialogIconImage(DialogIcon),
+            .Image = DialogIconImage,
             .BackColor = Color.Transparent
         }
+        AddHandler Disposed, Sub()
+                                 If DialogIconImage IsNot Nothing Then
+                                     DialogIconImage.Dispose()
+                                 End If
+                             End Sub
 
         Dim MessageBody As New Label() With {
             .Dock = DockStyle.Fill,

@@ -213,6 +213,7 @@ Partial Public Class frmPresenter
 
             Dim Icon As New PictureBox
             Icon.Image = SystemIcons.Question.ToBitmap()
+            AddHandler frm.Disposed, Sub() Icon.Image.Dispose()
             Icon.SizeMode = PictureBoxSizeMode.CenterImage
             Icon.Dock = DockStyle.Top
             Icon.Width = 48
