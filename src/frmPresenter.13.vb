@@ -160,9 +160,17 @@ Partial Public Class frmPresenter
                 End If
             End If
 
+            Dim ReplacedFont As Font = TargetControl.Font
             TargetControl.Font = New Font(ControlBaseline.FontFamilyName, FontSize, ControlBaseline.FontStyleValue, GraphicsUnit.Point)
+            DisposeReplacedFont(ReplacedFont, TargetControl)
         End If
 
+
+        ' Buttons start again from their baseline MinimumSize, so a height raised on an earlier
+        ' pass does not carry over.
+        If TargetButton IsNot Nothing Then
+            TargetButton.MinimumSize = ControlBaseline.MinimumSizeValue
+        End If
 
         ' Docked or auto-sized controls get their size from layout, so only free, fixed-size
         ' controls are sized explicitly.
@@ -237,9 +245,15 @@ Partial Public Class frmPresenter
         ' Header and row heights keep floors of 30 and 24 pixels whatever the scaled result.
         grdSingerManagementSingers.ColumnHeadersHeight = Math.Max(30, ScaleControlHeight(ScaleControl, 942, 42))
         grdSingerManagementSingers.RowTemplate.Height = Math.Max(24, ScaleControlHeight(ScaleControl, 942, 32))
+        Dim ReplacedGridFont As Font = grdSingerManagementSingers.Font
+        Dim ReplacedCellFont As Font = grdSingerManagementSingers.DefaultCellStyle.Font
+        Dim ReplacedHeaderFont As Font = grdSingerManagementSingers.ColumnHeadersDefaultCellStyle.Font
         grdSingerManagementSingers.Font = New Font("Arial Narrow", ScaleControlFontSize(ScaleControl, 942, 12.0F, 8.5F), FontStyle.Regular)
         grdSingerManagementSingers.DefaultCellStyle.Font = New Font("Arial Narrow", ScaleControlFontSize(ScaleControl, 942, 12.0F, 8.5F), FontStyle.Regular)
         grdSingerManagementSingers.ColumnHeadersDefaultCellStyle.Font = New Font("Arial Narrow", ScaleControlFontSize(ScaleControl, 942, 12.0F, 8.5F), FontStyle.Bold)
+        DisposeReplacedFont(ReplacedGridFont, grdSingerManagementSingers)
+        DisposeReplacedFont(ReplacedCellFont, grdSingerManagementSingers)
+        DisposeReplacedFont(ReplacedHeaderFont, grdSingerManagementSingers)
 
         Dim GridRow As DataGridViewRow
         ' RowTemplate only affects rows added later, so existing rows are resized by hand.
@@ -335,6 +349,22 @@ Partial Public Class frmPresenter
             grdSingerManagementSingers.HorizontalScrollingOffset = 0
         Catch
         End Try
+
+    End Sub
+
+    Private Shared Sub DisposeReplacedFont(ByVal ReplacedFont As Font, ByVal OwnerControl As Control)
+
+        ' A font still inherited from the parent, or the default font, is shared and stays alive.
+        ' So is one the control kept because the new font was equal to it.
+        If ReplacedFont Is Nothing OrElse ReplacedFont Is Control.DefaultFont OrElse ReplacedFont Is OwnerControl.Font Then
+            Return
+        End If
+
+        If OwnerControl.Parent IsNot Nothing AndAlso ReplacedFont Is OwnerControl.Parent.Font Then
+            Return
+        End If
+
+        ReplacedFont.Dispose()
 
     End Sub
 

@@ -362,6 +362,24 @@ Public Class AudienceScreenTests
                  End Sub)
     End Sub
 
+    <Fact>
+    Public Sub AudienceTabButtonsShrinkBackWhenTheWindowIsMadeSmallerAgain()
+        FreshDatabase()
+        RunOnSta(Sub()
+                     Using Presenter = LoadPresenter()
+                         Dim SaveButton = DirectCast(GetPrivate(Presenter, "cmdSaveNewAudienceMessage"), Button)
+                         Dim Tab = DirectCast(GetPrivate(Presenter, "tabAudience"), TabPage)
+                         Dim Heights As New List(Of Integer)
+                         For Each TabSize In {New Size(900, 450), New Size(1900, 940), New Size(900, 450)}
+                             Tab.ClientSize = TabSize
+                             CallPrivate(Presenter, "ApplyAudienceScreenTabScaling")
+                             Heights.Add(SaveButton.MinimumSize.Height)
+                         Next
+                         Assert.Equal(Heights(0), Heights(2))
+                     End Using
+                 End Sub)
+    End Sub
+
     Private Shared Sub SetPrivate(Target As Object, Name As String, Value As Object)
         Target.GetType().GetField(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Target, Value)
     End Sub
