@@ -681,7 +681,7 @@ Partial Public Class frmPresenter
 
         ' A paused or loaded track that has not reached its end resumes with a fade-in instead of
         ' the queue advancing.
-        If IsFillMusicPaused() OrElse IsFillMusicLoaded() Then
+        If (IsFillMusicPaused() AndAlso Not IsFillMusicAtEnd()) OrElse IsFillMusicLoaded() Then
             KaraPlayerDiagnosticsHelper.LogEvent("Karaoke-to-fill diagnostic: auto-fill resuming loaded/paused fill music. CurrentFillPath=" & CurrentFillMusicPath)
             ResumeFillMusic(True)
             Return
