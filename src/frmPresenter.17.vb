@@ -276,7 +276,7 @@ Partial Public Class frmPresenter
         ElseIf IsCurrentVenuePublicRequestsOpen() Then
             lblLiveOnlineRequestsState.Text = "REQUESTS OPEN"
             lblLiveOnlineRequestsState.Font = New Font("Arial Narrow", ScaleLiveButtonFontSize(LiveFillMusicRequestStatusFontSize), FontStyle.Bold)
-            lblLiveOnlineRequestsState.ForeColor = Color.FromArgb(0, FillMusicSettingsScanButtonWidth, LiveSingerQueueDiscCodeColumnMinimumWidth)
+            lblLiveOnlineRequestsState.ForeColor = Color.FromArgb(0, 130, 70)
 
         Else
             lblLiveOnlineRequestsState.Text = "REQUESTS CLOSED"
@@ -467,7 +467,7 @@ Partial Public Class frmPresenter
 
         If String.IsNullOrWhiteSpace(DisplayName) Then Return "Unknown track"
 
-        If DisplayName.Length > FillMusicFadeTotalSteps Then
+        If DisplayName.Length > 60 Then
             Return DisplayName.Substring(0, 57) & "..."
         End If
 
