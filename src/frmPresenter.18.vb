@@ -532,7 +532,7 @@ Partial Public Class frmPresenter
 
             Try
                 If OldReader IsNot Nothing Then
-                    OldReader.Volume = 1.0F
+                    OldReader.Volume = GetFillMusicPlaybackVolumeScalar()
                 End If
             Catch
             End Try

@@ -213,6 +213,25 @@ Public Class FillMusicTests
     End Sub
 
     <Fact>
+    Public Sub ACrossfadeLeavesTheNextTrackAtTheFillVolume()
+        FreshDatabase()
+        DatabaseHelper.SaveSettingValue("FillMusicPlaybackVolumePercent", "50")
+        Dim Folder = NewFolder("fill")
+        WriteTone(Path.Combine(Folder, "A - Quiet End.wav"), 1, 6)
+        WriteTone(Path.Combine(Folder, "B - Next.wav"), 4)
+        RunOnSta(Sub()
+                     Using Presenter = OpenFillPresenter(Folder)
+                         QueueAllTracks(Presenter)
+                         CallPrivate(Presenter, "StartNextRandomFillMusicTrack", False, False)
+                         Assert.True(PumpUntil(Function() CBool(GetPrivate(Presenter, "FillMusicCrossfadeActive")), 3000))
+                         Assert.True(PumpUntil(Function() Not CBool(GetPrivate(Presenter, "FillMusicCrossfadeActive")), 6000))
+                         Assert.EndsWith("B - Next.wav", CStr(GetPrivate(Presenter, "CurrentFillMusicPath")))
+                         Assert.Equal(0.5F, CSng(GetPrivate(Presenter, "FillMusicReader").Volume), 3)
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub FillFadesOutForASongAndFadesBackInWhenTheSongEnds()
         FreshDatabase()
         Dim Folder = FolderOfTones(2, 4)
