@@ -171,8 +171,9 @@ Partial Public Class frmPresenter
             Else
                 lblScanStatus.Text = "The previously selected KaraPlayer library drive is not currently attached."
             End If
-            ' A stored folder is still restored for display even when no matching drive is found.
-            If Not String.IsNullOrWhiteSpace(activeFolderPath) Then
+            ' A stored folder that is offline is still restored for display even when no matching
+            ' drive is found. A folder present on disk here was rejected by the identity check.
+            If Not String.IsNullOrWhiteSpace(activeFolderPath) AndAlso Not Directory.Exists(activeFolderPath) Then
                 RestoreInstallationLibraryStateAfterVenueChange()
                 Return
             End If

@@ -36,6 +36,21 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub StoredFolderWhoseDriveCarriesNoMarkerForTheKeyIsNotMadeActiveAtStart()
+        FreshDatabase()
+        Dim Library As String = NewFolder("library")
+        DatabaseHelper.SaveSettingValue("ActiveLibraryKey", "library-key")
+        DatabaseHelper.SaveSettingValue("ActiveLibraryFolderPath", Library)
+
+        RunOnSta(Sub()
+                     Using Presenter = LoadPresenter()
+                         Assert.Equal("", DirectCast(GetPrivate(Presenter, "txtLibraryFolder"), TextBox).Text)
+                         Assert.False(DirectCast(GetPrivate(Presenter, "cmdScanLibrary"), Button).Enabled)
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PickedMarkedDriveIsAttachedWithTheLibraryAndDownloadFoldersMovedOntoIt()
         FreshDatabase()
         Dim OldLibrary As String = Path.Combine(Root, "unplugged", "Karaoke")
