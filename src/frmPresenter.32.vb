@@ -161,6 +161,11 @@ Partial Public Class frmPresenter
                                      MainTabHeaderBaselineFontStyle,
                                      GraphicsUnit.Point)
 
+            ' Compact captions are used when the full captions still do not fit at the chosen size.
+            If MeasureMainTabStripWidth(MainTabControl, NewHeaderFont, 24, 18) > MainTabControl.ClientSize.Width Then
+                ApplyMainTabHeaderCaptions(MainTabControl, True)
+            End If
+
             ' The new font is assigned before the previous fitted font is disposed, because the
             ' control still references the old one until the swap. The baseline font itself is
             ' never disposed here; only fonts this method created are.
