@@ -626,6 +626,12 @@ Partial Public Class frmPresenter
             ' The switch state is reset on failure too, so a later switch is not blocked by the
             ' re-entry guard.
             ResetKaraokeSwitchFadeState()
+            ' Playback controls return while the previous track is still loaded, so it can be paused or stopped.
+            If AudioReader IsNot Nothing OrElse VideoAudioOutput IsNot Nothing Then
+                cmdPause.Enabled = True
+                cmdRestart.Enabled = True
+                cmdStop.Enabled = True
+            End If
             UpdateQueueToolButtonStates()
             UpdateAudienceMainScreenButtonStates()
 

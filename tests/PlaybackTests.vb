@@ -397,6 +397,26 @@ Public Class PlaybackTests
                  End Sub)
     End Sub
 
+    <Fact>
+    Public Sub ASwitchThatCannotRemoveThePlayingSongLeavesItStoppable()
+        NewShow()
+        Dim Entry As Integer = QueueSong("Ola", "MP3G", MakeCdgSong("Ola", 8) & ".mp3", "Pop\Ola.cdg")
+        Dim NextEntry As Integer = QueueSong("Pam", "MP3G", MakeCdgSong("Pam", 8) & ".mp3", "Pop\Pam.cdg")
+        RunOnSta(Sub()
+                     Using Presenter = PresenterWithSelection(Entry)
+                         Click(Presenter, "cmdPlay_Click")
+                         ' The playing entry is no longer marked Playing, so the switch cannot remove it.
+                         QueryScalar("UPDATE QueueEntries SET Status = 'Completed' WHERE QueueEntryID = " & Entry)
+                         Using Answerer = AnswerDialogs()
+                             CallPrivate(Presenter, "BeginKaraokeSwitchFade", NextEntry, Entry)
+                             Assert.True(PumpUntil(Function() Not CBool(GetPrivate(Presenter, "KaraokeSwitchFadeActive")), 4000))
+                         End Using
+                         Assert.Equal(PlaybackState.Playing, GetPrivate(GetPrivate(Presenter, "AudioOutput"), "PlaybackState"))
+                         Assert.True(DirectCast(GetPrivate(Presenter, "cmdStop"), Button).Enabled)
+                     End Using
+                 End Sub)
+    End Sub
+
     Private Shared Iterator Function Descendants(Parent As Control) As IEnumerable(Of Control)
         For Each Child As Control In Parent.Controls
             Yield Child
