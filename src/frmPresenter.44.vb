@@ -5,6 +5,9 @@ Partial Public Class frmPresenter
 
 #Region "Singer Queue"
 
+    ' Bold font shared by all highlighted queue rows, made from the grid's cell font.
+    Private QueueRowBoldFont As Font
+
     Private Sub ApplyPresenterSingerNamesToQueueEntries(ByVal QueueEntries As List(Of DatabaseHelper.QueueEntrySummary))
 
         ' With no venue, PresenterSinger is left exactly as it was.
@@ -620,6 +623,14 @@ Partial Public Class frmPresenter
             Exit Sub
         End If
 
+        ' The grid's cell font changes with scaling, so the bold font is made again when its size
+        ' no longer matches. The one it replaces is released once every row has been restyled.
+        Dim ReplacedBoldFont As Font = Nothing
+        If QueueRowBoldFont Is Nothing OrElse QueueRowBoldFont.Size <> grdSingerQueue.DefaultCellStyle.Font.Size Then
+            ReplacedBoldFont = QueueRowBoldFont
+            QueueRowBoldFont = New Font(grdSingerQueue.DefaultCellStyle.Font, FontStyle.Bold)
+        End If
+
         For Each ExistingRow As DataGridViewRow In grdSingerQueue.Rows
 
             Dim QueueEntry As DatabaseHelper.QueueEntrySummary = TryCast(ExistingRow.DataBoundItem, DatabaseHelper.QueueEntrySummary)
@@ -649,7 +660,7 @@ Partial Public Class frmPresenter
                     ExistingRow.DefaultCellStyle.ForeColor = Color.DimGray
                     ExistingRow.DefaultCellStyle.SelectionBackColor = Color.Gainsboro
                     ExistingRow.DefaultCellStyle.SelectionForeColor = Color.DimGray
-                    ExistingRow.DefaultCellStyle.Font = New Font(grdSingerQueue.DefaultCellStyle.Font, FontStyle.Bold)
+                    ExistingRow.DefaultCellStyle.Font = QueueRowBoldFont
                     For Each ExistingCell As DataGridViewCell In ExistingRow.Cells
                         ExistingCell.ToolTipText = "Holding area separator. This is not a playable queue entry."
                     Next
@@ -658,7 +669,7 @@ Partial Public Class frmPresenter
 
                     ExistingRow.DefaultCellStyle.ForeColor = Color.Red
                     ExistingRow.DefaultCellStyle.SelectionForeColor = Color.White
-                    ExistingRow.DefaultCellStyle.Font = New Font(grdSingerQueue.DefaultCellStyle.Font, FontStyle.Bold)
+                    ExistingRow.DefaultCellStyle.Font = QueueRowBoldFont
                     For Each ExistingCell As DataGridViewCell In ExistingRow.Cells
                         ExistingCell.ToolTipText = "This singer is being kept in the queue but no song has been assigned yet."
                     Next
@@ -680,7 +691,7 @@ Partial Public Class frmPresenter
                     End If
 
                     If grdSingerQueue.Columns.Contains("MediaTypeForPresenter") Then
-                        ExistingRow.Cells("MediaTypeForPresenter").Style.Font = New Font(grdSingerQueue.DefaultCellStyle.Font, FontStyle.Bold)
+                        ExistingRow.Cells("MediaTypeForPresenter").Style.Font = QueueRowBoldFont
                     End If
 
                     For Each ExistingCell As DataGridViewCell In ExistingRow.Cells
@@ -690,7 +701,7 @@ Partial Public Class frmPresenter
                 ElseIf MissingQueueFileEntryIDs.Contains(QueueEntry.QueueEntryID) Then
                     ExistingRow.DefaultCellStyle.ForeColor = Color.Red
                     ExistingRow.DefaultCellStyle.SelectionForeColor = Color.White
-                    ExistingRow.DefaultCellStyle.Font = New Font(grdSingerQueue.DefaultCellStyle.Font, FontStyle.Bold)
+                    ExistingRow.DefaultCellStyle.Font = QueueRowBoldFont
                     For Each ExistingCell As DataGridViewCell In ExistingRow.Cells
                         ExistingCell.ToolTipText = "The file for this queued song is not currently available. Check the selected karaoke folder/drive or refresh the library catalogue."
                     Next
@@ -699,6 +710,10 @@ Partial Public Class frmPresenter
             End If
 
         Next
+
+        If ReplacedBoldFont IsNot Nothing Then
+            ReplacedBoldFont.Dispose()
+        End If
 
     End Sub
 
