@@ -267,6 +267,14 @@ Partial Public Class frmPresenter
                                            )
                                            End Sub
 
+            ' Marking Enter as an input key keeps the form's accept button from taking it, so the
+            ' KeyDown handler below receives it.
+            AddHandler SearchTextBox.PreviewKeyDown, Sub(sender, e)
+                                                         If e.KeyCode = Keys.Enter Then
+                                                             e.IsInputKey = True
+                                                         End If
+                                                     End Sub
+
             AddHandler SearchTextBox.KeyDown, Sub(sender, e)
                                                   If e.KeyCode = Keys.Enter Then
                                                       ' Enter runs the search. SuppressKeyPress stops the

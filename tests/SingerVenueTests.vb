@@ -360,6 +360,27 @@ Public Class SingerTests
     End Sub
 
     <Fact>
+    Public Sub EnterInTheTrackChoiceSearchBoxSearchesRatherThanUsingTheFirstResult()
+        TwoShows()
+        RunOnSta(Sub()
+                     Using Presenter = LoadPresenterWithShow()
+                         Dim Row As Object = PreviewRows(Presenter, WriteCsv("Singer,Artist Name,Track Name,Disc,Key" & vbLf & "Dave,Abba,Waterloo,SF001,0" & vbLf), SingerID("Dave"))(0)
+                         Dim SearchHelloWithEnter As Action(Of Form) = Sub(Dialog)
+                                                                           Dim SearchBox = HostAnswers.Controls(Dialog).OfType(Of TextBox)().First()
+                                                                           SearchBox.Text = "Hello"
+                                                                           ' The key goes the way the message loop sends it: dialog keys first, then the box.
+                                                                           Dim EnterKey = Message.Create(SearchBox.Handle, &H100, New IntPtr(Keys.Enter), IntPtr.Zero)
+                                                                           If SearchBox.PreProcessControlMessage(EnterKey) <> PreProcessControlState.MessageProcessed Then CallPrivate(SearchBox, "WndProc", EnterKey)
+                                                                       End Sub
+                         Using Answers As New HostAnswers(SearchHelloWithEnter, "Use Selected")
+                             Dim Chosen As Object = CallPrivate(Presenter, "ShowLegacySingerCsvTrackChoiceDialog", Row)
+                             Assert.Equal(Hello, CInt(Value(Chosen, "TrackID")))
+                         End Using
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub SingerCsvNeedsItsColumnsAndMatchesByDiscThenByArtistAndTitle()
         TwoShows()
         RunOnSta(Sub()
