@@ -515,7 +515,7 @@ Partial Public Class frmPresenter
 
                 ' Focus starts in the grid, so the arrow keys and Enter work at once.
                 AddHandler SelectionDialog.Shown, AddressOf EventsGrid.Focus
-                AddHandler EventsGrid.CellDoubleClick, AddressOf SelectionDialog.Close
+                AddHandler EventsGrid.CellDoubleClick, Sub(s As Object, args As DataGridViewCellEventArgs) If args.RowIndex >= 0 Then SelectionDialog.DialogResult = System.Windows.Forms.DialogResult.OK
 
                 ' The dialog must return OK, a row must be current, and the venue must still be
                 ' the one captured before the dialog opened.

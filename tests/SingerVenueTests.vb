@@ -637,4 +637,20 @@ Public Class VenueTests
                  End Sub)
     End Sub
 
+    <Fact>
+    Public Sub DoubleClickingAPastEventShowsItsHistory()
+        TwoVenues()
+        RunOnSta(Sub()
+                     Using Presenter = LoadPresenterWithShow()
+                         SelectVenue(Presenter, LionID)
+                         Dim DoubleClickEvent As Action(Of Form) = Sub(Dialog) CallPrivate(HostAnswers.Controls(Dialog).OfType(Of DataGridView)().First(), "OnCellDoubleClick", New DataGridViewCellEventArgs(0, 0))
+                         Using Answers As New HostAnswers(DoubleClickEvent)
+                             Click(Presenter, "ShowVenueHistory_Click")
+                             Assert.True(Answers.AllAnswered)
+                         End Using
+                         Assert.Equal(2, Grid(Presenter, "grdVenueShowHistory").Rows.Count)
+                     End Using
+                 End Sub)
+    End Sub
+
 End Class
