@@ -625,7 +625,7 @@ Partial Public Class frmPresenter
     End Function
 
     Private Sub ReadAssignedSongbookFromApiResponse(ResponseText As String)
-        ' Reset first so that every early Return or failed parse leaves the "none assigned" state
+        ' Reset first so that every early exit or failed parse leaves the "none assigned" state
         ' (ID 0) rather than stale values.
         CurrentSongbookAssignedSongbookID = 0
         CurrentSongbookAssignedSongbookName = ""
@@ -639,13 +639,13 @@ Partial Public Class frmPresenter
                 ' Any missing or non-object level leaves the values reset above, which means no
                 ' songbook is assigned.
                 If Not Root.TryGetProperty("data", DataElement) OrElse DataElement.ValueKind <> JsonValueKind.Object Then
-                    Return
+                    Exit Try
                 End If
 
                 Dim AssignedElement As JsonElement
 
                 If Not DataElement.TryGetProperty("assigned_songbook", AssignedElement) OrElse AssignedElement.ValueKind <> JsonValueKind.Object Then
-                    Return
+                    Exit Try
                 End If
 
                 CurrentSongbookAssignedSongbookID = GetJsonInteger(AssignedElement, "songbook_id")

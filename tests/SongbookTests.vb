@@ -112,6 +112,18 @@ Public Class SongbookTests
     End Sub
 
     <Fact>
+    Public Sub AListWithNoAssignedSongbookClearsTheVenuesCachedAssignment()
+        Dim VenueID = SeedOnlineShow()
+        RunOnSta(Sub()
+                     Using Presenter = LoadOnlineShow()
+                         CallPrivate(Presenter, "CacheVenueSongbookAssignment", VenueID, 9000)
+                         CallPrivate(Presenter, "ReadAssignedSongbookFromApiResponse", "{""success"":true,""data"":{""songbooks"":[]}}")
+                         Assert.Equal(0, CInt(CallPrivate(Presenter, "GetCachedVenueSongbookAssignmentID", VenueID)))
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub MasterSongbookUploadSendsTheLibraryInBatchesOfAtMostAThousand()
         SeedOnlineShow()
         SqlExecute("INSERT INTO Tracks(DiscCode, Artist, Title, NormalisedDiscCode, NormalisedArtist, NormalisedTitle) " &
