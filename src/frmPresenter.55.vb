@@ -35,7 +35,7 @@ Partial Public Class frmPresenter
                     Return
                 End If
 
-                Using QrBitmap As Bitmap = GenerateSongbookQrCodeBitmap(QrLinkText, KaraokeSwitchFadeTotalSteps)
+                Using QrBitmap As Bitmap = GenerateSongbookQrCodeBitmap(QrLinkText, 20)
                     QrBitmap.Save(SaveDialog.FileName, System.Drawing.Imaging.ImageFormat.Png)
                 End Using
             End Using
