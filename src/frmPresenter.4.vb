@@ -531,7 +531,7 @@ Partial Public Class frmPresenter
         End If
 
         UpdateAudienceIdleTextColourPreview()
-        UpdateAudienceTickerSettingsStatus(If(CurrentAudienceIdleTextAutoContrast, "Auto text colour selected. Click Apply Screen Settings to save it.", "Manual text colour selected. Choose a text colour, then click Apply Screen Settings."))
+        UpdateAudienceScreenSettingsStatus(If(CurrentAudienceIdleTextAutoContrast, "Auto text colour selected. Click Apply Screen Settings to save it.", "Manual text colour selected. Choose a text colour, then click Apply Screen Settings."))
     End Sub
 
     Private Sub cmdChooseAudienceIdleTextColour_Click(sender As Object, e As EventArgs)
@@ -557,7 +557,7 @@ Partial Public Class frmPresenter
             End If
 
             UpdateAudienceIdleTextColourPreview()
-            UpdateAudienceTickerSettingsStatus("Text colour selected. Click Apply Screen Settings to save it.")
+            UpdateAudienceScreenSettingsStatus("Text colour selected. Click Apply Screen Settings to save it.")
         End Using
     End Sub
 

@@ -250,9 +250,9 @@ Partial Public Class frmPresenter
         UpdateAudienceIdleBackgroundImageControlStates()
 
         If CurrentAudienceIdleBackgroundImageEnabled Then
-            UpdateAudienceTickerSettingsStatus("Graphic background enabled. Click Apply Screen Settings to save it.")
+            UpdateAudienceScreenSettingsStatus("Graphic background enabled. Click Apply Screen Settings to save it.")
         Else
-            UpdateAudienceTickerSettingsStatus("Graphic background disabled. Click Apply Screen Settings to save it.")
+            UpdateAudienceScreenSettingsStatus("Graphic background disabled. Click Apply Screen Settings to save it.")
         End If
     End Sub
 
@@ -281,7 +281,7 @@ Partial Public Class frmPresenter
 
                 UpdateAudienceIdleBackgroundImagePathLabel()
                 UpdateAudienceIdleBackgroundImageControlStates()
-                UpdateAudienceTickerSettingsStatus("Graphic selected. Click Apply Screen Settings to save it.")
+                UpdateAudienceScreenSettingsStatus("Graphic selected. Click Apply Screen Settings to save it.")
             End If
         End Using
     End Sub
@@ -296,7 +296,7 @@ Partial Public Class frmPresenter
 
         UpdateAudienceIdleBackgroundImagePathLabel()
         UpdateAudienceIdleBackgroundImageControlStates()
-        UpdateAudienceTickerSettingsStatus("Graphic background cleared. Click Apply Screen Settings to save it.")
+        UpdateAudienceScreenSettingsStatus("Graphic background cleared. Click Apply Screen Settings to save it.")
     End Sub
 
     Private Function GetSavedColourSetting(ByVal SettingName As String, ByVal DefaultColour As Color) As Color
@@ -344,7 +344,7 @@ Partial Public Class frmPresenter
                 CurrentAudienceIdleBackgroundColour = ColourPicker.Color
                 UpdateAudienceIdleBackgroundColourPreview()
                 UpdateAudienceIdleTextColourPreview()
-                UpdateAudienceTickerSettingsStatus("Background colour selected. Click Apply Screen Settings to save it.")
+                UpdateAudienceScreenSettingsStatus("Background colour selected. Click Apply Screen Settings to save it.")
             End If
         End Using
 
