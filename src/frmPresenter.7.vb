@@ -704,8 +704,8 @@ Partial Public Class frmPresenter
 
         ' Example: a 1200-wide tab gives usable 1184 and each panel (1184 - 16) \ 2 = 584. A
         ' 2000-wide tab gives 984, capped to 840. A 600-wide tab gives 284, raised to 500.
-        Dim TabUsableWidth As Integer = Math.Max(500, tabSettings.ClientSize.Width - AudienceTickerSizeLargeValue)
-        Dim EachPanelWidth As Integer = Math.Max(500, (TabUsableWidth - AudienceTickerSizeLargeValue) \ 2)
+        Dim TabUsableWidth As Integer = Math.Max(500, tabSettings.ClientSize.Width - 16)
+        Dim EachPanelWidth As Integer = Math.Max(500, (TabUsableWidth - 16) \ 2)
 
         Return Math.Max(500, Math.Min(840, EachPanelWidth))
 
