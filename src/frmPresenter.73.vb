@@ -137,7 +137,7 @@ Partial Public Class frmPresenter
             ' songbook unchanged.
             If Not frmKaraPlayerDialog.ShowConfirmation(Me, "Upload Master Songbook",
                                                     "This will replace the online Master Songbook with the current stored KaraPlayer library song list." & Environment.NewLine & Environment.NewLine &
-                                                    "Authorisation: " & If(bCommercialOnlineV4IsActivated, "KaraPlayer Online installation account", If(CurrentVenueHasPrivateApiKey(), "private venue API key", "temporary legacy API key")) & Environment.NewLine & Environment.NewLine &
+                                                    "Authorisation: " & If(bCommercialOnlineV4IsActivated, "KaraPlayer Online installation account", If(DatabaseHelper.VenueHasOnlineRequestPrivateApiKey(VenueID), "private venue API key", "temporary legacy API key")) & Environment.NewLine & Environment.NewLine &
                                                     "Venue: " & VenueName & Environment.NewLine &
                                                     "Venue code: " & VenueCode & Environment.NewLine & Environment.NewLine &
                                                     "Source rows: " & UploadBuild.SourceCount.ToString & Environment.NewLine &
@@ -167,7 +167,8 @@ Partial Public Class frmPresenter
                 UploadProgress.UpdateProgress("Adding Master Songbook", "Preparing upload.", 0, UploadBuild.Songs.Count)
 
                 If lblSongbookStatus IsNot Nothing Then
-                    lblSongbookStatus.Text = If(CurrentVenueHasPrivateApiKey(), "Uploading Master Songbook using private venue API key.", "Uploading Master Songbook using temporary legacy API key.")
+                    lblSongbookStatus.Text = If(bCommercialOnlineV4IsActivated, "Uploading Master Songbook using KaraPlayer Online installation account.",
+                        If(DatabaseHelper.VenueHasOnlineRequestPrivateApiKey(VenueID), "Uploading Master Songbook using private venue API key.", "Uploading Master Songbook using temporary legacy API key."))
                 End If
 
                 Dim UploadMessage As String = Await UploadMasterSongbookToWebsiteAsync(ApiBaseUrl, ApiKey, VenueCode, VenueID, VenueName, UploadBuild, UploadProgress)

@@ -141,7 +141,7 @@ Partial Public Class frmPresenter
             ' The Master Songbook upload contains duplicate-removed and artist/title-cleaned
             ' rows. Keep the user-facing upload feedback aligned with the database upload,
             ' not with the full raw source state.
-            Dim CredentialSource As String = If(CurrentVenueHasPrivateApiKey(), "Private venue API key", "Temporary legacy API key")
+            Dim CredentialSource As String = If(DatabaseHelper.VenueHasOnlineRequestPrivateApiKey(VenueID), "Private venue API key", "Temporary legacy API key")
 
             ' The local figures come from the build result. The website figures are summed from
             ' the batch responses, except the insert count, which the finish response may replace.
