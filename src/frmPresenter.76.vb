@@ -172,7 +172,7 @@ Partial Public Class frmPresenter
 
             ' A finish total of zero or more replaces the per-batch inserted sum. Duplicate and
             ' skipped counts stay as summed per batch.
-            Dim totalInserted As Integer = CommercialOnlineV4Runtime.ReadInteger(finishResponse, "total_inserted_count", 0)
+            Dim totalInserted As Integer = CommercialOnlineV4Runtime.ReadInteger(finishResponse, "total_inserted_count", -1)
             If totalInserted >= 0 Then
                 insertedCount = totalInserted
             End If
