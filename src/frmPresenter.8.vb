@@ -682,9 +682,9 @@ Partial Public Class frmPresenter
     End Function
 
     ''' <summary>
-    ''' Selection goes in three steps: the first item in list order matching WantedKey under
-    ''' AudioOutputDeviceKeysMatch, then the fallback key, then index 0. Only the first step returns
-    ''' True.
+    ''' Selection goes in four steps: an item whose key equals WantedKey, then the first item in
+    ''' list order matching WantedKey under AudioOutputDeviceKeysMatch, then the fallback key, then
+    ''' index 0. Only the first two steps return True.
     ''' </summary>
     Private Function SetAudioOutputComboSelection(ByVal DeviceCombo As ComboBox, ByVal WantedDeviceKey As String, ByVal FallbackKey As String) As Boolean
 
@@ -697,6 +697,14 @@ Partial Public Class frmPresenter
         If String.IsNullOrWhiteSpace(WantedKey) Then
             WantedKey = FallbackKey
         End If
+
+        For Each Item As Object In DeviceCombo.Items
+            Dim ExactItem As AudioOutputDeviceListItem = TryCast(Item, AudioOutputDeviceListItem)
+            If ExactItem IsNot Nothing AndAlso String.Equals(If(ExactItem.DeviceKey, "").Trim(), WantedKey, StringComparison.OrdinalIgnoreCase) Then
+                DeviceCombo.SelectedItem = ExactItem
+                Return True
+            End If
+        Next
 
         For Each Item As Object In DeviceCombo.Items
 

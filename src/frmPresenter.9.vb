@@ -176,6 +176,8 @@ Partial Public Class frmPresenter
             Return FallbackDeviceNumber
         End If
 
+        ' A device whose key equals the saved key wins over an earlier one with the same name.
+        Dim NameMatchedDeviceNumber As Integer = -1
         Try
             For I As Integer = 0 To WaveOut.DeviceCount - 1
                 Dim Capabilities As WaveOutCapabilities = WaveOut.GetCapabilities(I)
@@ -184,11 +186,13 @@ Partial Public Class frmPresenter
                 ' and compared for that device.
                 If String.IsNullOrWhiteSpace(ProductName) Then ProductName = "Audio output " & I.ToString()
                 Dim CandidateKey As String = BuildAudioOutputDeviceKey(I, ProductName)
-                If AudioOutputDeviceKeysMatch(CandidateKey, TrimmedKey) Then Return I
+                If String.Equals(CandidateKey, TrimmedKey, StringComparison.OrdinalIgnoreCase) Then Return I
+                If NameMatchedDeviceNumber < 0 AndAlso AudioOutputDeviceKeysMatch(CandidateKey, TrimmedKey) Then NameMatchedDeviceNumber = I
             Next
         Catch
         End Try
 
+        If NameMatchedDeviceNumber >= 0 Then Return NameMatchedDeviceNumber
         Return FallbackDeviceNumber
     End Function
 
