@@ -426,8 +426,8 @@ Partial Public Class frmPresenter
         End Sub
 
         Friend Sub RepertoireGrid_CellDoubleClick(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs)
-            ' Unlike the songbook double-click, no singer check is made here. A missing singer is
-            ' reported by the queue click path.
+            ' As with the songbook double-click, a missing singer is reported here before the
+            ' queue click path is used.
             If e.RowIndex >= 0 Then
                 RepertoireGrid.ClearSelection()
                 RepertoireGrid.Rows(e.RowIndex).Selected = True
@@ -437,6 +437,10 @@ Partial Public Class frmPresenter
                 End Try
                 If DialogScope.RequestScope.Presenter.GetSelectedOnlineRequestTrackMatch(RepertoireGrid) Is Nothing Then
                     StatusLabel.Text = "Select a valid repertoire track before adding the request to the queue."
+                    Return
+                End If
+                If DialogScope.RequestScope.Presenter.GetSelectedOnlineRequestSingerMatch(SingerGrid) Is Nothing Then
+                    StatusLabel.Text = "Select an existing singer before double-clicking a song, or use Create New Singer."
                     Return
                 End If
                 AddToQueueButton.PerformClick()
