@@ -221,7 +221,7 @@ Partial Public Class frmPresenter
 
         Dim column = dgv.Columns(ColumnName)
         Dim fixedWidth = Math.Max(2, ColumnWidth)
-        column.AutoSizeMode = DataGridViewAutoSizeColumnMode.None
+        column.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
         column.MinimumWidth = 2
         column.Width = fixedWidth
         column.MinimumWidth = fixedWidth
