@@ -154,6 +154,9 @@ Partial Class frmPresenter
 
         Friend Async Sub RunImport()
             Dim TaskState As ImportTaskState
+            If ImportRunning Then Return
+            ImportRunning = True
+            ActionButton.Enabled = False
             Try
                 TaskState = New ImportTaskState()
                 TaskState.RunState = Me
