@@ -303,6 +303,7 @@ Partial Public Class frmPresenter
                     ProgressDialog.CompleteOperation(False, False, "No tracks added to the catalogue.", ScanResult.Information)
                     ShowKaraokeMessage(ScanResult.ToString, "No tracks added to the catalogue.")
                     KaraPlayerDiagnosticsHelper.LogEvent("Karaoke library catalogue import ended because the scan failed. " & ScanResult.ToString)
+                    btnImport.Enabled = True
                     Return
                 End If
 
@@ -316,6 +317,7 @@ No tracks added to the catalogue."
                         $"No valid track pairs were found after scanning {(ScanResult.Mp3FilesChecked + ScanResult.Mp4FilesChecked + ScanResult.ZipFilesChecked):N0} files.")
                     ShowKaraokeMessage(Summary, "No tracks added to the catalogue.")
                     KaraPlayerDiagnosticsHelper.LogEvent("Karaoke library catalogue import found no valid tracks. " & ScanResult.ToString)
+                    btnImport.Enabled = True
                     Return
                 End If
 
@@ -340,6 +342,7 @@ Do you want to import information into the karaoke catalogue with this informati
                         $"The scan found {ScanResult.ValidTrackPairs:N0} valid track pair(s), but catalogue import was cancelled.")
                     KaraPlayerDiagnosticsHelper.LogEvent("Karaoke library catalogue import cancelled after scan. " & ScanResult.ToString)
                     lblScanStatus.Text = $"Catalogue import cancelled. {ScanResult.ValidTrackPairs:N0} valid track pair(s) found, but not imported."
+                    btnImport.Enabled = True
                     Return
                 End If
 
@@ -360,6 +363,7 @@ Do you want to import information into the karaoke catalogue with this informati
                                 $"The scan found valid track pairs, but no tracks were added to the catalogue.{Environment.NewLine}{ScanResult}",
                                 "No tracks added to the catalogue.")
                             KaraPlayerDiagnosticsHelper.LogEvent("Karaoke library catalogue import returned no tracks despite a successful scan. " & ScanResult.ToString)
+                            btnImport.Enabled = True
                             Return
                         End If
 
@@ -383,6 +387,7 @@ Do you want to import information into the karaoke catalogue with this informati
                                 ProgressDialog.CompleteOperation(True, False, "Karaoke catalogue import complete",
                                     $"Catalogue now contains {CatalogueCount:N0} song(s).")
                                 KaraPlayerDiagnosticsHelper.LogEvent("Karaoke library duration population complete. " & DurationResult.ToString)
+                                btnImport.Enabled = True
                             End Sub, PresentationBridge)
                     End Sub, PresentationBridge)
             End Sub, PresentationBridge)
@@ -413,6 +418,7 @@ Do you want to import information into the karaoke catalogue with this informati
                 ProgressDialog.CompleteOperation(ValidationResult.Success, ValidationResult.WasCancelled())
                 ShowKaraokeMessage(ValidationResult.ToString, "Library Validation Results")
                 KaraPlayerDiagnosticsHelper.LogEvent("Karaoke library validation complete. " & ValidationResult.ToString)
+                btnValidateLibrary.Enabled = True
             End Sub, PresentationBridge)
     End Sub
 
