@@ -293,6 +293,7 @@ Partial Public Class frmPresenter
             ' missed.
             AddHandler VideoAudioOutput.PlaybackStopped, AddressOf VideoAudioOutput_PlaybackStopped
             VideoAudioOutput.Init(VideoAudioProcessingStream)
+            VideoAudioOutput.Volume = GetKaraokePlaybackVolumeScalar()
 
             SeekVideoAudioToSeconds(TargetPositionSeconds)
 

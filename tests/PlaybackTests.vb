@@ -398,6 +398,22 @@ Public Class PlaybackTests
     End Sub
 
     <Fact>
+    Public Sub VideoKeepsTheKaraokeVolumeWhenItsTempoChanges()
+        NewShow()
+        DatabaseHelper.SaveSettingValue("KaraokePlaybackVolumePercent", "40")
+        Dim Entry As Integer = QueueSong("Liv", "MP4", MakeVideo("Liv", False), "")
+        RunOnSta(Sub()
+                     Using Presenter = PresenterWithSelection(Entry)
+                         Using Answerer = AnswerDialogs()
+                             Click(Presenter, "cmdPlay_Click")
+                         End Using
+                         Click(Presenter, "cmdTempoFaster_Click")
+                         Assert.Equal(0.4F, CSng(GetPrivate(GetPrivate(Presenter, "VideoAudioOutput"), "Volume")), 3)
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ASwitchThatCannotRemoveThePlayingSongLeavesItStoppable()
         NewShow()
         Dim Entry As Integer = QueueSong("Ola", "MP3G", MakeCdgSong("Ola", 8) & ".mp3", "Pop\Ola.cdg")
