@@ -1068,6 +1068,8 @@ Partial Public Class frmPresenter
 
         SelectCurrentFillMusicQueueTrack(SelectedQueueItem.FillMusicTrackID)
 
+        NextFillMusicPath = GetNextQueuedFillMusicTrackPath()
+
     End Sub
 
     Private Sub SaveCurrentFillMusicQueueToSelectedPlaylist()

@@ -171,6 +171,24 @@ Public Class FillMusicTests
     End Sub
 
     <Fact>
+    Public Sub ASongMovedToTheFrontOfTheQueueIsTheOneSkippedTo()
+        FreshDatabase()
+        Dim Folder = FolderOfTones(3, 3)
+        RunOnSta(Sub()
+                     Using Presenter = OpenFillPresenter(Folder)
+                         Dim Paths = QueueAllTracks(Presenter).Select(Function(id) CStr(QueryScalar("SELECT FilePath FROM FillMusicTracks WHERE FillMusicTrackID = " & id))).ToList()
+                         CallPrivate(Presenter, "cmdPlayFillMusic_Click", Nothing, EventArgs.Empty)
+                         CallPrivate(Presenter, "cmdPlayFillMusic_Click", Nothing, EventArgs.Empty)
+
+                         SelectRow(DirectCast(GetPrivate(Presenter, "grdFillMusicCurrentPlaylist"), DataGridView), 1)
+                         CallPrivate(Presenter, "cmdFillMusicMovePlaylistTrackUp_Click", Nothing, EventArgs.Empty)
+                         CallPrivate(Presenter, "cmdSkipFillMusic_Click", Nothing, EventArgs.Empty)
+                         Assert.Equal(Paths(2), GetPrivate(Presenter, "CurrentFillMusicPath"))
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub AFillTrackThatEndsStartsTheNextQueuedTrack()
         FreshDatabase()
         Dim Folder = FolderOfTones(2, 1)
