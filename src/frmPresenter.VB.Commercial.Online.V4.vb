@@ -210,6 +210,8 @@ Partial Public Class frmPresenter
                     txtSongbookAssignmentStatus.Text = "KaraPlayer Online songbooks could not be loaded." & Environment.NewLine & Ex.Message
                 End If
 
+                If lblSongbookStatus IsNot Nothing Then lblSongbookStatus.Text = "KaraPlayer Online songbooks could not be loaded."
+
                 If ShowWarningIfUnavailable Then
                     frmKaraPlayerDialog.ShowError(Me,
                         "KaraPlayer Online Songbooks",
