@@ -283,7 +283,7 @@ Partial Public Class frmPresenter
     End Sub
 
     Private Sub cmdTempoSlower_Click(sender As Object, e As EventArgs)
-        ChangeCurrentPerformanceTempo(-5)
+        ChangeCurrentPerformanceTempo(-TempoChangeStep)
     End Sub
 
     Private Sub cmdTempoReset_Click(sender As Object, e As EventArgs)
@@ -294,16 +294,14 @@ Partial Public Class frmPresenter
     End Sub
 
     Private Sub cmdTempoFaster_Click(sender As Object, e As EventArgs)
-        ChangeCurrentPerformanceTempo(5)
+        ChangeCurrentPerformanceTempo(TempoChangeStep)
     End Sub
 
     Private Sub ChangeCurrentPerformanceKey(ByVal ChangeAmount As Integer)
         Dim ProposedKeyChange As Integer = CurrentPerformanceKeyChange + ChangeAmount
 
-        ' Key is clamped to -12..+12 semitones, so pressing +1 at +12 leaves it at +12. The upper
-        ' bound 12 is a literal here and in UpdateAudioAdjustmentDisplay, and both places must
-        ' change together.
-        CurrentPerformanceKeyChange = Math.Max(MinimumKeyChange, Math.Min(12, ProposedKeyChange))
+        ' Key is clamped to -12..+12 semitones, so pressing +1 at +12 leaves it at +12.
+        CurrentPerformanceKeyChange = Math.Max(MinimumKeyChange, Math.Min(MaximumKeyChange, ProposedKeyChange))
         ApplyCurrentAudioAdjustments()
     End Sub
 
@@ -311,9 +309,8 @@ Partial Public Class frmPresenter
         Dim ProposedTempoChange As Integer = CurrentPerformanceTempoChange + ChangeAmount
 
         ' Tempo is clamped to -30..+30 percent in 5-point steps, so 25 + 5 gives 30 and a further
-        ' +5 stays at 30. The upper bound 30 is repeated as a literal in
-        ' UpdateAudioAdjustmentDisplay.
-        CurrentPerformanceTempoChange = Math.Max(MinimumTempoChange, Math.Min(30, ProposedTempoChange))
+        ' +5 stays at 30.
+        CurrentPerformanceTempoChange = Math.Max(MinimumTempoChange, Math.Min(MaximumTempoChange, ProposedTempoChange))
         ApplyCurrentAudioAdjustments()
     End Sub
 
@@ -403,7 +400,7 @@ Partial Public Class frmPresenter
         End If
 
         If cmdKeyHigher IsNot Nothing Then
-            cmdKeyHigher.Enabled = AudioAdjustmentsAreAvailable AndAlso CurrentPerformanceKeyChange < 12
+            cmdKeyHigher.Enabled = AudioAdjustmentsAreAvailable AndAlso CurrentPerformanceKeyChange < MaximumKeyChange
         End If
 
         If cmdTempoSlower IsNot Nothing Then
@@ -415,7 +412,7 @@ Partial Public Class frmPresenter
         End If
 
         If cmdTempoFaster IsNot Nothing Then
-            cmdTempoFaster.Enabled = AudioAdjustmentsAreAvailable AndAlso CurrentPerformanceTempoChange < 30
+            cmdTempoFaster.Enabled = AudioAdjustmentsAreAvailable AndAlso CurrentPerformanceTempoChange < MaximumTempoChange
         End If
     End Sub
 

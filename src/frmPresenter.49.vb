@@ -414,8 +414,8 @@ Partial Public Class frmPresenter
                 .Dock = DockStyle.Left,
                 .Width = 95,
                 .Minimum = MinimumKeyChange,
-                .Maximum = 12,
-                .Value = Math.Max(MinimumKeyChange, Math.Min(12, EditKeyChange)),
+                .Maximum = MaximumKeyChange,
+                .Value = Math.Max(MinimumKeyChange, Math.Min(MaximumKeyChange, EditKeyChange)),
                 .Font = New Font("Arial Narrow", 13, FontStyle.Regular)
             }
                 ' Increment 5 only sets the arrow step. A stored 7 stays 7, and one click up gives
@@ -424,9 +424,9 @@ Partial Public Class frmPresenter
                 .Dock = DockStyle.Left,
                 .Width = 95,
                 .Minimum = MinimumTempoChange,
-                .Maximum = 30,
-                .Increment = 5,
-                .Value = Math.Max(MinimumTempoChange, Math.Min(30, EditTempoChange)),
+                .Maximum = MaximumTempoChange,
+                .Increment = TempoChangeStep,
+                .Value = Math.Max(MinimumTempoChange, Math.Min(MaximumTempoChange, EditTempoChange)),
                 .Font = New Font("Arial Narrow", 13, FontStyle.Regular)
             }
                 Dim NotesTextBox As New TextBox With {

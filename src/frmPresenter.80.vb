@@ -159,7 +159,7 @@ Partial Public Class frmPresenter
         End Sub
 
         Friend Sub RaiseKey()
-            KeyChange = Math.Min(12, KeyChange + 1)
+            KeyChange = Math.Min(MaximumKeyChange, KeyChange + 1)
             UpdateStatusLabels.Invoke()
         End Sub
 
