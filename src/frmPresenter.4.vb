@@ -333,9 +333,9 @@ Partial Public Class frmPresenter
     ''' as Medium. The returned strings must match the speed combo's items exactly.
     ''' </summary>
     Private Function GetAudienceTickerSpeedDisplayText(SpeedValue As Integer) As String
-        If SpeedValue <= 4 Then
+        If SpeedValue <= AudienceTickerSpeedSlowValue Then
             Return AudienceTickerSpeedSlowDisplayText
-        ElseIf SpeedValue >= 10 Then
+        ElseIf SpeedValue >= AudienceTickerSpeedFastValue Then
             Return AudienceTickerSpeedFastDisplayText
         Else
             Return "Medium"
@@ -348,7 +348,7 @@ Partial Public Class frmPresenter
     ''' Medium.
     ''' </summary>
     Private Function GetAudienceTickerSizeDisplayText(SizeValue As Integer) As String
-        If SizeValue <= 10 Then
+        If SizeValue <= AudienceTickerSizeSmallValue Then
             Return "Small"
         ElseIf SizeValue >= AudienceTickerSizeLargeValue Then
             Return "Large"
@@ -365,11 +365,11 @@ Partial Public Class frmPresenter
         Dim CleanText As String = (If(DisplayText, "")).Trim()
 
         If String.Equals(CleanText, AudienceTickerSpeedSlowDisplayText, StringComparison.OrdinalIgnoreCase) Then
-            Return 4
+            Return AudienceTickerSpeedSlowValue
         ElseIf String.Equals(CleanText, AudienceTickerSpeedFastDisplayText, StringComparison.OrdinalIgnoreCase) Then
-            Return 10
+            Return AudienceTickerSpeedFastValue
         Else
-            Return 7
+            Return AudienceTickerSpeedMediumValue
         End If
     End Function
 
@@ -380,25 +380,25 @@ Partial Public Class frmPresenter
         Dim CleanText As String = (If(DisplayText, "")).Trim()
 
         If String.Equals(CleanText, "Small", StringComparison.OrdinalIgnoreCase) Then
-            Return 10
+            Return AudienceTickerSizeSmallValue
         ElseIf String.Equals(CleanText, "Large", StringComparison.OrdinalIgnoreCase) Then
             Return AudienceTickerSizeLargeValue
         Else
-            Return 13
+            Return AudienceTickerSizeMediumValue
         End If
     End Function
 
     Private Function GetSelectedAudienceTickerSpeedValue() As Integer
         ' Before the panel is built there is no combo, so this returns the Medium value, the same
         ' as an unmatched selection.
-        If cboAudienceTickerSpeed Is Nothing Then Return 7
+        If cboAudienceTickerSpeed Is Nothing Then Return AudienceTickerSpeedMediumValue
         Return GetAudienceTickerSpeedValueFromDisplayText((If(cboAudienceTickerSpeed.SelectedItem, "Medium")).ToString())
     End Function
 
     Private Function GetSelectedAudienceTickerSizeValue() As Integer
         ' Before the panel is built there is no combo, so this returns the Medium value, the same
         ' as an unmatched selection.
-        If cboAudienceTickerSize Is Nothing Then Return 13
+        If cboAudienceTickerSize Is Nothing Then Return AudienceTickerSizeMediumValue
         Return GetAudienceTickerSizeValueFromDisplayText((If(cboAudienceTickerSize.SelectedItem, "Medium")).ToString())
     End Function
 
