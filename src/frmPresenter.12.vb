@@ -476,31 +476,30 @@ Partial Public Class frmPresenter
     End Function
 
     ''' <summary>
-    ''' Live queue sizes are relative to a 1912 × 942 baseline measured on tabQueue. The Scale
-    ''' helpers below repeat these numbers, so keep them in step.
+    ''' Live queue sizes are relative to a 1912 × 942 baseline measured on tabQueue.
     ''' </summary>
     Private Function GetCurrentLiveButtonScaleX() As Double
-        Return GetControlScaleX(Me.tabQueue, 1912)
+        Return GetControlScaleX(Me.tabQueue, LiveButtonScaleBaselineAvailableWidth)
     End Function
 
     Private Function GetCurrentLiveButtonScaleY() As Double
-        Return GetControlScaleY(Me.tabQueue, 942)
+        Return GetControlScaleY(Me.tabQueue, LiveButtonScaleBaselineAvailableHeight)
     End Function
 
     Private Function ScaleLiveButtonWidth(ByVal OriginalWidth As Integer) As Integer
-        Return ScaleControlWidth(Me.tabQueue, 1912, OriginalWidth)
+        Return ScaleControlWidth(Me.tabQueue, LiveButtonScaleBaselineAvailableWidth, OriginalWidth)
     End Function
 
     Private Function ScaleLiveButtonHeight(ByVal OriginalHeight As Integer) As Integer
-        Return ScaleControlHeight(Me.tabQueue, 942, OriginalHeight)
+        Return ScaleControlHeight(Me.tabQueue, LiveButtonScaleBaselineAvailableHeight, OriginalHeight)
     End Function
 
     Private Function ScaleLiveButtonPadding(ByVal OriginalPadding As Integer) As Integer
-        Return ScaleControlPadding(Me.tabQueue, 1912, 942, OriginalPadding)
+        Return ScaleControlPadding(Me.tabQueue, LiveButtonScaleBaselineAvailableWidth, LiveButtonScaleBaselineAvailableHeight, OriginalPadding)
     End Function
 
     Private Function ScaleLiveButtonFontSize(ByVal OriginalFontSize As Single) As Single
-        Return ScaleControlFontSize(Me.tabQueue, 942, OriginalFontSize, 8.5!)
+        Return ScaleControlFontSize(Me.tabQueue, LiveButtonScaleBaselineAvailableHeight, OriginalFontSize, 8.5!)
     End Function
 
     ''' <summary>
@@ -508,19 +507,19 @@ Partial Public Class frmPresenter
     ''' × 942 baseline.
     ''' </summary>
     Private Function ScaleOnlineRequestMatchDialogWidth(ByVal OriginalWidth As Integer, Optional ByVal MinimumWidth As Integer = 1) As Integer
-        Return Math.Max(MinimumWidth, ScaleControlWidth(Me, 1912, OriginalWidth))
+        Return Math.Max(MinimumWidth, ScaleControlWidth(Me, OnlineRequestMatchDialogScaleBaselineAvailableWidth, OriginalWidth))
     End Function
 
     Private Function ScaleOnlineRequestMatchDialogHeight(ByVal OriginalHeight As Integer, Optional ByVal MinimumHeight As Integer = 1) As Integer
-        Return Math.Max(MinimumHeight, ScaleControlHeight(Me, 942, OriginalHeight))
+        Return Math.Max(MinimumHeight, ScaleControlHeight(Me, OnlineRequestMatchDialogScaleBaselineAvailableHeight, OriginalHeight))
     End Function
 
     Private Function ScaleOnlineRequestMatchDialogPadding(ByVal OriginalPadding As Integer) As Integer
-        Return ScaleControlPadding(Me, 1912, 942, OriginalPadding)
+        Return ScaleControlPadding(Me, OnlineRequestMatchDialogScaleBaselineAvailableWidth, OnlineRequestMatchDialogScaleBaselineAvailableHeight, OriginalPadding)
     End Function
 
     Private Function ScaleOnlineRequestMatchDialogFontSize(ByVal OriginalFontSize As Single) As Single
-        Return ScaleControlFontSize(Me, 942, OriginalFontSize, 8.5!)
+        Return ScaleControlFontSize(Me, OnlineRequestMatchDialogScaleBaselineAvailableHeight, OriginalFontSize, 8.5!)
     End Function
 
     Private Function GetScaledOnlineRequestMatchDialogClientSize() As Size
