@@ -525,7 +525,7 @@ Partial Public Class frmPresenter
     Private Function GetScaledOnlineRequestMatchDialogClientSize() As Size
         Dim WorkingArea = Screen.FromControl(Me).WorkingArea
         Dim ClientWidth As Integer = ScaleOnlineRequestMatchDialogWidth(OnlineRequestMatchDialogClientWidth, OnlineRequestMatchDialogMinimumWidth)
-        Dim ClientHeight As Integer = ScaleOnlineRequestMatchDialogHeight(OnlineRequestMatchDialogClientHeight, 600)
+        Dim ClientHeight As Integer = ScaleOnlineRequestMatchDialogHeight(OnlineRequestMatchDialogClientHeight, OnlineRequestMatchDialogMinimumHeight)
         ' The screen cap is applied after the minimum, so on a small screen it wins. A working
         ' area 800 wide gives 760, which is below the 900 minimum. The cap itself never drops
         ' below 760 × 520. Example for height: on a 471-high form, 780 scales to 390 and is raised
@@ -538,7 +538,7 @@ Partial Public Class frmPresenter
     Private Sub ApplyOnlineRequestMatchGridScaling(ByVal TargetGrid As DataGridView)
         If TargetGrid Is Nothing OrElse TargetGrid.IsDisposed Then Return
         TargetGrid.ColumnHeadersHeight = ScaleOnlineRequestMatchDialogHeight(OnlineRequestMatchDialogGridHeaderHeight, 30)
-        TargetGrid.RowTemplate.Height = ScaleOnlineRequestMatchDialogHeight(30, 24)
+        TargetGrid.RowTemplate.Height = ScaleOnlineRequestMatchDialogHeight(OnlineRequestMatchDialogGridRowHeight, 24)
         TargetGrid.DefaultCellStyle.Font = New Drawing.Font("Arial Narrow", ScaleOnlineRequestMatchDialogFontSize(11.5!), FontStyle.Regular)
         TargetGrid.ColumnHeadersDefaultCellStyle.Font = New Drawing.Font("Arial Narrow", ScaleOnlineRequestMatchDialogFontSize(11.5!), FontStyle.Bold)
         If TargetGrid.Name.Equals("grdOnlineRequestSingerMatches", StringComparison.OrdinalIgnoreCase) Then
