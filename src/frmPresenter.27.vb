@@ -481,7 +481,7 @@ Partial Public Class frmPresenter
     ''' allowed below their design width. Any other width only has a floor of 1.
     ''' </summary>
     Private Function ScaleFillMusicTabWidth(OriginalWidth As Integer) As Integer
-        Dim scaledWidth As Integer = ScaleControlWidth(tabFillMusic, 1912, OriginalWidth)
+        Dim scaledWidth As Integer = ScaleControlWidth(tabFillMusic, FillMusicTabScaleBaselineAvailableWidth, OriginalWidth)
         Dim minimumWidth As Integer = 1
         If OriginalWidth = 85 Then
             minimumWidth = Math.Max(minimumWidth, 85)
@@ -496,7 +496,7 @@ Partial Public Class frmPresenter
     End Function
 
     Private Function ScaleFillMusicTabHeight(OriginalHeight As Integer) As Integer
-        Dim scaledHeight As Integer = ScaleControlHeight(tabFillMusic, 942, OriginalHeight)
+        Dim scaledHeight As Integer = ScaleControlHeight(tabFillMusic, FillMusicTabScaleBaselineAvailableHeight, OriginalHeight)
         Dim minimumHeight As Integer = 1
         If OriginalHeight = FillMusicTabSettingsPanelRowHeight Then
             minimumHeight = Math.Max(minimumHeight, 120)
@@ -538,11 +538,11 @@ Partial Public Class frmPresenter
     End Function
 
     Private Function ScaleFillMusicTabPadding(OriginalPadding As Integer) As Integer
-        Return ScaleControlPadding(tabFillMusic, 1912, 942, OriginalPadding)
+        Return ScaleControlPadding(tabFillMusic, FillMusicTabScaleBaselineAvailableWidth, FillMusicTabScaleBaselineAvailableHeight, OriginalPadding)
     End Function
 
     Private Function ScaleFillMusicTabFontSize(OriginalFontSize As Single) As Single
-        Return ScaleControlFontSize(tabFillMusic, 942, OriginalFontSize, 8.0F)
+        Return ScaleControlFontSize(tabFillMusic, FillMusicTabScaleBaselineAvailableHeight, OriginalFontSize, 8.0F)
     End Function
 
     Private Sub ApplyFillMusicGridRowHeights(GridControl As DataGridView, BaselineHeaderHeight As Integer, BaselineRowHeight As Integer)
