@@ -483,11 +483,11 @@ Partial Public Class frmPresenter
     Private Function ScaleFillMusicTabWidth(OriginalWidth As Integer) As Integer
         Dim scaledWidth As Integer = ScaleControlWidth(tabFillMusic, FillMusicTabScaleBaselineAvailableWidth, OriginalWidth)
         Dim minimumWidth As Integer = 1
-        If OriginalWidth = 85 Then
-            minimumWidth = Math.Max(minimumWidth, 85)
+        If OriginalWidth = FillMusicSettingsBrowseButtonWidth Then
+            minimumWidth = Math.Max(minimumWidth, FillMusicSettingsBrowseButtonWidth)
         End If
-        If OriginalWidth = 64 Then
-            minimumWidth = Math.Max(minimumWidth, 64)
+        If OriginalWidth = FillMusicSettingsOpenButtonWidth Then
+            minimumWidth = Math.Max(minimumWidth, FillMusicSettingsOpenButtonWidth)
         End If
         If OriginalWidth = FillMusicSettingsScanButtonWidth Then
             minimumWidth = Math.Max(minimumWidth, FillMusicSettingsScanButtonWidth)

@@ -42,8 +42,8 @@ Partial Public Class frmPresenter
                 ' after four fixed columns of 85, 64, 130 and 650 design units.
                 folderRowPanel.ColumnStyles.Clear()
                 folderRowPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
-                folderRowPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, ScaleFillMusicTabWidth(85)))
-                folderRowPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, ScaleFillMusicTabWidth(64)))
+                folderRowPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, ScaleFillMusicTabWidth(FillMusicSettingsBrowseButtonWidth)))
+                folderRowPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, ScaleFillMusicTabWidth(FillMusicSettingsOpenButtonWidth)))
                 folderRowPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, ScaleFillMusicTabWidth(FillMusicSettingsScanButtonWidth)))
                 folderRowPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, ScaleFillMusicTabWidth(FillMusicSettingsOptionsAreaWidth)))
                 folderRowPanel.RowStyles.Clear()
