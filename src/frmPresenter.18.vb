@@ -221,7 +221,7 @@ Partial Public Class frmPresenter
         FillMusicEndQuietMilliseconds = 0
 
         If tmrFillMusicEndDetection IsNot Nothing Then
-            tmrFillMusicEndDetection.Interval = 100  ' Fast polling for responsive detection
+            tmrFillMusicEndDetection.Interval = FillMusicEndDetectionTimerIntervalMilliseconds  ' Fast polling for responsive detection
             ' The timer runs only while a complete pipeline is actually playing. The quiet counter
             ' is always reset so old silence never carries over.
             If FillMusicOutput Is Nothing OrElse FillMusicReader Is Nothing OrElse FillMusicAudioMonitor Is Nothing Then
@@ -392,7 +392,7 @@ Partial Public Class frmPresenter
             FillMusicCrossfadeStepNumber = 0
             FillMusicCrossfadeActive = True
 
-            tmrFillMusicCrossfade.Interval = 100
+            tmrFillMusicCrossfade.Interval = FillMusicCrossfadeTimerIntervalMilliseconds
             tmrFillMusicCrossfade.Enabled = True
 
             UpdateFillMusicButtonState()

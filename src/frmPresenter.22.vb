@@ -484,7 +484,7 @@ Partial Public Class frmPresenter
         ' Stopping and starting again restarts the 350 ms countdown on every keystroke, so the
         ' folder search runs once, 350 ms after typing pauses.
         tmrFillMusicFolderTrackSearchDebounce.Stop()
-        tmrFillMusicFolderTrackSearchDebounce.Interval = 350
+        tmrFillMusicFolderTrackSearchDebounce.Interval = FillMusicFolderTrackSearchDebounceMilliseconds
         tmrFillMusicFolderTrackSearchDebounce.Start()
 
     End Sub

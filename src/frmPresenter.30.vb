@@ -360,7 +360,7 @@ Partial Public Class frmPresenter
             Return
         End If
         ' Each keystroke restarts the 350 ms delay, so the search runs once typing pauses.
-        tmrLiveSongSearchDebounce.Interval = 350
+        tmrLiveSongSearchDebounce.Interval = LiveSongSearchDebounceMilliseconds
         tmrLiveSongSearchDebounce.Start()
     End Sub
 

@@ -524,12 +524,12 @@ Partial Public Class frmPresenter
             tmrPosition.Enabled = False
             tmrFade.Interval = 50
             tmrFade.Enabled = False
-            tmrKaraokeSwitchFade.Interval = 50
+            tmrKaraokeSwitchFade.Interval = KaraokeSwitchFadeTimerIntervalMilliseconds
             tmrKaraokeSwitchFade.Enabled = False
             tmrFillMusicFade.Interval = 50
             tmrFillMusicFade.Enabled = False
             tmrDelayedKaraokeStartForFill.Enabled = False
-            tmrKaraokeAudioDetection.Interval = 50
+            tmrKaraokeAudioDetection.Interval = KaraokeAudioDetectionTimerIntervalMilliseconds
             tmrKaraokeAudioDetection.Enabled = False
             tmrOnlineRequestsAutoCheck.Interval = OnlineRequestsAutoCheckIntervalMilliseconds
             tmrOnlineRequestsAutoCheck.Enabled = False
@@ -545,7 +545,7 @@ Partial Public Class frmPresenter
             lblTrackCount.Text = "Tracks in stored catalogue: 0"
             cmdScanLibrary.Enabled = False
             cmdValidateLibrary.Enabled = False
-            tmrOnlineRequestsTabFlash.Interval = 500
+            tmrOnlineRequestsTabFlash.Interval = OnlineRequestsTabFlashIntervalMilliseconds
             tmrOnlineRequestsTabFlash.Enabled = False
             ' Cleared before the settings panels are shifted and the tabs are shown.
             PresenterStartupLayoutInProgress = False

@@ -546,7 +546,7 @@ Partial Public Class frmPresenter
 
             If tmrOnlineRequestsTabFlash IsNot Nothing Then
                 ' One phase flip every 500 ms gives one full on/off blink per second.
-                tmrOnlineRequestsTabFlash.Interval = 500
+                tmrOnlineRequestsTabFlash.Interval = OnlineRequestsTabFlashIntervalMilliseconds
                 tmrOnlineRequestsTabFlash.Enabled = True
             End If
 

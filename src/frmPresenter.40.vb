@@ -527,7 +527,7 @@ Partial Public Class frmPresenter
             End If
 
             'Start the karaoke switch fade timer.
-            tmrKaraokeSwitchFade.Interval = 50
+            tmrKaraokeSwitchFade.Interval = KaraokeSwitchFadeTimerIntervalMilliseconds
             tmrKaraokeSwitchFade.Enabled = True
 
         Catch ex As Exception

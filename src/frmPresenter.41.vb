@@ -428,7 +428,7 @@ Partial Public Class frmPresenter
 
         PendingDelayedCallNextQueueEntryID = QueueEntry.QueueEntryID
         PendingDelayedCallNextPerformanceQueueEntryID = CurrentQueueEntryID
-        tmrDelayedCallNextSinger.Interval = 500
+        tmrDelayedCallNextSinger.Interval = DelayedCallNextSingerTimerIntervalMilliseconds
         tmrDelayedCallNextSinger.Enabled = True
 
     End Sub
