@@ -83,7 +83,7 @@ Partial Public Class frmPresenter
         trkPlaybackPosition.Minimum = 0
         ' The slider uses a fixed 0..1000 scale whatever the track length, so each step is
         ' one-thousandth of the range.
-        trkPlaybackPosition.Maximum = 1000
+        trkPlaybackPosition.Maximum = PlaybackPositionMaximum
         trkPlaybackPosition.Value = 0
         trkPlaybackPosition.SmallChange = 1
         ' A page step moves 20 of the 1000 units, which is 2 percent of the range.
