@@ -470,7 +470,7 @@ Partial Public Class frmPresenter
             FillMusicCrossfadeStepNumber += 1
 
             ' 30 steps at roughly 100 milliseconds each equals about 3 seconds.
-            Dim Progress As Single = CSng(FillMusicCrossfadeStepNumber) / 30.0F
+            Dim Progress As Single = CSng(FillMusicCrossfadeStepNumber) / FillMusicCrossfadeTotalSteps
 
             If Progress > 1.0F Then Progress = 1.0F
             If Progress < 0.0F Then Progress = 0.0F
