@@ -527,14 +527,14 @@ Partial Public Class frmPresenter
 
     Private Sub LoadKaraokeToFillVolumeThresholdSetting()
         Dim ThresholdText As String = DatabaseHelper.GetSettingValue(KaraokeToFillVolumeThresholdSettingName).Trim()
-        Dim ThresholdPercent As Integer = 6
+        Dim ThresholdPercent As Integer = DefaultKaraokeToFillVolumeThresholdPercent
         Dim ParsedThresholdPercent As Integer
         If Integer.TryParse(ThresholdText, ParsedThresholdPercent) Then
             ThresholdPercent = ParsedThresholdPercent
         End If
         ' Falls back to 6% when the setting is missing or not an integer, then clamps to 1 to 15%.
         ' For example, 6 gives an RMS threshold of 0.06.
-        ThresholdPercent = Math.Max(1, Math.Min(MaximumKaraokeToFillVolumeThresholdPercent, ThresholdPercent))
+        ThresholdPercent = Math.Max(MinimumKaraokeToFillVolumeThresholdPercent, Math.Min(MaximumKaraokeToFillVolumeThresholdPercent, ThresholdPercent))
         KaraokeAudioBoundaryThreshold = CSng(ThresholdPercent / 100.0)
     End Sub
 

@@ -49,7 +49,7 @@ Partial Public Class frmPresenter
         ' final range. Keep that order.
         trkKaraokeToFillVolumeThreshold = New TrackBar With {
             .Dock = DockStyle.Fill,
-            .Minimum = 1,
+            .Minimum = MinimumKaraokeToFillVolumeThresholdPercent,
             .Maximum = MaximumKaraokeToFillVolumeThresholdPercent,
             .SmallChange = 1,
             .LargeChange = 2,
