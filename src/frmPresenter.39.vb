@@ -227,7 +227,7 @@ End Function
             If VideoDuration <= TimeSpan.Zero Then Return
 
             ' The slider runs 0–1000. Example: 500 on a 180 s track seeks to 90 s.
-            Dim VideoSeekFraction As Double = trkPlaybackPosition.Value / 1000.0
+            Dim VideoSeekFraction As Double = trkPlaybackPosition.Value / PlaybackPositionMaximum
             Dim VideoSeekPosition As Double = VideoDuration.TotalSeconds * VideoSeekFraction
 
             ' Keeps the target 0.1 s before the end. Example: 1000 on a 200 s video becomes 199.9
@@ -258,7 +258,7 @@ End Function
 
         If AudioReader Is Nothing OrElse AudioReader.TotalTime <= TimeSpan.Zero Then Return
 
-        Dim SeekFraction As Double = trkPlaybackPosition.Value / 1000.0
+        Dim SeekFraction As Double = trkPlaybackPosition.Value / PlaybackPositionMaximum
         Dim SeekPosition As TimeSpan = TimeSpan.FromTicks(CLng(AudioReader.TotalTime.Ticks * SeekFraction))
 
         If SeekPosition >= AudioReader.TotalTime Then
@@ -300,14 +300,14 @@ End Function
                 Return
             End If
 
-            Dim SeekFractionForLabel As Double = trkPlaybackPosition.Value / 1000.0
+            Dim SeekFractionForLabel As Double = trkPlaybackPosition.Value / PlaybackPositionMaximum
             Dim SeekPositionForLabel As TimeSpan = TimeSpan.FromTicks(CLng(Duration.Ticks * SeekFractionForLabel))
             lblPosition.Text = CallFormatTime(SeekPositionForLabel) & " / " & CallFormatTime(Duration)
             Return
         End If
 
         If AudioReader IsNot Nothing Then
-            Dim SeekFractionForLabel As Double = trkPlaybackPosition.Value / 1000.0
+            Dim SeekFractionForLabel As Double = trkPlaybackPosition.Value / PlaybackPositionMaximum
             Dim SeekPositionForLabel As TimeSpan = TimeSpan.FromTicks(CLng(AudioReader.TotalTime.Ticks * SeekFractionForLabel))
             lblPosition.Text = CallFormatTime(SeekPositionForLabel) & " / " & CallFormatTime(AudioReader.TotalTime)
         End If
@@ -354,7 +354,7 @@ End Function
                 If Fraction < 0 Then Fraction = 0
                 If Fraction > 1 Then Fraction = 1
 
-                trkPlaybackPosition.Value = CInt(1000.0 * Fraction)
+                trkPlaybackPosition.Value = CInt(PlaybackPositionMaximum * Fraction)
                 Return
             End If
 
@@ -371,7 +371,7 @@ End Function
             If FractionThrough < 0 Then FractionThrough = 0
             If FractionThrough > 1 Then FractionThrough = 1
 
-            trkPlaybackPosition.Value = CInt(1000.0 * FractionThrough)
+            trkPlaybackPosition.Value = CInt(PlaybackPositionMaximum * FractionThrough)
         Finally
             IgnorePlaybackPositionScroll = False
         End Try
