@@ -414,7 +414,7 @@ Partial Public Class frmPresenter
         End If
 
         Dim ExistingResultCount As Integer = CurrentLiveSearchResults.Count
-        Dim PageEndAvailableResultCount As Integer = ExistingResultCount + 250
+        Dim PageEndAvailableResultCount As Integer = ExistingResultCount + LiveSongSearchPageSize
         CurrentLiveSearchLoadInProgress = True
 
         Try
@@ -433,9 +433,9 @@ Partial Public Class frmPresenter
             Do While CurrentLiveSearchHasMoreResults AndAlso CurrentLiveSearchResults.Count < PageEndAvailableResultCount
                 Dim PageOfTracks As List(Of TrackSearchResult)
                 If ShowAllMode Then
-                    PageOfTracks = DatabaseHelper.GetAllAvailableTracksPage(CurrentLiveSearchSortColumnName, CurrentLiveSearchSortAscending, 250, CurrentLiveSearchCatalogueOffset)
+                    PageOfTracks = DatabaseHelper.GetAllAvailableTracksPage(CurrentLiveSearchSortColumnName, CurrentLiveSearchSortAscending, LiveSongSearchPageSize, CurrentLiveSearchCatalogueOffset)
                 Else
-                    PageOfTracks = DatabaseHelper.SearchAvailableTracksPage(ActiveSearchText, CurrentLiveSearchSortColumnName, CurrentLiveSearchSortAscending, 250, CurrentLiveSearchCatalogueOffset)
+                    PageOfTracks = DatabaseHelper.SearchAvailableTracksPage(ActiveSearchText, CurrentLiveSearchSortColumnName, CurrentLiveSearchSortAscending, LiveSongSearchPageSize, CurrentLiveSearchCatalogueOffset)
                 End If
                 If PageOfTracks Is Nothing OrElse PageOfTracks.Count = 0 Then
                     CurrentLiveSearchHasMoreResults = False
@@ -462,7 +462,7 @@ Partial Public Class frmPresenter
                 ' The catalogue is treated as exhausted only when a whole page was read and it was
                 ' shorter than 250 rows. A page cut short by the target count may still have more
                 ' behind it.
-                If CatalogueTracksRead >= PageOfTracks.Count AndAlso PageOfTracks.Count < 250 Then CurrentLiveSearchHasMoreResults = False
+                If CatalogueTracksRead >= PageOfTracks.Count AndAlso PageOfTracks.Count < LiveSongSearchPageSize Then CurrentLiveSearchHasMoreResults = False
                 If CatalogueTracksRead = 0 Then CurrentLiveSearchHasMoreResults = False
             Loop
 
