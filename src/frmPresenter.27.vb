@@ -221,7 +221,7 @@ Partial Public Class frmPresenter
                     ' Cache folders created more than 12 hours ago are deleted. A folder that
                     ' cannot be removed, for example one still in use, is skipped and the loop
                     ' continues.
-                    If DateTime.Compare(cacheFolder.CreationTimeUtc, DateTime.UtcNow.AddHours(-12.0)) < 0 Then
+                    If DateTime.Compare(cacheFolder.CreationTimeUtc, DateTime.UtcNow.AddHours(-ZipPlaybackCacheMaxAgeHours)) < 0 Then
                         cacheFolder.Delete(True)
                     End If
                 Catch ex As Exception
