@@ -725,7 +725,7 @@ Partial Public Class frmPresenter
                 ' Temp files written less than a day ago are kept, because they may belong to a
                 ' remux still running. A file written 23 hours ago stays; one written 25 hours ago
                 ' is deleted.
-                If (NowUtc - Info.LastWriteTimeUtc).TotalDays < 1 Then
+                If (NowUtc - Info.LastWriteTimeUtc).TotalDays < Mp4CompatibilityCacheTempMaxAgeDays Then
                     Continue For
                 End If
 

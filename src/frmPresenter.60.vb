@@ -28,7 +28,7 @@ Partial Public Class frmPresenter
                                                   CachedFileInfo.LastAccessTimeUtc,
                                                   CachedFileInfo.LastWriteTimeUtc)
 
-                If (NowUtc - FileAgeBasis).TotalDays < 30 Then
+                If (NowUtc - FileAgeBasis).TotalDays < Mp4CompatibilityCacheMaxAgeDays Then
                     Continue For
                 End If
 
