@@ -38,9 +38,9 @@ Friend Class AcapellaEnding
         'the file. Returns Nothing when the file can't be analysed.
         Try
             Using reader As New AudioFileReader(path)
-                If reader.TotalTime.TotalSeconds < 12 Then Return False
+                If reader.TotalTime.TotalSeconds < RequiredSilenceSeconds Then Return False
                 ' Start 14 seconds before the end, 2 seconds more than the 12 required.
-                reader.CurrentTime = TimeSpan.FromSeconds(Math.Max(0, reader.TotalTime.TotalSeconds - 12 - 2))
+                reader.CurrentTime = TimeSpan.FromSeconds(Math.Max(0, reader.TotalTime.TotalSeconds - RequiredSilenceSeconds - 2))
 
                 Dim buffer(4095) As Single
                 Dim consecutiveSilent As Long = 0
@@ -58,7 +58,7 @@ Friend Class AcapellaEnding
                 Loop
                 ' Any loud sample resets the count, so only the trailing run is judged. Samples
                 ' are interleaved: 44100 Hz stereo needs 44100*2*12 = 1,058,400.
-                Return consecutiveSilent >= CLng(reader.WaveFormat.SampleRate) * CLng(reader.WaveFormat.Channels) * 12L
+                Return consecutiveSilent >= CLng(reader.WaveFormat.SampleRate) * CLng(reader.WaveFormat.Channels) * RequiredSilenceSeconds
             End Using
         Catch ex As Exception
             KaraPlayerDiagnosticsHelper.LogEvent("A cappella tail analysis unavailable: " & ex.Message)
