@@ -49,11 +49,11 @@ Partial Public Class frmPresenter
 
         ' There are six fixed-height rows, and their order must match the row indexes used in
         ' Controls.Add below.
-        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(110)))
-        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(35)))
-        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(32)))
-        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(38)))
-        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(38)))
+        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(CurrentPerformanceTrackRowHeight)))
+        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(CurrentPerformancePositionRowHeight)))
+        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(CurrentPerformanceSliderRowHeight)))
+        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(CurrentPerformanceKeyRowHeight)))
+        tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(CurrentPerformanceTempoRowHeight)))
         tlpCurrentPerformanceContent.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleLiveButtonHeight(CurrentPerformancePlaybackRowHeight)))
 
         lblTrack.Dock = DockStyle.Fill

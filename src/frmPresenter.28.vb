@@ -241,15 +241,15 @@ Partial Public Class frmPresenter
                 ' The six rows are fixed heights of 110, 35, 32, 38, 38 and 56 design units,
                 ' passed through ScaleLiveButtonHeight. No row is Percent, so any height the group
                 ' box has beyond their sum is left unused.
-                contentPanel.RowStyles(0).Height = ScaleLiveButtonHeight(110)
+                contentPanel.RowStyles(0).Height = ScaleLiveButtonHeight(CurrentPerformanceTrackRowHeight)
                 contentPanel.RowStyles(1).SizeType = SizeType.Absolute
-                contentPanel.RowStyles(1).Height = ScaleLiveButtonHeight(35)
+                contentPanel.RowStyles(1).Height = ScaleLiveButtonHeight(CurrentPerformancePositionRowHeight)
                 contentPanel.RowStyles(2).SizeType = SizeType.Absolute
-                contentPanel.RowStyles(2).Height = ScaleLiveButtonHeight(32)
+                contentPanel.RowStyles(2).Height = ScaleLiveButtonHeight(CurrentPerformanceSliderRowHeight)
                 contentPanel.RowStyles(3).SizeType = SizeType.Absolute
-                contentPanel.RowStyles(3).Height = ScaleLiveButtonHeight(38)
+                contentPanel.RowStyles(3).Height = ScaleLiveButtonHeight(CurrentPerformanceKeyRowHeight)
                 contentPanel.RowStyles(4).SizeType = SizeType.Absolute
-                contentPanel.RowStyles(4).Height = ScaleLiveButtonHeight(38)
+                contentPanel.RowStyles(4).Height = ScaleLiveButtonHeight(CurrentPerformanceTempoRowHeight)
                 contentPanel.RowStyles(5).SizeType = SizeType.Absolute
                 contentPanel.RowStyles(5).Height = ScaleLiveButtonHeight(CurrentPerformancePlaybackRowHeight)
                 ' The padding is only applied when the table sits directly inside a GroupBox.
