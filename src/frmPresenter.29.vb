@@ -95,19 +95,19 @@ Partial Public Class frmPresenter
         ' height for the title bar.
         If StatusLayout.RowStyles.Count >= 7 Then
             StatusLayout.RowStyles(0).SizeType = SizeType.Absolute
-            StatusLayout.RowStyles(0).Height = ScaleLiveButtonHeight(50)
+            StatusLayout.RowStyles(0).Height = ScaleLiveButtonHeight(LiveFillMusicNowRowHeight)
             StatusLayout.RowStyles(1).SizeType = SizeType.Absolute
-            StatusLayout.RowStyles(1).Height = ScaleLiveButtonHeight(50)
+            StatusLayout.RowStyles(1).Height = ScaleLiveButtonHeight(LiveFillMusicNextRowHeight)
             StatusLayout.RowStyles(2).SizeType = SizeType.Absolute
-            StatusLayout.RowStyles(2).Height = ScaleLiveButtonHeight(35)
+            StatusLayout.RowStyles(2).Height = ScaleLiveButtonHeight(LiveFillMusicTimeRowHeight)
             StatusLayout.RowStyles(3).SizeType = SizeType.Absolute
             StatusLayout.RowStyles(3).Height = ScaleLiveButtonHeight(LiveFillMusicModeRowHeight)
             StatusLayout.RowStyles(4).SizeType = SizeType.Absolute
-            StatusLayout.RowStyles(4).Height = ScaleLiveButtonHeight(50)
+            StatusLayout.RowStyles(4).Height = ScaleLiveButtonHeight(LiveFillMusicButtonRowHeight)
             StatusLayout.RowStyles(5).SizeType = SizeType.Absolute
-            StatusLayout.RowStyles(5).Height = ScaleLiveButtonHeight(45)
+            StatusLayout.RowStyles(5).Height = ScaleLiveButtonHeight(LiveFillMusicRequestStatusRowHeight)
             StatusLayout.RowStyles(6).SizeType = SizeType.Absolute
-            StatusLayout.RowStyles(6).Height = ScaleLiveButtonHeight(35)
+            StatusLayout.RowStyles(6).Height = ScaleLiveButtonHeight(LiveFillMusicRequestButtonRowHeight)
         End If
 
         StatusLayout.Padding = New Padding(0)
