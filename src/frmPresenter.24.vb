@@ -43,13 +43,13 @@ Partial Public Class frmPresenter
         tlpLiveFillMusicContent.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
         ' The seven fixed rows total 293 px, which fits inside the 325 px minimum height once the
         ' caption is taken off.
-        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, 50))
-        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, 50))
-        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, 35))
-        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, 28))
-        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, 50))
-        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, 45))
-        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, 35))
+        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, LiveFillMusicNowRowHeight))
+        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, LiveFillMusicNextRowHeight))
+        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, LiveFillMusicTimeRowHeight))
+        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, LiveFillMusicModeRowHeight))
+        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, LiveFillMusicButtonRowHeight))
+        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, LiveFillMusicRequestStatusRowHeight))
+        tlpLiveFillMusicContent.RowStyles.Add(New RowStyle(SizeType.Absolute, LiveFillMusicRequestButtonRowHeight))
         lblLiveFillMusicNow = New Label With {
             .Dock = DockStyle.Fill,
             .AutoSize = False,
