@@ -74,7 +74,7 @@ Partial Public Class frmPresenter
         Dim SongbookSearchPanel As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 3, .Padding = New Padding(0), .Margin = New Padding(0)}
         ' Row heights are 42 px for the search box, the remainder for the grid, and 52 px for the
         ' status label.
-        SongbookSearchPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, 42))
+        SongbookSearchPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, OnlineRequestMatchDialogSearchRowHeight))
         SongbookSearchPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
         SongbookSearchPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, OnlineRequestMatchDialogTrackStatusRowHeight))
         Dim SongbookSearchText As String = BuildOnlineRequestBestGuessSearchText(SelectedRequest.Title, SelectedRequest.Artist)
@@ -219,7 +219,7 @@ Partial Public Class frmPresenter
 
         ' Singer Repertoire tab
         Dim RepertoireSearchPanel As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 3, .Padding = New Padding(0), .Margin = New Padding(0)}
-        RepertoireSearchPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, 42))
+        RepertoireSearchPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, OnlineRequestMatchDialogSearchRowHeight))
         RepertoireSearchPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
         RepertoireSearchPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, OnlineRequestMatchDialogTrackStatusRowHeight))
         ' Starts empty, so the whole repertoire of the chosen singer is listed: this version's
