@@ -138,9 +138,7 @@ Partial Class frmPresenter
             .Margin = New Padding(0)
         }
 
-        ' This is the same 78 as FillMusicSavedPlaylistsLabelWidth, but written as a literal, so
-        ' changing the constant does not move this column.
-        FillPlaylistPickerPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 78))
+        FillPlaylistPickerPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, FillMusicSavedPlaylistsLabelWidth))
         FillPlaylistPickerPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
         FillPlaylistPickerPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
 
