@@ -959,8 +959,8 @@ Public Class frmAddSingerToQueue
         End If
 
         For i As Integer = 0 To grdSingerSuggestions.Rows.Count - 1
-            Dim SuggestionRowsingerResult = TryCast(grdSingerSuggestions.Rows(i).DataBoundItem, DatabaseHelper.SingerSearchResult)
-            If SuggestionRowsingerResult IsNot Nothing AndAlso SuggestionRowsingerResult.SingerID = SingerID Then
+            Dim SuggestionRowSingerResult = TryCast(grdSingerSuggestions.Rows(i).DataBoundItem, DatabaseHelper.SingerSearchResult)
+            If SuggestionRowSingerResult IsNot Nothing AndAlso SuggestionRowSingerResult.SingerID = SingerID Then
                 grdSingerSuggestions.ClearSelection()
                 grdSingerSuggestions.Rows(i).Selected = True
                 grdSingerSuggestions.CurrentCell = grdSingerSuggestions.Rows(i).Cells("DisplayName")
