@@ -500,8 +500,8 @@ Partial Public Class frmPresenter
                     Dim VideoAudioPath As String = Path.Combine(ActiveLibraryFolder, CatalogueTrackLocation.RelativeMp3Path)
                     If File.Exists(VideoAudioPath) Then Return True
                 ElseIf IsZipMediaType(CatalogueTrackLocation.MediaType) Then
-                    Dim ComicSyncAudioPath As String = Path.Combine(ActiveLibraryFolder, CatalogueTrackLocation.RelativeMp3Path)
-                    If File.Exists(ComicSyncAudioPath) Then Return True
+                    Dim ZipArchivePath As String = Path.Combine(ActiveLibraryFolder, CatalogueTrackLocation.RelativeMp3Path)
+                    If File.Exists(ZipArchivePath) Then Return True
                 Else
                     Dim DiscAudioPath As String = Path.Combine(ActiveLibraryFolder, CatalogueTrackLocation.RelativeMp3Path)
                     Dim DiscCdgPath As String = Path.Combine(ActiveLibraryFolder, CatalogueTrackLocation.RelativeCdgPath)
