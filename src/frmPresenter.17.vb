@@ -490,22 +490,22 @@ Partial Public Class frmPresenter
         End If
 
         ' The configured folder and its subfolders are rescanned on every pick.
-        Dim HorizonFillTracks As List(Of String) = GetFillMusicAudioFiles(FolderPath)
-        If HorizonFillTracks.Count = 0 Then Return ""
+        Dim FolderFillTracks As List(Of String) = GetFillMusicAudioFiles(FolderPath)
+        If FolderFillTracks.Count = 0 Then Return ""
 
         Dim AvailableTracks As New List(Of String)
 
-        For Index As Integer = 0 To HorizonFillTracks.Count - 1
+        For Index As Integer = 0 To FolderFillTracks.Count - 1
             ' A folder with only one file keeps that file even when it is the excluded one, so it
             ' can repeat. The comparison ignores case.
-            If HorizonFillTracks.Count <= 1 OrElse String.IsNullOrWhiteSpace(ExcludeFilePath) OrElse Not String.Equals(HorizonFillTracks(Index), ExcludeFilePath, StringComparison.OrdinalIgnoreCase) Then
-                AvailableTracks.Add(HorizonFillTracks(Index))
+            If FolderFillTracks.Count <= 1 OrElse String.IsNullOrWhiteSpace(ExcludeFilePath) OrElse Not String.Equals(FolderFillTracks(Index), ExcludeFilePath, StringComparison.OrdinalIgnoreCase) Then
+                AvailableTracks.Add(FolderFillTracks(Index))
             End If
         Next
 
         ' This fallback keeps the list non-empty, so Random.Next always gets a valid range.
         If AvailableTracks.Count = 0 Then
-            AvailableTracks = HorizonFillTracks
+            AvailableTracks = FolderFillTracks
         End If
 
         ' The upper bound of Next is exclusive, so the result is always a valid index.
