@@ -107,8 +107,7 @@ Partial Public Class frmPresenter
         tlpLiveFillMusicButtons.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 33.3334F))
         tlpLiveFillMusicButtons.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 33.3333F))
         tlpLiveFillMusicButtons.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
-        Dim fillMusicSymbolButtonMargin As Integer
-        fillMusicSymbolButtonMargin = Math.Max(0, CInt(5.0))
+        Dim fillMusicSymbolButtonMargin As Integer = 5
         cmdPlayFillMusic = New Button With {
             .Dock = DockStyle.Fill,
             .Text = "▶",
