@@ -521,8 +521,7 @@ Partial Public Class frmPresenter
     End Sub
 
     Private Function GetKaraokeLyricsRenderTime(ByVal PlaybackTime As TimeSpan) As TimeSpan
-        Dim RenderTime As TimeSpan = PlaybackTime
-        Return RenderTime
+        Return PlaybackTime
     End Function
 
     Private Sub LoadKaraokeToFillVolumeThresholdSetting()
