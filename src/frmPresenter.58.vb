@@ -5,7 +5,7 @@ Option Infer On
 Partial Public Class frmPresenter
     Inherits Form
 
-    Private Sub BuildVenueManagementTab(Optional ByVal loadData As Boolean = True) '2026_05_07
+    Private Sub BuildVenueManagementTab(Optional ByVal loadData As Boolean = True)
         If VenueManagementTabBuilt Then
             Return
         End If
@@ -19,25 +19,25 @@ Partial Public Class frmPresenter
         End If
         tabVenueManagement = New TabPage() With {.Name = "tabVenueManagement", .Text = "Venue Management", .Padding = New Padding(10)}
         tabs.TabPages.Add(tabVenueManagement)
-        Dim mainTable As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 2, .RowCount = 3, .Padding = New Padding(0), .Margin = New Padding(0)} '2026_05_07
-        mainTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 42)) '2026_05_11
-        mainTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 58)) '2026_05_11
-        mainTable.RowStyles.Add(New RowStyle(SizeType.Absolute, 58)) '2026_05_11
-        mainTable.RowStyles.Add(New RowStyle(SizeType.Percent, 100)) '2026_05_11
-        mainTable.RowStyles.Add(New RowStyle(SizeType.Absolute, 68))  '2026_05_11
-        Dim filterTable As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 3, .RowCount = 1, .Padding = New Padding(0), .Margin = New Padding(0)} '2026_05_07
-        filterTable.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 95)) '2026_05_11
-        filterTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))  '2026_05_11
-        filterTable.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 260)) '2026_05_11
+        Dim mainTable As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 2, .RowCount = 3, .Padding = New Padding(0), .Margin = New Padding(0)}
+        mainTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 42))
+        mainTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 58))
+        mainTable.RowStyles.Add(New RowStyle(SizeType.Absolute, 58))
+        mainTable.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
+        mainTable.RowStyles.Add(New RowStyle(SizeType.Absolute, 68))
+        Dim filterTable As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 3, .RowCount = 1, .Padding = New Padding(0), .Margin = New Padding(0)}
+        filterTable.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 95))
+        filterTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+        filterTable.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 260))
         Dim lblSearch As New Label() With {.Dock = DockStyle.Fill, .Text = "Search:", .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Arial Narrow", 13, FontStyle.Bold)}
-        txtVenueManagementSearch = New TextBox() With {.Dock = DockStyle.Fill, .Font = New Font("Arial Narrow", 13, FontStyle.Regular), .Margin = New Padding(0, 9, 12, 9)} '2026_05_07
+        txtVenueManagementSearch = New TextBox() With {.Dock = DockStyle.Fill, .Font = New Font("Arial Narrow", 13, FontStyle.Regular), .Margin = New Padding(0, 9, 12, 9)}
         ' Checked is set here, before the CheckedChanged handler is attached below, so restoring
         ' the saved value does not fire that handler. Only a stored "1" checks the box. When
         ' loadData is False the setting is not read and the box starts unchecked.
-        chkVenueManagementShowArchived = New CheckBox() With {.Dock = DockStyle.Fill, .Text = "SHOW ARCHIVED VENUES", .Font = New Font("Arial Narrow", 12, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft, .BackColor = Color.LemonChiffon, .Padding = New Padding(8, 0, 0, 0), .Margin = New Padding(0, 8, 0, 8), .Checked = loadData AndAlso String.Equals(DatabaseHelper.GetSettingValue(VenueManagementShowArchivedSettingName), "1", StringComparison.OrdinalIgnoreCase)} '2026_05_07
-        filterTable.Controls.Add(lblSearch, 0, 0) '2026_05_07
-        filterTable.Controls.Add(txtVenueManagementSearch, 1, 0) '2026_05_07
-        filterTable.Controls.Add(chkVenueManagementShowArchived, 2, 0) '2026_05_07
+        chkVenueManagementShowArchived = New CheckBox() With {.Dock = DockStyle.Fill, .Text = "SHOW ARCHIVED VENUES", .Font = New Font("Arial Narrow", 12, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft, .BackColor = Color.LemonChiffon, .Padding = New Padding(8, 0, 0, 0), .Margin = New Padding(0, 8, 0, 8), .Checked = loadData AndAlso String.Equals(DatabaseHelper.GetSettingValue(VenueManagementShowArchivedSettingName), "1", StringComparison.OrdinalIgnoreCase)}
+        filterTable.Controls.Add(lblSearch, 0, 0)
+        filterTable.Controls.Add(txtVenueManagementSearch, 1, 0)
+        filterTable.Controls.Add(chkVenueManagementShowArchived, 2, 0)
         grdVenueManagementVenues = New DataGridView() With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AllowUserToResizeRows = False, .MultiSelect = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .RowHeadersVisible = False, .AutoGenerateColumns = False, .BackgroundColor = Color.White, .RowTemplate = New DataGridViewRow() With {.Height = 30}, .Margin = New Padding(0, 0, 10, 8)}
         ConfigureVenueManagementGrid()
         ' This loop runs after ConfigureVenueManagementGrid and replaces every column's size mode,
@@ -57,11 +57,11 @@ Partial Public Class frmPresenter
         txtVenueManagementDetails = New TextBox() With {.Dock = DockStyle.Fill, .ReadOnly = True, .Multiline = True, .ScrollBars = ScrollBars.Vertical, .Font = New Font("Arial Narrow", 13, FontStyle.Regular), .BackColor = Color.White, .Margin = New Padding(0)}
         detailsGroup.Controls.Add(txtVenueManagementDetails)
         Dim buttonsTable As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 2, .RowCount = 1, .Padding = New Padding(0, 6, 10, 0), .Margin = New Padding(0)}
-        buttonsTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100)) '2026_05_07
+        buttonsTable.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
         ' The six buttons need 715 pixels plus six 8-pixel margins, 763 in all, which fits in this
         ' 860 column. Wrapping and scrolling are off, so buttons that no longer fit are cut off.
-        buttonsTable.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 860)) '2026_05_07
-        lblVenueManagementCount = New Label() With {.Dock = DockStyle.Fill, .Text = "", .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Arial Narrow", 12, FontStyle.Bold), .Margin = New Padding(0)} '2026_05_07
+        buttonsTable.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 860))
+        lblVenueManagementCount = New Label() With {.Dock = DockStyle.Fill, .Text = "", .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Arial Narrow", 12, FontStyle.Bold), .Margin = New Padding(0)}
         ' With RightToLeft flow the first control added sits at the far right, so Refresh ends up
         ' rightmost and Show History leftmost. Changing the Add order changes the on-screen order.
         Dim buttonFlow As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.RightToLeft, .WrapContents = False, .AutoScroll = False, .Padding = New Padding(0), .Margin = New Padding(0)}
@@ -71,46 +71,46 @@ Partial Public Class frmPresenter
         cmdVenueManagementEditNotes = New Button() With {.Text = "Edit Notes", .Width = 120, .Height = OnlineRequestMatchDialogStatusRowHeight, .Margin = New Padding(8, 0, 0, 0)}
         cmdVenueManagementEditName = New Button() With {.Text = "Edit Name", .Width = LiveSongSearchArtistColumnMinimumWidth, .Height = OnlineRequestMatchDialogStatusRowHeight, .Margin = New Padding(8, 0, 0, 0)}
         PrepareVenueManagementButton(cmdVenueManagementRefresh) '2026_05_07
-        PrepareVenueManagementButton(cmdVenueManagementRestore) '2026_05_07
-        PrepareVenueManagementButton(cmdVenueManagementArchive) '2026_05_07
-        PrepareVenueManagementButton(cmdVenueManagementEditNotes) '2026_05_07
-        PrepareVenueManagementButton(cmdVenueManagementEditName) '2026_05_07
-        buttonFlow.Controls.Add(cmdVenueManagementRefresh) '2026_05_07
-        buttonFlow.Controls.Add(cmdVenueManagementRestore) '2026_05_07
-        buttonFlow.Controls.Add(cmdVenueManagementArchive) '2026_05_07
-        buttonFlow.Controls.Add(cmdVenueManagementEditNotes) '2026_05_07
-        buttonFlow.Controls.Add(cmdVenueManagementEditName) '2026_05_07
+        PrepareVenueManagementButton(cmdVenueManagementRestore)
+        PrepareVenueManagementButton(cmdVenueManagementArchive)
+        PrepareVenueManagementButton(cmdVenueManagementEditNotes)
+        PrepareVenueManagementButton(cmdVenueManagementEditName)
+        buttonFlow.Controls.Add(cmdVenueManagementRefresh)
+        buttonFlow.Controls.Add(cmdVenueManagementRestore)
+        buttonFlow.Controls.Add(cmdVenueManagementArchive)
+        buttonFlow.Controls.Add(cmdVenueManagementEditNotes)
+        buttonFlow.Controls.Add(cmdVenueManagementEditName)
         ' Show History starts disabled, and nothing in this method enables it.
         cmdVenueShowHistory = New Button() With {.Text = "Show History...", .Width = 165, .Height = OnlineRequestMatchDialogStatusRowHeight, .Margin = New Padding(8, 0, 0, 0), .Enabled = False} '2026_05_07
         PrepareVenueManagementButton(cmdVenueShowHistory) '2026_05_07
-        AddHandler cmdVenueShowHistory.Click, AddressOf ShowVenueHistory_Click '2026_05_07
-        buttonFlow.Controls.Add(cmdVenueShowHistory) '2026_05_07
-        buttonsTable.Controls.Add(lblVenueManagementCount, 0, 0) '2026_05_07
-        buttonsTable.Controls.Add(buttonFlow, 1, 0) '2026_05_07
-        mainTable.Controls.Add(filterTable, 0, 0) '2026_05_07
-        mainTable.SetColumnSpan(filterTable, 2) '2026_05_07
-        mainTable.Controls.Add(grdVenueManagementVenues, 0, 1) '2026_05_07
-        Dim rightPanel As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 2, .Margin = New Padding(0)} '2026_05_07
-        rightPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 30)) '2026_05_11
-        rightPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 70)) '2026_05_11
+        AddHandler cmdVenueShowHistory.Click, AddressOf ShowVenueHistory_Click
+        buttonFlow.Controls.Add(cmdVenueShowHistory)
+        buttonsTable.Controls.Add(lblVenueManagementCount, 0, 0)
+        buttonsTable.Controls.Add(buttonFlow, 1, 0)
+        mainTable.Controls.Add(filterTable, 0, 0)
+        mainTable.SetColumnSpan(filterTable, 2)
+        mainTable.Controls.Add(grdVenueManagementVenues, 0, 1)
+        Dim rightPanel As New TableLayoutPanel() With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 2, .Margin = New Padding(0)}
+        rightPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 30))
+        rightPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 70))
         rightPanel.Controls.Add(detailsGroup, 0, 0)
         rightPanel.Controls.Add(BuildVenueHistoryPanel(), 0, 1)
-        mainTable.Controls.Add(rightPanel, 1, 1) '2026_05_07
-        mainTable.Controls.Add(buttonsTable, 0, 2) '2026_05_07
-        mainTable.SetColumnSpan(buttonsTable, 2) '2026_05_07
-        tabVenueManagement.Controls.Add(mainTable) '2026_05_07
-        AddHandler txtVenueManagementSearch.TextChanged, AddressOf txtVenueManagementSearch_TextChanged '2026_05_07
-        AddHandler chkVenueManagementShowArchived.CheckedChanged, AddressOf chkVenueManagementShowArchived_CheckedChanged '2026_05_07
-        AddHandler grdVenueManagementVenues.SelectionChanged, AddressOf grdVenueManagementVenues_SelectionChanged '2026_05_07
-        AddHandler grdVenueManagementVenues.CellDoubleClick, AddressOf grdVenueManagementVenues_CellDoubleClick '2026_05_07
-        AddHandler cmdVenueManagementRefresh.Click, AddressOf cmdVenueManagementRefresh_Click '2026_05_07
-        AddHandler cmdVenueManagementEditName.Click, AddressOf cmdVenueManagementEditName_Click '2026_05_07
-        AddHandler cmdVenueManagementEditNotes.Click, AddressOf cmdVenueManagementEditNotes_Click '2026_05_07
-        AddHandler cmdVenueManagementArchive.Click, AddressOf cmdVenueManagementArchive_Click '2026_05_07
-        AddHandler cmdVenueManagementRestore.Click, AddressOf cmdVenueManagementRestore_Click '2026_05_07
+        mainTable.Controls.Add(rightPanel, 1, 1)
+        mainTable.Controls.Add(buttonsTable, 0, 2)
+        mainTable.SetColumnSpan(buttonsTable, 2)
+        tabVenueManagement.Controls.Add(mainTable)
+        AddHandler txtVenueManagementSearch.TextChanged, AddressOf txtVenueManagementSearch_TextChanged
+        AddHandler chkVenueManagementShowArchived.CheckedChanged, AddressOf chkVenueManagementShowArchived_CheckedChanged
+        AddHandler grdVenueManagementVenues.SelectionChanged, AddressOf grdVenueManagementVenues_SelectionChanged
+        AddHandler grdVenueManagementVenues.CellDoubleClick, AddressOf grdVenueManagementVenues_CellDoubleClick
+        AddHandler cmdVenueManagementRefresh.Click, AddressOf cmdVenueManagementRefresh_Click
+        AddHandler cmdVenueManagementEditName.Click, AddressOf cmdVenueManagementEditName_Click
+        AddHandler cmdVenueManagementEditNotes.Click, AddressOf cmdVenueManagementEditNotes_Click
+        AddHandler cmdVenueManagementArchive.Click, AddressOf cmdVenueManagementArchive_Click
+        AddHandler cmdVenueManagementRestore.Click, AddressOf cmdVenueManagementRestore_Click
         ' Without loadData the list is not reloaded when the host switches to this tab, and it
         ' stays empty until RefreshVenueManagementTab is called some other way.
-        If loadData Then AddHandler tabs.SelectedIndexChanged, AddressOf MainTabControl_SelectedIndexChangedForVenueManagement '2026_05_07
+        If loadData Then AddHandler tabs.SelectedIndexChanged, AddressOf MainTabControl_SelectedIndexChangedForVenueManagement
         ' This runs after all child controls are in place, so the finished tab is what gets
         ' styled.
         KaraPlayerStyleHelper.ApplySafePresenterControlTreeStyle(tabVenueManagement, KaraPlayerThemeArea.Management)
@@ -125,8 +125,8 @@ Partial Public Class frmPresenter
     End Sub
 
 
-    Private Sub ConfigureVenueManagementGrid()  '2026_05_07
-        grdVenueManagementVenues.Columns.Clear() '2026_05_07
+    Private Sub ConfigureVenueManagementGrid()
+        grdVenueManagementVenues.Columns.Clear()
         grdVenueManagementVenues.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing '2026_05_10
         grdVenueManagementVenues.ColumnHeadersHeight = OnlineRequestMatchDialogGridHeaderHeight '2026_05_10
         grdVenueManagementVenues.ColumnHeadersDefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Bold) '2026_05_10
@@ -140,7 +140,7 @@ Partial Public Class frmPresenter
         KaraPlayerStyleHelper.ApplyGridVisualStyleOnly(grdVenueManagementVenues, KaraPlayerThemeArea.Management)
     End Sub
 
-    Private Sub RefreshVenueManagementTab(Optional ByVal VenueIDToSelect As Integer = 0) '2026_05_07
+    Private Sub RefreshVenueManagementTab(Optional ByVal VenueIDToSelect As Integer = 0)
         If grdVenueManagementVenues Is Nothing Then
             Return
         End If
@@ -205,7 +205,7 @@ Partial Public Class frmPresenter
         End Try
     End Sub
 
-    Private Function GetSelectedVenueManagementVenue() As DatabaseHelper.VenueManagementSummary '2026_05_07
+    Private Function GetSelectedVenueManagementVenue() As DatabaseHelper.VenueManagementSummary
         ' MultiSelect is off, so at most one row is selected. Nothing is returned when no row is
         ' selected or the row is not bound to a venue summary.
         If grdVenueManagementVenues Is Nothing OrElse grdVenueManagementVenues.SelectedRows.Count = 0 Then
@@ -214,7 +214,7 @@ Partial Public Class frmPresenter
         Return TryCast(grdVenueManagementVenues.SelectedRows(0).DataBoundItem, DatabaseHelper.VenueManagementSummary)
     End Function
 
-    Private Sub UpdateVenueManagementDetails() '2026_05_07
+    Private Sub UpdateVenueManagementDetails()
         If txtVenueManagementDetails Is Nothing Then
             Return
         End If
@@ -228,7 +228,7 @@ Partial Public Class frmPresenter
         txtVenueManagementDetails.Text = "Venue: " & selectedVenue.VenueName & Environment.NewLine & "Venue ID: " & selectedVenue.VenueID.ToString() & Environment.NewLine & "Status: " & selectedVenue.StatusText & Environment.NewLine & "Last used: " & selectedVenue.LastUsedText & Environment.NewLine & "Shows: " & selectedVenue.ShowCount.ToString() & Environment.NewLine & "Online venue code: " & If(String.IsNullOrWhiteSpace(selectedVenue.OnlineRequestVenueCode), "Not activated", selectedVenue.OnlineRequestVenueCode) & Environment.NewLine & "Online status: " & If(String.IsNullOrWhiteSpace(selectedVenue.OnlineRequestVenueStatus), "Not active / not confirmed", selectedVenue.OnlineRequestVenueStatus) & Environment.NewLine & "Notes: " & If(String.IsNullOrWhiteSpace(selectedVenue.Notes), "", selectedVenue.Notes)
     End Sub
 
-    Private Sub UpdateVenueManagementButtonStates() '2026_05_07
+    Private Sub UpdateVenueManagementButtonStates()
         Dim selectedVenue As DatabaseHelper.VenueManagementSummary = GetSelectedVenueManagementVenue()
         Dim hasVenue As Boolean = selectedVenue IsNot Nothing
         UpdateVenueHistorySelection(selectedVenue)
@@ -244,7 +244,7 @@ Partial Public Class frmPresenter
         If cmdVenueManagementRefresh IsNot Nothing Then cmdVenueManagementRefresh.Enabled = True
     End Sub
 
-    Private Sub MainTabControl_SelectedIndexChangedForVenueManagement(ByVal sender As Object, ByVal e As EventArgs)  '2026_05_07
+    Private Sub MainTabControl_SelectedIndexChangedForVenueManagement(ByVal sender As Object, ByVal e As EventArgs)
         Dim tabs As TabControl = TryCast(sender, TabControl)
         ' Every switch to this tab reloads the list from the database and keeps the current
         ' selection.
