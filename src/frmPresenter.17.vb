@@ -221,7 +221,7 @@ Partial Public Class frmPresenter
     End Sub
     Private Sub cmdStopFillMusic_Click(sender As Object, e As EventArgs)
 
-        ' 4.0.16.14 Karaoke Tidy: Manual Fill Music Stop
+        ' Manual Fill Music Stop
         ClearInterruptedFillMusicResumeState()
 
         ' A stop pressed during the karaoke tail or boundary fill clears the next-track display
@@ -324,7 +324,7 @@ Partial Public Class frmPresenter
             lblLiveFillMusicMode.Text = "Mode: " & GetLiveFillMusicModeText()
         End If
 
-        ' 4.0.16.10 Karaoke Tidy: SB4 Live Online Requests Open/Closed
+        ' Live Online Requests Open/Closed
         ' The state can change independently of the fill/karaoke state, so refresh it with the same
         ' UI heartbeat without repeatedly touching the database.
         UpdateLiveOnlineRequestsStateIndicator()
@@ -332,7 +332,7 @@ Partial Public Class frmPresenter
     End Sub
     Private Function GetLiveFillMusicModeText() As String
 
-        ' 4.0.2.8 Live fill music layout:
+        ' Live fill music layout:
         ' This status is deliberately a mode summary, not a full state-machine trace.
         If tmrKaraokeAudioDetection IsNot Nothing AndAlso tmrKaraokeAudioDetection.Enabled Then
             Return "Intro fill"
@@ -520,7 +520,7 @@ Partial Public Class frmPresenter
     End Sub
     Private Sub cmdSkipFillMusic_Click(sender As Object, e As EventArgs)
 
-        ' 4.0.16.14 Karaoke Tidy: Manual Fill Music Skip
+        ' Manual Fill Music Skip
         ClearInterruptedFillMusicResumeState()
 
         ' Skip does nothing while no track is loaded, while karaoke holds the fill controls, or
@@ -809,7 +809,7 @@ Partial Public Class frmPresenter
     End Function
     Private Function TryPeekNextQueuedFillMusicTrackPath(ByRef QueueIndex As Integer, ByRef FilePath As String) As Boolean
 
-        ' 4.0.5.8 Fill Music Playlist:
+        ' Fill Music Playlist:
         ' Playback now reads from CurrentFillMusicQueue instead of NextFillMusicPath.
         ' NextFillMusicPath is only a compatibility/cache value used for live display.
 
