@@ -296,7 +296,7 @@ Partial Public Class frmPresenter
     End Function
 #End Region
 
-#Region "Playback v2 Lifecycle"
+#Region "Playback Lifecycle"
     Private Sub AudioOutput_PlaybackStopped(ByVal sender As Object, ByVal e As StoppedEventArgs)
         'Only react to the current output object.
         If Not ReferenceEquals(sender, AudioOutput) Then Exit Sub
