@@ -126,8 +126,8 @@ Partial Class frmPresenter
             .Margin = New Padding(0)
         }
 
-        SavedPanelLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, 38))
-        SavedPanelLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, 42))
+        SavedPanelLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, FillMusicSavedPlaylistsSelectorRowHeight))
+        SavedPanelLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, FillMusicSavedPlaylistsButtonRowHeight))
         SavedPanelLayout.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
 
         Dim FillPlaylistPickerPanel As New TableLayoutPanel With {

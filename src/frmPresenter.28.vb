@@ -183,8 +183,8 @@ Partial Public Class frmPresenter
                     savedPlaylistsPanel.RowStyles.Clear()
                     ' There are two fixed rows of 38 and 42 units, and the third row takes the
                     ' remaining height.
-                    savedPlaylistsPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(38)))
-                    savedPlaylistsPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(42)))
+                    savedPlaylistsPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(FillMusicSavedPlaylistsSelectorRowHeight)))
+                    savedPlaylistsPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(FillMusicSavedPlaylistsButtonRowHeight)))
                     savedPlaylistsPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
                 End If
             End If
