@@ -16,7 +16,7 @@ Partial Public Class frmPresenter
 
         ' Without the tab, nothing on it is scaled, so the whole routine returns early.
         If tabFillMusic Is Nothing OrElse tabFillMusic.IsDisposed Then Return
-        tabFillMusic.Padding = New Padding(ScaleFillMusicTabPadding(3))
+        tabFillMusic.Padding = New Padding(ScaleFillMusicTabPadding(FillMusicTabOuterPadding))
 
         If tabFillMusic.Controls.Count > 0 Then
             ' The settings layout is taken to be the tab's first child control. If that child is
@@ -33,7 +33,7 @@ Partial Public Class frmPresenter
             settingsPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
         End If
         If grpFillMusicSettings IsNot Nothing AndAlso Not grpFillMusicSettings.IsDisposed Then
-            grpFillMusicSettings.Padding = New Padding(ScaleFillMusicTabPadding(4), ScaleFillMusicTabPadding(7), ScaleFillMusicTabPadding(4), ScaleFillMusicTabPadding(4))
+            grpFillMusicSettings.Padding = New Padding(ScaleFillMusicTabPadding(FillMusicSettingsGroupPaddingLeft), ScaleFillMusicTabPadding(FillMusicSettingsGroupPaddingTop), ScaleFillMusicTabPadding(FillMusicSettingsGroupPaddingRight), ScaleFillMusicTabPadding(FillMusicSettingsGroupPaddingBottom))
         End If
         If txtFillMusicFolder IsNot Nothing AndAlso Not txtFillMusicFolder.IsDisposed Then
             folderRowPanel = TryCast(txtFillMusicFolder.Parent, TableLayoutPanel)
@@ -47,39 +47,39 @@ Partial Public Class frmPresenter
                 folderRowPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, ScaleFillMusicTabWidth(FillMusicSettingsScanButtonWidth)))
                 folderRowPanel.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, ScaleFillMusicTabWidth(FillMusicSettingsOptionsAreaWidth)))
                 folderRowPanel.RowStyles.Clear()
-                folderRowPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(32)))
+                folderRowPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(FillMusicSettingsControlsRowHeight)))
                 folderRowPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
             End If
-            txtFillMusicFolder.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(11.0F), FontStyle.Regular)
-            txtFillMusicFolder.Margin = New Padding(0, 1, ScaleFillMusicTabPadding(4), 0)
+            txtFillMusicFolder.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(FillMusicSettingsTextBoxFontSize), FontStyle.Regular)
+            txtFillMusicFolder.Margin = New Padding(0, 1, ScaleFillMusicTabPadding(FillMusicSettingsTextboxRightGap), 0)
         End If
         If cmdBrowseFillMusicFolder IsNot Nothing AndAlso Not cmdBrowseFillMusicFolder.IsDisposed Then
-            cmdBrowseFillMusicFolder.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(10.5F), FontStyle.Regular)
-            cmdBrowseFillMusicFolder.Margin = New Padding(0, 0, ScaleFillMusicTabPadding(4), 0)
+            cmdBrowseFillMusicFolder.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(FillMusicSettingsButtonFontSize), FontStyle.Regular)
+            cmdBrowseFillMusicFolder.Margin = New Padding(0, 0, ScaleFillMusicTabPadding(FillMusicSettingsButtonRightGap), 0)
         End If
         If cmdOpenFillMusicFolder IsNot Nothing AndAlso Not cmdOpenFillMusicFolder.IsDisposed Then
-            cmdOpenFillMusicFolder.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(10.5F), FontStyle.Regular)
-            cmdOpenFillMusicFolder.Margin = New Padding(0, 0, ScaleFillMusicTabPadding(4), 0)
+            cmdOpenFillMusicFolder.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(FillMusicSettingsButtonFontSize), FontStyle.Regular)
+            cmdOpenFillMusicFolder.Margin = New Padding(0, 0, ScaleFillMusicTabPadding(FillMusicSettingsButtonRightGap), 0)
         End If
         If cmdFillMusicScanFolderSongs IsNot Nothing AndAlso Not cmdFillMusicScanFolderSongs.IsDisposed Then
-            cmdFillMusicScanFolderSongs.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(10.5F), FontStyle.Bold)
-            cmdFillMusicScanFolderSongs.Margin = New Padding(0, 0, ScaleFillMusicTabPadding(8), 0)
+            cmdFillMusicScanFolderSongs.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(FillMusicSettingsButtonFontSize), FontStyle.Bold)
+            cmdFillMusicScanFolderSongs.Margin = New Padding(0, 0, ScaleFillMusicTabPadding(FillMusicSettingsScanButtonRightGap), 0)
         End If
         If chkPauseInterruptedFillMusic IsNot Nothing AndAlso Not chkPauseInterruptedFillMusic.IsDisposed Then
-            chkPauseInterruptedFillMusic.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(11.0F), FontStyle.Regular)
+            chkPauseInterruptedFillMusic.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(FillMusicSettingsCheckBoxFontSize), FontStyle.Regular)
             chkPauseInterruptedFillMusic.Margin = New Padding(0, 0, 0, 0)
         End If
         If chkFillMusicAutoStart IsNot Nothing AndAlso Not chkFillMusicAutoStart.IsDisposed Then
-            chkFillMusicAutoStart.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(11.0F), FontStyle.Regular)
+            chkFillMusicAutoStart.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(FillMusicSettingsCheckBoxFontSize), FontStyle.Regular)
         End If
         If chkFillMusicIntroFill IsNot Nothing AndAlso Not chkFillMusicIntroFill.IsDisposed Then
-            chkFillMusicIntroFill.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(11.0F), FontStyle.Regular)
+            chkFillMusicIntroFill.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(FillMusicSettingsCheckBoxFontSize), FontStyle.Regular)
         End If
         ' Only a FlowLayoutPanel parent gets the top padding. Any other parent type is left alone.
         If chkFillMusicAutoStart IsNot Nothing AndAlso chkFillMusicAutoStart.Parent IsNot Nothing Then
             optionsPanel = TryCast(chkFillMusicAutoStart.Parent, FlowLayoutPanel)
             If optionsPanel IsNot Nothing AndAlso Not optionsPanel.IsDisposed Then
-                optionsPanel.Padding = New Padding(0, ScaleFillMusicTabPadding(2), 0, 0)
+                optionsPanel.Padding = New Padding(0, ScaleFillMusicTabPadding(FillMusicSettingsOptionsTopPadding), 0, 0)
             End If
         End If
         If grpFillMusicCurrentPlaylist IsNot Nothing AndAlso Not grpFillMusicCurrentPlaylist.IsDisposed Then
