@@ -83,8 +83,8 @@ Partial Public Class frmPresenter
             End If
         End If
         If grpFillMusicCurrentPlaylist IsNot Nothing AndAlso Not grpFillMusicCurrentPlaylist.IsDisposed Then
-            grpFillMusicCurrentPlaylist.Padding = New Padding(ScaleFillMusicTabPadding(10))
-            grpFillMusicCurrentPlaylist.Margin = New Padding(0, 0, ScaleFillMusicTabPadding(6), 0)
+            grpFillMusicCurrentPlaylist.Padding = New Padding(ScaleFillMusicTabPadding(FillMusicCurrentQueueGroupPadding))
+            grpFillMusicCurrentPlaylist.Margin = New Padding(0, 0, ScaleFillMusicTabPadding(FillMusicCurrentQueueRightMargin), 0)
         End If
         If grdFillMusicCurrentPlaylist IsNot Nothing AndAlso Not grdFillMusicCurrentPlaylist.IsDisposed Then
             currentPlaylistPanel = TryCast(grdFillMusicCurrentPlaylist.Parent, TableLayoutPanel)
@@ -92,11 +92,11 @@ Partial Public Class frmPresenter
                 ' There are three rows: a fixed 42-unit filter row, a grid row that fills the
                 ' rest, and a fixed 58-unit button row.
                 currentPlaylistPanel.RowStyles.Clear()
-                currentPlaylistPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(42)))
+                currentPlaylistPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(FillMusicCurrentQueueFilterRowHeight)))
                 currentPlaylistPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
-                currentPlaylistPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(58)))
+                currentPlaylistPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(FillMusicCurrentQueueButtonRowHeight)))
             End If
-            ApplyFillMusicGridRowHeights(grdFillMusicCurrentPlaylist, 38, 30)
+            ApplyFillMusicGridRowHeights(grdFillMusicCurrentPlaylist, FillMusicCurrentQueueGridHeaderHeight, FillMusicCurrentQueueGridRowHeight)
         End If
         If txtFillMusicCurrentPlaylistFilter IsNot Nothing AndAlso Not txtFillMusicCurrentPlaylistFilter.IsDisposed Then
             txtFillMusicCurrentPlaylistFilter.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(12.0F), FontStyle.Regular)
@@ -104,7 +104,7 @@ Partial Public Class frmPresenter
         If cmdFillMusicRemoveFromPlaylist IsNot Nothing AndAlso cmdFillMusicRemoveFromPlaylist.Parent IsNot Nothing Then
             currentPlaylistButtonsPanel = TryCast(cmdFillMusicRemoveFromPlaylist.Parent, TableLayoutPanel)
             If currentPlaylistButtonsPanel IsNot Nothing AndAlso Not currentPlaylistButtonsPanel.IsDisposed Then
-                currentPlaylistButtonsPanel.Padding = New Padding(0, ScaleFillMusicTabPadding(8), 0, 0)
+                currentPlaylistButtonsPanel.Padding = New Padding(0, ScaleFillMusicTabPadding(FillMusicCurrentQueueButtonTopPadding), 0, 0)
             End If
         End If
         ' The array may hold Nothing entries for buttons that were never created. The loop skips
