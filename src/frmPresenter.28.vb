@@ -126,8 +126,8 @@ Partial Public Class frmPresenter
             End If
         Next
         If grpFillMusicFolderTracks IsNot Nothing AndAlso Not grpFillMusicFolderTracks.IsDisposed Then
-            grpFillMusicFolderTracks.Padding = New Padding(ScaleFillMusicTabPadding(4), ScaleFillMusicTabPadding(6), ScaleFillMusicTabPadding(4), ScaleFillMusicTabPadding(4))
-            grpFillMusicFolderTracks.Margin = New Padding(0, 0, 0, ScaleFillMusicTabPadding(3))
+            grpFillMusicFolderTracks.Padding = New Padding(ScaleFillMusicTabPadding(FillMusicFolderSongsGroupPaddingLeft), ScaleFillMusicTabPadding(FillMusicFolderSongsGroupPaddingTop), ScaleFillMusicTabPadding(FillMusicFolderSongsGroupPaddingRight), ScaleFillMusicTabPadding(FillMusicFolderSongsGroupPaddingBottom))
+            grpFillMusicFolderTracks.Margin = New Padding(0, 0, 0, ScaleFillMusicTabPadding(FillMusicFolderSongsBottomMargin))
         End If
         If grdFillMusicFolderTracks IsNot Nothing AndAlso Not grdFillMusicFolderTracks.IsDisposed Then
             scanFolderTracksPanel = TryCast(grdFillMusicFolderTracks.Parent, TableLayoutPanel)
@@ -135,11 +135,11 @@ Partial Public Class frmPresenter
                 ' There are three rows: a 32-unit filter row, the grid filling the rest, and a
                 ' 38-unit row below the grid.
                 scanFolderTracksPanel.RowStyles.Clear()
-                scanFolderTracksPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(32)))
+                scanFolderTracksPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(FillMusicFolderSongsSearchRowHeight)))
                 scanFolderTracksPanel.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
-                scanFolderTracksPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(38)))
+                scanFolderTracksPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, ScaleFillMusicTabHeight(FillMusicFolderSongsButtonRowHeight)))
             End If
-            ApplyFillMusicGridRowHeights(grdFillMusicFolderTracks, 38, 30)
+            ApplyFillMusicGridRowHeights(grdFillMusicFolderTracks, FillMusicFolderSongsGridHeaderHeight, FillMusicFolderSongsGridRowHeight)
         End If
         If txtFillMusicFolderTrackFilter IsNot Nothing AndAlso Not txtFillMusicFolderTrackFilter.IsDisposed Then
             txtFillMusicFolderTrackFilter.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(11.5F), FontStyle.Regular)
