@@ -152,7 +152,7 @@ Partial Public Class frmPresenter
         If grpFillMusicFolderTracks IsNot Nothing AndAlso grpFillMusicFolderTracks.Parent IsNot Nothing Then
             addPreviewTracksPanel = TryCast(grpFillMusicFolderTracks.Parent, TableLayoutPanel)
             If addPreviewTracksPanel IsNot Nothing AndAlso Not addPreviewTracksPanel.IsDisposed Then
-                addPreviewTracksPanel.Margin = New Padding(ScaleFillMusicTabPadding(4), 0, 0, 0)
+                addPreviewTracksPanel.Margin = New Padding(ScaleFillMusicTabPadding(FillMusicRightPanelLeftMargin), 0, 0, 0)
                 ' The folder-tracks group takes the remaining height, and the saved-playlists
                 ' group gets a fixed row of 116 design units.
                 addPreviewTracksPanel.RowStyles.Clear()
@@ -161,8 +161,8 @@ Partial Public Class frmPresenter
             End If
         End If
         If grpFillMusicSavedPlaylists IsNot Nothing AndAlso Not grpFillMusicSavedPlaylists.IsDisposed Then
-            grpFillMusicSavedPlaylists.Padding = New Padding(ScaleFillMusicTabPadding(6))
-            grpFillMusicSavedPlaylists.Margin = New Padding(0, ScaleFillMusicTabPadding(4), 0, 0)
+            grpFillMusicSavedPlaylists.Padding = New Padding(ScaleFillMusicTabPadding(FillMusicSavedPlaylistsGroupPadding))
+            grpFillMusicSavedPlaylists.Margin = New Padding(0, ScaleFillMusicTabPadding(FillMusicSavedPlaylistsTopMargin), 0, 0)
         End If
         If cboFillMusicSavedPlaylists IsNot Nothing AndAlso Not cboFillMusicSavedPlaylists.IsDisposed Then
             playlistDropdownRowPanel = TryCast(cboFillMusicSavedPlaylists.Parent, TableLayoutPanel)
@@ -198,7 +198,7 @@ Partial Public Class frmPresenter
         }
         For Each actionButton As Button In savedPlaylistActionButtons
             If actionButton IsNot Nothing AndAlso Not actionButton.IsDisposed Then
-                actionButton.Height = ScaleFillMusicTabHeight(32)
+                actionButton.Height = ScaleFillMusicTabHeight(FillMusicSavedPlaylistButtonHeight)
                 actionButton.Font = New System.Drawing.Font("Arial Narrow", ScaleFillMusicTabFontSize(11.5F), FontStyle.Regular)
             End If
         Next
