@@ -61,9 +61,7 @@ Partial Public Class frmPresenter
         ' Ampersands in track titles are shown literally instead of becoming access-key
         ' underlines.
         lblTrack.UseMnemonic = False
-        ' The integer 16 is assigned as a ContentAlignment, where 16 is MiddleLeft, so the track
-        ' text sits vertically centred against the left edge.
-        lblTrack.TextAlign = AudienceTickerSizeLargeValue
+        lblTrack.TextAlign = ContentAlignment.MiddleLeft
         lblTrack.Font = New Font("Arial Narrow", ScaleLiveButtonFontSize(11.5F), FontStyle.Regular)
         lblTrack.Padding = New Padding(0)
         lblTrack.Margin = New Padding(0)
@@ -73,7 +71,7 @@ Partial Public Class frmPresenter
         ' Ampersands in the position text are shown literally instead of becoming access-key
         ' underlines.
         lblPosition.UseMnemonic = False
-        lblPosition.TextAlign = AudienceTickerSizeLargeValue
+        lblPosition.TextAlign = ContentAlignment.MiddleLeft
         lblPosition.Font = New Font("Arial Narrow", ScaleLiveButtonFontSize(11.0F), FontStyle.Regular)
         lblPosition.Padding = New Padding(0)
         lblPosition.Margin = New Padding(0)
@@ -237,7 +235,7 @@ Partial Public Class frmPresenter
             .Dock = DockStyle.Fill,
             .AutoSize = False,
             .Text = DescriptionText,
-            .TextAlign = AudienceTickerSizeLargeValue,
+            .TextAlign = ContentAlignment.MiddleLeft,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Bold)
         }
 

@@ -429,7 +429,7 @@ Partial Public Class frmPresenter
             Dim ArtistLabel As New Label() With {
                 .Text = "Artist:",
                 .Dock = DockStyle.Fill,
-                .TextAlign = CType(AudienceTickerSizeLargeValue, ContentAlignment),
+                .TextAlign = ContentAlignment.MiddleLeft,
                 .Font = New Font("Arial Narrow", 13, FontStyle.Bold),
                 .Margin = New Padding(0)
             }
@@ -443,7 +443,7 @@ Partial Public Class frmPresenter
             Dim TitleLabel As New Label() With {
                 .Text = "Title:",
                 .Dock = DockStyle.Fill,
-                .TextAlign = CType(AudienceTickerSizeLargeValue, ContentAlignment),
+                .TextAlign = ContentAlignment.MiddleLeft,
                 .Font = New Font("Arial Narrow", 13, FontStyle.Bold),
                 .Margin = New Padding(0)
             }
