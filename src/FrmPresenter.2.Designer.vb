@@ -200,7 +200,7 @@ Partial Class frmPresenter
         txtLiveSearch.Location = New Point(929, 0)
         txtLiveSearch.Name = "txtLiveSearch"
         txtLiveSearch.Size = New Size(640, FillMusicFolderSongsAddButtonHeight)
-        txtLiveSearch.TabIndex = AudienceTickerSizeLargeValue
+        txtLiveSearch.TabIndex = 16
         ' 
         ' lblLiveSearch
         ' 
@@ -364,7 +364,7 @@ Partial Class frmPresenter
         lblTrackCount.Location = New Point(468, 189)
         lblTrackCount.Name = "lblTrackCount"
         lblTrackCount.Size = New Size(185, LiveSingerQueueGridRowHeight)
-        lblTrackCount.TabIndex = AudienceTickerSizeLargeValue
+        lblTrackCount.TabIndex = 16
         lblTrackCount.Text = "Tracks in database: 0"
         ' 
         ' lblScanStatus

@@ -318,7 +318,7 @@ Partial Public Class frmPresenter
             }
                 Dim layout As New TableLayoutPanel With {
                     .Dock = DockStyle.Fill,
-                    .Padding = New Padding(AudienceTickerSizeLargeValue),
+                    .Padding = New Padding(16),
                     .ColumnCount = 1,
                     .RowCount = 4
                 }

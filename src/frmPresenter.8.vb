@@ -268,9 +268,8 @@ Partial Public Class frmPresenter
 
         Dim LeftColumnX As Integer = 8
         Dim SettingsPanelWidth As Integer = GetSettingsPanelPreferredWidth()
-        ' The column gap is AudienceTickerSizeLargeValue, 16 px, and also serves as the vertical
-        ' gap between panels in a column.
-        Dim ColumnGap As Integer = AudienceTickerSizeLargeValue
+        ' The column gap is 16 px and also serves as the vertical gap between panels in a column.
+        Dim ColumnGap As Integer = 16
         ' For example, a preferred width of 600 puts the right column at 8 + 600 + 16 = 624.
         Dim RightColumnX As Integer = LeftColumnX + SettingsPanelWidth + ColumnGap
 

@@ -378,7 +378,7 @@ Partial Public Class frmPresenter
             .Height = FillMusicFolderSongsAddButtonHeight,
             .Text = "No scheduled opening.",
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
-            .Margin = New Padding(AudienceTickerSizeLargeValue, 4, 8, 0)
+            .Margin = New Padding(16, 4, 8, 0)
         }
         cmdOnlineRequestsCancelSchedule = New Button() With {.Text = "Cancel"}
 
