@@ -192,10 +192,10 @@ Partial Class frmPresenter
         ' Load and New are 72 wide, Rename 112 and Delete 78. With each button's 8-pixel right
         ' margin the row needs 366 pixels. The panel neither wraps nor scrolls, so anything past
         ' its width is clipped.
-        PrepareFillMusicPlaylistButton(cmdFillMusicLoadPlaylist, CurrentPerformanceAudioDescriptionColumnWidth)
-        PrepareFillMusicPlaylistButton(cmdFillMusicNewPlaylist, CurrentPerformanceAudioDescriptionColumnWidth)
+        PrepareFillMusicPlaylistButton(cmdFillMusicLoadPlaylist, 72)
+        PrepareFillMusicPlaylistButton(cmdFillMusicNewPlaylist, 72)
         PrepareFillMusicPlaylistButton(cmdFillMusicRenamePlaylist, 112)
-        PrepareFillMusicPlaylistButton(cmdFillMusicDeletePlaylist, FillMusicSavedPlaylistsLabelWidth)
+        PrepareFillMusicPlaylistButton(cmdFillMusicDeletePlaylist, 78)
 
         ' These heights must be set after PrepareFillMusicPlaylistButton, which sets 38. The
         ' buttons sit below the panel's 4-pixel top padding, so 4 + 32 = 36 fits the 42-pixel row.

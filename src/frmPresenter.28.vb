@@ -203,12 +203,11 @@ Partial Public Class frmPresenter
             End If
         Next
         ' These widths are applied before the measuring pass below. Load and New share the scaled
-        ' width of 72, Rename gets 112, and Delete gets 78, which is the same constant as the
-        ' saved-playlists label column.
-        If cmdFillMusicLoadPlaylist IsNot Nothing Then cmdFillMusicLoadPlaylist.Width = ScaleFillMusicTabWidth(CurrentPerformanceAudioDescriptionColumnWidth)
-        If cmdFillMusicNewPlaylist IsNot Nothing Then cmdFillMusicNewPlaylist.Width = ScaleFillMusicTabWidth(CurrentPerformanceAudioDescriptionColumnWidth)
+        ' width of 72, Rename gets 112, and Delete gets 78.
+        If cmdFillMusicLoadPlaylist IsNot Nothing Then cmdFillMusicLoadPlaylist.Width = ScaleFillMusicTabWidth(72)
+        If cmdFillMusicNewPlaylist IsNot Nothing Then cmdFillMusicNewPlaylist.Width = ScaleFillMusicTabWidth(72)
         If cmdFillMusicRenamePlaylist IsNot Nothing Then cmdFillMusicRenamePlaylist.Width = ScaleFillMusicTabWidth(112)
-        If cmdFillMusicDeletePlaylist IsNot Nothing Then cmdFillMusicDeletePlaylist.Width = ScaleFillMusicTabWidth(FillMusicSavedPlaylistsLabelWidth)
+        If cmdFillMusicDeletePlaylist IsNot Nothing Then cmdFillMusicDeletePlaylist.Width = ScaleFillMusicTabWidth(78)
         ' This pass runs after the fonts are set because MeasureText measures with the button's
         ' current font. A fixed width can only grow here, never shrink. For example, a scaled
         ' width of 72 with text measuring 60 becomes Max(72, 60 + 24) = 84, so the text and its 24
