@@ -315,7 +315,7 @@ Partial Public Class frmPresenter
 #End Region
 
     Private Function GetQueueToolButtonBaselineHeight(ByVal ButtonControl As Button) As Integer
-        If ButtonControl Is Nothing Then Return CurrentPerformancePlaybackRowHeight
+        If ButtonControl Is Nothing Then Return 56
         ' Known buttons match by reference first, and other buttons fall back to their Tag text.
         ' These are baseline heights before scaling.
         If ButtonControl Is Me.cmdQueueMoveUp OrElse ButtonControl Is Me.cmdQueueMoveDown Then Return 46
@@ -330,8 +330,8 @@ Partial Public Class frmPresenter
         End If
         If TagText.IndexOf("Edit Singer", StringComparison.OrdinalIgnoreCase) >= 0 Then Return 60
         If TagText.IndexOf("Remove", StringComparison.OrdinalIgnoreCase) >= 0 Then Return 50
-        ' Untagged or unrecognised buttons take the playback row height, 56.
-        Return CurrentPerformancePlaybackRowHeight
+        ' Untagged or unrecognised buttons get 56.
+        Return 56
     End Function
 
     Private Sub ApplySimpleLiveQueueToolsPanelScaling()

@@ -130,14 +130,10 @@ Partial Public Class frmPresenter
         ' Heights are in pixels. The two-line labels get the taller sizes.
         PrepareQueueToolButton(cmdQueueMoveUp, 46)
         PrepareQueueToolButton(cmdQueueMoveDown, 46)
-        ' The height comes from FillMusicFadeTotalSteps (60), so changing that fade step count
-        ' also resizes this button.
-        PrepareQueueToolButton(cmdQueueEditSinger, FillMusicFadeTotalSteps)
+        PrepareQueueToolButton(cmdQueueEditSinger, 60)
         PrepareQueueToolButton(cmdQueueRemoveSinger, 50)
-        ' CurrentPerformancePlaybackRowHeight (56) ties these two button heights to the playback
-        ' row height.
-        PrepareQueueToolButton(cmdQueueFairRotation, CurrentPerformancePlaybackRowHeight)
-        PrepareQueueToolButton(cmdSingerRepertoire, CurrentPerformancePlaybackRowHeight)
+        PrepareQueueToolButton(cmdQueueFairRotation, 56)
+        PrepareQueueToolButton(cmdSingerRepertoire, 56)
         PrepareQueueToolButton(cmdLiveVolumes, 46)
 
         AddHandler cmdQueueMoveUp.Click, AddressOf cmdQueueMoveUp_Click
