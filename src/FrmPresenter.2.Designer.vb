@@ -378,7 +378,7 @@ Partial Class frmPresenter
         ' 
         ' prgLibraryScan
         ' 
-        prgLibraryScan.Location = New Point(CurrentPerformancePlaybackRowHeight, 142)
+        prgLibraryScan.Location = New Point(56, 142)
         prgLibraryScan.Name = "prgLibraryScan"
         prgLibraryScan.Size = New Size(381, 29)
         prgLibraryScan.TabIndex = OnlineRequestMatchDialogPadding
@@ -404,7 +404,7 @@ Partial Class frmPresenter
         ' 
         ' txtLibraryFolder
         ' 
-        txtLibraryFolder.Location = New Point(CurrentPerformancePlaybackRowHeight, 57)
+        txtLibraryFolder.Location = New Point(56, 57)
         txtLibraryFolder.Name = "txtLibraryFolder"
         txtLibraryFolder.ReadOnly = True
         txtLibraryFolder.Size = New Size(LiveSongSearchArtistColumnMinimumWidth, FillMusicFolderSongsAddButtonHeight)
