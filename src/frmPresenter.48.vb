@@ -31,9 +31,9 @@ Partial Public Class frmPresenter
 
         TargetGrid.EnableHeadersVisualStyles = False
 
-        TargetGrid.ColumnHeadersDefaultCellStyle.BackColor = Color.FromArgb(45, OnlineRequestMatchDialogTrackStatusRowHeight, FillMusicFadeTotalSteps)
+        TargetGrid.ColumnHeadersDefaultCellStyle.BackColor = Color.FromArgb(45, 52, 60)
         TargetGrid.ColumnHeadersDefaultCellStyle.ForeColor = Color.White
-        TargetGrid.ColumnHeadersDefaultCellStyle.SelectionBackColor = Color.FromArgb(45, OnlineRequestMatchDialogTrackStatusRowHeight, FillMusicFadeTotalSteps)
+        TargetGrid.ColumnHeadersDefaultCellStyle.SelectionBackColor = Color.FromArgb(45, 52, 60)
         TargetGrid.ColumnHeadersDefaultCellStyle.SelectionForeColor = Color.White
         TargetGrid.ColumnHeadersDefaultCellStyle.Font = New Font("Arial Narrow", 10.5, FontStyle.Bold)
 
