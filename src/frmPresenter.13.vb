@@ -262,8 +262,8 @@ Partial Public Class frmPresenter
         Next
 
         Dim ColumnOrder() As String = {"SingerID", "DisplayName", "RepertoireVersionCount", "TotalPerformances"}
-        Dim PreferredColumnWidths() As Integer = {68, 335, 84, FillMusicSavedPlaylistsLabelWidth}
-        Dim MinimumColumnWidths() As Integer = {48, 190, OnlineRequestMatchDialogTrackStatusRowHeight, 50}
+        Dim PreferredColumnWidths() As Integer = {68, 335, 84, 78}
+        Dim MinimumColumnWidths() As Integer = {48, 190, 52, 50}
         Dim AvailableWidth As Integer = grdSingerManagementSingers.ClientSize.Width
         Dim GridControl As Control
 
@@ -438,12 +438,12 @@ Partial Public Class frmPresenter
         Next
 
         Dim ColumnOrder() As String = {"DiscCode", "MediaTypeForPresenter", "Title", "Artist", "TimesSung", "LastSungForPresenter", "Audio"}
-        Dim PreferredColumnWidths() As Integer = {FillMusicSettingsScanButtonWidth, 80, 300, LiveSingerQueueArtistColumnWidth, LiveSingerQueueDiscCodeColumnMinimumWidth, 150, 180}
-        Dim MinimumColumnWidths() As Integer = {95, FillMusicFadeTotalSteps, 180, LiveSongSearchTitleColumnMinimumWidth, OnlineRequestMatchDialogTrackStatusRowHeight, 105, 110}
+        Dim PreferredColumnWidths() As Integer = {130, 80, 300, 220, 70, 150, 180}
+        Dim MinimumColumnWidths() As Integer = {95, 60, 180, 145, 52, 105, 110}
         ' Holds indexes into ColumnOrder, listed from the first column to give up width to the
         ' last.
         Dim ShrinkOrderLowestPriorityFirst() As Integer = {2, 3, 6, 5, 0, 1, 4}
-        Dim HardMinimumColumnWidths() As Integer = {FillMusicFadeTotalSteps, 42, 115, 95, 40, FillMusicSavedPlaylistsLabelWidth, OnlineRequestMatchDialogResetButtonWidth}
+        Dim HardMinimumColumnWidths() As Integer = {60, 42, 115, 95, 40, 78, 82}
         Dim AvailableWidth As Integer = grdRepertoireManagementSongs.ClientSize.Width
         Dim GridControl As Control
 
