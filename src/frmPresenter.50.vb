@@ -145,7 +145,7 @@ Partial Public Class frmPresenter
             .DataPropertyName = "SingerID",
             .HeaderText = "ID",
             .SortMode = DataGridViewColumnSortMode.Programmatic,
-            .Width = LiveSingerQueueDiscCodeColumnMinimumWidth
+            .Width = 70
         }
 
         Dim DisplayNameColumn As New DataGridViewTextBoxColumn With {
@@ -162,7 +162,7 @@ Partial Public Class frmPresenter
             .HeaderText = "Songs",
             .DataPropertyName = "RepertoireVersionCount",
             .SortMode = DataGridViewColumnSortMode.Programmatic,
-            .Width = LiveSingerQueueMediaTypeColumnWidth
+            .Width = 75
         }
 
         Dim SungColumn As New DataGridViewTextBoxColumn With {
@@ -170,7 +170,7 @@ Partial Public Class frmPresenter
             .HeaderText = "Sung",
             .DataPropertyName = "TotalPerformances",
             .SortMode = DataGridViewColumnSortMode.Programmatic,
-            .Width = LiveSingerQueueDiscCodeColumnMinimumWidth
+            .Width = 70
         }
 
         grdRepertoireManagementSingers.Columns.Add(SingerIDColumn)
@@ -197,11 +197,11 @@ Partial Public Class frmPresenter
         ' Adds 3 pixels on the left and right so text does not touch the cell borders.
         grdRepertoireManagementSongs.DefaultCellStyle.Padding = New Padding(3, 0, 3, 0)
 
-        Dim ArtistWidth As Integer = LiveSingerQueueArtistColumnWidth
+        Dim ArtistWidth As Integer = 220
         Dim SongWidth As Integer = 300
         Dim MediaTypeWidth As Integer = 80
-        Dim DiscCodeWidth As Integer = LiveSongSearchDiscCodeColumnWidth
-        Dim SungCountWidth As Integer = LiveSingerQueueDiscCodeColumnMinimumWidth
+        Dim DiscCodeWidth As Integer = 140
+        Dim SungCountWidth As Integer = 70
         Dim LastSungWidth As Integer = 150
         Dim AudioWidth As Integer = 170
 
@@ -239,7 +239,7 @@ Partial Public Class frmPresenter
             .HeaderText = "Type",
             .DataPropertyName = "MediaTypeForPresenter",
             .Width = MediaTypeWidth,
-            .MinimumWidth = LiveSongSearchLengthColumnMinimumWidth,
+            .MinimumWidth = 65,
             .AutoSizeMode = DataGridViewAutoSizeColumnMode.None,
             .SortMode = DataGridViewColumnSortMode.NotSortable,
             .Resizable = DataGridViewTriState.True
@@ -261,7 +261,7 @@ Partial Public Class frmPresenter
             .HeaderText = "Times",
             .DataPropertyName = "TimesSung",
             .Width = SungCountWidth,
-            .MinimumWidth = FillMusicFadeTotalSteps,
+            .MinimumWidth = 60,
             .AutoSizeMode = DataGridViewAutoSizeColumnMode.None,
             .SortMode = DataGridViewColumnSortMode.Programmatic,
             .Resizable = DataGridViewTriState.True
@@ -283,7 +283,7 @@ Partial Public Class frmPresenter
             .HeaderText = "Audio",
             .DataPropertyName = "Audio",
             .Width = AudioWidth,
-            .MinimumWidth = FillMusicSettingsScanButtonWidth,
+            .MinimumWidth = 130,
             .AutoSizeMode = DataGridViewAutoSizeColumnMode.None,
             .Resizable = DataGridViewTriState.True
         }
