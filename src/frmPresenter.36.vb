@@ -526,9 +526,7 @@ Partial Public Class frmPresenter
         Dim IsOnlineSingerSelectionGrid As Boolean = TypeOf TargetGrid.Tag Is OnlineSingerSelectionState
         If IsOnlineSingerSelectionGrid Then
             Dim OnlineSingerSelectionVisibleColumns As String() = New String() {"SingerID", "DisplayName", "VenueMatch", "TimesUsedAtVenue", "LastUsed"}
-            ' Minimums resolve to 30, 90, 62, 36 and 52 px. The last two reuse the header-height
-            ' and status-row constants, so changing those constants changes these columns too.
-            Dim OnlineSingerSelectionMinimumWidths As Integer() = New Integer() {30, LiveSingerQueueSingerColumnMinimumWidth, 62, OnlineRequestMatchDialogGridHeaderHeight, OnlineRequestMatchDialogTrackStatusRowHeight}
+            Dim OnlineSingerSelectionMinimumWidths As Integer() = New Integer() {30, 90, 62, 36, 52}
             ' Weights total 100, so each is roughly the column's percentage of the fill width. At
             ' 500 px the Singer column gets about 220 px, subject to its 90 px minimum.
             Dim OnlineSingerSelectionFillWeights As Single() = New Single() {8.0F, 44.0F, 18.0F, 10.0F, 20.0F}
@@ -563,7 +561,7 @@ Partial Public Class frmPresenter
         Dim MinimumSingerIDWidth As Integer = ScaleOnlineRequestMatchDialogWidth(38, 1)
         Dim MinimumSingerWidth As Integer = ScaleOnlineRequestMatchDialogWidth(275, 1)
         Dim MinimumVenueWidth As Integer = ScaleOnlineRequestMatchDialogWidth(95, 1)
-        Dim MinimumTimesWidth As Integer = ScaleOnlineRequestMatchDialogWidth(LiveSongSearchLengthColumnMinimumWidth, 1)
+        Dim MinimumTimesWidth As Integer = ScaleOnlineRequestMatchDialogWidth(65, 1)
         Dim MinimumLastWidth As Integer = ScaleOnlineRequestMatchDialogWidth(80, 1)
         Dim SingerIDWidth As Integer = 0
         Dim SingerWidth As Integer = 0
