@@ -199,7 +199,7 @@ Partial Class frmPresenter
         ' 
         txtLiveSearch.Location = New Point(929, 0)
         txtLiveSearch.Name = "txtLiveSearch"
-        txtLiveSearch.Size = New Size(640, FillMusicFolderSongsAddButtonHeight)
+        txtLiveSearch.Size = New Size(640, 34)
         txtLiveSearch.TabIndex = 16
         ' 
         ' lblLiveSearch
@@ -407,7 +407,7 @@ Partial Class frmPresenter
         txtLibraryFolder.Location = New Point(56, 57)
         txtLibraryFolder.Name = "txtLibraryFolder"
         txtLibraryFolder.ReadOnly = True
-        txtLibraryFolder.Size = New Size(LiveSongSearchArtistColumnMinimumWidth, FillMusicFolderSongsAddButtonHeight)
+        txtLibraryFolder.Size = New Size(LiveSongSearchArtistColumnMinimumWidth, 34)
         txtLibraryFolder.TabIndex = 11
         ' 
         ' cmdTestDatabase

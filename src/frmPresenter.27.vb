@@ -517,7 +517,7 @@ Partial Public Class frmPresenter
             minimumHeight = Math.Max(minimumHeight, LiveFillMusicModeRowHeight)
         End If
         If OriginalHeight = 38 Then
-            minimumHeight = Math.Max(minimumHeight, FillMusicFolderSongsAddButtonHeight)
+            minimumHeight = Math.Max(minimumHeight, 34)
         End If
         If OriginalHeight = FillMusicFolderSongsAddButtonHeight Then
             minimumHeight = Math.Max(minimumHeight, 30)
@@ -526,7 +526,7 @@ Partial Public Class frmPresenter
             minimumHeight = Math.Max(minimumHeight, 108)
         End If
         If OriginalHeight = 38 Then
-            minimumHeight = Math.Max(minimumHeight, FillMusicFolderSongsAddButtonHeight)
+            minimumHeight = Math.Max(minimumHeight, 34)
         End If
         If OriginalHeight = 42 Then
             minimumHeight = Math.Max(minimumHeight, 38)

@@ -411,7 +411,7 @@ Partial Public Class frmPresenter
         If ButtonControl Is Nothing Then Exit Sub
 
         ButtonControl.Width = 160
-        ButtonControl.Height = FillMusicFolderSongsAddButtonHeight
+        ButtonControl.Height = 34
         ButtonControl.Margin = New Padding(0, 2, 8, 2)
         ButtonControl.Font = New Font("Arial Narrow", 11.5F, FontStyle.Regular)
         ButtonControl.Padding = New Padding(0)

@@ -288,7 +288,7 @@ Partial Public Class frmPresenter
                     DrawCentredTextWithShadow(e.Graphics, CurrentStatusText, StatusFont, StatusBounds)
 
                     ' Clamped at 0 so a very short panel cannot give a negative Y.
-                    Dim CopyrightBounds As New Rectangle(TextBounds.X, Math.Max(0, ClientRectangle.Height - 58), TextBounds.Width, FillMusicFolderSongsAddButtonHeight)
+                    Dim CopyrightBounds As New Rectangle(TextBounds.X, Math.Max(0, ClientRectangle.Height - 58), TextBounds.Width, 34)
 
                     DrawCentredTextWithShadow(e.Graphics, "© Sam Taylor 2026", CopyrightFont, CopyrightBounds)
                 End Using

@@ -262,7 +262,7 @@ Partial Public Class frmPresenter
         radOnlineRequestsScheduleNone = New RadioButton() With {
             .Text = "No scheduled",
             .Width = 160,
-            .Height = FillMusicFolderSongsAddButtonHeight,
+            .Height = 34,
             .Checked = True,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
             .Margin = New Padding(0, 4, 10, 0)
@@ -271,7 +271,7 @@ Partial Public Class frmPresenter
         radOnlineRequestsScheduleOneOff = New RadioButton() With {
             .Text = "One-off",
             .Width = LiveSongSearchTitleColumnMinimumWidth,
-            .Height = FillMusicFolderSongsAddButtonHeight,
+            .Height = 34,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
             .Margin = New Padding(0, 4, 10, 0)
         }
@@ -279,14 +279,14 @@ Partial Public Class frmPresenter
         radOnlineRequestsScheduleWeekly = New RadioButton() With {
             .Text = "Weekly",
             .Width = FillMusicTabSettingsPanelRowHeight,
-            .Height = FillMusicFolderSongsAddButtonHeight,
+            .Height = 34,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
             .Margin = New Padding(0, 4, OnlineRequestMatchDialogPadding, 0)
         }
 
         dtpOnlineRequestsOneOffDate = New DateTimePicker() With {
             .Width = 132,
-            .Height = FillMusicFolderSongsAddButtonHeight,
+            .Height = 34,
             .Format = DateTimePickerFormat.Custom,
             .CustomFormat = "yyyy-MM-dd",
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
@@ -298,7 +298,7 @@ Partial Public Class frmPresenter
         ' are displayed.
         dtpOnlineRequestsOneOffTime = New DateTimePicker() With {
             .Width = 88,
-            .Height = FillMusicFolderSongsAddButtonHeight,
+            .Height = 34,
             .Format = DateTimePickerFormat.Custom,
             .CustomFormat = "HH:mm",
             .ShowUpDown = True,
@@ -308,7 +308,7 @@ Partial Public Class frmPresenter
 
         cboOnlineRequestsWeeklyDay = New ComboBox() With {
             .Width = 120,
-            .Height = FillMusicFolderSongsAddButtonHeight,
+            .Height = 34,
             .DropDownStyle = ComboBoxStyle.DropDownList,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
             .Margin = New Padding(0, 4, 8, 0)
@@ -349,7 +349,7 @@ Partial Public Class frmPresenter
 
         dtpOnlineRequestsWeeklyTime = New DateTimePicker() With {
             .Width = 88,
-            .Height = FillMusicFolderSongsAddButtonHeight,
+            .Height = 34,
             .Format = DateTimePickerFormat.Custom,
             .CustomFormat = "HH:mm",
             .ShowUpDown = True,
@@ -361,7 +361,7 @@ Partial Public Class frmPresenter
         ' Windows time-zone id.
         cboOnlineRequestsScheduleTimezone = New ComboBox() With {
             .Width = 300,
-            .Height = FillMusicFolderSongsAddButtonHeight,
+            .Height = 34,
             .DropDownStyle = ComboBoxStyle.DropDownList,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
             .Margin = New Padding(0, 4, 10, 0)
@@ -375,7 +375,7 @@ Partial Public Class frmPresenter
         txtOnlineRequestsScheduledOpeningSummary = New TextBox() With {
             .ReadOnly = True,
             .Width = 430,
-            .Height = FillMusicFolderSongsAddButtonHeight,
+            .Height = 34,
             .Text = "No scheduled opening.",
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
             .Margin = New Padding(16, 4, 8, 0)
