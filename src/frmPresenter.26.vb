@@ -311,7 +311,7 @@ Partial Public Class frmPresenter
         }
 
         PrepareLibraryTabButton(cmdScanLibrary, "Quick Scan", 175, 55)
-        PrepareLibraryTabButton(cmdValidateLibrary, "Validate Active Drive", FillMusicFolderSongsAddButtonWidth, 55)
+        PrepareLibraryTabButton(cmdValidateLibrary, "Validate Active Drive", 195, 55)
 
         pnlThemeSwitchLibraryTab.Controls.Add(cmdScanLibrary)
         pnlThemeSwitchLibraryTab.Controls.Add(cmdValidateLibrary)
