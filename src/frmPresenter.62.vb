@@ -283,7 +283,7 @@ Partial Public Class frmPresenter
                     ' of the title and version rows. Example: height 800 gives 457, while height
                     ' 300 gives 147, which is raised to 160.
                     Dim StatusY As Integer = CInt(Math.Max(160.0, ClientRectangle.Height * 0.62 - 39.0))
-                    Dim StatusBounds As New Rectangle(TextBounds.X, StatusY, TextBounds.Width, FillMusicSavedPlaylistsLabelWidth)
+                    Dim StatusBounds As New Rectangle(TextBounds.X, StatusY, TextBounds.Width, 78)
 
                     DrawCentredTextWithShadow(e.Graphics, CurrentStatusText, StatusFont, StatusBounds)
 
