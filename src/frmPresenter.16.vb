@@ -81,7 +81,7 @@ Partial Public Class frmPresenter
             }
             Dim WarningText As New Label() With {
                 .AutoSize = True,
-                .MaximumSize = New Size(FillMusicSettingsOptionsAreaWidth, 0),
+                .MaximumSize = New Size(650, 0),
                 .Text = WarningMessage,
                 .Font = New Font("Arial Narrow", 14.0!, FontStyle.Regular),
                 .Margin = New Padding(0)
