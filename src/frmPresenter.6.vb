@@ -31,7 +31,7 @@ Partial Public Class frmPresenter
         ' Floor of 42 px. Example: a base of 200 at Small gives 30, which is raised to 42. The cap
         ' on the next line is applied after this, so it wins if it is below 42.
         Dim QrSize As Integer = Math.Max(42, CInt(BaseDimension * QrSizeFactor))
-        QrSize = Math.Min(FillMusicSettingsScanButtonWidth, QrSize)
+        QrSize = Math.Min(130, QrSize)
         ' At least 8 px, otherwise 3.5% of the base. Example: 300 gives 10.5, and CInt rounds that
         ' to 10 (banker's rounding).
         Dim EdgeMargin As Integer = Math.Max(8, CInt(BaseDimension * 0.035))

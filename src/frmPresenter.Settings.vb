@@ -159,7 +159,7 @@ Partial Public Class frmPresenter
         chkOnlineRequestsLimitUnlimited = New CheckBox() With {
             .Text = "Unlimited",
             .AutoSize = False,
-            .Width = FillMusicSettingsScanButtonWidth,
+            .Width = 130,
             .Height = LiveFillMusicModeRowHeight,
             .Margin = New Padding(6, 2, 2, 0),
             .TextAlign = ContentAlignment.MiddleCenter,
@@ -200,8 +200,8 @@ Partial Public Class frmPresenter
         PrepareOnlineRequestsButton(cmdOnlineRequestsCheck, 120)
         PrepareOnlineRequestsButton(cmdOnlineRequestsOpenClose, 150)
         PrepareOnlineRequestsButton(cmdOnlineRequestsRefresh, LiveSingerQueueSingerColumnMinimumWidth)
-        PrepareOnlineRequestsButton(cmdOnlineRequestsAddToQueue, FillMusicSettingsScanButtonWidth)
-        PrepareOnlineRequestsButton(cmdOnlineRequestsIgnore, FillMusicSettingsScanButtonWidth)
+        PrepareOnlineRequestsButton(cmdOnlineRequestsAddToQueue, 130)
+        PrepareOnlineRequestsButton(cmdOnlineRequestsIgnore, 130)
         PrepareOnlineRequestsButton(cmdOnlineRequestsBlockRequester, LiveSongSearchTitleColumnMinimumWidth)
         PrepareOnlineRequestsButton(cmdOnlineRequestsUnblockRequester, 105)
 
@@ -382,7 +382,7 @@ Partial Public Class frmPresenter
         }
         cmdOnlineRequestsCancelSchedule = New Button() With {.Text = "Cancel"}
 
-        PrepareOnlineRequestsButton(cmdOnlineRequestsSaveSchedule, FillMusicSettingsScanButtonWidth)
+        PrepareOnlineRequestsButton(cmdOnlineRequestsSaveSchedule, 130)
         PrepareOnlineRequestsButton(cmdOnlineRequestsRefreshSchedule, LiveSongSearchDiscCodeColumnWidth)
         PrepareOnlineRequestsButton(cmdOnlineRequestsCancelSchedule, LiveSingerQueueSingerColumnMinimumWidth)
 
