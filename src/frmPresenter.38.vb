@@ -57,11 +57,9 @@ Partial Public Class frmPresenter
             ' presses Save Settings.
             If String.IsNullOrWhiteSpace(txtApiBaseUrl.Text) Then txtApiBaseUrl.Text = "https://www.requests.example/karaplayer/api"
 
-            ' The width reuses the 135 constant, so changing that constant also resizes this
-            ' box and the Activate button (135 + 95 = 230).
             Dim txtVenueCode As New TextBox() With {
     .Dock = DockStyle.Left,
-    .Width = FillMusicTabSettingsPanelRowHeight,
+    .Width = 135,
     .ReadOnly = True,
     .TextAlign = HorizontalAlignment.Center,
     .Font = New Font("Arial Narrow", 13.0F, FontStyle.Bold),
@@ -96,7 +94,7 @@ Partial Public Class frmPresenter
 
             Dim btnActivateOnlineRequests As New Button() With {
     .Text = "Activate Online Requests",
-    .Width = FillMusicTabSettingsPanelRowHeight + 95,
+    .Width = 230,
     .Height = 42,
     .Margin = New Padding(0, 0, 12, 0),
     .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular)

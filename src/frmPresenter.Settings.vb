@@ -278,7 +278,7 @@ Partial Public Class frmPresenter
 
         radOnlineRequestsScheduleWeekly = New RadioButton() With {
             .Text = "Weekly",
-            .Width = FillMusicTabSettingsPanelRowHeight,
+            .Width = 135,
             .Height = 34,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
             .Margin = New Padding(0, 4, OnlineRequestMatchDialogPadding, 0)
