@@ -76,15 +76,15 @@ Partial Class frmPresenter
         ' 
         ' tmrPosition
         ' 
-        tmrPosition.Interval = KaraokeSwitchFadeTotalSteps
+        tmrPosition.Interval = 20
         ' 
         ' tmrCdg
         ' 
-        tmrCdg.Interval = KaraokeSwitchFadeTotalSteps
+        tmrCdg.Interval = 20
         ' 
         ' mnuMain
         ' 
-        mnuMain.ImageScalingSize = New Size(KaraokeSwitchFadeTotalSteps, KaraokeSwitchFadeTotalSteps)
+        mnuMain.ImageScalingSize = New Size(20, 20)
         mnuMain.Items.AddRange(New ToolStripItem() {FileToolStripMenuItem, LibraryToolStripMenuItem, ToolsToolStripMenuItem, HelpToolStripMenuItem})
         mnuMain.Location = New Point(0, 0)
         mnuMain.Name = "mnuMain"
@@ -318,7 +318,7 @@ Partial Class frmPresenter
         cmdValidateLibrary.Location = New Point(821, LiveSingerQueueSongColumnWidth)
         cmdValidateLibrary.Name = "cmdValidateLibrary"
         cmdValidateLibrary.Size = New Size(119, 95)
-        cmdValidateLibrary.TabIndex = KaraokeSwitchFadeTotalSteps
+        cmdValidateLibrary.TabIndex = 20
         cmdValidateLibrary.Text = "Validate Active Drive"
         cmdValidateLibrary.UseVisualStyleBackColor = True
         ' 

@@ -85,7 +85,7 @@ Partial Public Class frmPresenter
         trkPlaybackPosition.Value = 0
         trkPlaybackPosition.SmallChange = 1
         ' A page step moves 20 of the 1000 units, which is 2 percent of the range.
-        trkPlaybackPosition.LargeChange = KaraokeSwitchFadeTotalSteps
+        trkPlaybackPosition.LargeChange = 20
         trkPlaybackPosition.TickStyle = TickStyle.None
         ' The slider starts disabled and out of the tab order until something enables it.
         trkPlaybackPosition.Enabled = False

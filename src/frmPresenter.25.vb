@@ -109,11 +109,9 @@ Partial Public Class frmPresenter
                                 FirstAudibleWindowStart = WindowStart
                             End If
 
-                            ' Each scan buffer holds 20 ms of audio, and the run counter grows by
-                            ' KaraokeSwitchFadeTotalSteps, which is 20. Changing that constant or
-                            ' the buffer length changes how much continuous sound counts as
-                            ' audible.
-                            AudibleMilliseconds += KaraokeSwitchFadeTotalSteps
+                            ' Each scan buffer holds 20 ms of audio, so the run counter grows by
+                            ' 20 for each audible buffer.
+                            AudibleMilliseconds += 20
                             ' Six consecutive audible 20 ms windows (120 ms) are needed. This
                             ' stops a single click or short noise in otherwise silent lead-in from
                             ' ending the skip early.

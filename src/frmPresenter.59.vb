@@ -470,7 +470,7 @@ Partial Public Class frmPresenter
 
         ' The interval is in milliseconds.
         tmrMiniPlayerTicker = New System.Windows.Forms.Timer() With {
-            .Interval = KaraokeSwitchFadeTotalSteps,
+            .Interval = 20,
             .Enabled = False
         }
         AddHandler tmrMiniPlayerTicker.Tick, AddressOf tmrMiniPlayerTicker_Tick
