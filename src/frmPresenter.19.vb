@@ -594,7 +594,7 @@ Partial Public Class frmPresenter
             .ShowInTaskbar = False,
             .ControlBox = False,
             .ClientSize = New Size(560, 175),
-            .Font = New Font("Arial Narrow", LiveAudienceMessagePreviewFontSize, FontStyle.Regular)
+            .Font = New Font("Arial Narrow", 12.5F, FontStyle.Regular)
         }
 
         Dim Layout As New TableLayoutPanel() With {
@@ -614,7 +614,7 @@ Partial Public Class frmPresenter
             .Dock = DockStyle.Fill,
             .Text = "Preparing Fill Music scan...",
             .TextAlign = ContentAlignment.MiddleLeft,
-            .Font = New Font("Arial Narrow", LiveAudienceMessagePreviewFontSize + 1.5F, FontStyle.Bold),
+            .Font = New Font("Arial Narrow", 14.0F, FontStyle.Bold),
             .AutoEllipsis = True,
             .Margin = New Padding(0)
         }

@@ -746,7 +746,7 @@ Partial Public Class frmPresenter
         ' share the row width equally.
         For ColumnIndex As Integer = 0 To 7
             ActionButtonsTable.ColumnStyles.Add(
-                New ColumnStyle(SizeType.Percent, LiveAudienceMessagePreviewFontSize))
+                New ColumnStyle(SizeType.Percent, 12.5F))
         Next
 
         ActionButtonsTable.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))

@@ -81,7 +81,7 @@ Partial Public Class frmPresenter
         ' The text is set in the initializer, before the TextChanged handler is attached further
         ' down, so this prefill alone does not start a search. The first lookup waits for an edit
         ' or a tab switch.
-        Dim SongbookSearchTextBox As New TextBox With {.Name = "txtOnlineRequestTrackSearch", .Dock = DockStyle.Fill, .Font = New Font("Arial Narrow", LiveAudienceMessagePreviewFontSize, FontStyle.Regular), .Text = SongbookSearchText, .Margin = New Padding(0, 4, 0, 6)}
+        Dim SongbookSearchTextBox As New TextBox With {.Name = "txtOnlineRequestTrackSearch", .Dock = DockStyle.Fill, .Font = New Font("Arial Narrow", 12.5F, FontStyle.Regular), .Text = SongbookSearchText, .Margin = New Padding(0, 4, 0, 6)}
         Dim SongbookTrackMatchGrid As New DataGridView With {.Name = "grdOnlineRequestTrackMatches", .Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AllowUserToResizeRows = False, .MultiSelect = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .RowHeadersVisible = False, .AutoGenerateColumns = False, .BackgroundColor = Color.White, .RowTemplate = New DataGridViewRow() With {.Height = 30}}
         ConfigureOnlineRequestTrackMatchGrid(SongbookTrackMatchGrid)
         Dim SongbookSearchStatusLabel As New Label With {.Dock = DockStyle.Fill, .AutoSize = False, .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Arial Narrow", 10.5, FontStyle.Bold), .Text = ""}
@@ -224,7 +224,7 @@ Partial Public Class frmPresenter
         RepertoireSearchPanel.RowStyles.Add(New RowStyle(SizeType.Absolute, OnlineRequestMatchDialogTrackStatusRowHeight))
         ' Starts empty, so the whole repertoire of the chosen singer is listed: this version's
         ' repertoire filter matches one phrase, which the best-guess title and artist text never is.
-        Dim RepertoireSearchTextBox As New TextBox With {.Name = "txtOnlineRequestRepertoireSearch", .Dock = DockStyle.Fill, .Font = New Font("Arial Narrow", LiveAudienceMessagePreviewFontSize, FontStyle.Regular), .Text = "", .Margin = New Padding(0, 4, 0, 6)}
+        Dim RepertoireSearchTextBox As New TextBox With {.Name = "txtOnlineRequestRepertoireSearch", .Dock = DockStyle.Fill, .Font = New Font("Arial Narrow", 12.5F, FontStyle.Regular), .Text = "", .Margin = New Padding(0, 4, 0, 6)}
         Dim RepertoireTrackMatchGrid As New DataGridView With {.Name = "grdOnlineRequestRepertoireMatches", .Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AllowUserToResizeRows = False, .MultiSelect = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .RowHeadersVisible = False, .AutoGenerateColumns = False, .BackgroundColor = Color.White, .RowTemplate = New DataGridViewRow() With {.Height = 30}}
         ConfigureOnlineRequestTrackMatchGrid(RepertoireTrackMatchGrid)
         Dim RepertoireSearchStatusLabel As New Label With {.Dock = DockStyle.Fill, .AutoSize = False, .TextAlign = ContentAlignment.MiddleLeft, .Font = New Font("Arial Narrow", 10.5, FontStyle.Bold), .Text = ""}

@@ -231,7 +231,7 @@ Partial Public Class frmPresenter
         .Text = LabelText,
         .TextAlign = ContentAlignment.MiddleLeft,
         .Padding = New Padding(0, 0, 8, 0),
-        .Font = New Font("Arial Narrow", LiveAudienceMessagePreviewFontSize, FontStyle.Bold)
+        .Font = New Font("Arial Narrow", 12.5F, FontStyle.Bold)
     }
 
         HostLayout.Controls.Add(lbl, 0, RowNumber)

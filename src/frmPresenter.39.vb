@@ -54,7 +54,7 @@ Private Function BuildOnlineSingerSelectionPanel(ByVal OriginalName As String, B
         .Name = "txtOnlineRequestSingerSearch",
         .Text = OriginalText,
         .Dock = DockStyle.Fill,
-        .Font = New Font("Arial Narrow", LiveAudienceMessagePreviewFontSize),
+        .Font = New Font("Arial Narrow", 12.5F),
         .Margin = New Padding(0, 4, 8, 6)
     }
     Dim ResetButton As New Button With {

@@ -240,7 +240,7 @@ Partial Public Class frmPresenter
                                  "Not Now leaves them queued so they can be called later from the singer queue."
             QuestionLabel.Dock = DockStyle.Fill
             QuestionLabel.TextAlign = ContentAlignment.TopLeft
-            QuestionLabel.Font = New Font(frm.Font.FontFamily, LiveAudienceMessagePreviewFontSize, FontStyle.Regular)
+            QuestionLabel.Font = New Font(frm.Font.FontFamily, 12.5F, FontStyle.Regular)
 
             Dim ButtonsLayout As New TableLayoutPanel
             ButtonsLayout.Dock = DockStyle.Fill

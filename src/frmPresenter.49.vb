@@ -519,7 +519,7 @@ Partial Public Class frmPresenter
             .Text = LabelText,
             .TextAlign = ContentAlignment.MiddleLeft,
             .Padding = New Padding(0, 0, 8, 0),
-            .Font = New Font("Arial Narrow", LiveAudienceMessagePreviewFontSize, FontStyle.Bold)
+            .Font = New Font("Arial Narrow", 12.5F, FontStyle.Bold)
         }
         HostLayout.Controls.Add(PromptLabel, 0, RowNumber)
     End Sub
