@@ -88,7 +88,7 @@ Partial Class frmPresenter
         mnuMain.Items.AddRange(New ToolStripItem() {FileToolStripMenuItem, LibraryToolStripMenuItem, ToolsToolStripMenuItem, HelpToolStripMenuItem})
         mnuMain.Location = New Point(0, 0)
         mnuMain.Name = "mnuMain"
-        mnuMain.Size = New Size(1582, LiveFillMusicModeRowHeight)
+        mnuMain.Size = New Size(1582, 28)
         mnuMain.TabIndex = 9
         mnuMain.Text = "MenuStrip1"
         ' 
@@ -125,7 +125,7 @@ Partial Class frmPresenter
         tabPresenter.Controls.Add(tabSettings)
         tabPresenter.Dock = DockStyle.Fill
         tabPresenter.Font = New Font("Arial Narrow", 13.8F, FontStyle.Regular, GraphicsUnit.Point, CByte(0))
-        tabPresenter.Location = New Point(0, LiveFillMusicModeRowHeight)
+        tabPresenter.Location = New Point(0, 28)
         tabPresenter.Name = "tabPresenter"
         tabPresenter.SelectedIndex = 0
         tabPresenter.Size = New Size(1582, 825)
@@ -349,7 +349,7 @@ Partial Class frmPresenter
         grdTracks.AllowUserToResizeColumns = False
         grdTracks.BackgroundColor = Color.White
         grdTracks.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.AutoSize
-        grdTracks.Location = New Point(LiveFillMusicModeRowHeight, LiveSingerQueueSongColumnWidth)
+        grdTracks.Location = New Point(28, 230)
         grdTracks.MultiSelect = False
         grdTracks.Name = "grdTracks"
         grdTracks.ReadOnly = True

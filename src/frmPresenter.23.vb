@@ -390,7 +390,7 @@ Partial Class frmPresenter
 
         grdFillMusicSavedPlaylists.Columns.Clear()
         grdFillMusicSavedPlaylists.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
-        grdFillMusicSavedPlaylists.ColumnHeadersHeight = LiveFillMusicModeRowHeight
+        grdFillMusicSavedPlaylists.ColumnHeadersHeight = 28
         grdFillMusicSavedPlaylists.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
         grdFillMusicSavedPlaylists.ColumnHeadersDefaultCellStyle.WrapMode = DataGridViewTriState.False
         grdFillMusicSavedPlaylists.DefaultCellStyle.WrapMode = DataGridViewTriState.False

@@ -514,7 +514,7 @@ Partial Public Class frmPresenter
         ' at 38, 38 at 34, 135 at 120 and 116 at 108. A scaled value above the floor is returned
         ' unchanged.
         If OriginalHeight = 32 Then
-            minimumHeight = Math.Max(minimumHeight, LiveFillMusicModeRowHeight)
+            minimumHeight = Math.Max(minimumHeight, 28)
         End If
         If OriginalHeight = 38 Then
             minimumHeight = Math.Max(minimumHeight, 34)

@@ -104,12 +104,10 @@ Partial Public Class frmPresenter
             .Font = New Font("Arial Narrow", 13, FontStyle.Bold),
             .Margin = New Padding(0)
         }
-        ' The preview is not docked. Its height reuses LiveFillMusicModeRowHeight (28), so
-        ' changing that constant also resizes this swatch. With 10 above and below it fills 48 of
-        ' the 56 row.
+        ' The preview is not docked. 28 high with 10 above and below, it fills 48 of the 56 row.
         pnlAudienceIdleBackgroundColourPreview = New Panel With {
             .Width = 58,
-            .Height = LiveFillMusicModeRowHeight,
+            .Height = 28,
             .BorderStyle = BorderStyle.FixedSingle,
             .BackColor = Color.Black,
             .Margin = New Padding(0, 10, 8, 10)
@@ -164,7 +162,7 @@ Partial Public Class frmPresenter
         ' swatch.
         pnlAudienceIdleTextColourPreview = New Panel With {
             .Width = 58,
-            .Height = LiveFillMusicModeRowHeight,
+            .Height = 28,
             .BorderStyle = BorderStyle.FixedSingle,
             .BackColor = Color.White,
             .Margin = New Padding(0, 10, 8, 10)

@@ -201,7 +201,7 @@ Partial Public Class frmPresenter
         ' A height of 28 plus top and bottom margins of 9 gives 46, which fits the 48-pixel row.
         pnlAudienceTickerTextColourPreview = New Panel() With {
             .Width = 58,
-            .Height = LiveFillMusicModeRowHeight,
+            .Height = 28,
             .BorderStyle = BorderStyle.FixedSingle,
             .BackColor = Color.White,
             .Margin = New Padding(0, 9, 8, 9)
@@ -243,7 +243,7 @@ Partial Public Class frmPresenter
 
         pnlAudienceTickerBackgroundColourPreview = New Panel() With {
             .Width = 58,
-            .Height = LiveFillMusicModeRowHeight,
+            .Height = 28,
             .BorderStyle = BorderStyle.FixedSingle,
             .BackColor = Color.Black,
             .Margin = New Padding(0, 9, 8, 9)

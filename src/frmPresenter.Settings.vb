@@ -94,7 +94,7 @@ Partial Public Class frmPresenter
             .AutoGenerateColumns = False,
             .BackgroundColor = Color.White,
             .RowTemplate = New DataGridViewRow() With {
-                .Height = LiveFillMusicModeRowHeight
+                .Height = 28
             }
         }
 
@@ -160,7 +160,7 @@ Partial Public Class frmPresenter
             .Text = "Unlimited",
             .AutoSize = False,
             .Width = 130,
-            .Height = LiveFillMusicModeRowHeight,
+            .Height = 28,
             .Margin = New Padding(6, 2, 2, 0),
             .TextAlign = ContentAlignment.MiddleCenter,
             .Font = New Font("Arial Narrow", 11.0F, FontStyle.Bold),
@@ -171,7 +171,7 @@ Partial Public Class frmPresenter
             .Text = "Limit:",
             .AutoSize = False,
             .Width = 58,
-            .Height = LiveFillMusicModeRowHeight,
+            .Height = 28,
             .Margin = New Padding(24, 4, 0, 0),
             .TextAlign = ContentAlignment.MiddleRight,
             .Font = New Font("Arial Narrow", 11.0F, FontStyle.Bold)
@@ -180,7 +180,7 @@ Partial Public Class frmPresenter
         cboOnlineRequestsLimit = New ComboBox() With {
             .DropDownStyle = ComboBoxStyle.DropDownList,
             .Width = 54,
-            .Height = LiveFillMusicModeRowHeight,
+            .Height = 28,
             .Margin = New Padding(4, 3, 4, 0),
             .Font = New Font("Arial Narrow", 11.0F, FontStyle.Bold)
         }
