@@ -93,7 +93,7 @@ Partial Public Class frmPresenter
 
             DialogState.ConfirmationText = New TextBox() With {
                 .Dock = DockStyle.Fill,
-                .Font = New Font("Arial Narrow", LiveFillMusicSymbolButtonFontSize, FontStyle.Bold),
+                .Font = New Font("Arial Narrow", 16.0!, FontStyle.Bold),
                 .TextAlign = HorizontalAlignment.Center,
                 .Margin = New Padding(64, 8, 0, 8)
             }

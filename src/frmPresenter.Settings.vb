@@ -53,7 +53,7 @@ Partial Public Class frmPresenter
             .AutoSize = False,
             .Text = "Online Requests",
             .TextAlign = ContentAlignment.MiddleCenter,
-            .Font = New Font("Arial Narrow", LiveFillMusicSymbolButtonFontSize, FontStyle.Bold)
+            .Font = New Font("Arial Narrow", 16.0F, FontStyle.Bold)
         }
 
         ' With AutoGenerateColumns off, a bound source shows only the columns that are added
