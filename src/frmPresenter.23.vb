@@ -307,7 +307,7 @@ Partial Class frmPresenter
             .HeaderText = "Title",
             .DataPropertyName = "Title",
             .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill,
-            .MinimumWidth = LiveSingerQueueArtistColumnWidth
+            .MinimumWidth = 220
         }
 
         Dim FileNameColumn As New DataGridViewTextBoxColumn With {
@@ -365,7 +365,7 @@ Partial Class frmPresenter
             .HeaderText = "Title",
             .DataPropertyName = "Title",
             .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill,
-            .MinimumWidth = LiveSingerQueueArtistColumnWidth
+            .MinimumWidth = 220
         }
 
         Dim FileNameColumn As New DataGridViewTextBoxColumn With {

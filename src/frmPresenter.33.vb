@@ -196,11 +196,9 @@ Partial Public Class frmPresenter
         cmdSettingsOnlineRequestsSettings = cmdOnlineRequestsSettings
         ButtonLayout.Controls.Add(cmdSettingsOnlineRequestsSettings)
 
-        ' The width comes from LiveSingerQueueArtistColumnWidth (220), so changing that constant
-        ' also resizes this button.
         Dim cmdSoftReset As New Button With {
             .Text = "Soft Reset Online Setup",
-            .Width = LiveSingerQueueArtistColumnWidth,
+            .Width = 220,
             .Height = ButtonHeight,
             .Margin = New Padding(0, 0, 12, 0),
             .Font = GroupFont

@@ -413,7 +413,7 @@ Partial Public Class frmPresenter
         .Name = "Artist",
         .HeaderText = "Artist",
         .DataPropertyName = "Artist",
-        .Width = LiveSingerQueueArtistColumnWidth
+        .Width = 220
     })
 
         ' The column-level Fill mode overrides the grid's None setting, so Title takes all spare

@@ -383,7 +383,7 @@ Partial Public Class frmPresenter
         SingerNameColumn.HeaderText = "Singer"
         SingerNameColumn.DataPropertyName = "DisplayName"
         SingerNameColumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
-        SingerNameColumn.MinimumWidth = LiveSingerQueueArtistColumnWidth
+        SingerNameColumn.MinimumWidth = 220
 
         Dim TimesUsedColumn As New DataGridViewTextBoxColumn()
         TimesUsedColumn.Name = "TimesUsedAtVenue"

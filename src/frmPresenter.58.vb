@@ -132,7 +132,7 @@ Partial Public Class frmPresenter
         grdVenueManagementVenues.ColumnHeadersDefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Bold) '2026_05_10
         grdVenueManagementVenues.DefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Regular) '2026_05_10
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueID", .HeaderText = "ID", .DataPropertyName = "VenueID", .Width = LiveSongSearchLengthColumnMinimumWidth}) '2026_05_11
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueName", .HeaderText = "Venue", .DataPropertyName = "VenueName", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 42, .MinimumWidth = LiveSingerQueueArtistColumnWidth}) '2026_05_11
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueName", .HeaderText = "Venue", .DataPropertyName = "VenueName", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 42, .MinimumWidth = 220}) '2026_05_11
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "StatusText", .HeaderText = "Status", .DataPropertyName = "StatusText", .Width = 95}) '2026_05_11
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "OnlineText", .HeaderText = "Online", .DataPropertyName = "OnlineText", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 36, .MinimumWidth = 190}) '2026_05_11
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "LastUsedText", .HeaderText = "Last Used", .DataPropertyName = "LastUsedText", .Width = LiveSongSearchTitleColumnMinimumWidth}) '2026_05_11
