@@ -287,7 +287,7 @@ Partial Class frmPresenter
             .Name = "DurationDisplay",
             .HeaderText = "Time",
             .DataPropertyName = "DurationDisplay",
-            .Width = LiveSingerQueueDiscCodeColumnMinimumWidth,
+            .Width = 70,
             .DefaultCellStyle = New DataGridViewCellStyle With {
                 .Alignment = DataGridViewContentAlignment.MiddleRight
             }
@@ -345,7 +345,7 @@ Partial Class frmPresenter
             .Name = "DurationDisplay",
             .HeaderText = "Time",
             .DataPropertyName = "DurationDisplay",
-            .Width = LiveSingerQueueDiscCodeColumnMinimumWidth,
+            .Width = 70,
             .DefaultCellStyle = New DataGridViewCellStyle With {
                 .Alignment = DataGridViewContentAlignment.MiddleRight
             }

@@ -444,8 +444,7 @@ Partial Public Class frmPresenter
 
     ''' <summary>
     ''' The MatchStatus and ActionText columns show the same strings that
-    ''' IsLegacySingerCsvManualAttentionRow compares. Several widths share the queue disc-code
-    ''' constant (70).
+    ''' IsLegacySingerCsvManualAttentionRow compares.
     ''' </summary>
     Private Sub ConfigureLegacySingerCsvPreviewGrid(TargetGrid As DataGridView)
         TargetGrid.Columns.Clear()
@@ -465,7 +464,7 @@ Partial Public Class frmPresenter
         .Name = "CsvRowNumber",
         .HeaderText = "CSV Row",
         .DataPropertyName = "CsvRowNumber",
-        .Width = LiveSingerQueueDiscCodeColumnMinimumWidth
+        .Width = 70
     })
 
         TargetGrid.Columns.Add(New DataGridViewTextBoxColumn() With {
@@ -514,7 +513,7 @@ Partial Public Class frmPresenter
         .Name = "SelectedTrackID",
         .HeaderText = "TrackID",
         .DataPropertyName = "SelectedTrackID",
-        .Width = LiveSingerQueueDiscCodeColumnMinimumWidth
+        .Width = 70
     })
 
         TargetGrid.Columns.Add(New DataGridViewTextBoxColumn() With {
@@ -542,7 +541,7 @@ Partial Public Class frmPresenter
         .Name = "SelectedMediaType",
         .HeaderText = "Media",
         .DataPropertyName = "SelectedMediaType",
-        .Width = LiveSingerQueueDiscCodeColumnMinimumWidth
+        .Width = 70
     })
 
         TargetGrid.Columns.Add(New DataGridViewTextBoxColumn() With {

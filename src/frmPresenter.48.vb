@@ -376,7 +376,7 @@ Partial Public Class frmPresenter
         SingerIDColumn.Name = "SingerID"
         SingerIDColumn.HeaderText = "ID"
         SingerIDColumn.DataPropertyName = "SingerID"
-        SingerIDColumn.Width = LiveSingerQueueDiscCodeColumnMinimumWidth
+        SingerIDColumn.Width = 70
 
         Dim SingerNameColumn As New DataGridViewTextBoxColumn()
         SingerNameColumn.Name = "DisplayName"
