@@ -136,7 +136,7 @@ Partial Public Class frmPresenter
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "StatusText", .HeaderText = "Status", .DataPropertyName = "StatusText", .Width = 95}) '2026_05_11
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "OnlineText", .HeaderText = "Online", .DataPropertyName = "OnlineText", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 36, .MinimumWidth = 190}) '2026_05_11
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "LastUsedText", .HeaderText = "Last Used", .DataPropertyName = "LastUsedText", .Width = LiveSongSearchTitleColumnMinimumWidth}) '2026_05_11
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "ShowCount", .HeaderText = "Shows", .DataPropertyName = "ShowCount", .Width = LiveSingerQueueMediaTypeColumnWidth}) '2026_05_11
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "ShowCount", .HeaderText = "Shows", .DataPropertyName = "ShowCount", .Width = 75}) '2026_05_11
         KaraPlayerStyleHelper.ApplyGridVisualStyleOnly(grdVenueManagementVenues, KaraPlayerThemeArea.Management)
     End Sub
 
