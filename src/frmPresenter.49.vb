@@ -97,13 +97,11 @@ Partial Public Class frmPresenter
         cmdRepertoireManagementRemove = New Button With {.Text = "Remove Version"}
         cmdRepertoireManagementViewHistory = New Button With {.Text = "View History"}
         cmdRepertoireManagementRefresh = New Button With {.Text = "Refresh"}
-        ' Widths resolve to 140, 145, 145, 120 and 90 pixels. Changing those grid constants also
-        ' resizes these buttons.
-        PrepareRepertoireManagementActionButton(cmdRepertoireManagementAddToQueue, LiveSongSearchDiscCodeColumnWidth)
-        PrepareRepertoireManagementActionButton(cmdRepertoireManagementEditPreference, LiveSongSearchTitleColumnMinimumWidth)
-        PrepareRepertoireManagementActionButton(cmdRepertoireManagementRemove, LiveSongSearchTitleColumnMinimumWidth)
+        PrepareRepertoireManagementActionButton(cmdRepertoireManagementAddToQueue, 140)
+        PrepareRepertoireManagementActionButton(cmdRepertoireManagementEditPreference, 145)
+        PrepareRepertoireManagementActionButton(cmdRepertoireManagementRemove, 145)
         PrepareRepertoireManagementActionButton(cmdRepertoireManagementViewHistory, 120)
-        PrepareRepertoireManagementActionButton(cmdRepertoireManagementRefresh, LiveSingerQueueSingerColumnMinimumWidth)
+        PrepareRepertoireManagementActionButton(cmdRepertoireManagementRefresh, 90)
         AddHandler cmdRepertoireManagementAddToQueue.Click, AddressOf cmdRepertoireManagementAddToQueue_Click
         AddHandler cmdRepertoireManagementEditPreference.Click, AddressOf cmdRepertoireManagementEditPreference_Click
         AddHandler cmdRepertoireManagementRemove.Click, AddressOf cmdRepertoireManagementRemove_Click
