@@ -144,17 +144,16 @@ Partial Public Class frmPresenter
             .Padding = New Padding(0, 5, 0, 0),
             .Margin = New Padding(0)
         }
-        ' The button widths reuse column minimums: 145 px for Apply and 90 px for Reset.
         cmdApplyAudienceQrCodeSettings = New Button With {
             .Text = "Apply QR Settings",
-            .Width = LiveSongSearchTitleColumnMinimumWidth,
+            .Width = 145,
             .Height = 38,
             .Font = New Font("Arial Narrow", 11.5!, FontStyle.Regular),
             .Margin = New Padding(0, 0, 8, 0)
         }
         cmdResetAudienceQrCodeSettings = New Button With {
             .Text = "Reset QR",
-            .Width = LiveSingerQueueSingerColumnMinimumWidth,
+            .Width = 90,
             .Height = 38,
             .Font = New Font("Arial Narrow", 11.5!, FontStyle.Regular),
             .Margin = New Padding(0, 0, 0, 0)
