@@ -199,10 +199,10 @@ Partial Public Class frmPresenter
 
         PrepareOnlineRequestsButton(cmdOnlineRequestsCheck, 120)
         PrepareOnlineRequestsButton(cmdOnlineRequestsOpenClose, 150)
-        PrepareOnlineRequestsButton(cmdOnlineRequestsRefresh, LiveSingerQueueSingerColumnMinimumWidth)
+        PrepareOnlineRequestsButton(cmdOnlineRequestsRefresh, 90)
         PrepareOnlineRequestsButton(cmdOnlineRequestsAddToQueue, 130)
         PrepareOnlineRequestsButton(cmdOnlineRequestsIgnore, 130)
-        PrepareOnlineRequestsButton(cmdOnlineRequestsBlockRequester, LiveSongSearchTitleColumnMinimumWidth)
+        PrepareOnlineRequestsButton(cmdOnlineRequestsBlockRequester, 145)
         PrepareOnlineRequestsButton(cmdOnlineRequestsUnblockRequester, 105)
 
         AddHandler cmdOnlineRequestsCheck.Click, AddressOf cmdOnlineRequestsCheck_Click
@@ -270,7 +270,7 @@ Partial Public Class frmPresenter
 
         radOnlineRequestsScheduleOneOff = New RadioButton() With {
             .Text = "One-off",
-            .Width = LiveSongSearchTitleColumnMinimumWidth,
+            .Width = 145,
             .Height = 34,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
             .Margin = New Padding(0, 4, 10, 0)
@@ -383,8 +383,8 @@ Partial Public Class frmPresenter
         cmdOnlineRequestsCancelSchedule = New Button() With {.Text = "Cancel"}
 
         PrepareOnlineRequestsButton(cmdOnlineRequestsSaveSchedule, 130)
-        PrepareOnlineRequestsButton(cmdOnlineRequestsRefreshSchedule, LiveSongSearchDiscCodeColumnWidth)
-        PrepareOnlineRequestsButton(cmdOnlineRequestsCancelSchedule, LiveSingerQueueSingerColumnMinimumWidth)
+        PrepareOnlineRequestsButton(cmdOnlineRequestsRefreshSchedule, 140)
+        PrepareOnlineRequestsButton(cmdOnlineRequestsCancelSchedule, 90)
 
         ' Cancel starts disabled, and nothing in this method enables it.
         cmdOnlineRequestsSaveSchedule.Enabled = True
