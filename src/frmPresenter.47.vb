@@ -426,13 +426,11 @@ Partial Public Class frmPresenter
         .MinimumWidth = 260
     })
 
-        ' The width comes from the shared queue constant (90). Changing that constant also resizes
-        ' this column.
         TargetGrid.Columns.Add(New DataGridViewTextBoxColumn() With {
         .Name = "MediaTypeForPresenter",
         .HeaderText = "Media",
         .DataPropertyName = "MediaTypeForPresenter",
-        .Width = LiveSingerQueueSingerColumnMinimumWidth
+        .Width = 90
     })
 
         KaraPlayerStyleHelper.ApplyGridVisualStyleOnly(TargetGrid, KaraPlayerThemeArea.Management)
