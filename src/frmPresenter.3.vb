@@ -212,11 +212,9 @@ Partial Public Class frmPresenter
             .Margin = New Padding(0),
             .Padding = New Padding(0, 4, 0, 0)
         }
-        ' The width reuses LiveSongSearchDiscCodeColumnWidth (140), so this button changes size if
-        ' that constant changes.
         cmdChooseAudienceIdleBackgroundImage = New Button With {
             .Text = "Choose Graphic",
-            .Width = LiveSongSearchDiscCodeColumnWidth,
+            .Width = 140,
             .Height = 32,
             .Font = New Font("Arial Narrow", 11.5, FontStyle.Regular),
             .Margin = New Padding(0, 0, 8, 0)
