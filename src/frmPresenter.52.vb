@@ -107,19 +107,17 @@ Partial Public Class frmPresenter
             .Margin = New Padding(0)
         }
         With PreferencesButtonFlowPanel
-            ' These widths come from constants shared with other screens (230 and 145), so
-            ' changing those constants also resizes these buttons.
             cmdSingerManagementSavePreferences = New Button With {
                 .Text = "Save Singer Details",
-                .Width = LiveSingerQueueSongColumnWidth,
-                .Height = OnlineRequestMatchDialogStatusRowHeight,
+                .Width = 230,
+                .Height = 44,
                 .Enabled = False,
                 .Margin = New Padding(0, 0, 10, 0)
             }
             cmdSingerManagementDeleteSinger = New Button With {
                 .Text = "Delete Singer",
-                .Width = LiveSongSearchTitleColumnMinimumWidth,
-                .Height = OnlineRequestMatchDialogStatusRowHeight,
+                .Width = 145,
+                .Height = 44,
                 .Enabled = False,
                 .Margin = New Padding(0, 0, 10, 0)
             }
@@ -127,7 +125,7 @@ Partial Public Class frmPresenter
             cmdSingerManagementImportSingerCsv = New Button With {
                 .Text = "Import Singer CSV",
                 .Width = 180,
-                .Height = OnlineRequestMatchDialogStatusRowHeight,
+                .Height = 44,
                 .Enabled = True,
                 .Margin = New Padding(0, 0, 0, 0)
             }
@@ -269,7 +267,7 @@ Partial Public Class frmPresenter
             ' uses 54 of the 66 px row.
             cmdSingerManagementStartMerge = New Button With {
                 .Text = "Select Source",
-                .Width = LiveSongSearchTitleColumnMinimumWidth,
+                .Width = 145,
                 .Height = 46,
                 .Enabled = False,
                 .TextAlign = ContentAlignment.MiddleCenter,
@@ -278,7 +276,7 @@ Partial Public Class frmPresenter
             }
             cmdSingerManagementUseSelectedAsTarget = New Button With {
                 .Text = "Select Target",
-                .Width = LiveSongSearchTitleColumnMinimumWidth,
+                .Width = 145,
                 .Height = 46,
                 .Enabled = False,
                 .TextAlign = ContentAlignment.MiddleCenter,
