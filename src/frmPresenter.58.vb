@@ -47,11 +47,10 @@ Partial Public Class frmPresenter
         For Each column As DataGridViewColumn In grdVenueManagementVenues.Columns
             column.AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
             column.MinimumWidth = 35
-            column.FillWeight = If(column.Name = "VenueName", 150, If(column.Name = "OnlineText", 110, LiveSongSearchLengthColumnMinimumWidth))
+            column.FillWeight = If(column.Name = "VenueName", 150, If(column.Name = "OnlineText", 110, 65))
         Next
         ' This replaces the DisableResizing mode set in ConfigureVenueManagementGrid, so the
-        ' header height follows the header text instead of staying at
-        ' OnlineRequestMatchDialogGridHeaderHeight.
+        ' header height follows the header text instead of staying at 36.
         grdVenueManagementVenues.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.AutoSize
         Dim detailsGroup As New GroupBox() With {.Dock = DockStyle.Fill, .Text = "Selected Venue Details", .Font = New Font("Arial Narrow", 12, FontStyle.Bold), .Padding = New Padding(10), .Margin = New Padding(0, 0, 0, 8)}
         txtVenueManagementDetails = New TextBox() With {.Dock = DockStyle.Fill, .ReadOnly = True, .Multiline = True, .ScrollBars = ScrollBars.Vertical, .Font = New Font("Arial Narrow", 13, FontStyle.Regular), .BackColor = Color.White, .Margin = New Padding(0)}
@@ -65,11 +64,11 @@ Partial Public Class frmPresenter
         ' With RightToLeft flow the first control added sits at the far right, so Refresh ends up
         ' rightmost and Show History leftmost. Changing the Add order changes the on-screen order.
         Dim buttonFlow As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.RightToLeft, .WrapContents = False, .AutoScroll = False, .Padding = New Padding(0), .Margin = New Padding(0)}
-        cmdVenueManagementRefresh = New Button() With {.Text = "Refresh", .Width = 95, .Height = OnlineRequestMatchDialogStatusRowHeight, .Margin = New Padding(8, 0, 0, 0)}
-        cmdVenueManagementRestore = New Button() With {.Text = "Restore", .Width = 105, .Height = OnlineRequestMatchDialogStatusRowHeight, .Margin = New Padding(8, 0, 0, 0)}
-        cmdVenueManagementArchive = New Button() With {.Text = "Archive", .Width = 105, .Height = OnlineRequestMatchDialogStatusRowHeight, .Margin = New Padding(8, 0, 0, 0)}
-        cmdVenueManagementEditNotes = New Button() With {.Text = "Edit Notes", .Width = 120, .Height = OnlineRequestMatchDialogStatusRowHeight, .Margin = New Padding(8, 0, 0, 0)}
-        cmdVenueManagementEditName = New Button() With {.Text = "Edit Name", .Width = LiveSongSearchArtistColumnMinimumWidth, .Height = OnlineRequestMatchDialogStatusRowHeight, .Margin = New Padding(8, 0, 0, 0)}
+        cmdVenueManagementRefresh = New Button() With {.Text = "Refresh", .Width = 95, .Height = 44, .Margin = New Padding(8, 0, 0, 0)}
+        cmdVenueManagementRestore = New Button() With {.Text = "Restore", .Width = 105, .Height = 44, .Margin = New Padding(8, 0, 0, 0)}
+        cmdVenueManagementArchive = New Button() With {.Text = "Archive", .Width = 105, .Height = 44, .Margin = New Padding(8, 0, 0, 0)}
+        cmdVenueManagementEditNotes = New Button() With {.Text = "Edit Notes", .Width = 120, .Height = 44, .Margin = New Padding(8, 0, 0, 0)}
+        cmdVenueManagementEditName = New Button() With {.Text = "Edit Name", .Width = 125, .Height = 44, .Margin = New Padding(8, 0, 0, 0)}
         PrepareVenueManagementButton(cmdVenueManagementRefresh) '2026_05_07
         PrepareVenueManagementButton(cmdVenueManagementRestore)
         PrepareVenueManagementButton(cmdVenueManagementArchive)
@@ -81,7 +80,7 @@ Partial Public Class frmPresenter
         buttonFlow.Controls.Add(cmdVenueManagementEditNotes)
         buttonFlow.Controls.Add(cmdVenueManagementEditName)
         ' Show History starts disabled, and nothing in this method enables it.
-        cmdVenueShowHistory = New Button() With {.Text = "Show History...", .Width = 165, .Height = OnlineRequestMatchDialogStatusRowHeight, .Margin = New Padding(8, 0, 0, 0), .Enabled = False} '2026_05_07
+        cmdVenueShowHistory = New Button() With {.Text = "Show History...", .Width = 165, .Height = 44, .Margin = New Padding(8, 0, 0, 0), .Enabled = False} '2026_05_07
         PrepareVenueManagementButton(cmdVenueShowHistory) '2026_05_07
         AddHandler cmdVenueShowHistory.Click, AddressOf ShowVenueHistory_Click
         buttonFlow.Controls.Add(cmdVenueShowHistory)
@@ -128,14 +127,14 @@ Partial Public Class frmPresenter
     Private Sub ConfigureVenueManagementGrid()
         grdVenueManagementVenues.Columns.Clear()
         grdVenueManagementVenues.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing '2026_05_10
-        grdVenueManagementVenues.ColumnHeadersHeight = OnlineRequestMatchDialogGridHeaderHeight '2026_05_10
+        grdVenueManagementVenues.ColumnHeadersHeight = 36 '2026_05_10
         grdVenueManagementVenues.ColumnHeadersDefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Bold) '2026_05_10
         grdVenueManagementVenues.DefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Regular) '2026_05_10
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueID", .HeaderText = "ID", .DataPropertyName = "VenueID", .Width = LiveSongSearchLengthColumnMinimumWidth}) '2026_05_11
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueID", .HeaderText = "ID", .DataPropertyName = "VenueID", .Width = 65}) '2026_05_11
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueName", .HeaderText = "Venue", .DataPropertyName = "VenueName", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 42, .MinimumWidth = 220}) '2026_05_11
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "StatusText", .HeaderText = "Status", .DataPropertyName = "StatusText", .Width = 95}) '2026_05_11
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "OnlineText", .HeaderText = "Online", .DataPropertyName = "OnlineText", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 36, .MinimumWidth = 190}) '2026_05_11
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "LastUsedText", .HeaderText = "Last Used", .DataPropertyName = "LastUsedText", .Width = LiveSongSearchTitleColumnMinimumWidth}) '2026_05_11
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "LastUsedText", .HeaderText = "Last Used", .DataPropertyName = "LastUsedText", .Width = 145}) '2026_05_11
         grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "ShowCount", .HeaderText = "Shows", .DataPropertyName = "ShowCount", .Width = 75}) '2026_05_11
         KaraPlayerStyleHelper.ApplyGridVisualStyleOnly(grdVenueManagementVenues, KaraPlayerThemeArea.Management)
     End Sub
