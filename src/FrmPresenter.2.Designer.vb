@@ -407,7 +407,7 @@ Partial Class frmPresenter
         txtLibraryFolder.Location = New Point(56, 57)
         txtLibraryFolder.Name = "txtLibraryFolder"
         txtLibraryFolder.ReadOnly = True
-        txtLibraryFolder.Size = New Size(LiveSongSearchArtistColumnMinimumWidth, 34)
+        txtLibraryFolder.Size = New Size(125, 34)
         txtLibraryFolder.TabIndex = 11
         ' 
         ' cmdTestDatabase

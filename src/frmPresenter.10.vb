@@ -55,8 +55,7 @@ Partial Public Class frmPresenter
             Dim cmdClose As New Button()
             cmdClose.Text = "Close"
             cmdClose.Dock = DockStyle.Right
-            ' Reuses the 125-pixel constant, so changing that constant also resizes this button.
-            cmdClose.Width = LiveSongSearchArtistColumnMinimumWidth
+            cmdClose.Width = 125
             cmdClose.Height = 40
             cmdClose.DialogResult = DialogResult.OK
             cmdClose.Margin = New Padding(0, 4, 0, 0)

@@ -34,7 +34,7 @@ Partial Public Class frmPresenter
             .Name = "grpLiveLayoutSettings",
             .Text = "Live Layout",
             .Location = New Point(8, 1000),
-            .Size = New Size(GetSettingsPanelPreferredWidth(), LiveSongSearchArtistColumnMinimumWidth),
+            .Size = New Size(GetSettingsPanelPreferredWidth(), 125),
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left,
             .Padding = New Padding(OnlineRequestMatchDialogPadding, 18, OnlineRequestMatchDialogPadding, OnlineRequestMatchDialogPadding),
             .Margin = New Padding(8),
