@@ -20,7 +20,7 @@ Partial Public Class frmPresenter
 
         t.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
 
-        For Each v As Integer In {OnlineRequestMatchDialogResetButtonWidth, LiveSongSearchLengthColumnMinimumWidth, 85}
+        For Each v As Integer In {82, 65, 85}
             t.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, v))
         Next
 
