@@ -174,7 +174,7 @@ Partial Class frmPresenter
         ' 
         cmdTestVenueSelection.Location = New Point(1023, 584)
         cmdTestVenueSelection.Name = "cmdTestVenueSelection"
-        cmdTestVenueSelection.Size = New Size(119, LiveSongSearchLengthColumnMinimumWidth)
+        cmdTestVenueSelection.Size = New Size(119, 65)
         cmdTestVenueSelection.TabIndex = 18
         cmdTestVenueSelection.Text = "Start New Show"
         cmdTestVenueSelection.UseVisualStyleBackColor = True
@@ -214,7 +214,7 @@ Partial Class frmPresenter
         ' 
         cmdTestCdg.Location = New Point(898, 584)
         cmdTestCdg.Name = "cmdTestCdg"
-        cmdTestCdg.Size = New Size(119, LiveSongSearchLengthColumnMinimumWidth)
+        cmdTestCdg.Size = New Size(119, 65)
         cmdTestCdg.TabIndex = OnlineRequestMatchDialogPadding
         cmdTestCdg.Text = "Test CDG at 30 Seconds"
         cmdTestCdg.UseVisualStyleBackColor = True
@@ -223,7 +223,7 @@ Partial Class frmPresenter
         ' 
         cmdStop.Location = New Point(773, 584)
         cmdStop.Name = "cmdStop"
-        cmdStop.Size = New Size(119, LiveSongSearchLengthColumnMinimumWidth)
+        cmdStop.Size = New Size(119, 65)
         cmdStop.TabIndex = 13
         cmdStop.Text = "Stop"
         cmdStop.UseVisualStyleBackColor = True
@@ -232,7 +232,7 @@ Partial Class frmPresenter
         ' 
         cmdPause.Location = New Point(1023, 513)
         cmdPause.Name = "cmdPause"
-        cmdPause.Size = New Size(119, LiveSongSearchLengthColumnMinimumWidth)
+        cmdPause.Size = New Size(119, 65)
         cmdPause.TabIndex = 12
         cmdPause.Text = "Pause"
         cmdPause.UseVisualStyleBackColor = True
@@ -241,7 +241,7 @@ Partial Class frmPresenter
         ' 
         cmdPlay.Location = New Point(898, 513)
         cmdPlay.Name = "cmdPlay"
-        cmdPlay.Size = New Size(119, LiveSongSearchLengthColumnMinimumWidth)
+        cmdPlay.Size = New Size(119, 65)
         cmdPlay.TabIndex = 11
         cmdPlay.Text = "Play"
         cmdPlay.UseVisualStyleBackColor = True
@@ -250,7 +250,7 @@ Partial Class frmPresenter
         ' 
         cmdSelectTrack.Location = New Point(773, 513)
         cmdSelectTrack.Name = "cmdSelectTrack"
-        cmdSelectTrack.Size = New Size(119, LiveSongSearchLengthColumnMinimumWidth)
+        cmdSelectTrack.Size = New Size(119, 65)
         cmdSelectTrack.TabIndex = 10
         cmdSelectTrack.Text = "Select Track"
         cmdSelectTrack.UseVisualStyleBackColor = True
