@@ -306,7 +306,7 @@ Partial Class frmPresenter
         ' 
         ' cmdAuditMergedTracks
         ' 
-        cmdAuditMergedTracks.Location = New Point(687, LiveSingerQueueSongColumnWidth)
+        cmdAuditMergedTracks.Location = New Point(687, 230)
         cmdAuditMergedTracks.Name = "cmdAuditMergedTracks"
         cmdAuditMergedTracks.Size = New Size(119, 95)
         cmdAuditMergedTracks.TabIndex = 21
@@ -315,7 +315,7 @@ Partial Class frmPresenter
         ' 
         ' cmdValidateLibrary
         ' 
-        cmdValidateLibrary.Location = New Point(821, LiveSingerQueueSongColumnWidth)
+        cmdValidateLibrary.Location = New Point(821, 230)
         cmdValidateLibrary.Name = "cmdValidateLibrary"
         cmdValidateLibrary.Size = New Size(119, 95)
         cmdValidateLibrary.TabIndex = 20
@@ -324,7 +324,7 @@ Partial Class frmPresenter
         ' 
         ' cmdTestLibraryDetection
         ' 
-        cmdTestLibraryDetection.Location = New Point(958, LiveSingerQueueSongColumnWidth)
+        cmdTestLibraryDetection.Location = New Point(958, 230)
         cmdTestLibraryDetection.Name = "cmdTestLibraryDetection"
         cmdTestLibraryDetection.Size = New Size(119, 95)
         cmdTestLibraryDetection.TabIndex = 19
@@ -412,7 +412,7 @@ Partial Class frmPresenter
         ' 
         ' cmdTestDatabase
         ' 
-        cmdTestDatabase.Location = New Point(1093, LiveSingerQueueSongColumnWidth)
+        cmdTestDatabase.Location = New Point(1093, 230)
         cmdTestDatabase.Name = "cmdTestDatabase"
         cmdTestDatabase.Size = New Size(119, 95)
         cmdTestDatabase.TabIndex = 10
