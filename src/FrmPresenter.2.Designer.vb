@@ -363,7 +363,7 @@ Partial Class frmPresenter
         lblTrackCount.AutoSize = True
         lblTrackCount.Location = New Point(468, 189)
         lblTrackCount.Name = "lblTrackCount"
-        lblTrackCount.Size = New Size(185, LiveSingerQueueGridRowHeight)
+        lblTrackCount.Size = New Size(185, 27)
         lblTrackCount.TabIndex = 16
         lblTrackCount.Text = "Tracks in database: 0"
         ' 
@@ -372,7 +372,7 @@ Partial Class frmPresenter
         lblScanStatus.AutoSize = True
         lblScanStatus.Location = New Point(468, 121)
         lblScanStatus.Name = "lblScanStatus"
-        lblScanStatus.Size = New Size(158, LiveSingerQueueGridRowHeight)
+        lblScanStatus.Size = New Size(158, 27)
         lblScanStatus.TabIndex = MaximumKaraokeToFillVolumeThresholdPercent
         lblScanStatus.Text = "No folder selected"
         ' 
