@@ -207,7 +207,7 @@ Partial Class frmPresenter
         lblLiveSearch.Location = New Point(839, 3)
         lblLiveSearch.Name = "lblLiveSearch"
         lblLiveSearch.Size = New Size(80, 31)
-        lblLiveSearch.TabIndex = MaximumKaraokeToFillVolumeThresholdPercent
+        lblLiveSearch.TabIndex = 15
         lblLiveSearch.Text = "Search:"
         ' 
         ' cmdTestCdg
@@ -215,7 +215,7 @@ Partial Class frmPresenter
         cmdTestCdg.Location = New Point(898, 584)
         cmdTestCdg.Name = "cmdTestCdg"
         cmdTestCdg.Size = New Size(119, 65)
-        cmdTestCdg.TabIndex = OnlineRequestMatchDialogPadding
+        cmdTestCdg.TabIndex = 14
         cmdTestCdg.Text = "Test CDG at 30 Seconds"
         cmdTestCdg.UseVisualStyleBackColor = True
         ' 
@@ -373,7 +373,7 @@ Partial Class frmPresenter
         lblScanStatus.Location = New Point(468, 121)
         lblScanStatus.Name = "lblScanStatus"
         lblScanStatus.Size = New Size(158, 27)
-        lblScanStatus.TabIndex = MaximumKaraokeToFillVolumeThresholdPercent
+        lblScanStatus.TabIndex = 15
         lblScanStatus.Text = "No folder selected"
         ' 
         ' prgLibraryScan
@@ -381,7 +381,7 @@ Partial Class frmPresenter
         prgLibraryScan.Location = New Point(56, 142)
         prgLibraryScan.Name = "prgLibraryScan"
         prgLibraryScan.Size = New Size(381, 29)
-        prgLibraryScan.TabIndex = OnlineRequestMatchDialogPadding
+        prgLibraryScan.TabIndex = 14
         ' 
         ' cmdScanLibrary
         ' 
