@@ -288,7 +288,7 @@ Partial Public Class frmPresenter
             .TextAlign = ContentAlignment.MiddleLeft,
             .Font = New Font("Arial Narrow", 11.5!, FontStyle.Regular),
             .Checked = LibraryScanSettings.DefaultIncludeZipMp3GFiles(),
-            .Margin = New Padding(LiveSongSearchTitleColumnMinimumWidth, 0, 0, 0)
+            .Margin = New Padding(145, 0, 0, 0)
         }
 
         AddHandler chkLibraryIncludeZipMp3GFiles.CheckedChanged, AddressOf chkLibraryIncludeZipMp3GFiles_CheckedChanged
