@@ -310,7 +310,7 @@ Partial Public Class frmPresenter
         Try
             Using dialog As New Form With {
                 .Text = "Intensive Library Scan",
-                .Size = New Size(740, LiveSongSearchTitleColumnWidth),
+                .Size = New Size(740, 420),
                 .MinimumSize = New Size(640, 380),
                 .StartPosition = FormStartPosition.CenterParent,
                 .MinimizeBox = False,
