@@ -36,7 +36,7 @@ Partial Public Class frmPresenter
         Dim SkippedCount As Integer = 0
 
         Using Client As New HttpClient()
-            Client.Timeout = TimeSpan.FromSeconds(Mp4VideoSyncCorrectionThresholdMilliseconds)
+            Client.Timeout = TimeSpan.FromSeconds(90.0)
 
             If ProgressDialog IsNot Nothing Then
                 ProgressDialog.UpdateProgress("Adding Songbook", "Starting upload.", 0, UploadBuildResult.Songs.Count)

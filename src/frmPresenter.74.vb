@@ -48,7 +48,7 @@ Partial Public Class frmPresenter
         Dim TotalSkipped As Integer = 0
 
         Using Client As New HttpClient()
-            Client.Timeout = TimeSpan.FromSeconds(Mp4VideoSyncCorrectionThresholdMilliseconds)
+            Client.Timeout = TimeSpan.FromSeconds(90.0)
 
             If ProgressDialog IsNot Nothing Then
                 ProgressDialog.UpdateProgress("Adding Master Songbook",
