@@ -52,14 +52,13 @@ Partial Public Class frmPresenter
             Dim TotalSongs As Integer = UploadBuildResult.Songs.Count
             Dim SentCount As Integer = 0
 
-            ' Reuse the same queue-budget constant because this is still server-side upload work.
-            For BatchStart As Integer = 0 To TotalSongs - 1 Step QueueTimingBudgetMilliseconds
+            For BatchStart As Integer = 0 To TotalSongs - 1 Step 2500
 
                 Dim QueueBatch As New List(Of Object)
 
-                ' BatchEnd is inclusive and capped at the last index. With a step of 100 and 250
-                ' songs, the batches cover 0–99, 100–199 and 200–249.
-                Dim BatchEnd As Integer = Math.Min(BatchStart + QueueTimingBudgetMilliseconds, TotalSongs) - 1
+                ' BatchEnd is inclusive and capped at the last index. With a step of 2500 and 6000
+                ' songs, the batches cover 0–2499, 2500–4999 and 5000–5999.
+                Dim BatchEnd As Integer = Math.Min(BatchStart + 2500, TotalSongs) - 1
 
                 For SongIndex As Integer = BatchStart To BatchEnd
                     Dim Song As DatabaseHelper.MasterSongbookUploadSong = UploadBuildResult.Songs(SongIndex)

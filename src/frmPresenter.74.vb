@@ -67,12 +67,12 @@ Partial Public Class frmPresenter
 
             Dim QueuedSongs As Integer = UploadBuildResult.Songs.Count
             Dim SentSongs As Integer = 0
-            ' Songs go up in slices of QueueTimingBudgetMilliseconds. Math.Min clips the last
-            ' slice, so 250 songs with a step of 100 gives 0–99, 100–199 and 200–249.
-            For BatchStart As Integer = 0 To QueuedSongs - 1 Step QueueTimingBudgetMilliseconds
+            ' Songs go up in slices of 2500. Math.Min clips the last slice, so 6000 songs give
+            ' 0–2499, 2500–4999 and 5000–5999.
+            For BatchStart As Integer = 0 To QueuedSongs - 1 Step 2500
 
                 Dim Songs As New List(Of Object)()
-                For SongIndex As Integer = BatchStart To Math.Min(BatchStart + QueueTimingBudgetMilliseconds, QueuedSongs) - 1
+                For SongIndex As Integer = BatchStart To Math.Min(BatchStart + 2500, QueuedSongs) - 1
                     Dim Song = UploadBuildResult.Songs(SongIndex)
                     ' Null entries are dropped from the batch, so SentSongs can stay below
                     ' QueuedSongs. The "Finishing upload" step still reports QueuedSongs of
