@@ -26,8 +26,7 @@ Partial Public Class frmPresenter
             Dlg.MinimizeBox = False
             Dlg.MaximizeBox = False
             Dlg.ShowInTaskbar = False
-            ' The width of 780 comes from OnlineRequestMatchDialogClientHeight; the height is 640.
-            Dlg.ClientSize = New Size(OnlineRequestMatchDialogClientHeight, 640)
+            Dlg.ClientSize = New Size(780, 640)
 
             Dim MainLayout As New TableLayoutPanel() With {
                 .Dock = DockStyle.Fill,
