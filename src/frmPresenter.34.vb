@@ -24,7 +24,7 @@ Partial Public Class frmPresenter
         ' The header height is applied only because resizing is disabled. Under auto-size mode it
         ' would be recalculated.
         grdOnlineRequests.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
-        grdOnlineRequests.ColumnHeadersHeight = OnlineRequestMatchDialogGridHeaderHeight
+        grdOnlineRequests.ColumnHeadersHeight = 36
         grdOnlineRequests.ColumnHeadersDefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Bold)
         grdOnlineRequests.DefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Regular)
         grdOnlineRequests.DefaultCellStyle.WrapMode = DataGridViewTriState.[False]

@@ -364,7 +364,7 @@ Partial Public Class frmPresenter
     ''' </summary>
     Private Sub ConfigureLegacySingerCsvExistingSingerChoiceGrid(ByVal TargetGrid As DataGridView)
         TargetGrid.Columns.Clear()
-        TargetGrid.ColumnHeadersHeight = OnlineRequestMatchDialogGridHeaderHeight
+        TargetGrid.ColumnHeadersHeight = 36
         TargetGrid.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
         TargetGrid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
         TargetGrid.DefaultCellStyle.Font = New Font("Arial Narrow", 11.5, FontStyle.Regular)

@@ -221,7 +221,7 @@ Partial Public Class frmPresenter
         cmdApplyKaraPlayerThemeMode = New Button() With {
             .Text = "Apply Theme",
             .Width = 155,
-            .Height = OnlineRequestMatchDialogGridHeaderHeight,
+            .Height = 36,
             .Font = New Font("Arial Narrow", 12, FontStyle.Bold),
             .Margin = New Padding(0, 0, 12, 0),
             .Tag = "Primary"
