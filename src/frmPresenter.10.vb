@@ -176,7 +176,7 @@ Partial Public Class frmPresenter
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left
             ' The extra top padding of 18 pixels, against 14 pixels elsewhere, keeps the table
             ' clear of the group caption.
-            .Padding = New Padding(OnlineRequestMatchDialogPadding, 18, OnlineRequestMatchDialogPadding, OnlineRequestMatchDialogPadding)
+            .Padding = New Padding(14, 18, 14, 14)
             .Margin = New Padding(8)
             .Font = New Font("Arial Narrow", 12, FontStyle.Bold)
 

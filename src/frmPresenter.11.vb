@@ -42,7 +42,7 @@ Partial Public Class frmPresenter
         grpCallNextSingerSettings.Location = New Point(8, 700)
         grpCallNextSingerSettings.Size = New Size(GetSettingsPanelPreferredWidth(), 290)
         grpCallNextSingerSettings.Anchor = AnchorStyles.Top Or AnchorStyles.Left
-        grpCallNextSingerSettings.Padding = New Padding(OnlineRequestMatchDialogPadding, 18, OnlineRequestMatchDialogPadding, OnlineRequestMatchDialogPadding)
+        grpCallNextSingerSettings.Padding = New Padding(14, 18, 14, 14)
         grpCallNextSingerSettings.Margin = New Padding(8)
         grpCallNextSingerSettings.Font = New Font("Arial Narrow", 12, FontStyle.Bold)
 

@@ -94,15 +94,13 @@ Partial Public Class frmPresenter
         ' shorter than that.
         tabSettings.AutoScroll = True
 
-        ' The left, right and bottom padding come from OnlineRequestMatchDialogPadding (14).
-        ' Changing that constant also resizes this panel.
         Dim grpFactoryReset As New GroupBox With {
             .Name = "grpFactoryResetSettings",
             .Text = "Factory Reset",
             .Location = New Point(8, 700),
             .Size = New Size(GetSettingsPanelPreferredWidth(), 220),
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left,
-            .Padding = New Padding(OnlineRequestMatchDialogPadding, 18, OnlineRequestMatchDialogPadding, OnlineRequestMatchDialogPadding),
+            .Padding = New Padding(14, 18, 14, 14),
             .Margin = New Padding(8),
             .Font = New Font("Arial Narrow", 12, FontStyle.Bold)
         }

@@ -415,7 +415,7 @@ Partial Public Class frmPresenter
                 .Dock = DockStyle.Fill,
                 .ColumnCount = 2,
                 .RowCount = 3,
-                .Padding = New Padding(OnlineRequestMatchDialogPadding),
+                .Padding = New Padding(14),
                 .Margin = New Padding(0)
             }
 

@@ -81,7 +81,7 @@ Partial Public Class frmPresenter
             .Location = New Point(8, 405),
             .Size = New Size(GetSettingsPanelPreferredWidth, 285),
             .Anchor = (AnchorStyles.Top Or AnchorStyles.Left),
-            .Padding = New Padding(OnlineRequestMatchDialogPadding, 18, OnlineRequestMatchDialogPadding, OnlineRequestMatchDialogPadding),
+            .Padding = New Padding(14, 18, 14, 14),
             .Margin = New Padding(8),
             .Font = GroupFont
         }

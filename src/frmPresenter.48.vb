@@ -168,7 +168,7 @@ Partial Public Class frmPresenter
             MainLayout.Dock = DockStyle.Fill
             MainLayout.ColumnCount = 1
             MainLayout.RowCount = 5
-            MainLayout.Padding = New Padding(OnlineRequestMatchDialogPadding)
+            MainLayout.Padding = New Padding(14)
             MainLayout.Margin = New Padding(0)
             MainLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, 118))
             MainLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, 42))

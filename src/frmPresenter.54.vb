@@ -340,7 +340,7 @@ Partial Public Class frmPresenter
         ' button. The right margin separates it from the next button.
         ButtonControl.Height = 48
         ButtonControl.MinimumSize = New Size(ButtonWidth, 48)
-        ButtonControl.Margin = New Padding(0, 4, OnlineRequestMatchDialogPadding, 4)
+        ButtonControl.Margin = New Padding(0, 4, 14, 4)
         ButtonControl.Padding = New Padding(0)
         ButtonControl.Font = New Font("Arial Narrow", 13.0F, FontStyle.Regular)
         ButtonControl.TextAlign = ContentAlignment.MiddleCenter

@@ -145,7 +145,7 @@ Partial Public Class frmPresenter
             .Location = New Point(8, 8),
             .Size = New Size(GetSettingsPanelPreferredWidth(), 180),
             .Anchor = AnchorStyles.Top Or AnchorStyles.Left,
-            .Padding = New Padding(OnlineRequestMatchDialogPadding, 18, OnlineRequestMatchDialogPadding, OnlineRequestMatchDialogPadding),
+            .Padding = New Padding(14, 18, 14, 14),
             .Margin = New Padding(8),
             .Font = New Font("Arial Narrow", 12, FontStyle.Bold)
         }

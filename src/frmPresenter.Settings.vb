@@ -281,7 +281,7 @@ Partial Public Class frmPresenter
             .Width = 135,
             .Height = 34,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
-            .Margin = New Padding(0, 4, OnlineRequestMatchDialogPadding, 0)
+            .Margin = New Padding(0, 4, 14, 0)
         }
 
         dtpOnlineRequestsOneOffDate = New DateTimePicker() With {
@@ -303,7 +303,7 @@ Partial Public Class frmPresenter
             .CustomFormat = "HH:mm",
             .ShowUpDown = True,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
-            .Margin = New Padding(0, 4, OnlineRequestMatchDialogPadding, 0)
+            .Margin = New Padding(0, 4, 14, 0)
         }
 
         cboOnlineRequestsWeeklyDay = New ComboBox() With {
@@ -354,7 +354,7 @@ Partial Public Class frmPresenter
             .CustomFormat = "HH:mm",
             .ShowUpDown = True,
             .Font = New Font("Arial Narrow", 12.0F, FontStyle.Regular),
-            .Margin = New Padding(0, 4, OnlineRequestMatchDialogPadding, 0)
+            .Margin = New Padding(0, 4, 14, 0)
         }
 
         ' The stored value is the IANA id from each list item, for example "Europe/London", not a
