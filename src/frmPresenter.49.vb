@@ -535,8 +535,7 @@ Partial Public Class frmPresenter
             AudioParts.Add("Tempo " & If(TempoChange > 0, "+" & TempoChange.ToString(), TempoChange.ToString()) & "%")
         End If
 
-        ' Reuses the AudienceMediaFitModeNormal constant only for its text "Normal".
-        If AudioParts.Count = 0 Then Return AudienceMediaFitModeNormal
+        If AudioParts.Count = 0 Then Return "Normal"
         Return String.Join(", ", AudioParts)
     End Function
 
