@@ -69,7 +69,7 @@ Partial Public Class frmPresenter
         cmdVenueManagementArchive = New Button() With {.Text = "Archive", .Width = 105, .Height = 44, .Margin = New Padding(8, 0, 0, 0)}
         cmdVenueManagementEditNotes = New Button() With {.Text = "Edit Notes", .Width = 120, .Height = 44, .Margin = New Padding(8, 0, 0, 0)}
         cmdVenueManagementEditName = New Button() With {.Text = "Edit Name", .Width = 125, .Height = 44, .Margin = New Padding(8, 0, 0, 0)}
-        PrepareVenueManagementButton(cmdVenueManagementRefresh) '2026_05_07
+        PrepareVenueManagementButton(cmdVenueManagementRefresh)
         PrepareVenueManagementButton(cmdVenueManagementRestore)
         PrepareVenueManagementButton(cmdVenueManagementArchive)
         PrepareVenueManagementButton(cmdVenueManagementEditNotes)
@@ -80,8 +80,8 @@ Partial Public Class frmPresenter
         buttonFlow.Controls.Add(cmdVenueManagementEditNotes)
         buttonFlow.Controls.Add(cmdVenueManagementEditName)
         ' Show History starts disabled, and nothing in this method enables it.
-        cmdVenueShowHistory = New Button() With {.Text = "Show History...", .Width = 165, .Height = 44, .Margin = New Padding(8, 0, 0, 0), .Enabled = False} '2026_05_07
-        PrepareVenueManagementButton(cmdVenueShowHistory) '2026_05_07
+        cmdVenueShowHistory = New Button() With {.Text = "Show History...", .Width = 165, .Height = 44, .Margin = New Padding(8, 0, 0, 0), .Enabled = False}
+        PrepareVenueManagementButton(cmdVenueShowHistory)
         AddHandler cmdVenueShowHistory.Click, AddressOf ShowVenueHistory_Click
         buttonFlow.Controls.Add(cmdVenueShowHistory)
         buttonsTable.Controls.Add(lblVenueManagementCount, 0, 0)
@@ -126,16 +126,16 @@ Partial Public Class frmPresenter
 
     Private Sub ConfigureVenueManagementGrid()
         grdVenueManagementVenues.Columns.Clear()
-        grdVenueManagementVenues.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing '2026_05_10
-        grdVenueManagementVenues.ColumnHeadersHeight = 36 '2026_05_10
-        grdVenueManagementVenues.ColumnHeadersDefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Bold) '2026_05_10
-        grdVenueManagementVenues.DefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Regular) '2026_05_10
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueID", .HeaderText = "ID", .DataPropertyName = "VenueID", .Width = 65}) '2026_05_11
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueName", .HeaderText = "Venue", .DataPropertyName = "VenueName", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 42, .MinimumWidth = 220}) '2026_05_11
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "StatusText", .HeaderText = "Status", .DataPropertyName = "StatusText", .Width = 95}) '2026_05_11
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "OnlineText", .HeaderText = "Online", .DataPropertyName = "OnlineText", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 36, .MinimumWidth = 190}) '2026_05_11
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "LastUsedText", .HeaderText = "Last Used", .DataPropertyName = "LastUsedText", .Width = 145}) '2026_05_11
-        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "ShowCount", .HeaderText = "Shows", .DataPropertyName = "ShowCount", .Width = 75}) '2026_05_11
+        grdVenueManagementVenues.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
+        grdVenueManagementVenues.ColumnHeadersHeight = 36
+        grdVenueManagementVenues.ColumnHeadersDefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Bold)
+        grdVenueManagementVenues.DefaultCellStyle.Font = New Font("Arial Narrow", 12, FontStyle.Regular)
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueID", .HeaderText = "ID", .DataPropertyName = "VenueID", .Width = 65})
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "VenueName", .HeaderText = "Venue", .DataPropertyName = "VenueName", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 42, .MinimumWidth = 220})
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "StatusText", .HeaderText = "Status", .DataPropertyName = "StatusText", .Width = 95})
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "OnlineText", .HeaderText = "Online", .DataPropertyName = "OnlineText", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, .FillWeight = 36, .MinimumWidth = 190})
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "LastUsedText", .HeaderText = "Last Used", .DataPropertyName = "LastUsedText", .Width = 145})
+        grdVenueManagementVenues.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "ShowCount", .HeaderText = "Shows", .DataPropertyName = "ShowCount", .Width = 75})
         KaraPlayerStyleHelper.ApplyGridVisualStyleOnly(grdVenueManagementVenues, KaraPlayerThemeArea.Management)
     End Sub
 
