@@ -381,7 +381,7 @@ Partial Class frmPresenter
     End Class
 
     ' The intensive scan's state in another shape; the live scan runs in OpenIntensiveScan
-    ' (frmPresenter.24.vb). Nothing creates this class and it calls a missing lambda, so it stays
+    ' (frmPresenter.IntensiveScanAndAudioBoundary.vb). Nothing creates this class and it calls a missing lambda, so it stays
     ' out of the build.
 #If KARAPLAYER_OTHER_VERSION Then
     Partial Friend NotInheritable Class TimingScanState
