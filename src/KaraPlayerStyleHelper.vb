@@ -35,6 +35,22 @@ Public Module KaraPlayerStyleHelper
         Public Property SortMode As DataGridViewColumnSortMode
     End Class
 
+    Public Sub DisposeReplacedFont(ByVal ReplacedFont As Font, ByVal OwnerControl As Control)
+
+        ' A font still inherited from the parent, or the default font, is shared and stays alive.
+        ' So is one the control kept because the new font was equal to it.
+        If ReplacedFont Is Nothing OrElse ReplacedFont Is Control.DefaultFont OrElse ReplacedFont Is OwnerControl.Font Then
+            Return
+        End If
+
+        If OwnerControl.Parent IsNot Nothing AndAlso ReplacedFont Is OwnerControl.Parent.Font Then
+            Return
+        End If
+
+        ReplacedFont.Dispose()
+
+    End Sub
+
     ''' <summary>
     ''' The form itself is styled first, then the tree. The tree walk reaches the form again through
     ''' its Form branch.

@@ -1039,10 +1039,7 @@ Public Class frmAudienceDisplay
         If TargetLabel.Font Is Nothing OrElse Not (Math.Abs(TargetLabel.Font.Size - FontSize) < 0.5F) OrElse TargetLabel.Font.Style <> FontStyleValue Then
             Dim OldFont As Font = TargetLabel.Font
             TargetLabel.Font = New Font("Arial Narrow", FontSize, FontStyleValue, GraphicsUnit.Point)
-            ' Only a font created here is released. An inherited font belongs to the parent.
-            If OldFont IsNot Nothing AndAlso Not Object.ReferenceEquals(OldFont, Control.DefaultFont) AndAlso (TargetLabel.Parent Is Nothing OrElse Not Object.ReferenceEquals(OldFont, TargetLabel.Parent.Font)) Then
-                OldFont.Dispose()
-            End If
+            DisposeReplacedFont(OldFont, TargetLabel)
         End If
     End Sub
 

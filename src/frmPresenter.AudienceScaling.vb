@@ -352,22 +352,6 @@ Partial Public Class frmPresenter
 
     End Sub
 
-    Private Shared Sub DisposeReplacedFont(ByVal ReplacedFont As Font, ByVal OwnerControl As Control)
-
-        ' A font still inherited from the parent, or the default font, is shared and stays alive.
-        ' So is one the control kept because the new font was equal to it.
-        If ReplacedFont Is Nothing OrElse ReplacedFont Is Control.DefaultFont OrElse ReplacedFont Is OwnerControl.Font Then
-            Return
-        End If
-
-        If OwnerControl.Parent IsNot Nothing AndAlso ReplacedFont Is OwnerControl.Parent.Font Then
-            Return
-        End If
-
-        ReplacedFont.Dispose()
-
-    End Sub
-
     Private Sub ApplyAudienceScreenTableLayoutScaling(ByVal TargetLayout As TableLayoutPanel)
 
         If TargetLayout Is Nothing OrElse TargetLayout.IsDisposed OrElse Not AudienceScreenTableLayoutScalingBaselines.ContainsKey(TargetLayout) Then

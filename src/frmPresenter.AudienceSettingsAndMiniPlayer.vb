@@ -466,11 +466,7 @@ Partial Public Class frmPresenter
             ' gives 12.18.
             Dim OldTickerFont As Font = lblMiniPlayerTicker.Font
             lblMiniPlayerTicker.Font = New Font("Arial Narrow", Math.Max(10, CSng(TickerHeight * 0.42)), FontStyle.Bold)
-            ' A font inherited from the parent is not owned by the label, so it is left alone, and
-            ' so is one the label kept because the new font was equal to it.
-            If OldTickerFont IsNot Nothing AndAlso Not Object.ReferenceEquals(OldTickerFont, lblMiniPlayerTicker.Font) AndAlso (lblMiniPlayerTicker.Parent Is Nothing OrElse Not Object.ReferenceEquals(OldTickerFont, lblMiniPlayerTicker.Parent.Font)) Then
-                OldTickerFont.Dispose()
-            End If
+            DisposeReplacedFont(OldTickerFont, lblMiniPlayerTicker)
             lblMiniPlayerTicker.Height = pnlMiniPlayerTicker.ClientSize.Height
             lblMiniPlayerTicker.Top = Math.Max(0, CInt(Math.Round((pnlMiniPlayerTicker.ClientSize.Height - lblMiniPlayerTicker.Height) / 2.0R)))
 
