@@ -2864,8 +2864,8 @@ Partial Public Class frmSingerRepertoire
     ''' <summary>
     ''' This is an Async Sub, so callers do not wait for the save to finish.
     ''' SaveQueueEntryInProgress is the only thing that stops a second save from starting while the
-    ''' first is still awaited. Every exit before the Try must clear it, and the Finally clears it
-    ''' on both success and failure.
+    ''' first is still awaited. The Finally clears it on every exit, whether the save succeeds, fails
+    ''' or is stopped by a check or prompt before the database work.
     ''' </summary>
     Private Async Sub SaveQueueEntry(ForceNewSinger As Boolean)
 
@@ -2899,169 +2899,170 @@ Partial Public Class frmSingerRepertoire
         ' returns.
         SaveQueueEntryInProgress = True
 
-        If ActiveShowID <= 0 Then
-            SaveQueueEntryInProgress = False
-            KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save validation stopped: no active show.")
-            ShowSingerRepertoireWarning("No Active Show", "No active show", "Start or resume a show before adding singers to the queue.")
-            Exit Sub
-        End If
-
-        Dim selectedSinger = GetSelectedSinger()
-        Dim TypedSingerName As String = GetTypedSingerName()
-        Dim choice = GetSelectedSongChoice()
-
-        Dim KeepSingerInQueue As Boolean = chkKeepSingerInQueue IsNot Nothing AndAlso chkKeepSingerInQueue.Checked
-        Dim SelectedSingerQueueSong As DatabaseHelper.SingerQueueSongSummary = GetSelectedSingerQueueSong()
-        ' An audio-only edit of a singer queue song needs all of the following: edit mode, Keep
-        ' Singer checked, the Singer Queue tab showing, and a row selected there. Create New
-        ' Singer never takes this path. On that tab GetSelectedSongChoice returns Nothing, so
-        ' choice is Nothing here.
-        Dim ApplyingSingerQueueSongAudio As Boolean = IsEditMode AndAlso Not ForceNewSinger AndAlso KeepSingerInQueue AndAlso IsSingerQueueTabSelected() AndAlso SelectedSingerQueueSong IsNot Nothing
-        ' A selected singer is ignored when Create New Singer was pressed, so the typed name is
-        ' used even if a grid row is highlighted.
-        Dim UseSelectedSinger As Boolean = Not ForceNewSinger AndAlso selectedSinger IsNot Nothing
-
-        KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save command received. EditMode=" & IsEditMode.ToString() & "; ForceNewSinger=" & ForceNewSinger.ToString() & "; UseSelectedSinger=" & UseSelectedSinger.ToString() & "; SelectedSingerID=" & If(selectedSinger Is Nothing, "0", selectedSinger.SingerID.ToString()) & "; TypedSingerNameLength=" & TypedSingerName.Length.ToString() & "; SongTrackID=" & If(choice Is Nothing, "0", choice.TrackID.ToString()) & "; KeepSingerInQueue=" & KeepSingerInQueue.ToString() & "; ApplyingSingerQueueSongAudio=" & ApplyingSingerQueueSongAudio.ToString())
-
-        '' no singer selected and no typed singer name
-        If Not UseSelectedSinger AndAlso String.IsNullOrWhiteSpace(TypedSingerName) Then
-            SaveQueueEntryInProgress = False
-            KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save validation stopped: no selected singer and no typed singer name.")
-            ShowSingerRepertoireWarning("No Singer Selected", "No singer selected", "Select a singer, or type a new singer name.")
-            Exit Sub
-        End If
-
-        '' a typed name without a selected singer must go through Create New Singer
-        If Not ForceNewSinger AndAlso Not UseSelectedSinger Then
-            SaveQueueEntryInProgress = False
-            KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save validation stopped: no matching selected singer and Create New Singer was not used. TypedSingerName=" & TypedSingerName)
-            ShowSingerRepertoireWarning("No Matching Singer Selected", "No matching singer selected", "Select a matching singer from the list, or use Create New Singer.")
-            Exit Sub
-        End If
-
-        '' The selected song requires at least one available location so the
-        '' presenter is not handed a song that cannot be played.
-        If choice IsNot Nothing Then
-            KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer checking available track locations. TrackID=" & choice.TrackID.ToString())
-            ' This lookup runs on the UI thread before the wait state is shown. A singer-only
-            ' entry (choice Nothing) skips the check entirely. Zero locations stops the save
-            ' before any database change.
-            Dim availableLocations = DatabaseHelper.GetAvailableTrackLocations(choice.TrackID)
-            KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer available track location check completed. TrackID=" & choice.TrackID.ToString() & "; LocationCount=" & availableLocations.Count.ToString())
-            If availableLocations.Count = 0 Then
-                SaveQueueEntryInProgress = False
-                KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save validation stopped: selected track has no available locations. TrackID=" & choice.TrackID.ToString())
-                ShowSingerRepertoireWarning("Track Version Unavailable", "Track version unavailable", "The selected karaoke version is no longer available on the active library drive." & Environment.NewLine & Environment.NewLine & "Choose another version of the song.")
-                Exit Sub
-            End If
-        End If
-
-        '' Turning Keep Singer off for a singer with several queued songs drops
-        '' the rest of that singer's song queue after confirmation.
-        Dim DropSingerQueueBackupsToSingleSong As Boolean = False
-        Dim SingerQueueSongIDsToRemove As New List(Of Integer)
-        ' The song count comes from the database rather than the grid, so the check applies even
-        ' if the Singer Queue tab was never opened. With exactly one queued song, no prompt is
-        ' shown.
-        If IsEditMode AndAlso QueueEntryToEdit IsNot Nothing AndAlso Not KeepSingerInQueue AndAlso
-           DatabaseHelper.GetSingerQueueSongCount(QueueEntryToEdit.QueueEntryID) > 1 Then
-            If Not frmKaraPlayerDialog.ShowConfirmation(
-                Me,
-                "Singer Queue Will Be Dropped",
-                "This singer has multiple queued songs. Turning this off will keep only the current song and remove the rest of this singer's song queue." & Environment.NewLine & Environment.NewLine &
-                "Continue?",
-                "Continue",
-                "Cancel",
-                KaraPlayerDialogIcon.Warning) Then
-                SaveQueueEntryInProgress = False
-                Exit Sub
-            End If
-            DropSingerQueueBackupsToSingleSong = True
-            ' The list receives the IDs returned here, and the loop after the save raises each of
-            ' them as a RemoteRequestID. They are read now, before
-            ' CollapseSingerQueueToSingleMainSong runs in the background task. They are reported
-            ' as Removed only after the whole save succeeds.
-            SingerQueueSongIDsToRemove = DatabaseHelper.GetOnlineRequestRemoteIDsDiscardedBySingerQueueCollapse(QueueEntryToEdit.QueueEntryID)
-        End If
-
-        ' With Create New Singer, the typed name is shown even when a singer row is selected.
-        ' Otherwise the selected singer's presenter name is used, which may carry a "(#id)" suffix
-        ' for a duplicate name.
-        Dim PresenterSingerName As String = If(UseSelectedSinger, selectedSinger.SingerNameForPresenter, TypedSingerName)
-        ' The key stored on the queue entry depends on the mode. In add mode it is the choice's
-        ' key (copied from the Starting Audio panel), or 0 for singer-only. In edit mode with Keep
-        ' Singer and a new choice, the entry keeps its stored key, because the new song goes to
-        ' the singer queue instead. In edit mode with a choice, it is the choice's key. In edit
-        ' mode without a choice, it is the panel value if the entry had a real song, otherwise its
-        ' stored value.
-        Dim KeyChange As Integer = GetQueueEntrySaveKeyChange(choice, KeepSingerInQueue)
-        Dim TempoChange As Integer = GetQueueEntrySaveTempoChange(choice, KeepSingerInQueue)
-
-        '' An existing singer-only placeholder for this singer either receives the
-        '' selected song or blocks adding a second placeholder.
-        Dim ExistingPlaceholder As DatabaseHelper.QueueEntrySummary = FindExistingPlaceholderForSave(selectedSinger, TypedSingerName, UseSelectedSinger)
-        ' FindExistingPlaceholderForSave always returns Nothing in edit mode, so these branches
-        ' apply only when adding. A placeholder with no song chosen blocks the save, so this path
-        ' never adds a second singer-only row for the same singer.
-        If ExistingPlaceholder IsNot Nothing Then
-            KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer active placeholder found. QueueEntryID=" & ExistingPlaceholder.QueueEntryID.ToString() & "; PresenterSingerName=" & PresenterSingerName & "; SongTrackID=" & If(choice Is Nothing, "0", choice.TrackID.ToString()))
-            If choice Is Nothing Then
-                SaveQueueEntryInProgress = False
-                ShowExistingPlaceholderWarning(PresenterSingerName, ExistingPlaceholder)
-                Exit Sub
-            End If
-
-            ' The presenter confirms the placeholder assignment here. The general confirmation
-            ' below is skipped for this path, because Result stays Yes.
-            If Not ConfirmAddSongToExistingPlaceholder(PresenterSingerName, choice, ExistingPlaceholder) Then
-                SaveQueueEntryInProgress = False
-                KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer existing placeholder song assignment cancelled by presenter. QueueEntryID=" & ExistingPlaceholder.QueueEntryID.ToString())
-                Exit Sub
-            End If
-        End If
-
-        '' FLOW CONTEXT
-        '' SaveQueueEntry
-        ''   -> confirmation text from GetConfirmationText or
-        ''      GetSingerQueueSongAudioConfirmationText
-        ''   -> database save functions are called only after a positive prompt.
-        Dim Result As DialogResult = DialogResult.Yes
-        ' Result starts as Yes so that a placeholder assignment confirmed above goes straight to
-        ' the save without a second prompt.
-        If ExistingPlaceholder Is Nothing Then
-            Dim ConfirmationText = If(ApplyingSingerQueueSongAudio, GetSingerQueueSongAudioConfirmationText(PresenterSingerName, SelectedSingerQueueSong), GetConfirmationText(PresenterSingerName, choice, KeepSingerInQueue))
-            Dim ConfirmationTitle = If(ForceNewSinger, "Create New Singer", If(IsEditMode, "Save Queued Singer", "Add Singer to Queue"))
-            Dim ConfirmationHeading = If(ForceNewSinger, "Create new singer", If(IsEditMode, "Save queued singer", "Add singer to queue"))
-            Dim ConfirmationButton = If(ForceNewSinger, "Create Singer", If(IsEditMode, "Save", "Add to Queue"))
-            Result = ShowSingerRepertoireYesNo(ConfirmationTitle, ConfirmationHeading, ConfirmationText, ConfirmationButton, "Cancel")
-        End If
-        If Result <> DialogResult.Yes Then
-            SaveQueueEntryInProgress = False
-            KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save cancelled by presenter at confirmation dialog.")
-            Exit Sub
-        End If
-
-        '' Notes typed for a new singer are saved with that singer.
-        Dim SingerNotesToSave As String = singerNotes.NewSingerDraft()
-
-        '' Disable the dialog while the background database work runs.
+        ' The window state is read here, before the Try, so its Finally can restore it after any exit.
         Dim singerPane As Control = Nothing
         Dim OriginalWindowText As String = Text
         Dim OriginalControlBox As Boolean = ControlBox
         Dim suppressWaitSpellRestore As Boolean = False
-        Dim AddedSingerQueueSongResult As DatabaseHelper.SingerQueueSongAddResult = Nothing
-        ' BuildInterface adds only MainLayout to the form, so Controls(0) is that layout.
-        ' Disabling it disables every input, grid and button, Close included, until the save ends.
-        If Controls.Count > 0 Then singerPane = Controls(0)
-        If singerPane IsNot Nothing Then singerPane.Enabled = False
-        ' This hides the title-bar buttons so the window cannot be closed from the caption while
-        ' the database task runs. The original values are restored either in the keep-open branch
-        ' or in Finally.
-        ControlBox = False
-        UseWaitCursor = True
-        Text = If(IsEditMode, "Edit Queued Singer - Waiting for database update", "Add a Singer - Waiting for database update")
-
         Try
+            If ActiveShowID <= 0 Then
+                SaveQueueEntryInProgress = False
+                KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save validation stopped: no active show.")
+                ShowSingerRepertoireWarning("No Active Show", "No active show", "Start or resume a show before adding singers to the queue.")
+                Exit Sub
+            End If
+
+            Dim selectedSinger = GetSelectedSinger()
+            Dim TypedSingerName As String = GetTypedSingerName()
+            Dim choice = GetSelectedSongChoice()
+
+            Dim KeepSingerInQueue As Boolean = chkKeepSingerInQueue IsNot Nothing AndAlso chkKeepSingerInQueue.Checked
+            Dim SelectedSingerQueueSong As DatabaseHelper.SingerQueueSongSummary = GetSelectedSingerQueueSong()
+            ' An audio-only edit of a singer queue song needs all of the following: edit mode, Keep
+            ' Singer checked, the Singer Queue tab showing, and a row selected there. Create New
+            ' Singer never takes this path. On that tab GetSelectedSongChoice returns Nothing, so
+            ' choice is Nothing here.
+            Dim ApplyingSingerQueueSongAudio As Boolean = IsEditMode AndAlso Not ForceNewSinger AndAlso KeepSingerInQueue AndAlso IsSingerQueueTabSelected() AndAlso SelectedSingerQueueSong IsNot Nothing
+            ' A selected singer is ignored when Create New Singer was pressed, so the typed name is
+            ' used even if a grid row is highlighted.
+            Dim UseSelectedSinger As Boolean = Not ForceNewSinger AndAlso selectedSinger IsNot Nothing
+
+            KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save command received. EditMode=" & IsEditMode.ToString() & "; ForceNewSinger=" & ForceNewSinger.ToString() & "; UseSelectedSinger=" & UseSelectedSinger.ToString() & "; SelectedSingerID=" & If(selectedSinger Is Nothing, "0", selectedSinger.SingerID.ToString()) & "; TypedSingerNameLength=" & TypedSingerName.Length.ToString() & "; SongTrackID=" & If(choice Is Nothing, "0", choice.TrackID.ToString()) & "; KeepSingerInQueue=" & KeepSingerInQueue.ToString() & "; ApplyingSingerQueueSongAudio=" & ApplyingSingerQueueSongAudio.ToString())
+
+            '' no singer selected and no typed singer name
+            If Not UseSelectedSinger AndAlso String.IsNullOrWhiteSpace(TypedSingerName) Then
+                SaveQueueEntryInProgress = False
+                KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save validation stopped: no selected singer and no typed singer name.")
+                ShowSingerRepertoireWarning("No Singer Selected", "No singer selected", "Select a singer, or type a new singer name.")
+                Exit Sub
+            End If
+
+            '' a typed name without a selected singer must go through Create New Singer
+            If Not ForceNewSinger AndAlso Not UseSelectedSinger Then
+                SaveQueueEntryInProgress = False
+                KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save validation stopped: no matching selected singer and Create New Singer was not used. TypedSingerName=" & TypedSingerName)
+                ShowSingerRepertoireWarning("No Matching Singer Selected", "No matching singer selected", "Select a matching singer from the list, or use Create New Singer.")
+                Exit Sub
+            End If
+
+            '' The selected song requires at least one available location so the
+            '' presenter is not handed a song that cannot be played.
+            If choice IsNot Nothing Then
+                KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer checking available track locations. TrackID=" & choice.TrackID.ToString())
+                ' This lookup runs on the UI thread before the wait state is shown. A singer-only
+                ' entry (choice Nothing) skips the check entirely. Zero locations stops the save
+                ' before any database change.
+                Dim availableLocations = DatabaseHelper.GetAvailableTrackLocations(choice.TrackID)
+                KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer available track location check completed. TrackID=" & choice.TrackID.ToString() & "; LocationCount=" & availableLocations.Count.ToString())
+                If availableLocations.Count = 0 Then
+                    SaveQueueEntryInProgress = False
+                    KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save validation stopped: selected track has no available locations. TrackID=" & choice.TrackID.ToString())
+                    ShowSingerRepertoireWarning("Track Version Unavailable", "Track version unavailable", "The selected karaoke version is no longer available on the active library drive." & Environment.NewLine & Environment.NewLine & "Choose another version of the song.")
+                    Exit Sub
+                End If
+            End If
+
+            '' Turning Keep Singer off for a singer with several queued songs drops
+            '' the rest of that singer's song queue after confirmation.
+            Dim DropSingerQueueBackupsToSingleSong As Boolean = False
+            Dim SingerQueueSongIDsToRemove As New List(Of Integer)
+            ' The song count comes from the database rather than the grid, so the check applies even
+            ' if the Singer Queue tab was never opened. With exactly one queued song, no prompt is
+            ' shown.
+            If IsEditMode AndAlso QueueEntryToEdit IsNot Nothing AndAlso Not KeepSingerInQueue AndAlso
+               DatabaseHelper.GetSingerQueueSongCount(QueueEntryToEdit.QueueEntryID) > 1 Then
+                If Not frmKaraPlayerDialog.ShowConfirmation(
+                    Me,
+                    "Singer Queue Will Be Dropped",
+                    "This singer has multiple queued songs. Turning this off will keep only the current song and remove the rest of this singer's song queue." & Environment.NewLine & Environment.NewLine &
+                    "Continue?",
+                    "Continue",
+                    "Cancel",
+                    KaraPlayerDialogIcon.Warning) Then
+                    SaveQueueEntryInProgress = False
+                    Exit Sub
+                End If
+                DropSingerQueueBackupsToSingleSong = True
+                ' The list receives the IDs returned here, and the loop after the save raises each of
+                ' them as a RemoteRequestID. They are read now, before
+                ' CollapseSingerQueueToSingleMainSong runs in the background task. They are reported
+                ' as Removed only after the whole save succeeds.
+                SingerQueueSongIDsToRemove = DatabaseHelper.GetOnlineRequestRemoteIDsDiscardedBySingerQueueCollapse(QueueEntryToEdit.QueueEntryID)
+            End If
+
+            ' With Create New Singer, the typed name is shown even when a singer row is selected.
+            ' Otherwise the selected singer's presenter name is used, which may carry a "(#id)" suffix
+            ' for a duplicate name.
+            Dim PresenterSingerName As String = If(UseSelectedSinger, selectedSinger.SingerNameForPresenter, TypedSingerName)
+            ' The key stored on the queue entry depends on the mode. In add mode it is the choice's
+            ' key (copied from the Starting Audio panel), or 0 for singer-only. In edit mode with Keep
+            ' Singer and a new choice, the entry keeps its stored key, because the new song goes to
+            ' the singer queue instead. In edit mode with a choice, it is the choice's key. In edit
+            ' mode without a choice, it is the panel value if the entry had a real song, otherwise its
+            ' stored value.
+            Dim KeyChange As Integer = GetQueueEntrySaveKeyChange(choice, KeepSingerInQueue)
+            Dim TempoChange As Integer = GetQueueEntrySaveTempoChange(choice, KeepSingerInQueue)
+
+            '' An existing singer-only placeholder for this singer either receives the
+            '' selected song or blocks adding a second placeholder.
+            Dim ExistingPlaceholder As DatabaseHelper.QueueEntrySummary = FindExistingPlaceholderForSave(selectedSinger, TypedSingerName, UseSelectedSinger)
+            ' FindExistingPlaceholderForSave always returns Nothing in edit mode, so these branches
+            ' apply only when adding. A placeholder with no song chosen blocks the save, so this path
+            ' never adds a second singer-only row for the same singer.
+            If ExistingPlaceholder IsNot Nothing Then
+                KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer active placeholder found. QueueEntryID=" & ExistingPlaceholder.QueueEntryID.ToString() & "; PresenterSingerName=" & PresenterSingerName & "; SongTrackID=" & If(choice Is Nothing, "0", choice.TrackID.ToString()))
+                If choice Is Nothing Then
+                    SaveQueueEntryInProgress = False
+                    ShowExistingPlaceholderWarning(PresenterSingerName, ExistingPlaceholder)
+                    Exit Sub
+                End If
+
+                ' The presenter confirms the placeholder assignment here. The general confirmation
+                ' below is skipped for this path, because Result stays Yes.
+                If Not ConfirmAddSongToExistingPlaceholder(PresenterSingerName, choice, ExistingPlaceholder) Then
+                    SaveQueueEntryInProgress = False
+                    KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer existing placeholder song assignment cancelled by presenter. QueueEntryID=" & ExistingPlaceholder.QueueEntryID.ToString())
+                    Exit Sub
+                End If
+            End If
+
+            '' FLOW CONTEXT
+            '' SaveQueueEntry
+            ''   -> confirmation text from GetConfirmationText or
+            ''      GetSingerQueueSongAudioConfirmationText
+            ''   -> database save functions are called only after a positive prompt.
+            Dim Result As DialogResult = DialogResult.Yes
+            ' Result starts as Yes so that a placeholder assignment confirmed above goes straight to
+            ' the save without a second prompt.
+            If ExistingPlaceholder Is Nothing Then
+                Dim ConfirmationText = If(ApplyingSingerQueueSongAudio, GetSingerQueueSongAudioConfirmationText(PresenterSingerName, SelectedSingerQueueSong), GetConfirmationText(PresenterSingerName, choice, KeepSingerInQueue))
+                Dim ConfirmationTitle = If(ForceNewSinger, "Create New Singer", If(IsEditMode, "Save Queued Singer", "Add Singer to Queue"))
+                Dim ConfirmationHeading = If(ForceNewSinger, "Create new singer", If(IsEditMode, "Save queued singer", "Add singer to queue"))
+                Dim ConfirmationButton = If(ForceNewSinger, "Create Singer", If(IsEditMode, "Save", "Add to Queue"))
+                Result = ShowSingerRepertoireYesNo(ConfirmationTitle, ConfirmationHeading, ConfirmationText, ConfirmationButton, "Cancel")
+            End If
+            If Result <> DialogResult.Yes Then
+                SaveQueueEntryInProgress = False
+                KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save cancelled by presenter at confirmation dialog.")
+                Exit Sub
+            End If
+
+            '' Notes typed for a new singer are saved with that singer.
+            Dim SingerNotesToSave As String = singerNotes.NewSingerDraft()
+
+            '' Disable the dialog while the background database work runs.
+            Dim AddedSingerQueueSongResult As DatabaseHelper.SingerQueueSongAddResult = Nothing
+            ' BuildInterface adds only MainLayout to the form, so Controls(0) is that layout.
+            ' Disabling it disables every input, grid and button, Close included, until the save ends.
+            If Controls.Count > 0 Then singerPane = Controls(0)
+            If singerPane IsNot Nothing Then singerPane.Enabled = False
+            ' This hides the title-bar buttons so the window cannot be closed from the caption while
+            ' the database task runs. The original values are restored either in the keep-open branch
+            ' or in Finally.
+            ControlBox = False
+            UseWaitCursor = True
+            Text = If(IsEditMode, "Edit Queued Singer - Waiting for database update", "Add a Singer - Waiting for database update")
+
             KaraPlayerDiagnosticsHelper.LogEvent("Add a Singer save starting. EditMode=" & IsEditMode.ToString() & "; ForceNewSinger=" & ForceNewSinger.ToString() & "; UseSelectedSinger=" & UseSelectedSinger.ToString() & "; SelectedSingerID=" & If(selectedSinger Is Nothing, "0", selectedSinger.SingerID.ToString()) & "; SongTrackID=" & If(choice Is Nothing, "0", choice.TrackID.ToString()) & "; KeepSingerInQueue=" & KeepSingerInQueue.ToString())
 
             ' The body runs on a thread-pool thread, so it must not touch controls. The selection,

@@ -291,6 +291,36 @@ Public Class QueueJobTests
     End Sub
 
     <Fact>
+    Public Sub C3_ASaveStoppedByADatabaseErrorInItsChecksCanBeMadeAgain()
+        Dim ShowID = NewShowWithCatalogue()
+        RunOnUiThread(Sub()
+                     Using Presenter = PresenterOnShow()
+                         Using Answers As New DialogAnswers(
+                             TypeSinger("Carol"),
+                             OnDialog(Of frmSingerRepertoire)(Sub(Dialog)
+                                                                  DirectCast(GetPrivate(Dialog, "tabSongSource"), TabControl).SelectedIndex = 0
+                                                                  DirectCast(GetPrivate(Dialog, "txtSongbookSearch"), TextBox).Text = "rhapsody"
+                                                              End Sub),
+                             OnDialog(Of frmSingerRepertoire)(Sub(Dialog)
+                                                                  DirectCast(GetPrivate(Dialog, "grdSongbook"), DataGridView).Rows(0).Selected = True
+                                                                  ' The track location check that runs before the save fails while the table is away.
+                                                                  Execute("ALTER TABLE TrackLocations RENAME TO TrackLocationsAway;")
+                                                                  Press("Create New Singer").Act(Dialog)
+                                                                  Execute("ALTER TABLE TrackLocationsAway RENAME TO TrackLocations;")
+                                                              End Sub,
+                                                              Function(Dialog) DirectCast(GetPrivate(Dialog, "grdSongbook"), DataGridView).Rows.Count = 1),
+                             Press("OK"), Press("Create New Singer"), Press("Create Singer"))
+                             CallPrivate(Presenter, "cmdSingerRepertoire_Click", Presenter, EventArgs.Empty)
+                             Assert.Empty(Answers.Unexpected)
+                             Assert.True(Answers.AllAnswered)
+                         End Using
+                         Assert.Equal({"Carol:Bohemian Rhapsody"}, QueueGrid(Presenter))
+                     End Using
+                 End Sub)
+        Assert.Equal({"Carol:Bohemian Rhapsody"}, StoredQueue(ShowID))
+    End Sub
+
+    <Fact>
     Public Sub C4_ReorderingASingersOwnSongsChangesTheSongInTheLiveQueue()
         Dim ShowID = NewShowWithCatalogue()
         Dim Alice = DatabaseHelper.AddNewSingerToQueue(ShowID, VenueID, TrackID("Hello"), "Alice", 0, 0, True)
