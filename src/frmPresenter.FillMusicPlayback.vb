@@ -527,7 +527,9 @@ Partial Public Class frmPresenter
         ' during a crossfade.
         If Not IsFillMusicLoaded() OrElse IsKaraokeBlockingFillMusicControls() OrElse FillMusicCrossfadeActive Then Exit Sub
 
-        Dim WasPaused As Boolean = IsFillMusicPaused()
+        ' A loaded track that is not playing is paused or cued (a track that an earlier Skip loaded
+        ' paused), and both stay that way.
+        Dim WasPaused As Boolean = Not IsFillMusicPlaying()
         Dim NextPath As String = ""
 
         ' The prepared next track is preferred. Otherwise a random file from the folder is picked,

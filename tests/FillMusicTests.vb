@@ -164,6 +164,11 @@ Public Class FillMusicTests
                          Assert.Equal(Paths(2), GetPrivate(Presenter, "NextFillMusicPath"))
                          Assert.Single(Queue(Presenter))
 
+                         ' A second skip keeps it paused as well.
+                         CallPrivate(Presenter, "cmdSkipFillMusic_Click", Nothing, EventArgs.Empty)
+                         Assert.Equal(Paths(2), GetPrivate(Presenter, "CurrentFillMusicPath"))
+                         Assert.False(CBool(CallPrivate(Presenter, "IsFillMusicPlaying")))
+
                          CallPrivate(Presenter, "cmdStopFillMusic_Click", Nothing, EventArgs.Empty)
                          Assert.False(CBool(CallPrivate(Presenter, "IsFillMusicLoaded")))
                      End Using
