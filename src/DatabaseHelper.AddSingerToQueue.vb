@@ -486,8 +486,10 @@ Partial Public Class DatabaseHelper
             Dim TrackSql As String = ""
             Dim KeepSql As String = ""
             ' Each fragment ends in ", " because it is placed before the SingerID assignment.
-            ' Giving the entry a real track clears its placeholder flag.
+            ' Giving the entry a real track clears its placeholder flag. A TrackID below zero
+            ' clears the song instead, and the entry becomes a singer-only placeholder.
             If TrackID > 0 Then TrackSql = "TrackID = $TrackID, IsSingerPlaceholder = 0, "
+            If TrackID < 0 Then TrackSql = "TrackID = $TrackID, IsSingerPlaceholder = 1, "
             If UpdateKeepSingerInQueue Then KeepSql = "KeepSingerInQueue = $KeepSingerInQueue, "
             command.CommandText = "UPDATE QueueEntries " &
                                   "SET " & TrackSql & KeepSql & "SingerID = $SingerID, " &
@@ -500,6 +502,7 @@ Partial Public Class DatabaseHelper
             command.Parameters.AddWithValue("$SingerID", SingerID)
             command.Parameters.AddWithValue("$SingerName", SingerName)
             If TrackID > 0 Then command.Parameters.AddWithValue("$TrackID", TrackID)
+            If TrackID < 0 Then command.Parameters.AddWithValue("$TrackID", GetOrCreateSingerPlaceholderTrackID(Connection, Transaction))
             If UpdateKeepSingerInQueue Then command.Parameters.AddWithValue("$KeepSingerInQueue", If(KeepSingerInQueue, 1, 0))
             command.Parameters.AddWithValue("$KeyChange", KeyChange)
             command.Parameters.AddWithValue("$TempoChange", TempoChange)

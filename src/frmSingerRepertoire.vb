@@ -1224,8 +1224,8 @@ Partial Public Class frmSingerRepertoire
             Return
         End If
 
-        ' With this set, an edit save stores TrackID 0 for the entry. The audio reset in
-        ' ClearSongSelection also means key and tempo 0 are saved with it.
+        ' With this set, an edit save turns the entry into a singer-only placeholder. The audio
+        ' reset in ClearSongSelection also means key and tempo 0 are saved with it.
         SongSelectionExplicitlyCleared = True
         ClearSongSelection()
         UpdateAddToQueueButtonState()
@@ -1352,13 +1352,14 @@ Partial Public Class frmSingerRepertoire
 
     ''' <summary>
     ''' Example: editing an entry on TrackID 310 with no new choice gives 310. After Clear Song it
-    ''' gives 0. With Keep Singer on it is always 0. With a new choice of 512 and Keep off it is
-    ''' 512. A singer-only add gives 0.
+    ''' gives -1, which the save stores as a singer-only placeholder. With Keep Singer on it is
+    ''' always 0. With a new choice of 512 and Keep off it is 512. A singer-only add gives 0.
     ''' </summary>
     Private Function GetQueueEntrySaveTrackID(SongChoice As SelectedSongChoice, KeepSinger As Boolean) As Integer
 
         If SongChoice IsNot Nothing Then Return If(KeepSinger, 0, SongChoice.TrackID)
         If IsEditMode AndAlso QueueEntryToEdit IsNot Nothing AndAlso Not KeepSinger AndAlso Not SongSelectionExplicitlyCleared AndAlso QueueEntryToEdit.TrackID > 0 AndAlso Not QueueEntryToEdit.IsSingerPlaceholder Then Return QueueEntryToEdit.TrackID
+        If IsEditMode AndAlso Not KeepSinger AndAlso SongSelectionExplicitlyCleared Then Return -1
         Return 0
 
     End Function
@@ -1565,6 +1566,8 @@ Partial Public Class frmSingerRepertoire
             '' Select the singer whose name exactly matches the typed text; otherwise
             '' leave the singer grid without a selection.
             Dim ExactTypedSingerID = GetSingerIDMatchingTypedName(SingerResults)
+            ' In edit mode the queued singer wins over another singer of the same name.
+            If IsEditMode AndAlso DoesTypedSingerNameMatchQueuedSinger() AndAlso SingerResultsContainSingerID(SingerResults, QueueEntryToEdit.SingerID) Then ExactTypedSingerID = QueueEntryToEdit.SingerID
             ' A row is selected only on an exact name match. A partial match leaves no singer
             ' selected, so Use Selected Singer stays disabled and the text is treated as a new
             ' name.
@@ -1787,6 +1790,12 @@ Partial Public Class frmSingerRepertoire
             ' way.
             If CanUseSingerQueueTab() Then DatabaseHelper.EnsureSingerQueueSeededForQueueEntry(ActiveShowID, QueueEntryToEdit.QueueEntryID)
             Dim SingerQueueSongs = DatabaseHelper.GetSingerQueueSongs(QueueEntryToEdit.QueueEntryID)
+            ' A kept entry takes its top song's key and tempo, so the ones held here follow every
+            ' change made to the song queue while the dialog is open.
+            If QueueEntryToEdit.KeepSingerInQueue AndAlso SingerQueueSongs.Count > 0 Then
+                QueueEntryToEdit.KeyChange = SingerQueueSongs(0).KeyChange
+                QueueEntryToEdit.TempoChange = SingerQueueSongs(0).TempoChange
+            End If
             grdSingerQueueSongs.DataSource = Nothing
             grdSingerQueueSongs.DataSource = SingerQueueSongs
             ' The top row is selected because it is the song shown in the main queue.
@@ -3182,7 +3191,8 @@ Partial Public Class frmSingerRepertoire
                 ClearGridSelection(grdRepertoire)
                 ' The source grids are cleared first so the row just added is not left selected
                 ' for another add. Reloading the singer queue selects its top row; after an audio
-                ' edit, the edited queue song is selected again.
+                ' edit, the edited queue song is selected again. Both ways the entry is now kept.
+                QueueEntryToEdit.KeepSingerInQueue = True
                 RefreshSingerQueueSongsList()
                 If ApplyingSingerQueueSongAudio Then SelectSingerQueueSongByID(SelectedSingerQueueSong.SingerQueueSongID)
                 UpdateSingerQueueTabState()

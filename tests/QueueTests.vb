@@ -365,6 +365,59 @@ Public Class QueueJobTests
         Assert.Equal("5", Stored("TempoChange", Bob))
     End Sub
 
+    <Fact>
+    Public Sub C5_AnEditKeepsTheQueuedSingerOfTwoWithTheSameNameAndClearSongLeavesNoSong()
+        Dim ShowID = NewShowWithCatalogue()
+        DatabaseHelper.AddNewSingerToQueue(ShowID, VenueID, TrackID("Hello"), "Sam")
+        Dim SecondSam = DatabaseHelper.AddNewSingerToQueue(ShowID, VenueID, TrackID("Waterloo"), "Sam")
+        Dim SecondSamID = Stored("SingerID", SecondSam)
+        Dim Bob = DatabaseHelper.AddNewSingerToQueue(ShowID, VenueID, TrackID("Waterloo"), "Bob", 2, 5)
+        RunOnUiThread(Sub()
+                     Using Presenter = PresenterOnShow()
+                         For Each Edit In {(SecondSam, "cmdStartingAudioKeyUp"), (Bob, "cmdClearSongSelection")}
+                             SelectQueueRow(Presenter, Edit.Item1)
+                             Using Answers As New DialogAnswers(OnDialog(Of frmSingerRepertoire)(Sub(Dialog) DirectCast(GetPrivate(Dialog, Edit.Item2), Button).PerformClick(), AfterMilliseconds:=800),
+                                                                Press("Apply Changes"), Press("Save"))
+                                 CallPrivate(Presenter, "EditSelectedQueueEntry")
+                                 Assert.Empty(Answers.Unexpected)
+                             End Using
+                         Next
+                     End Using
+                 End Sub)
+        Assert.Equal(SecondSamID, Stored("SingerID", SecondSam))
+        Assert.Equal("1", Stored("KeyChange", SecondSam))
+        Assert.Equal("1", Stored("IsSingerPlaceholder", Bob))
+    End Sub
+
+    <Fact>
+    Public Sub C4_AddingASongKeepsTheKeyJustGivenToTheSingersFirstSong()
+        Dim ShowID = NewShowWithCatalogue()
+        Dim Alice = DatabaseHelper.AddNewSingerToQueue(ShowID, VenueID, TrackID("Hello"), "Alice", 0, 0, True)
+        RunOnUiThread(Sub()
+                     Using Presenter = PresenterOnShow()
+                         SelectQueueRow(Presenter, Alice)
+                         Using Answers As New DialogAnswers(
+                             OnDialog(Of frmSingerRepertoire)(Sub(Dialog)
+                                                                  DirectCast(GetPrivate(Dialog, "tabSongSource"), TabControl).SelectedTab = GetPrivate(Dialog, "tabSingerQueuePage")
+                                                                  DirectCast(GetPrivate(Dialog, "cmdStartingAudioKeyUp"), Button).PerformClick()
+                                                              End Sub, AfterMilliseconds:=800),
+                             Press("Apply Changes"), Press("Save"),
+                             OnDialog(Of frmSingerRepertoire)(Sub(Dialog)
+                                                                  DirectCast(GetPrivate(Dialog, "tabSongSource"), TabControl).SelectedIndex = 0
+                                                                  DirectCast(GetPrivate(Dialog, "txtSongbookSearch"), TextBox).Text = "waterloo"
+                                                              End Sub),
+                             OnDialog(Of frmSingerRepertoire)(Sub(Dialog) DirectCast(GetPrivate(Dialog, "grdSongbook"), DataGridView).Rows(0).Selected = True,
+                                                              Function(Dialog) DirectCast(GetPrivate(Dialog, "grdSongbook"), DataGridView).Rows.Cast(Of DataGridViewRow)().Select(Function(r) DirectCast(r.DataBoundItem, TrackSearchResult).Title).SequenceEqual({"Waterloo"})),
+                             Press("Apply Changes"), Press("Save"), Press("OK"), Press("Close"))
+                             CallPrivate(Presenter, "EditSelectedQueueEntry")
+                             Assert.Empty(Answers.Unexpected)
+                             Assert.True(Answers.AllAnswered)
+                         End Using
+                     End Using
+                 End Sub)
+        Assert.Equal({"Hello:1", "Waterloo:0"}, DatabaseHelper.GetSingerQueueSongs(Alice).Select(Function(s) s.Title & ":" & s.KeyChange))
+    End Sub
+
     Private Shared Function ThreeSingers(ByRef ShowID As Integer) As Integer()
         ShowID = NewShowWithCatalogue()
         Return {DatabaseHelper.AddNewSingerToQueue(ShowID, VenueID, TrackID("Hello"), "Alice"),
